@@ -1,0 +1,5 @@
+namespace OnvifProfileT {
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.3038")]
+    [System.ComponentModel.DesignerCategoryAttribute("code")]
+    public delegate void SetDPAddressesCompletedEventHandler(object sender, SetDPAddressesCompletedEventArgs e);
+}
