@@ -35,7 +35,7 @@ Public Class cUpdate
     Public Const SERVERMSINAME64 As String = "camserver_service_setup_64.msi"
     Public Const OBSERVERMSINAME64 As String = "observer_setup_64.msi"
     Public Const ADMINISTRATORMSINAME As String = "administrator_service_setup.msi"
-    Private WithEvents downloader As cDownload
+    Private WithEvents downloader As FileDownloader
     Private Enum INSTALLSTATE
         INSTALLSTATE_LOCAL = 3
         INSTALLSTATE_ABSENT = 2
@@ -94,7 +94,7 @@ Public Class cUpdate
     Public Sub StartDownloadingUpdate(ByVal remotelink As String, ByVal localpath As String)
         ' Replacing the WithEvents field moves the Downloaded handler to the new instance, so only
         ' the latest download raises Downloaded.
-        downloader = New cDownload(remotelink, localpath)
+        downloader = New FileDownloader(remotelink, localpath)
         downloader.Start()
     End Sub
 
