@@ -32,4 +32,144 @@ Public Class SolrenorTests
         Assert.Equal(New String() {"file1", "file2", "file02b", "file10"}, names.ToArray())
     End Sub
 
+    <Fact>
+    Public Sub SafeJoinAndSafeSplitRoundTripPartsHoldingSeparatorsAcrossLevels()
+        Dim inner() As String = {"plate AB 123", "back\slash", "", "pipe|and~tilde"}
+        Dim field As String = StringHelper.SafeJoin(0, inner)
+        Assert.Equal(inner, StringHelper.SafeSplit(0, field))
+
+        ' a level 1 list of level 0 fields, itself inside a level 2 list
+        Dim rows() As String = {field, StringHelper.SafeJoin(0, "1", "x y"), "last"}
+        Dim list As String = StringHelper.SafeJoin(2, StringHelper.SafeJoin(1, rows), "other")
+        Dim outer() As String = StringHelper.SafeSplit(2, list)
+        Assert.Equal(2, outer.Length)
+        Dim back() As String = StringHelper.SafeSplit(1, outer(0))
+        Assert.Equal(rows, back)
+        Assert.Equal(inner, StringHelper.SafeSplit(0, back(0)))
+        Assert.Equal(New String() {"1", "x y"}, StringHelper.SafeSplit(0, back(1)))
+
+        ' plain space separated text reads as level 0 parts, empty text as no parts
+        Assert.Equal(New String() {"L", "5", "ABC"}, StringHelper.SafeSplit(StringSplitOptions.None, "L 5 ABC"))
+        Assert.Empty(StringHelper.SafeSplit(1, ""))
+    End Sub
+
+    <Fact>
+    Public Sub SafeReplaceHonoursCaseFlagAndIgnoresEmptyFind()
+        Assert.Equal("uuid:1 and uuid:1", StringHelper.SafeReplace("#ATEASreplaceUDN and #ateasreplaceudn", "#ateasreplaceudn", "uuid:1", True, False))
+        Assert.Equal("#ATEASreplaceUDN uuid:1", StringHelper.SafeReplace("#ATEASreplaceUDN #ateasreplaceudn", "#ateasreplaceudn", "uuid:1", False, False))
+        Assert.Equal("&lt;a&gt;&amp;", StringHelper.SafeReplace(StringHelper.SafeReplace(StringHelper.SafeReplace("<a>&", "&", "&amp;", False, False), "<", "&lt;", False, False), ">", "&gt;", False, False))
+        Assert.Equal("abc", StringHelper.SafeReplace("abc", "", "x", False, False))
+        Assert.Equal("", StringHelper.SafeReplace("", "a", "x", False, False))
+    End Sub
+
+    <Fact>
+    Public Sub MainCryptStringRoundTripWithBuiltInAndGivenKeys()
+        Dim secret As String = "pässword 123"
+        Dim cipher As String = MainCrypt.EncryptStringToString(secret, Nothing, Nothing)
+        Assert.NotEqual(secret, cipher)
+        Assert.Equal(secret, MainCrypt.DecryptStringToString(cipher))
+
+        Dim key(31) As Byte, iv(15) As Byte
+        key(0) = 7 : iv(0) = 9
+        Dim cipher2 As String = MainCrypt.EncryptStringToString(secret, key, iv)
+        Assert.Equal(secret, MainCrypt.DecryptStringToString(cipher2, key, iv))
+        Assert.NotEqual(secret, MainCrypt.DecryptStringToString(cipher2))
+        Assert.Equal("", MainCrypt.DecryptStringToString("not base64!"))
+    End Sub
+
+    <Fact>
+    Public Sub MainCryptSampleRoundTripKeepsHeaderAndRejectsWrongKey()
+        ' a 28 byte sample header (type bytes, device id, time stamp, data size) and 37 data bytes
+        Dim datasize As Integer = 28 + 37
+        Dim sample(datasize - 1) As Byte
+        sample(0) = &H55 : sample(1) = &H10 : sample(3) = 1
+        Buffer.BlockCopy(BitConverter.GetBytes(123456789L), 0, sample, 6, 8)
+        Buffer.BlockCopy(BitConverter.GetBytes(datasize), 0, sample, 14, 4)
+        For i As Integer = 28 To datasize - 1
+            sample(i) = CByte(i)
+        Next
+
+        Dim k128(15) As Byte, k192(23) As Byte, k256(31) As Byte
+        k128(0) = 1 : k192(0) = 2 : k256(0) = 3
+        Dim crypt As New MainCrypt(k128, k192, k256)
+        For status As Integer = 1 To 4
+            Dim encryptsize As Integer
+            Dim encrypted() As Byte = crypt.EncryptSampleData(sample, datasize, status, encryptsize, Nothing)
+            ' the size MediaSample derives from the header: 28 + align(37 + 8, 16) (+ 16 IV)
+            Assert.Equal(28 + 48 + If(status = 1, 0, 16), encryptsize)
+            Assert.Equal(encryptsize, encrypted.Length)
+            Assert.Equal(sample(6), encrypted(6))
+            Assert.NotEqual(sample(1), encrypted(1))
+            Assert.Equal(sample, crypt.DecryptSampleData(encrypted, encryptsize, datasize))
+        Next
+        crypt.Close()
+
+        Dim writer As New MainCrypt(Nothing, Nothing, k256)
+        Dim size As Integer
+        Dim sealed() As Byte = writer.EncryptSampleData(sample, datasize, 4, size, Nothing)
+        Dim otherkey(31) As Byte
+        Assert.Null(New MainCrypt(k128, k192, otherkey).DecryptSampleData(sealed, size, datasize))
+        Assert.Null(New MainCrypt(k128, k192, Nothing).DecryptSampleData(sealed, size, datasize))
+    End Sub
+
+    <Fact>
+    Public Sub SocketSenderQueuesBuffersInOrderReportsEachAndHonoursLimit()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim client As New Net.Sockets.TcpClient()
+        client.Connect(Net.IPAddress.Loopback, CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
+        Dim server As Net.Sockets.Socket = listener.AcceptSocket()
+        listener.Stop()
+
+        Dim sender As New BaseSocketSender(client.Client, Net.Sockets.SocketType.Stream)
+        Dim results As New Collections.Concurrent.ConcurrentQueue(Of Integer)
+        AddHandler sender.AsyncResult, Sub(userdata) results.Enqueue(userdata)
+
+        Assert.True(sender.SendSync({CByte(99)}, 1))
+        Dim total As Integer = 0
+        For n As Integer = 1 To 20
+            Dim data(999) As Byte
+            For i As Integer = 0 To data.Length - 1
+                data(i) = CByte(n)
+            Next
+            Assert.True(sender.SendAsync(data, 500 + n, 100, n, 0))
+            total += 500 + n
+        Next
+
+        Dim received As New IO.MemoryStream
+        Dim buffer(65535) As Byte
+        server.ReceiveTimeout = 5000
+        While received.Length < total + 1
+            Dim count As Integer = server.Receive(buffer)
+            If count = 0 Then Exit While
+            received.Write(buffer, 0, count)
+        End While
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While results.Count < 20 AndAlso watch.ElapsedMilliseconds < 5000
+            Threading.Thread.Sleep(10)
+        End While
+
+        ' the queued buffers arrive whole and in order, each reported once
+        Dim expected As New IO.MemoryStream
+        expected.WriteByte(99)
+        Dim order As New List(Of Integer)
+        For n As Integer = 1 To 20
+            For i As Integer = 1 To 500 + n
+                expected.WriteByte(CByte(n))
+            Next
+            order.Add(n)
+        Next
+        Assert.Equal(expected.ToArray, received.ToArray)
+        Assert.Equal(order.ToArray, results.ToArray)
+        Assert.Equal(21, sender.Activity)
+        Assert.Equal(0, sender.Activity)
+
+        ' a full queue refuses, a closed sender too
+        Assert.False(sender.SendAsync({CByte(1)}, 1, 0, 0, 0))
+        sender.Close()
+        Assert.False(sender.SendAsync({CByte(1)}, 1, 100, 0, 0))
+        server.Close()
+        client.Close()
+    End Sub
+
 End Class
