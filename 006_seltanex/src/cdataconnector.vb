@@ -202,7 +202,7 @@ Public MustInherit Class cDataConnector
 
         Dim temptext() As String
 
-        Dim temptransaction As String = mStrings.AReplace(text, vbCr, vbLf, False, False)
+        Dim temptransaction As String = StringHelper.SafeReplace(text, vbCr, vbLf, False, False)
 
         If includelast = False Then
             index = temptransaction.LastIndexOf(vbLf)
