@@ -440,7 +440,7 @@ Public Class SQLiteSplitData
         day = 0
         split = 0
         'Microsoft hardcode the .db extension; making this bit a tad awkward
-        Dim index As Integer = file.LastIndexOf("\"c)
+        Dim index As Integer = file.LastIndexOf(IO.Path.DirectorySeparatorChar)
         index = file.IndexOf("-"c, index + 1)
         Dim limit As Integer = file.IndexOf("."c, index + 1)
         If index = -1 OrElse limit = -1 OrElse limit <= index Then Exit Sub
