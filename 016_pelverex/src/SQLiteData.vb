@@ -242,7 +242,9 @@ Public Class SQLiteData
     Private Function opencore(path As String, flags As SQLiteOpenFlags) As Boolean
         Dim c As Integer
         Dim nativeflags As Integer = If((flags And SQLiteOpenFlags.ReadWrite) = SQLiteOpenFlags.ReadWrite, SQLITE_OPEN_READWRITE Or SQLITE_OPEN_CREATE, SQLITE_OPEN_READONLY)
-        Dim i As IntPtr = allocutf8(path, c)
+        ' The callers join paths with "\"; SQLite opens the file itself, beyond MONO_IOMAP, so the
+        ' separator is set here (no change on Windows).
+        Dim i As IntPtr = allocutf8(path.Replace("\"c, IO.Path.DirectorySeparatorChar), c)
         Dim r As Integer = sqlite3_open_v2(i, database, nativeflags, IntPtr.Zero)
         Marshal.FreeHGlobal(i)
         If r = SQLITEOK Then Return True
