@@ -151,9 +151,9 @@ Public Class cASQLResultSet
       Dim erow() As String
       For i = 0 To corelist.Count - 1
          erow = corelist.Item(i)
-         erows(i + 1) = mStrings.SafeJoin(0, erow)
+         erows(i + 1) = StringHelper.SafeJoin(0, erow)
       Next
-      ToString = mStrings.SafeJoin(1, erows)
+      ToString = StringHelper.SafeJoin(1, erows)
    End Function
    ' ------------------------- methods interface
    Public Sub TextSort(ByVal column As Integer)
