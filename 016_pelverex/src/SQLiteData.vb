@@ -69,7 +69,8 @@ Public Class SQLiteData
         transactionmode = 1
     End Sub
     ''' <summary>
-    ''' Kept per database as SQLiteSplitData hands it on.
+    ''' Kept per database as SQLiteSplitData hands it on. No caller binds or reads float data, so
+    ''' FLOATTOHALF changes nothing here yet.
     ''' </summary>
     Public Sub SetExtraOption(extraoption As SQLITEEXTRAOPTION, value As Boolean)
         Select Case extraoption
