@@ -158,7 +158,7 @@ Public Class BaseClientContext
         Dim buffer As Byte() = Convert.FromBase64String(group)
         For idx As Integer = 0 To 6
             builders(idx) = New StringBuilder
-            For hour = 0 To 23
+            For hour As Integer = 0 To 23
                 builders(idx).Append(Converter.ToString(CByte(buffer(index) >> 6)))
                 builders(idx).Append(Converter.ToString(CByte(buffer(index) >> 4) And &H3))
                 builders(idx).Append(Converter.ToString(CByte(buffer(index) >> 2) And &H3))
@@ -463,7 +463,7 @@ Public Class BaseClientContext
                     Me.useradminsection = Me.useradminsection Or section
                 End If
             Next
-            Me.useradminsection = Me.useradminsection Or ADMINSECTION.ANY
+            Me.useradminsection = Me.useradminsection Or belnotec.ADMINSECTION.ANY
         End If
     End Sub
 End Class

@@ -10,7 +10,7 @@ Public Class SourceHelper
     Public Shared Function IsInputSource(ByVal source As DEVICESOURCE) As Boolean
         ' Two separate ranges count as inputs: VGA through HDMI, and the values after PILLARPLATE
         ' up to INPUTQUADSDIVIDED.
-        Return (source >= DEVICESOURCE.INPUTVGA AndAlso source <= DEVICESOURCE.INPUTHDMI) OrElse (source > DEVICESOURCE.PILLARPLATE AndAlso source <= DEVICESOURCE.INPUTQUADSDIVIDED)
+        Return (source >= DEVICESOURCE.BASICINPUT1 AndAlso source <= DEVICESOURCE.BASICINPUT4) OrElse (source > DEVICESOURCE.LPRUSER2 AndAlso source <= DEVICESOURCE.BASICINPUT12)
     End Function
 
     ''' <summary>
@@ -18,10 +18,10 @@ Public Class SourceHelper
     ''' distance from USERPLATE. GetSourceForInput is the inverse.
     ''' </summary>
     Public Shared Function GetInputForSource(ByVal source As DEVICESOURCE) As Integer
-        If source <= DEVICESOURCE.INPUTHDMI Then
-            Return CInt(source - DEVICESOURCE.INPUTVGA) + 1
+        If source <= DEVICESOURCE.BASICINPUT4 Then
+            Return CInt(source - DEVICESOURCE.BASICINPUT1) + 1
         Else
-            Return CInt(source - DEVICESOURCE.USERPLATE)
+            Return CInt(source - DEVICESOURCE.LPRUNREGISTERED)
         End If
     End Function
 
@@ -29,26 +29,26 @@ Public Class SourceHelper
         ' Inputs 1 to 4 map onto consecutive values from INPUTVGA. Higher inputs are added to
         ' USERPLATE, so input 5 gives USERPLATE + 5.
         If input <= 4 Then
-            Return CType(input + DEVICESOURCE.INPUTVGA - 1, DEVICESOURCE)
+            Return CType(input + DEVICESOURCE.BASICINPUT1 - 1, DEVICESOURCE)
         Else
-            Return CType(input + DEVICESOURCE.USERPLATE, DEVICESOURCE)
+            Return CType(input + DEVICESOURCE.LPRUNREGISTERED, DEVICESOURCE)
         End If
     End Function
 
     Public Shared Function IsComplexSource(ByVal source As DEVICESOURCE) As Boolean
-        Return (source >= DEVICESOURCE.COMPLEX AndAlso source <= DEVICESOURCE.VIRTUALPORT4)
+        Return (source >= DEVICESOURCE.COMPLEXFIRST AndAlso source <= DEVICESOURCE.COMPLEXLAST)
     End Function
 
     Public Shared Function IsPlateSource(ByVal source As DEVICESOURCE) As Boolean
-        Return source >= DEVICESOURCE.USERPLATE AndAlso source <= DEVICESOURCE.PILLARPLATE
+        Return source >= DEVICESOURCE.LPRUNREGISTERED AndAlso source <= DEVICESOURCE.LPRUSER2
     End Function
 
     Public Shared Function IsUserPlateSource(ByVal source As DEVICESOURCE) As Boolean
-        Return source >= DEVICESOURCE.SPLITPLATE AndAlso source <= DEVICESOURCE.PILLARPLATE
+        Return source >= DEVICESOURCE.LPRUSER1 AndAlso source <= DEVICESOURCE.LPRUSER2
     End Function
 
     Public Shared Function IsNeuralSource(ByVal source As DEVICESOURCE) As Boolean
-        Return source >= DEVICESOURCE.NEURAL1 AndAlso source <= DEVICESOURCE.NEURAL50
+        Return source >= DEVICESOURCE.NEURALFIRST AndAlso source <= DEVICESOURCE.NEURALLAST
     End Function
 
     ''' <summary>
@@ -56,10 +56,10 @@ Public Class SourceHelper
     ''' in the event sources table.
     ''' </summary>
     Public Shared Function IsCustomSource(ByVal source As DEVICESOURCE, Optional ByRef offset As Integer = 0) As Boolean
-        If source >= DEVICESOURCE.CUSTOMA1 AndAlso source <= DEVICESOURCE.CUSTOMA50 Then
+        If source >= DEVICESOURCE.CUSTOMFIRST AndAlso source <= DEVICESOURCE.CUSTOMLAST Then
             offset = 50
             Return True
-        ElseIf source >= DEVICESOURCE.CUSTOMB1 AndAlso source <= DEVICESOURCE.CUSTOMB50 Then
+        ElseIf source >= DEVICESOURCE.CUSTOMFIRST2 AndAlso source <= DEVICESOURCE.CUSTOMLAST2 Then
             offset = 100
             Return True
         Else

@@ -264,24 +264,24 @@ Public Class GPUUnitManager
                     ' format lookup is left unset.
                     If dev.unitindex < gpuintelcaps.Length Then
                         ' Only a flag value of exactly 1 counts as support.
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.MJPEGVIDEO) = gpuintelcaps(dev.unitindex).hasjpeg = 1
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.OPENH264VIDEO) = gpuintelcaps(dev.unitindex).hash264 = 1
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.OPENH265VIDEO) = gpuintelcaps(dev.unitindex).hash265 = 1
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.OPENAV1VIDEO) = gpuintelcaps(dev.unitindex).hasav1 = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.MJPEG) = gpuintelcaps(dev.unitindex).hasjpeg = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.H264) = gpuintelcaps(dev.unitindex).hash264 = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.H265) = gpuintelcaps(dev.unitindex).hash265 = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.AV1) = gpuintelcaps(dev.unitindex).hasav1 = 1
                     End If
                 ElseIf (dev.unitcode = "C") Then
                     If dev.unitindex < gpucudacaps.Length Then
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.MJPEGVIDEO) = gpucudacaps(dev.unitindex).hasjpeg = 1
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.OPENH264VIDEO) = gpucudacaps(dev.unitindex).hash264 = 1
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.OPENH265VIDEO) = gpucudacaps(dev.unitindex).hash265 = 1
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.OPENAV1VIDEO) = gpucudacaps(dev.unitindex).hasav1 = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.MJPEG) = gpucudacaps(dev.unitindex).hasjpeg = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.H264) = gpucudacaps(dev.unitindex).hash264 = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.H265) = gpucudacaps(dev.unitindex).hash265 = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.AV1) = gpucudacaps(dev.unitindex).hasav1 = 1
                     End If
                 ElseIf (dev.unitcode = "A") Then
                     If dev.unitindex < gpuamfcaps.Length Then
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.MJPEGVIDEO) = gpuamfcaps(dev.unitindex).hasjpeg = 1
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.OPENH264VIDEO) = gpuamfcaps(dev.unitindex).hash264 = 1
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.OPENH265VIDEO) = gpuamfcaps(dev.unitindex).hash265 = 1
-                        dev.videoformatlookup(SAMPLEVIDEOTYPE.OPENAV1VIDEO) = gpuamfcaps(dev.unitindex).hasav1 = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.MJPEG) = gpuamfcaps(dev.unitindex).hasjpeg = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.H264) = gpuamfcaps(dev.unitindex).hash264 = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.H265) = gpuamfcaps(dev.unitindex).hash265 = 1
+                        dev.videoformatlookup(SAMPLEVIDEOTYPE.AV1) = gpuamfcaps(dev.unitindex).hasav1 = 1
                     End If
                 End If
                 ' A second token with the same internal index throws ArgumentException.

@@ -187,7 +187,7 @@ Public Class MediaSample
 
         Dim mediamax As SAMPLEMEDIATYPE = If(allowtext,
                                               SAMPLEMEDIATYPE.TEXT,
-                                              SAMPLEMEDIATYPE.TRACKING)
+                                              SAMPLEMEDIATYPE.AUDIO)
 
         'Check media types
         If mediatype < 0 OrElse mediatype > mediamax Then
