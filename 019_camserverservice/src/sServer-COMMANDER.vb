@@ -571,7 +571,7 @@ Partial Public Class sServer
                         Case "detect" : If uvalues < 11 Then valid = False
 
                             If Not valid Then Exit Select
-                            If Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                            If Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                             Dim arg7 As Integer = Converter.tointeger(values(7), convertok)
                             Dim arg8 As Boolean = Converter.tobool(values(8), convertok)
@@ -586,7 +586,7 @@ Partial Public Class sServer
                         Case "add" : If uvalues < 12 Then valid = False
 
                             If Not valid Then Exit Select
-                            If Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                            If Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                             Dim arg4 As Short = Converter.toshort(values(4), convertok)
                             Dim arg6 As Integer = Converter.tointeger(values(6), convertok)
@@ -603,7 +603,7 @@ Partial Public Class sServer
                             If uvalues < 5 Then valid = False
 
                             If Not valid Then Exit Select
-                            If Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                            If Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                             Dim countok As Boolean = True
 
@@ -614,7 +614,7 @@ Partial Public Class sServer
                             If uvalues < 4 Then valid = False
 
                             If Not valid Then Exit Select
-                            If Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                            If Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                             Select Case values(4)
 
@@ -843,7 +843,7 @@ Partial Public Class sServer
                             If uvalues < 4 Then valid = False
                             If Not valid Then Exit Select
 
-                            If Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                            If Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                             Dim arg4 As Short = Converter.toshort(values(4), convertok)
 
@@ -908,7 +908,7 @@ Partial Public Class sServer
 
                             If uvalues < 4 Then valid = False
                             If Not valid Then Exit Select
-                            If Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                            If Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                             Select Case values(4)
 
@@ -969,7 +969,7 @@ Partial Public Class sServer
 
                             If uvalues < 4 Then valid = False
                             If Not valid Then Exit Select
-                            If Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                            If Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                             Select Case values(4)
 
@@ -1018,7 +1018,7 @@ Partial Public Class sServer
 
                             If uvalues < 6 Then valid = False
                             If Not valid Then Exit Select
-                            If Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                            If Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                             Dim arg5 As Boolean = Converter.tobool(values(5), convertok)
                             Dim arg6 As Short = Converter.toshort(values(6), convertok)
@@ -1034,7 +1034,7 @@ Partial Public Class sServer
                     If uvalues < 3 Then valid = False
                     If Not valid Then Exit Select
 
-                    If Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                    If Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                     Select Case values(3)
 
@@ -1133,7 +1133,7 @@ Partial Public Class sServer
 
                     If uvalues < 3 Then valid = False
                     If Not valid Then Exit Select
-                    If Not clientcontext.isadminfor(belnotec.adminsection.SYSTEMCONFIGURATION) Then Exit Select
+                    If Not clientcontext.isadminfor(belnotec.adminsection.RECORDINGS) Then Exit Select
 
                     Select Case values(3)
                         Case "getdrives"
@@ -1146,7 +1146,7 @@ Partial Public Class sServer
 
                     If uvalues < 3 Then valid = False
                     If Not valid Then Exit Select
-                    If Not clientcontext.isadminfor(belnotec.adminsection.SYSTEMCONFIGURATION) Then Exit Select
+                    If Not clientcontext.isadminfor(belnotec.adminsection.RECORDINGS) Then Exit Select
 
                     Select Case values(3)
 
@@ -1193,7 +1193,7 @@ Partial Public Class sServer
 
                     If uvalues < 3 Then valid = False
                     If Not valid Then Exit Select
-                    If Not clientcontext.isadminfor(belnotec.adminsection.SYSTEMCONFIGURATION) Then Exit Select
+                    If Not clientcontext.isadminfor(belnotec.adminsection.RECORDINGS) Then Exit Select
 
                     Select Case values(3)
 
@@ -1294,7 +1294,7 @@ Partial Public Class sServer
 
                             If uvalues < 11 Then valid = False
                             If Not valid Then Exit Select
-                            If Not clientcontext.isadminfor(belnotec.adminsection.SECURITY) Then Exit Select
+                            If Not clientcontext.isadminfor(belnotec.adminsection.USERS) Then Exit Select
 
                             Dim arg4 As Integer = Converter.tointeger(values(4), convertok)
                             Dim arg5 As Long = Converter.tolong(values(5), convertok)
@@ -1461,7 +1461,7 @@ Partial Public Class sServer
 
                     If uvalues < 3 Then valid = False
                     If Not valid Then Exit Select
-                    If Not clientcontext.isadminfor(belnotec.adminsection.SYSTEMCODE) Then Exit Select
+                    If Not clientcontext.isadminfor(belnotec.adminsection.LICENSE) Then Exit Select
 
                     handlesystemcode(clientcontext.clientcontext, values(3))
 
@@ -1619,7 +1619,7 @@ Partial Public Class sServer
 
                                     If uvalues < 5 Then valid = False
 
-                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ALARMS) Then Exit Select
+                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ADDONS) Then Exit Select
 
                                     Select Case values(5)
 
@@ -1641,7 +1641,7 @@ Partial Public Class sServer
                                 Case "device"
 
                                     If uvalues < 5 Then valid = False
-                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ALARMS) Then Exit Select
+                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ADDONS) Then Exit Select
 
                                     Select Case values(5)
 
@@ -1702,7 +1702,7 @@ Partial Public Class sServer
                                 Case "license"
 
                                     If uvalues < 6 Then valid = False
-                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ALARMS) Then Exit Select
+                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ADDONS) Then Exit Select
 
                                     If Not convertok Then Exit Select
 
@@ -1711,7 +1711,7 @@ Partial Public Class sServer
                                 Case "demo"
 
                                     If uvalues < 5 Then valid = False
-                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ALARMS) Then Exit Select
+                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ADDONS) Then Exit Select
 
                                     If Not convertok Then Exit Select
 
@@ -1729,7 +1729,7 @@ Partial Public Class sServer
                                 Case "configuration"
 
                                     If uvalues < 5 Then valid = False
-                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ALARMS) Then Exit Select
+                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ADDONS) Then Exit Select
 
                                     Select Case values(5)
 
@@ -1751,7 +1751,7 @@ Partial Public Class sServer
                                 Case "device"
 
                                     If uvalues < 5 Then valid = False
-                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ALARMS) Then Exit Select
+                                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.ADDONS) Then Exit Select
 
                                     Select Case values(5)
 
@@ -1801,7 +1801,7 @@ Partial Public Class sServer
 
                                     If uvalues < 6 Then valid = False
                                     If Not valid Then Exit Select
-                                    If Not clientcontext.isadminfor(belnotec.adminsection.ALARMS) Then Exit Select
+                                    If Not clientcontext.isadminfor(belnotec.adminsection.ADDONS) Then Exit Select
 
                                     If Not convertok Then Exit Select
 
@@ -1900,7 +1900,7 @@ Partial Public Class sServer
 
                     If uvalues < 3 Then valid = False
 
-                    If valid = False OrElse Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                    If valid = False OrElse Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                     Select Case values(3)
 
@@ -1954,7 +1954,7 @@ Partial Public Class sServer
                 Case "discovery"
 
                     If uvalues < 3 Then valid = False
-                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.CAMERAS) Then Exit Select
+                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.DEVICES) Then Exit Select
 
                     Select Case values(3)
 
@@ -2003,7 +2003,7 @@ Partial Public Class sServer
                 Case "backuptask"
 
                     If uvalues < 3 Then valid = False
-                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.SYSTEMCONFIGURATION) Then Exit Select
+                    If Not valid OrElse Not clientcontext.isadminfor(belnotec.adminsection.RECORDINGS) Then Exit Select
 
                     Select Case values(3)
 

@@ -501,7 +501,7 @@ Partial Public Class sServer
             Dim deviceid As Short = Converter.ToShort(deviceidlist(index), ok)
             parseddeviceids.Add(Converter.ToString(deviceid))
 
-            Dim deviceeventsourceinit As Integer = CommonShared.GetDeviceEventSource(serverid, deviceid, DEVICESOURCE.Primary)
+            Dim deviceeventsourceinit As Integer = CommonShared.GetDeviceEventSource(serverid, deviceid, DEVICESOURCE.MINVALUE)
             Dim deviceeventsourceinput As Integer = CommonShared.GetDeviceEventSource(serverid, deviceid, 255)
 
             'remove device input events from events

@@ -76,9 +76,9 @@ Partial Public Class sServer
 		buttonobject = administratordataset.DEVICEEVENTSOURCES.Select("code='" + code.Replace("'", "''") + "'")
 		For q = 0 To buttonobject.Length - 1
 			If buttonobject(q).id <= 50 Then
-				source = DEVICESOURCE.CUSTOM1 + buttonobject(q).id - 1
+				source = DEVICESOURCE.CUSTOMFIRST + buttonobject(q).id - 1
 			Else
-				source = DEVICESOURCE.CUSTOM51 + buttonobject(q).id - 51
+				source = DEVICESOURCE.CUSTOMFIRST2 + buttonobject(q).id - 51
 			End If
 			'Caution : Must be the same list as customeventhandlersource
 			deviceobject = serverdataset.DEVICES.Select()

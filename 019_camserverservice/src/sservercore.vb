@@ -32,7 +32,7 @@ Partial Public Class sServer
     Private Sub handledevicecomplexeventupdate(ByVal clientcontext As Int16, ByVal deviceid As Int16, ByVal sourceid As Integer, ByVal name As String, ByVal dependency As String, ByVal domid As String, ByVal condition As String, ByVal floating As Integer)
         ' sourceid is 1-based within the complex event range. For example, sourceid 1 maps to
         ' COMPLEXEVENT1 and sourceid 3 to COMPLEXEVENT1 + 2.
-        Dim eventsourceid As Integer = CommonShared.GetDeviceEventSource(serverrealid, deviceid, CType(DEVICESOURCE.COMPLEXEVENT1 + sourceid - 1, DEVICESOURCE))
+        Dim eventsourceid As Integer = CommonShared.GetDeviceEventSource(serverrealid, deviceid, CType(DEVICESOURCE.COMPLEXFIRST + sourceid - 1, DEVICESOURCE))
         ' The running event is stopped before its definition is rewritten. It is restarted further
         ' down only after the new row has been reloaded.
         eventstopcore(eventsourceid, False)

@@ -144,9 +144,9 @@ Public MustInherit Class APIBaseReceiver
                 If (values(2).ToUpperInvariant <> "START" AndAlso values(2).ToUpperInvariant <> "STOP") Then Return
                 Dim status As Integer = If(values(2).ToUpperInvariant = "START", 1, 0)
                 Dim maincode As Integer
-                If (Not cCommon.ParseValue(values(3), maincode) OrElse maincode = 0) Then Return
+                If (Not CommonShared.ParseValue(values(3), maincode) OrElse maincode = 0) Then Return
                 Dim code As Integer
-                If (Not cCommon.ParseValue(values(4), code) OrElse code = 0) Then Return
+                If (Not CommonShared.ParseValue(values(4), code) OrElse code = 0) Then Return
 
                 RaiseEvent APIAdministratorEvent(status, maincode, code)
             Case "VIDEOWALL"
@@ -161,15 +161,15 @@ Public MustInherit Class APIBaseReceiver
                 ' device, and submonitor stays 0.
                 If (UBound(values) < 4 OrElse UBound(values) > 7) Then Return
                 ' Monitor must be 1 to 192.
-                If (Not cCommon.ParseValue(values(2), monitor) OrElse monitor = 0 OrElse monitor > (4 * 48)) Then Return
+                If (Not CommonShared.ParseValue(values(2), monitor) OrElse monitor = 0 OrElse monitor > (4 * 48)) Then Return
                 If (UBound(values) = 4) Then
-                    If (Not cCommon.ParseValue(values(3), inserverid)) Then Return
-                    If (Not cCommon.ParseValue(values(4), indeviceid)) Then Return
+                    If (Not CommonShared.ParseValue(values(3), inserverid)) Then Return
+                    If (Not CommonShared.ParseValue(values(4), indeviceid)) Then Return
                 Else
-                    If (Not cCommon.ParseValue(values(3), submonitor) OrElse submonitor > 16) Then Return
-                    If (Not cCommon.ParseValue(values(4), inserverid) OrElse Not cCommon.ParseValue(values(5), indeviceid)) Then Return
-                    If (UBound(values) >= 6 AndAlso Not cCommon.ParseValue(values(6), inwallid)) Then Return
-                    If (UBound(values) >= 7 AndAlso Not cCommon.ParseValue(values(7), iswebsocket)) Then Return
+                    If (Not CommonShared.ParseValue(values(3), submonitor) OrElse submonitor > 16) Then Return
+                    If (Not CommonShared.ParseValue(values(4), inserverid) OrElse Not CommonShared.ParseValue(values(5), indeviceid)) Then Return
+                    If (UBound(values) >= 6 AndAlso Not CommonShared.ParseValue(values(6), inwallid)) Then Return
+                    If (UBound(values) >= 7 AndAlso Not CommonShared.ParseValue(values(7), iswebsocket)) Then Return
                 End If
 
                 If (inserverid > 9999 OrElse indeviceid > 999 OrElse inwallid > 1000) Then Return
@@ -187,7 +187,7 @@ Public MustInherit Class APIBaseReceiver
                 If (UBound(values) = 3) Then
                     Dim inaction As String = values(2).ToUpperInvariant
                     Dim inuserid As Integer
-                    If (Not cCommon.ParseValue(values(3), inuserid)) Then Return
+                    If (Not CommonShared.ParseValue(values(3), inuserid)) Then Return
                     If (inuserid = 0) Then Return
                     RaiseEvent APIAdministratorUser(inaction, inuserid)
                 End If
@@ -213,7 +213,7 @@ Public MustInherit Class APIBaseReceiver
                 Dim status As Integer = If(values(2).ToUpperInvariant = "START", 1, 0)
                 Dim indeviceid As Short
                 ' Device id must be 1 to 999, and the code may be at most 20 characters.
-                If (Not cCommon.ParseValue(values(3), indeviceid) OrElse indeviceid = 0 OrElse indeviceid > 999) Then Return
+                If (Not CommonShared.ParseValue(values(3), indeviceid) OrElse indeviceid = 0 OrElse indeviceid > 999) Then Return
                 If (values(4).Length > MAXCODELENGTH) Then Return
                 Dim incode As String = values(4).ToUpperInvariant
                 If (inparameter.Length > 200) Then inparameter = inparameter.Substring(0, 200)
@@ -227,7 +227,7 @@ Public MustInherit Class APIBaseReceiver
                 inmetadata = inmetadata.TrimEnd
                 Dim indeviceid As Short
 
-                If (Not cCommon.ParseValue(values(2), indeviceid) OrElse indeviceid = 0 OrElse indeviceid > 999) Then Return
+                If (Not CommonShared.ParseValue(values(2), indeviceid) OrElse indeviceid = 0 OrElse indeviceid > 999) Then Return
                 Dim inrelativetime As Boolean
                 ' A leading "-" marks a time relative to now, and a time of 0 is treated as
                 ' relative too.
@@ -237,7 +237,7 @@ Public MustInherit Class APIBaseReceiver
                     If (values(3).Length = 0) Then Return
                 End If
                 Dim intime As Long
-                If (Not cCommon.ParseValue(values(3), intime)) Then Return
+                If (Not CommonShared.ParseValue(values(3), intime)) Then Return
                 If (intime = 0) Then inrelativetime = True
 
                 If (Not inrelativetime) Then

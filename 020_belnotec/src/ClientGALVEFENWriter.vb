@@ -1,3 +1,4 @@
+Imports solrenor
 Imports System.IO
 Imports System.Security.Cryptography.X509Certificates
 ''' <summary>

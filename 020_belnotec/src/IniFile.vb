@@ -26,7 +26,7 @@ Public Class IniFile
 		End Try
 		'nacteny obsah souboru rozbijeme na reatezce podle konce radku
 		If filecontent = "" Then Return	'prazdny konfigurak
-	 	lines = filecontent.Split( New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+	 	lines = filecontent.Split( New String() {vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
 	 	
 		For i = 0 To lines.Length - 1
 			linestring = lines(i)

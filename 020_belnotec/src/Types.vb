@@ -37,6 +37,10 @@ Public Enum SAMPLEVIDEOTYPE As Integer
     H264 = 3
     H265 = 4
     AV1 = 5
+    ''' <summary>
+    ''' A decoded frame handed over as a GPU texture rather than as a coded sample.
+    ''' </summary>
+    WINTEX = 6
     GENERIC = 100
 End Enum
 ''' <summary>
@@ -162,6 +166,12 @@ Public Enum SAMPLEAUDIOSUBTYPE As Short
     ''' Derived from the audio type: DVI4 is 4, so this is 40.
     ''' </summary>
     DVI4_32 = (SAMPLEAUDIOTYPE.DVI4 * 10)
+    ''' <summary>
+    ''' 16-bit linear PCM, mono 8 kHz, in the byte order of the machine (POS) or swapped (NEG).
+    ''' </summary>
+    AUDIOSUBTYPE_PCMPOS16 = 50
+    AUDIOSUBTYPE_PCMNEG16 = 51
+    SAMPLEAUDIOSUBTYPE_PCM_MONO_8KHZ16BITS = AUDIOSUBTYPE_PCMPOS16
 End Enum
 Public Enum SAMPLEAUDIOTAG As Integer
     'technically these can be anything depending on the format header
