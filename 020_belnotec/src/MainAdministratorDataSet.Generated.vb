@@ -117,7 +117,7 @@ Partial Public Class MainAdministratorDataSet
     End Sub
     
     Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
-        MyBase.New(info, context)
+        MyBase.New(info, context, false)
         If (Me.IsBinarySerialized(info, context) = true) Then
             Me.InitVars(false)
             Dim schemaChangedHandler1 As System.ComponentModel.CollectionChangeEventHandler = AddressOf Me.SchemaChanged
@@ -890,7 +890,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SERVERS")
             Me.InitClass
         End Sub
@@ -1042,7 +1042,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnprotectlevel As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("USERS")
             Me.InitClass
         End Sub
@@ -1549,7 +1549,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnlockdata As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("EVENTDEVICES")
             Me.InitClass
         End Sub
@@ -1815,7 +1815,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnpulse2 As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("EVENTOUTPUT")
             Me.InitClass
         End Sub
@@ -2120,7 +2120,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnpresetid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("EVENTPTZ")
             Me.InitClass
         End Sub
@@ -2345,7 +2345,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnsnapshotnumber As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("EVENTMAIL")
             Me.InitClass
         End Sub
@@ -2646,7 +2646,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnprofile As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("USERPROFILES")
             Me.InitClass
         End Sub
@@ -2808,7 +2808,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SHAREDVIEWS")
             Me.InitClass
         End Sub
@@ -2926,7 +2926,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SHAREDVIEWDEVICES")
             Me.InitClass
         End Sub
@@ -3044,7 +3044,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SMTP")
             Me.InitClass
         End Sub
@@ -3164,7 +3164,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columncode As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICEEVENTSOURCES")
             Me.InitClass
         End Sub
@@ -3307,7 +3307,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("EVENTCHANNEL")
             Me.InitClass
         End Sub
@@ -3425,7 +3425,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("OBJECTS")
             Me.InitClass
         End Sub
@@ -3543,7 +3543,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("OBJECTELEMENTS")
             Me.InitClass
         End Sub
@@ -3663,7 +3663,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnvalue As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SYSTEM2")
             Me.InitClass
         End Sub
@@ -3806,7 +3806,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SNMP")
             Me.InitClass
         End Sub
@@ -3928,7 +3928,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnusermonitor As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("VIDEOWALL")
             Me.InitClass
         End Sub
@@ -4090,7 +4090,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("MEDIATYPES")
             Me.InitClass
         End Sub
@@ -4208,7 +4208,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("RESOLUTIONS")
             Me.InitClass
         End Sub
@@ -4332,7 +4332,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnsharedtypeid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICETYPES")
             Me.InitClass
         End Sub
@@ -4521,7 +4521,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnmediatypeid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICETYPEMEDIATYPES")
             Me.InitClass
         End Sub
@@ -4661,7 +4661,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICETYPERESOLUTIONS")
             Me.InitClass
         End Sub
@@ -4779,7 +4779,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICEBRANDS")
             Me.InitClass
         End Sub
@@ -4899,7 +4899,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columndeviceid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DYNAMICSCHEDULE")
             Me.InitClass
         End Sub
@@ -5039,7 +5039,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SHAREDGROUPS")
             Me.InitClass
         End Sub
@@ -5157,7 +5157,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("IPFILTER")
             Me.InitClass
         End Sub
@@ -5275,7 +5275,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("CLUSTER")
             Me.InitClass
         End Sub
@@ -5417,7 +5417,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnrights As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("USERGROUP")
             Me.InitClass
         End Sub
@@ -5842,7 +5842,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnftpdelay As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("EVENTURL")
             Me.InitClass
         End Sub
@@ -6403,7 +6403,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("CUSTOMBUTTON")
             Me.InitClass
         End Sub
@@ -6521,7 +6521,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEWARP")
             Me.InitClass
         End Sub
@@ -6639,7 +6639,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DOCUMENT")
             Me.InitClass
         End Sub
@@ -6757,7 +6757,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("VIDEOWALLMAIN")
             Me.InitClass
         End Sub
@@ -6875,7 +6875,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("EVENTTEXT")
             Me.InitClass
         End Sub
@@ -6993,7 +6993,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("URL")
             Me.InitClass
         End Sub
@@ -7119,7 +7119,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnresetline As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("EVENTRESET")
             Me.InitClass
         End Sub
@@ -7328,7 +7328,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("REPORTPROFILE")
             Me.InitClass
         End Sub
@@ -7446,7 +7446,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("REPORTTASK")
             Me.InitClass
         End Sub
@@ -7564,7 +7564,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("FACEGROUP")
             Me.InitClass
         End Sub
@@ -7682,7 +7682,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICECERT")
             Me.InitClass
         End Sub
@@ -7800,7 +7800,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("LDAPSYNC")
             Me.InitClass
         End Sub
@@ -7918,7 +7918,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("GUARD")
             Me.InitClass
         End Sub
@@ -8036,7 +8036,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("MAPFOLDER")
             Me.InitClass
         End Sub
@@ -8154,7 +8154,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("MAPLEVEL")
             Me.InitClass
         End Sub
@@ -8272,7 +8272,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("PLATELIST")
             Me.InitClass
         End Sub
@@ -8390,7 +8390,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("CUSTOMOBJECT")
             Me.InitClass
         End Sub
@@ -8510,7 +8510,7 @@ Partial Public Class MainAdministratorDataSet
         
         Private columndeviceid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("AKVDEVICE")
             Me.InitClass
         End Sub

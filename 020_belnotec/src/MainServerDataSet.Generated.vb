@@ -97,7 +97,7 @@ Partial Public Class MainServerDataSet
     End Sub
     
     Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
-        MyBase.New(info, context)
+        MyBase.New(info, context, false)
         If (Me.IsBinarySerialized(info, context) = true) Then
             Me.InitVars(false)
             Dim schemaChangedHandler1 As System.ComponentModel.CollectionChangeEventHandler = AddressOf Me.SchemaChanged
@@ -669,7 +669,7 @@ Partial Public Class MainServerDataSet
         
         Private columnusesecondary As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("RECORDINGRULES")
             Me.InitClass
         End Sub
@@ -1170,7 +1170,7 @@ Partial Public Class MainServerDataSet
         
         Private columntype As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("PRESETS")
             Me.InitClass
         End Sub
@@ -1389,7 +1389,7 @@ Partial Public Class MainServerDataSet
         
         Private columnactive As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("EVENTSOURCES")
             Me.InitClass
         End Sub
@@ -1914,7 +1914,7 @@ Partial Public Class MainServerDataSet
         
         Private columngroup As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SYMBOLICNAMES")
             Me.InitClass
         End Sub
@@ -2129,7 +2129,7 @@ Partial Public Class MainServerDataSet
         
         Private columnresumetime As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("TOURS")
             Me.InitClass
         End Sub
@@ -2326,7 +2326,7 @@ Partial Public Class MainServerDataSet
         
         Private columnspeed As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("TOURACTIONS")
             Me.InitClass
         End Sub
@@ -2553,7 +2553,7 @@ Partial Public Class MainServerDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("MEDIASTORES")
             Me.InitClass
         End Sub
@@ -2715,7 +2715,7 @@ Partial Public Class MainServerDataSet
         
         Private columntourid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICES")
             Me.InitClass
         End Sub
@@ -3296,7 +3296,7 @@ Partial Public Class MainServerDataSet
     Partial Public Class STREAMSDataTable
         Inherits AutoDataTable(Of STREAMSRow)
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("STREAMS")
             Me.InitClass
         End Sub
@@ -4253,7 +4253,7 @@ Partial Public Class MainServerDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("NOTIFICATION")
             Me.InitClass
         End Sub
@@ -4375,7 +4375,7 @@ Partial Public Class MainServerDataSet
         
         Private columnvalue As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SYSTEM2")
             Me.InitClass
         End Sub
@@ -4532,7 +4532,7 @@ Partial Public Class MainServerDataSet
         
         Private columnprotectlevel As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("RESTRICTIONS")
             Me.InitClass
         End Sub
@@ -4814,7 +4814,7 @@ Partial Public Class MainServerDataSet
         
         Private columnoptions As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SPECIALDATES")
             Me.InitClass
         End Sub
@@ -5047,7 +5047,7 @@ Partial Public Class MainServerDataSet
         
         Private columnname As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("TIMESOURCE")
             Me.InitClass
         End Sub
@@ -5190,7 +5190,7 @@ Partial Public Class MainServerDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("MOTIONCONFIGURATION")
             Me.InitClass
         End Sub
@@ -5310,7 +5310,7 @@ Partial Public Class MainServerDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DYNAMICTYPES")
             Me.InitClass
         End Sub
@@ -5438,7 +5438,7 @@ Partial Public Class MainServerDataSet
         
         Private columnremoved As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DYNAMICPROFILE")
             Me.InitClass
         End Sub
@@ -5643,7 +5643,7 @@ Partial Public Class MainServerDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DYNAMICVERSION")
             Me.InitClass
         End Sub
@@ -5775,7 +5775,7 @@ Partial Public Class MainServerDataSet
         
         Private columnptzservice As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DYNAMICADDRESS")
             Me.InitClass
         End Sub
@@ -6032,7 +6032,7 @@ Partial Public Class MainServerDataSet
         
         Private columnname As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DYNAMICEVENT")
             Me.InitClass
         End Sub
@@ -6193,7 +6193,7 @@ Partial Public Class MainServerDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("BACKUPTASK")
             Me.InitClass
         End Sub
@@ -6321,7 +6321,7 @@ Partial Public Class MainServerDataSet
         
         Private columnrecordingruleid5 As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICERECORDINGRULE")
             Me.InitClass
         End Sub
@@ -6542,7 +6542,7 @@ Partial Public Class MainServerDataSet
         
         Private columnfloating As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("COMPLEXEVENT")
             Me.InitClass
         End Sub
@@ -6803,7 +6803,7 @@ Partial Public Class MainServerDataSet
         
         Private columntransactend As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("TRANSACT")
             Me.InitClass
         End Sub
@@ -7068,7 +7068,7 @@ Partial Public Class MainServerDataSet
         
         Private columnstreamtype As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("OBJECTDATA")
             Me.InitClass
         End Sub
@@ -7317,7 +7317,7 @@ Partial Public Class MainServerDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("LPRMASK")
             Me.InitClass
         End Sub
@@ -7439,7 +7439,7 @@ Partial Public Class MainServerDataSet
         
         Private columnvideoformat As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICEPROP")
             Me.InitClass
         End Sub
@@ -7596,7 +7596,7 @@ Partial Public Class MainServerDataSet
         
         Private columnnames As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("NEURAL")
             Me.InitClass
         End Sub
@@ -7901,7 +7901,7 @@ Partial Public Class MainServerDataSet
         
         Private columngeopolygon As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("NEURALZONE")
             Me.InitClass
         End Sub
@@ -8374,7 +8374,7 @@ Partial Public Class MainServerDataSet
         
         Private columnstoptime As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("NEURALSOURCE")
             Me.InitClass
         End Sub
@@ -8777,7 +8777,7 @@ Partial Public Class MainServerDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("LPROPTION")
             Me.InitClass
         End Sub
@@ -8907,7 +8907,7 @@ Partial Public Class MainServerDataSet
         
         Private columninflate As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("NEURALANONYM")
             Me.InitClass
         End Sub
@@ -9134,7 +9134,7 @@ Partial Public Class MainServerDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICECERT")
             Me.InitClass
         End Sub
@@ -9254,7 +9254,7 @@ Partial Public Class MainServerDataSet
         
         Private columnid As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("UICOPTION")
             Me.InitClass
         End Sub
@@ -9406,7 +9406,7 @@ Partial Public Class MainServerDataSet
         
         Private columnstreamindex As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SECONDSTREAM")
             Me.InitClass
         End Sub

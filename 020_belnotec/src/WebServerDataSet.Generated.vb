@@ -35,7 +35,7 @@ Public Class WebServerDataSet
     End Sub
     
     Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
-        MyBase.New(info, context)
+        MyBase.New(info, context, false)
         If (Me.IsBinarySerialized(info, context) = true) Then
             Me.InitVars(false)
             Dim schemaChangedHandler1 As System.ComponentModel.CollectionChangeEventHandler = AddressOf Me.SchemaChanged
@@ -320,7 +320,7 @@ Public Class WebServerDataSet
         
         Private columnrecordlimit As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DEVICES")
             Me.InitClass
         End Sub
@@ -686,7 +686,7 @@ Public Class WebServerDataSet
         
         Private columnname As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("PRESETS")
             Me.InitClass
         End Sub
@@ -876,7 +876,7 @@ Public Class WebServerDataSet
         
         Private columnname As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("SYMBOLICNAMES")
             Me.InitClass
         End Sub
@@ -1064,7 +1064,7 @@ Public Class WebServerDataSet
         
         Private columnname As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("DYNAMICEVENT")
             Me.InitClass
         End Sub
@@ -1230,7 +1230,7 @@ Public Class WebServerDataSet
         
         Private columnname As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("COMPLEXEVENT")
             Me.InitClass
         End Sub
@@ -1442,7 +1442,7 @@ Public Class WebServerDataSet
         
         Private columnh23 As System.Data.DataColumn
         
-        Friend Sub New()
+        Public Sub New()
             MyBase.New("RECORDSTATEX")
             Me.InitClass
         End Sub
