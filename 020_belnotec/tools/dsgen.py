@@ -196,7 +196,9 @@ def main():
     text = text.replace('        MyBase.New(info, context)\n        If (Me.IsBinarySerialized', '        MyBase.New(info, context, false)\n        If (Me.IsBinarySerialized')
     if '_schemaSerializationMode' in fragtext and not re.search(r'Private _schemaSerializationMode', fragtext):
         text = re.sub(r'(\n    Private table)', '\n    Private _schemaSerializationMode As System.Data.SchemaSerializationMode = System.Data.SchemaSerializationMode.IncludeSchema\n    \\1', text, count=1)
-    text = re.sub(r'\n( *\n){2,}', '\n    \n', text)
+    # one tab per indent level and empty blank lines keep the files small
+    text = '\n'.join(('\t' * ((len(l) - len(l.lstrip(' '))) // 4) + l.strip(' ')).rstrip() for l in text.split('\n'))
+    text = re.sub(r'\n{3,}', '\n\n', text)
     open(out_path, 'w', encoding='utf-8').write(text)
 
 main()
