@@ -20,6 +20,10 @@ Public Class CommonShared
     Public Shared DiagPath As String = ""
 
     'MTS section
+    ''' <summary>
+    ''' Bit 7 of a byte: the RTP version 2 bits of the first header byte.
+    ''' </summary>
+    Public Const B10000000 As Byte = &H80
     Public Const MAXSERVERS As Integer = 9999
     Public Const MAXFULLSERVERS As Integer = 999
     Public Const MAXDEVICESPERSERVERBASE As Integer = 999

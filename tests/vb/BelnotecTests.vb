@@ -269,4 +269,38 @@ Public Class BelnotecTests
         Assert.False(context.IsAdminForAny())
     End Sub
 
+    <Fact>
+    Public Sub CameraRightsComeFromTheUserRowUnlessDeviceRestrictionsExist()
+        Dim admin As New MainAdministratorDataSet
+        Dim server As New MainServerDataSet
+        Dim user As MainAdministratorDataSet.USERSRow = admin.USERS.NewUSERSRow()
+        user.id = 1 : user.internalid = 10 : user.groupid = 0 : user.dynamicgroupids = "EMPTY" : user.dynamicgroupschedule = "EMPTY"
+        ' global layout: slot 0 reads position 0, slot 2 reads position 3, slot 5 reads position 9
+        user.rights = "1001000001" & New String("0"c, 28)
+        user.mptzpriority = 3 : user.recordlimit = 0 : user.talkpriority = 1 : user.protectlevel = 1
+        admin.USERS.AddUSERSRow(user)
+
+        Dim context As New BaseClientContext(New solrenor.BaseCommanderState, "op", 1, 10, "", "web", "", "")
+        context.UpdateSecurity(admin.USERS, admin.USERGROUP, server.RESTRICTIONS, 0, 0, Nothing)
+        Assert.True(context.GetCameraPermission(4, CType(0, SecurityCommon.CameraPermissions), Nothing))
+        Assert.False(context.GetCameraPermission(4, CType(1, SecurityCommon.CameraPermissions), Nothing))
+        Assert.True(context.GetCameraPermission(4, CType(2, SecurityCommon.CameraPermissions), Nothing))
+        Assert.True(context.GetCameraPermission(4, CType(5, SecurityCommon.CameraPermissions), Nothing))
+        Assert.Equal(3, context.GetCameraPTZPriority(4))
+
+        ' a restriction row limits the user to the devices it names, with its own layout
+        Dim restriction As MainServerDataSet.RESTRICTIONSRow = server.RESTRICTIONS.NewRESTRICTIONSRow()
+        restriction.userinternalid = 10 : restriction.userid = 1 : restriction.deviceid = 2
+        restriction.rights = "1100000100000000000"
+        restriction.ptzpriority = 7 : restriction.recordlimit = 0 : restriction.talkpriority = 1 : restriction.protectlevel = 1
+        server.RESTRICTIONS.AddRESTRICTIONSRow(restriction)
+        context.UpdateSecurity(admin.USERS, admin.USERGROUP, server.RESTRICTIONS, 0, 0, Nothing)
+        Assert.True(context.GetCameraPermission(2, CType(1, SecurityCommon.CameraPermissions), Nothing))
+        Assert.True(context.GetCameraPermission(2, CType(5, SecurityCommon.CameraPermissions), Nothing))
+        Assert.False(context.GetCameraPermission(2, CType(7, SecurityCommon.CameraPermissions), Nothing))
+        Assert.Equal(7, context.GetCameraPTZPriority(2))
+        Assert.False(context.GetCameraPermission(4, CType(0, SecurityCommon.CameraPermissions), Nothing))
+        Assert.Equal(1, context.GetCameraPTZPriority(4))
+    End Sub
+
 End Class
