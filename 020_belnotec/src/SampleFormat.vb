@@ -1,9 +1,9 @@
 ''' <summary>
 ''' Codes of the 28-byte sample header that MediaSample writes and reads: byte 0 is CONTROL.MAIN
 ''' (CONTROL.SPECIAL, 0, for a special sample, whose header is all zero apart from its type and
-''' param), byte 1 the encryption status, byte 2 the subtype and byte 3 the media type. The clear
-''' and encrypted status bytes are those the recording writers switch on (&amp;HCC clear, &amp;HCD,
-''' &amp;HDA..&amp;HDC encrypted).
+''' param), byte 1 the encryption status, byte 2 the subtype and byte 3 the media type. A clear
+''' sample carries &amp;HCC twice, as the older parsers write it; the encrypted status bytes are
+''' those solrenor.MainCrypt writes for statuses 1 to 4 (&amp;HC1..&amp;HC4).
 ''' </summary>
 Public Module SampleFormat
     ''' <summary>
@@ -18,10 +18,10 @@ Public Class SAMPLEID
         SPECIAL = 0
         MAIN = &HCC
         SAMPLE = &HCC
-        SAMPLER = &HCD
-        CRYPTON = &HDA
-        CRYPTOFF = &HDB
-        CRYPTSTAND = &HDC
+        SAMPLER = &HC1
+        CRYPTON = &HC2
+        CRYPTOFF = &HC3
+        CRYPTSTAND = &HC4
     End Enum
     ''' <summary>
     ''' Marks the sync block (media type header and configuration) that InsertSyncHeader writes

@@ -107,6 +107,24 @@ Public Class BelnotecTests
     End Sub
 
     <Fact>
+    Public Sub MediaSampleReadsTheHeaderOfAnEncryptedSample()
+        Dim key(15) As Byte
+        For i As Integer = 0 To 15 : key(i) = CByte(i * 7) : Next
+        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, SAMPLEAUDIOSUBTYPE.G711_64, 4, 40, 9L, 9L)
+        Dim crypt As New solrenor.MainCrypt(key, Nothing, Nothing)
+        Dim encryptsize As Integer
+        Dim encrypted As Byte() = crypt.EncryptSampleData(sample.samplebuffer, sample.datasize, 2, encryptsize, Nothing)
+
+        Dim parsed As MediaSample = MediaSample.FromData(encrypted)
+        Assert.NotNull(parsed)
+        Assert.Equal(2, parsed.encryptionstatus)
+        Assert.Equal(sample.datasize, parsed.datasize)
+        Assert.Equal(encryptsize, parsed.encryptsize)
+        Dim plain As Byte() = crypt.DecryptSampleData(encrypted, parsed.encryptsize, parsed.datasize)
+        Assert.Equal(sample.samplebuffer, plain)
+    End Sub
+
+    <Fact>
     Public Sub MediaSampleCarriesActionDataBehindTheMedia()
         Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, SAMPLEVIDEOSUBTYPE.MJPEG, 2, 50, 5L, 5L)
         Dim action As MediaSample = MediaSample.FromSample(sample, New Byte() {1, 2, 3, 4, 5, 6})
