@@ -8,14 +8,14 @@ Imports solrenor
 
 Public Class SourceHelper
     Public Shared Function IsInputSource(ByVal source As DEVICESOURCE) As Boolean
-        ' Two separate ranges count as inputs: VGA through HDMI, and the values after PILLARPLATE
-        ' up to INPUTQUADSDIVIDED.
+        ' Two separate ranges count as inputs: BASICINPUT1 through BASICINPUT4, and the values after
+        ' LPRUSER2 up to BASICINPUT12.
         Return (source >= DEVICESOURCE.BASICINPUT1 AndAlso source <= DEVICESOURCE.BASICINPUT4) OrElse (source > DEVICESOURCE.LPRUSER2 AndAlso source <= DEVICESOURCE.BASICINPUT12)
     End Function
 
     ''' <summary>
     ''' Returns a 1-based input number for the first range. For the second range it returns the
-    ''' distance from USERPLATE. GetSourceForInput is the inverse.
+    ''' distance from LPRUNREGISTERED. GetSourceForInput is the inverse.
     ''' </summary>
     Public Shared Function GetInputForSource(ByVal source As DEVICESOURCE) As Integer
         If source <= DEVICESOURCE.BASICINPUT4 Then
@@ -26,8 +26,8 @@ Public Class SourceHelper
     End Function
 
     Public Shared Function GetSourceForInput(ByVal input As Integer) As DEVICESOURCE
-        ' Inputs 1 to 4 map onto consecutive values from INPUTVGA. Higher inputs are added to
-        ' USERPLATE, so input 5 gives USERPLATE + 5.
+        ' Inputs 1 to 4 map onto consecutive values from BASICINPUT1. Higher inputs are added to
+        ' LPRUNREGISTERED, so input 5 gives LPRUNREGISTERED + 5 = BASICINPUT5.
         If input <= 4 Then
             Return CType(input + DEVICESOURCE.BASICINPUT1 - 1, DEVICESOURCE)
         Else

@@ -321,4 +321,43 @@ Public Class BelnotecTests
         Assert.Equal(1, context.GetCameraPTZPriority(4))
     End Sub
 
+    <Fact>
+    Public Sub FileReplayEngineExportsARecordingUnderANewPassword()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "belnotec-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim source As String = Path.Combine(folder, "clear.ats")
+        Using stream As New FileStream(source, FileMode.Create)
+            Dim header(15) As Byte
+            header(0) = 10 : header(1) = 10 : header(2) = 10 : header(3) = 11
+            Buffer.BlockCopy(BitConverter.GetBytes(3), 0, header, 4, 4)
+            stream.Write(header, 0, 16)
+            For i As Integer = 0 To 2
+                Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, SAMPLEVIDEOSUBTYPE.MJPEG, 1, 64, 1000000L + i, 100L * i)
+                sample.samplebuffer(40) = CByte(i + 1)
+                stream.Write(sample.samplebuffer, 0, sample.datasize)
+            Next
+        End Using
+
+        Dim noKeys(2)() As Byte
+        HashHelper.GetEmptyKeys(noKeys)
+        Dim engine As New FileReplayEngine(Nothing, False)
+        Dim clearheader As GALVEFENFileHeader = engine.LoadHeader(source)
+        Assert.False(clearheader.isencrypted)
+        Assert.Equal(0, engine.LoadFile(clearheader, source, noKeys))
+        Dim target As String = Path.Combine(folder, "secret.ats")
+        Assert.Equal(0, engine.Export(target, "", "secret", Nothing))
+
+        Dim exported As New FileReplayEngine(Nothing, False)
+        Dim header2 As GALVEFENFileHeader = exported.LoadHeader(target)
+        Assert.True(header2.isencrypted)
+        Assert.Equal(3, header2.samplecount)
+        Dim goodKeys(2)() As Byte
+        HashHelper.GetPasswordKeys("secret", goodKeys)
+        Assert.Equal(0, exported.LoadFile(header2, target, goodKeys))
+        Dim badKeys(2)() As Byte
+        HashHelper.GetPasswordKeys("other", badKeys)
+        Assert.Equal(-2, New FileReplayEngine(Nothing, False).LoadFile(exported.LoadHeader(target), target, badKeys))
+        Directory.Delete(folder, True)
+    End Sub
+
 End Class
