@@ -4,6 +4,10 @@
 ''' are the replay and export rights, which the dual-login (eyes) rule narrows.
 ''' </summary>
 Public Class SecurityCommon
+    ''' <summary>
+    ''' Slots of GetCommonPermission; UpdateSecurity fills only slot 16 (rights position 37), and no
+    ''' caller names a slot.
+    ''' </summary>
     Public Enum CommonPermissions As Integer
         SLOT16 = 16
     End Enum
