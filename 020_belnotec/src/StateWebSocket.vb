@@ -33,10 +33,10 @@ Public Class StateWebSocket
     ''' Upper bound of 52,428,800 bytes, both for one frame's 8-byte length and for the total of
     ''' all fragments of one message.
     ''' </summary>
-    Public Const MAXPAYLOADSIZE As Integer = 1024 * 1024 * 50 '50 MB
+    Private Const MAXPAYLOADSIZE As Integer = 1024 * 1024 * 50 '50 MB
 
-    Public Const DEFAULTTEXTMESSAGELIMIT As Integer = 1024
-    Public Const DEFAULTBINARYMESSAGELIMIT As Integer = 8
+    Private Const DEFAULTTEXTMESSAGELIMIT As Integer = 1024
+    Private Const DEFAULTBINARYMESSAGELIMIT As Integer = 8
 
     Public service As WEBSOCKETSERVICE
     Public isencrypted As Boolean
