@@ -17,7 +17,7 @@ Public Class BaseDataset
     Public Shared Function FromJson(Of t As BaseDataset)(ByVal data As String) As t
         Dim ret As t
         Try
-            ret = JsonSerializer.Deserialize(Of t)(data, Nothing)
+            ret = JsonSerializer.Deserialize(Of t)(data, CType(Nothing, JsonSerializerOptions))
         Catch ex As Exception
             Return Nothing
         End Try

@@ -13,7 +13,7 @@ Public Class FridaDataset
     Public Shared Function FromJson(ByVal data As String) As FridaDataset
         Dim ret As New FridaDataset
         Try
-            ret.annotations = JsonSerializer.Deserialize(Of RapidAnnotation())(data, Nothing)
+            ret.annotations = JsonSerializer.Deserialize(Of RapidAnnotation())(data, CType(Nothing, JsonSerializerOptions))
         Catch ex As Exception
             Return Nothing
         End Try

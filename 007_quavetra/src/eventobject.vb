@@ -151,7 +151,7 @@ Public Class EventObject
     End Sub
 
     Public Sub AddImage(detail As String, image As String)
-        Me.Image = New Image() With {.[Detail] = detail, .[Value] = image}
+        Me.Image = New Image() With {.[Detail] = detail, .[Image] = image}
     End Sub
 
     Public Function ToJSON() As String
