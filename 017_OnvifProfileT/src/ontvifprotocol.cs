@@ -14,6 +14,8 @@ using System.Threading;
 using System.Web.Services.Protocols;
 using System.Xml;
 
+namespace belnotec {
+
 public class HeaderFilter : SoapFilter {
 
 private XmlElement [] customheaders;
@@ -318,7 +320,7 @@ return onvifcertificatecallback (onvifdeviceid,certificate,chain,sslpolicyerrors
 }
 
 corerequest =result;
-completetimer =new Timer (completetimercallback,null,MAXDURATIONINTERVAL,Timeout.Infinite);
+completetimer =new Timer (completetimercallback,null,MAXDURATIONINTERVAL,System.Threading.Timeout.Infinite);
 
 return result;
 }
@@ -326,7 +328,7 @@ return result;
 protected override void Dispose (bool disposing) {
 if (completetimer != null) {
 try {
-completetimer.Change (Timeout.Infinite,Timeout.Infinite);
+completetimer.Change (System.Threading.Timeout.Infinite,System.Threading.Timeout.Infinite);
 } catch {
 }
 completetimer.Dispose ();
@@ -339,6 +341,7 @@ private void completetimercallback (object state) {
 try {
 corerequest?.Abort ();
 } catch {
+}
 }
 }
 }

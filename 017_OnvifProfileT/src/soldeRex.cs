@@ -22,7 +22,7 @@ public class soldeRex : WebServicesClientProtocol
 		}
         corerequest = request;
 
-        completetimer = new Timer(new TimerCallback(completetimercallback), null, MAXDURATIONINTERVAL, Timeout.Infinite);
+        completetimer = new Timer(new TimerCallback(completetimercallback), null, MAXDURATIONINTERVAL, System.Threading.Timeout.Infinite);
 
         return request;
     }
@@ -33,7 +33,7 @@ public class soldeRex : WebServicesClientProtocol
         {
             try
             {
-                completetimer.Change(Timeout.Infinite, Timeout.Infinite);
+                completetimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite);
             }
             catch { }
 
