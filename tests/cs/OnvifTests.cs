@@ -102,6 +102,9 @@ public class OnvifTests
                                 "<tt:IO><tt:InputConnectors>2</tt:InputConnectors><tt:RelayOutputs>1</tt:RelayOutputs></tt:IO></tt:Device>" +
                                 "<tt:Media><tt:XAddr>http://127.0.0.1:8080/onvif/media_service</tt:XAddr></tt:Media>" +
                                 "</tds:Capabilities></tds:GetCapabilitiesResponse>");
+            case "GetRelayOutputs":
+                return Envelope("<tds:GetRelayOutputsResponse><tds:RelayOutputs token=\"relay1\"><tt:Properties><tt:Mode>Bistable</tt:Mode>" +
+                                "<tt:DelayTime>PT1S</tt:DelayTime><tt:IdleState>open</tt:IdleState></tt:Properties></tds:RelayOutputs></tds:GetRelayOutputsResponse>");
         }
         return Envelope("<env:Fault><env:Code><env:Value>env:Receiver</env:Value></env:Code><env:Reason><env:Text xml:lang=\"en\">unknown</env:Text></env:Reason></env:Fault>");
     }
@@ -206,6 +209,27 @@ public class OnvifTests
             Assert.Equal(Profile + "#PasswordText", password.GetAttribute("Type"));
             Assert.Equal("pa ss", password.InnerText);
             Assert.Null(request.SelectSingleNode("//wsse:Nonce", names));
+        }
+    }
+
+    [Fact]
+    public void RelayOutputsAsyncReportsTokens()
+    {
+        // the I/O parser polls the relay outputs asynchronously and keeps their tokens
+        using (Device device = new Device(Answer))
+        using (OnvifDevice.DeviceBinding binding = Binding(device))
+        {
+            Policy policy = new Policy(new PolicyAssertion[] { });
+            policy.Assertions.Add(new AddressingAssertion());
+            Authenticate(binding, "admin", "s3cret", PasswordOption.SendHashed, policy);
+            OnvifDevice.GetRelayOutputsCompletedEventArgs result = null;
+            ManualResetEvent done = new ManualResetEvent(false);
+            binding.GetRelayOutputsCompleted += (sender, e) => { result = e; done.Set(); };
+            binding.GetRelayOutputsAsync();
+            Assert.True(done.WaitOne(10000));
+            Assert.Null(result.Error);
+            Assert.Equal("relay1", ((OnvifDevice.DeviceEntity)result.Result[0]).token);
+            Assert.NotNull(device.Requests[0].SelectSingleNode("//wsse:Security/wsse:UsernameToken/wsse:Nonce", Names(device.Requests[0])));
         }
     }
 
