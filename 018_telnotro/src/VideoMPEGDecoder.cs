@@ -10,6 +10,22 @@ namespace telnotro
 {
     public class VideoMPEGDecoder
     {
+        // videotypeid values: compared with MediaSample.GetVideoType, so they carry the SAMPLEVIDEOTYPE codes
+        public enum DECODERTYPE
+        {
+            MJPEG = SAMPLEVIDEOTYPE.MJPEG,
+            MPEG4 = SAMPLEVIDEOTYPE.MPEG,
+            H264 = SAMPLEVIDEOTYPE.H264,
+            H265 = SAMPLEVIDEOTYPE.H265,
+            AV1 = SAMPLEVIDEOTYPE.AV1
+        }
+
+        // highfps values: POINT stands where the older callers pass 1
+        public enum DECODEFILTER
+        {
+            POINT = 1
+        }
+
         private VideoMPEGViewer videoviewer;
         private BaseMediaType currentmediatype;
         private int nativewidth;
@@ -94,7 +110,7 @@ namespace telnotro
             if (sample.videokeyframe)
             {
                 BaseMediaType mediatypenew;
-                if (videotype == SAMPLEVIDEOTYPE.MJPG)
+                if (videotype == SAMPLEVIDEOTYPE.MJPEG)
                 {
                     // no additional headers emitted to MJPG samples by LAV:
                     mediatypenew = BaseMediaType.FromVideoType(videotype, width, height);
@@ -219,7 +235,7 @@ namespace telnotro
                         configureH265(db_width, db_height, ref db_rate); break;
                     case SAMPLEVIDEOTYPE.AV1:
                         configureAV1(db_width, db_height, ref db_rate); break;
-                    case SAMPLEVIDEOTYPE.MJPG:
+                    case SAMPLEVIDEOTYPE.MJPEG:
                         configureMJPG(db_width, db_height, ref db_rate, false); break;
                 }
                 rawmediasize = CommonShared.CreateLongMediaTypeData(ref rawmediatype, db_type, db_width, db_height, db_rate);
@@ -432,13 +448,13 @@ namespace telnotro
                     GPUUnit selectunit;
                     if (optioncudaindex == -1)
                     {
-                        selectunit = gpumanager.GetUnitDynamic(SAMPLEVIDEOTYPE.MJPG, test, new string[] { "C", "A" });
+                        selectunit = gpumanager.GetUnitDynamic(SAMPLEVIDEOTYPE.MJPEG, test, new string[] { "C", "A" });
                     } else if (!optiontestunit)
                     {
-                        selectunit = gpumanager.GetUnitStatic(SAMPLEVIDEOTYPE.MJPG, "C", optioncudaindex);
+                        selectunit = gpumanager.GetUnitStatic(SAMPLEVIDEOTYPE.MJPEG, "C", optioncudaindex);
                     } else
                     {
-                        selectunit = gpumanager.GetUnitTest(SAMPLEVIDEOTYPE.MJPG, "C", optioncudaindex);
+                        selectunit = gpumanager.GetUnitTest(SAMPLEVIDEOTYPE.MJPEG, "C", optioncudaindex);
                     }
                     if (selectunit.unitcode == "C") // CUDA
                     {
