@@ -239,7 +239,7 @@ Friend Class cTCPReceiver
                         dataoffset = 0
                         Me.firesample(MediaSample.Special(type, datasize))
                     Else
-                        sample = MediaSample.FromHeader(sampleheader, SAMPLEMEDIATYPE.UNKNOWN, False, True)
+                        sample = MediaSample.FromHeader(sampleheader, SAMPLEMEDIATYPE.ANY, False, True)
                         If sample Is Nothing Then
                             failed = True
                             Return False

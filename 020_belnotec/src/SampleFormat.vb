@@ -25,9 +25,9 @@ Public Class SAMPLEID
     End Enum
     ''' <summary>
     ''' Marks the sync block (media type header and configuration) that InsertSyncHeader writes
-    ''' ahead of the video data of a key sample.
+    ''' ahead of the video data of a key sample; BaseMediaType reads it back as mediaseries 100.
     ''' </summary>
-    Public Const PACKET As Short = 1
+    Public Const PACKET As Short = 100
 End Class
 
 ''' <summary>
