@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
-Imports belnotec.cCommon
-Imports belnotec.cBit
+Imports belnotec.CommonShared
+Imports belnotec.BitHelper
 Imports System.Text
 Imports System.Security.Cryptography
 Imports System.Threading
