@@ -143,7 +143,7 @@ Friend Class cTCPReceiver
 
         If bytes > 0 Then
             ' The 40-byte control reply is gathered across receives until complete, and only then
-            ' does sample parsing begin.
+            ' does sample parsing begin, with any bytes of this receive that follow the reply.
             If Not controlflag Then
                 'we receive the connection id from masterserver here
                 Dim datalength As Integer = Math.Min(CONTROLSIZE - controloffset, bytes)
@@ -153,6 +153,11 @@ Friend Class cTCPReceiver
                 controloffset += datalength
 
                 parsecontroldata()
+                If controlflag AndAlso datalength < bytes AndAlso Not handlereceivebuffer(datalength, bytes) Then
+                    closecore()
+                    closehandle.Set()
+                    Return
+                End If
             Else
                 If Not handlereceivebuffer(0, bytes) Then
                     closecore()

@@ -132,8 +132,8 @@ Public Class PelberaTests
         Dim status As Integer = -1
         Dim statusevent As New ManualResetEvent(False)
         Dim samples As Integer
-        Dim connected As New ManualResetEvent(False)
-        receiver.RegisterEventHandlers(Sub(id, u) connected.Set(), Sub(s, u) samples += 1, Sub(id, u)
+        Dim connected As Boolean
+        receiver.RegisterEventHandlers(Sub(id, u) connected = True, Sub(s, u) samples += 1, Sub(id, u)
                                                                              status = id
                                                                              statusevent.Set()
                                                                          End Sub, Nothing)
@@ -145,18 +145,15 @@ Public Class PelberaTests
         Assert.Equal(CByte(1), request(0))
         Assert.Equal(CShort(12), BitConverter.ToInt16(request, 4))
         Assert.Equal(CByte(3), request(32))
-        server.accepted.Send(New Byte(39) {})
-        ' Bytes that come in the same receive as the reply are not read as samples.
-        Assert.True(connected.WaitOne(WAIT))
-
-        ' A special sample passes; a header with an unknown marker ends the connection.
-        server.accepted.Send(MediaSample.Special(5, 9).samplebuffer)
+        ' The reply, a special sample and then a header with an unknown marker, all in one send:
+        ' the special sample passes, the bad header ends the connection.
         Dim bad As Byte() = TextSample("bad", 637000000000000000L).samplebuffer
         bad(0) = &H11
-        server.accepted.Send(bad)
+        server.accepted.Send(New Byte(39) {}.Concat(MediaSample.Special(5, 9).samplebuffer).Concat(bad).ToArray())
 
         Assert.True(statusevent.WaitOne(WAIT))
         Assert.Equal(CInt(MediaReceiverStates.Disconnect), status)
+        Assert.True(connected)
         Assert.Equal(1, samples)
         Assert.False(receiver.Connected)
         Assert.Equal(0, ReadExactly(server.accepted, 1).Length)
@@ -323,6 +320,43 @@ Public Class PelberaTests
         End While
         Assert.True(dead.IsDead)
         dead.Close(True)
+    End Sub
+
+    <Fact>
+    Public Sub SanyoAudioSenderTakesTheSessionCookieAndPostsBlocksWithTheirHeader()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
+        Dim sender As New SanyoAudioSender("127.0.0.1:" & port, "admin", "pw", 0)
+        sender.Start()
+
+        ' The session cookie comes from a GET of the index page.
+        Dim getsocket As Socket = listener.AcceptSocket()
+        Dim basic As String = "Authorization: Basic " & Convert.ToBase64String(Encoding.UTF8.GetBytes("admin:pw"))
+        Dim getheaders As String = ReadHeaders(getsocket)
+        Assert.StartsWith("GET /index.html HTTP/1.0", getheaders)
+        Assert.Contains(basic, getheaders)
+        getsocket.Send(Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Set-Cookie: NOBSESS=s77; path=/" & vbCrLf & vbCrLf))
+        getsocket.Close()
+
+        Dim post As Socket = listener.AcceptSocket()
+        Dim postheaders As String = ReadHeaders(post)
+        Assert.StartsWith("POST /cgi-bin/post_audio.cgi HTTP/1.0", postheaders)
+        Assert.Contains(basic, postheaders)
+        Assert.Contains("Cookie: NOBSESS=s77;", postheaders)
+
+        ' Blocks of 20 header bytes and 2950 audio bytes; the header carries both sizes big-endian.
+        Dim block(2969) As Byte
+        block(20) = 5
+        sender.AudioData(block, 2970)
+        Dim data As Byte() = ReadExactly(post, 2970)
+        Assert.Equal(2970, data.Length)
+        Assert.Equal(New Byte() {0, 20}, data.Take(2).ToArray())
+        Assert.Equal(New Byte() {&HB, &H86}, data.Skip(18).Take(2).ToArray())
+        Assert.Equal(CByte(5), data(20))
+
+        sender.AudioClose()
+        listener.Stop()
     End Sub
 
     Private Shared Function ReadHeaders(socket As Socket) As String
