@@ -631,4 +631,53 @@ Public Class PelberaTests
         Assert.Null(sink.GetVideoDataFragment(TextSample("audio", 1), ts, -1, -1))
     End Sub
 
+    Private Shared Function KeyFrameSample(subtype As SAMPLEVIDEOSUBTYPE, videotype As SAMPLEVIDEOTYPE, config As Byte(), data As Byte()) As MediaSample
+        Dim mediadata As Byte() = Nothing
+        Dim mediasize As Integer = CommonShared.CreateShortMediaTypeData(mediadata, videotype, 0, 0)
+        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, subtype, 1, 4 + mediasize + 2 + config.Length + data.Length, 1, 1)
+        Dim offset As Integer = MediaSample.HEADERSIZE
+        sample.InsertSyncHeader(offset, mediasize, mediadata, config.Length, config)
+        Buffer.BlockCopy(data, 0, sample.samplebuffer, offset, data.Length)
+        Return sample
+    End Function
+
+    Private Shared Function ConfigBox(init As Byte(), entry As String, config As String) As Byte()
+        Dim trak = Child(init, Boxes(init, 0, init.Length)(1), "trak")
+        Dim stsd = Child(init, Child(init, Child(init, Child(init, trak, "mdia"), "minf"), "stbl"), "stsd")
+        Dim sampleentry = Child(init, stsd, entry, 8)
+        Dim tkhd = Child(init, trak, "tkhd")
+        Assert.Equal(352, init(tkhd.Item2 + tkhd.Item3 - 8) * 256 + init(tkhd.Item2 + tkhd.Item3 - 7))
+        Assert.Equal(288, init(tkhd.Item2 + tkhd.Item3 - 4) * 256 + init(tkhd.Item2 + tkhd.Item3 - 3))
+        Dim box = Child(init, sampleentry, config, 78)
+        Return init.Skip(box.Item2 + 8).Take(box.Item3 - 8).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub MP4SinkDescribesH265AndAV1Streams()
+        ' Parameter sets and a sequence header of a 352x288 4:2:0 8-bit stream as x265 and libaom write them.
+        Dim hevc As String = "0000000140010c01ffff01600000030090000003000003003c928090" &
+                             "0000000142010101600000030090000003000003003ca00b080485964a924caf016808000003000800000300c840" &
+                             "000000014401c172b46240"
+        Dim hex As Func(Of String, Byte()) = Function(text) Enumerable.Range(0, text.Length \ 2).Select(Function(i) Convert.ToByte(text.Substring(i * 2, 2), 16)).ToArray()
+        Dim sink As New MediaMP4Sink(MP4SINKMODES.LIVE)
+        Dim init As Byte() = sink.GetMediaHeaderFragment(KeyFrameSample(SAMPLEVIDEOSUBTYPE.H265KEY, SAMPLEVIDEOTYPE.H265, hex(hevc), {0, 0, 1, &H26, 1, &HAF}), Nothing)
+        Assert.Equal("hvc1.1.6.L60.90", Encoding.ASCII.GetString(sink.configdata))
+        ' version, profile/tier/level, 4:2:0, 8 bits, one temporal layer nested, 4-byte lengths, VPS, SPS and PPS arrays
+        Assert.Equal(hex("01" & "01600000009000000000003c" & "f000fcfdf8f80000" & "0f03a0"), ConfigBox(init, "hvc1", "hvcC").Take(24).ToArray())
+
+        Dim sequenceheader As Byte() = hex("0a0b00000004457e3e6d7c8020")
+        sink = New MediaMP4Sink(MP4SINKMODES.LIVE)
+        Dim keysample As MediaSample = KeyFrameSample(SAMPLEVIDEOSUBTYPE.AV1KEY, SAMPLEVIDEOTYPE.AV1, {}, hex("1200").Concat(sequenceheader).Concat(hex("320312ab00")).ToArray())
+        init = sink.GetMediaHeaderFragment(keysample, Nothing)
+        Assert.Equal("av01.0.00M.08", Encoding.ASCII.GetString(sink.configdata))
+        Assert.Equal(hex("81000c00").Concat(sequenceheader).ToArray(), ConfigBox(init, "av01", "av1C"))
+        ' The temporal delimiter is dropped from the sample data.
+        Dim fragment As Byte() = sink.GetVideoDataFragment(keysample, 0, -1, -1)
+        Dim mdat = Boxes(fragment, 0, fragment.Length)(1)
+        Assert.Equal(sequenceheader.Concat(hex("320312ab00")).ToArray(), fragment.Skip(mdat.Item2 + 8).ToArray())
+
+        ' A key sample without parameter sets gives no header.
+        Assert.Null(New MediaMP4Sink(MP4SINKMODES.LIVE).GetMediaHeaderFragment(KeyFrameSample(SAMPLEVIDEOSUBTYPE.H265KEY, SAMPLEVIDEOTYPE.H265, {}, {0, 0, 1, &H26, 1, &HAF}), Nothing))
+    End Sub
+
 End Class
