@@ -275,6 +275,15 @@ namespace drasario
             this.Attach();
         }
 
+        // a license.txt or update.pkg has been written into the engine folder: applies it and attaches again when the engine is ready
+        public void AddonLicensePackageSet()
+        {
+            this.Detach();
+            this.onreattach();
+            if (this.GetReadyState(out bool installed))
+                this.Attach();
+        }
+
         public void PassBitmap(short deviceid, long timestamp, MediaSample sample, telnotro.BufferState bitmap)
         {
             if (this.attachstate == 0)
