@@ -40,15 +40,16 @@ public class DrasarioTests
         }
     }
 
+    // the engines as they are once GetReadyState has found a dongle with product key 12345678
     private class UICLicenseReader : DeepUICEngine
     {
-        public UICLicenseReader(string path) : base(null, path, path, 1) { }
+        public UICLicenseReader(string path) : base(null, path, path, 1) { lprproductkey = "12345678"; }
         public void ReadLicense() { initdevicelicense(); }
     }
 
     private class LPRLicenseReader : DeepLPREngine
     {
-        public LPRLicenseReader(string path) : base(null, path, path, 1) { }
+        public LPRLicenseReader(string path) : base(null, path, path, 1) { lprproductkey = "12345678"; }
         public void ReadLicense() { initdevicelicense(); }
     }
 
@@ -106,20 +107,26 @@ public class DrasarioTests
         Assert.False(installed);
     }
 
-    [Fact]
-    public void LicenseFileWithoutValidSignatureAddsNoDevices()
+    // a license.txt for 4 devices and the dongle's product key, its signature not made with the maker's key
+    private static string UnsignedLicense(string addon)
     {
         string path = TempFolder();
         Directory.CreateDirectory(path + "license");
         byte[] key = new byte[144];
-        key[0] = (byte)'u'; key[1] = (byte)'i'; key[2] = (byte)'c';
-        File.WriteAllText(path + "license/license.txt", "UIC" + Convert.ToBase64String(key));
-        var uic = new UICLicenseReader(path);
+        System.Text.Encoding.ASCII.GetBytes(addon.ToLowerInvariant()).CopyTo(key, 0);
+        key[3] = 4;
+        System.Text.Encoding.ASCII.GetBytes("12345678").CopyTo(key, 8);
+        File.WriteAllText(path + "license/license.txt", addon + Convert.ToBase64String(key));
+        return path;
+    }
+
+    [Fact]
+    public void LicenseFileWithoutValidSignatureAddsNoDevices()
+    {
+        var uic = new UICLicenseReader(UnsignedLicense("UIC"));
         uic.ReadLicense();
         Assert.Equal(1, uic.GetDeviceCount());
-        key[0] = (byte)'l'; key[1] = (byte)'p'; key[2] = (byte)'r';
-        File.WriteAllText(path + "license/license.txt", "LPR" + Convert.ToBase64String(key));
-        var lpr = new LPRLicenseReader(path);
+        var lpr = new LPRLicenseReader(UnsignedLicense("LPR"));
         lpr.ReadLicense();
         Assert.Equal(0, lpr.GetDeviceCount());
     }
