@@ -2,13 +2,13 @@ Option Explicit On
 Option Strict On
 
 Imports solrenor
-Imports solrenor.mStrings
+Imports solrenor.StringHelper
 
 ''' <summary>
 ''' Fills a page by replacing every "&lt;?ats ... ?&gt;" tag in activehypertext. Condition state is
 ''' kept in fields, so it carries over between Process calls on the same instance.
 ''' </summary>
-Public Class cHTPreprocessor
+Public Class HyperTextPreprocessor
     Private Const ATSFIRSTMARK As String = "<?ats "
     Private Const ATSLASTMARK As String = "?>"
     Private splitspace() As Char = {" "c}
@@ -19,7 +19,7 @@ Public Class cHTPreprocessor
     Public Sub AttachData(data As pelverex.cASQLData)
         webclientdata = data
     End Sub
-    Public Sub Process(request As cHTTPRequest)
+    Public Sub Process(request As HTTPState)
         Dim processed As New System.Text.StringBuilder
         Dim firstindex, lastindex, lastappend As Integer
         Dim activehyperparts As String
@@ -49,7 +49,7 @@ Public Class cHTPreprocessor
         processed.Append(request.activehypertext.Substring(lastappend))
         request.activehypertext = processed.ToString
     End Sub
-    Private Function processactivepart(request As cHTTPRequest, activepart As String) As String
+    Private Function processactivepart(request As HTTPState, activepart As String) As String
         ' Get the parts of the active hyper part...
         Dim parts() As String = activepart.Split(splitspace, StringSplitOptions.RemoveEmptyEntries)
         ' A tag with only spaces splits into an empty array and produces nothing.
@@ -68,7 +68,7 @@ Public Class cHTPreprocessor
                 Return "" ' Invalid part type...
         End Select
     End Function
-    Private Function processgettext(request As cHTTPRequest, parts() As String) As String
+    Private Function processgettext(request As HTTPState, parts() As String) As String
         Dim languagecode As String = ""
         If (UBound(parts) < 2) Then
             Return "" ' Missing information
@@ -80,10 +80,10 @@ Public Class cHTPreprocessor
             Return ""
         End If
         ' The language is found once per request and kept in prelanguageused. A missing or unknown
-        ' "lang" keeps 1. requestquerydictionary must not be Nothing here.
+        ' "lang" keeps 1.
         If (request.prelanguageused = -1) Then
             request.prelanguageused = 1 ' Set default value (cz)
-            request.requestquerydictionary.TryGetValue("lang", languagecode)
+            request.requestqueries.TryGetValue("lang", languagecode)
             Select Case (languagecode)
                 Case "en"
                     request.prelanguageused = 0
@@ -101,7 +101,7 @@ Public Class cHTPreprocessor
         End If
         Return htmlescape(getwebclienttext(request.prelanguageused, dictionary, id))
     End Function
-    Private Function processstartif(request As cHTTPRequest, parts() As String) As String
+    Private Function processstartif(request As HTTPState, parts() As String) As String
         If (UBound(parts) < 1) Then
             Return ""
         End If
@@ -112,7 +112,7 @@ Public Class cHTPreprocessor
         RaiseEvent VerifyCondition(conditionname, conditionstatus)
         Return ""
     End Function
-    Private Function processendif(request As cHTTPRequest) As String
+    Private Function processendif(request As HTTPState) As String
         conditionname = ""
         conditionstatus = False
         Return ""
@@ -135,7 +135,7 @@ Public Class cHTPreprocessor
     Private Function htmlescape(text As String) As String
         ' "&" must be replaced first, or the ampersands of the later entities would be escaped
         ' again.
-        Return AReplace(AReplace(AReplace(AReplace(AReplace(text, "&", "&amp;", False, False), "<", "&lt;", False, False), ">", "&gt;", False, False), """", "&quot;", False, False), "'", "&#039;", False, False)
+        Return SafeReplace(SafeReplace(SafeReplace(SafeReplace(SafeReplace(text, "&", "&amp;", False, False), "<", "&lt;", False, False), ">", "&gt;", False, False), """", "&quot;", False, False), "'", "&#039;", False, False)
     End Function
     Private Function parsevalue(value As String, ByRef result As Integer) As Boolean
         ' Ten digits at most, so the value always fits a Long before the Int32 range check.

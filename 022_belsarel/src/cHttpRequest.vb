@@ -69,7 +69,7 @@ Public Class cHTTPRequest
     Public prelanguageused As Integer = -1
     Public websocketorigin As String
     Public websocketkey As String
-    Public socketstream As cSocketStream
+    Public socketstream As BaseSocketStream
     Public sslstream As SslStream
     ''' <summary>
     ''' Only the encryption flag is set here. Every other field keeps its initializer or default
