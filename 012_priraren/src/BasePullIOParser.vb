@@ -88,7 +88,7 @@ Public MustInherit Class BasePullIOParser
     Private Sub timercallback(ByVal state As Object)
         MyBase.checkhandle.WaitOne()
 
-        MyBase.Check(MyBase.maininputs)
+        Me.Check(MyBase.maininputs)
 
         MyBase.checkhandle.Set()
     End Sub

@@ -67,7 +67,7 @@ Public Class FakeMJPEGParser
     Private Sub fakemjpegdatacallback(ByVal state As Object)
         ' A tick is skipped while the previous one is still sending.
         If timerhandle.WaitOne(0) Then
-            newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.JPEG, 1, parserdeviceid, jpegdatasize, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
+            newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, 1, parserdeviceid, jpegdatasize, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
             Buffer.BlockCopy(jpegdata, 0, newsample.samplebuffer, 28, jpegdatasize)
             firesample(parserdeviceid, parserstreamindex, newsample)
             timerhandle.Set()

@@ -60,7 +60,7 @@ Public Class MP4Parser
         Public Sub New()
         End Sub
         Public Sub CreateHeaders()
-            CommonShared.CreateShortMediaTypeData(mediatypeheader, SAMPLEVIDEOTYPE.MPEG4, width, height)
+            CommonShared.CreateShortMediaTypeData(mediatypeheader, SAMPLEVIDEOTYPE.MPEG, width, height)
             configurationheader = decinfo
         End Sub
         Public Sub Support()
@@ -119,7 +119,7 @@ Public Class MP4Parser
             ppslist = New List(Of Byte())
         End Sub
         Public Sub CreateHeaders()
-            CommonShared.CreateShortMediaTypeData(mediatypeheader, SAMPLEVIDEOTYPE.HEVC, width, height)
+            CommonShared.CreateShortMediaTypeData(mediatypeheader, SAMPLEVIDEOTYPE.H265, width, height)
             Dim configstream As MemoryStream = New MemoryStream()
             For i As Integer = 0 To vpslist.Count - 1
                 configstream.Write(vpslist(i), 0, vpslist(i).Length)
@@ -338,7 +338,7 @@ Public Class MP4Parser
         parserallowaudio = allowaudio
         resetreadtonextstate(0, 4)
     End Sub
-    Public Function ParseFileSync(path As String, Optional trim As Integer = 0) As Boolean
+    Public Function ParseFileSync(path As String, Optional trim As Integer = 0) As Boolean Implements IFileParser.ParseFileSync
         Dim read As Integer
         Dim result As Integer
         Try
@@ -395,7 +395,7 @@ Process:
             End If
         Next
     End Sub
-    Public Function ParseFileAsync(path As String) As Boolean
+    Public Function ParseFileAsync(path As String) As Boolean Implements IFileParser.ParseFileAsync
         Dim read As Integer
         Dim result As Integer
         Try
@@ -469,11 +469,11 @@ Process:
             If videotrack.stsstable IsNot Nothing Then sync = videotrack.stsstable.unrolledsyncsample(i)
             'Set media subtype
             Select Case videotrack.videotype
-                Case SAMPLEVIDEOTYPE.MPEG4
+                Case SAMPLEVIDEOTYPE.MPEG
                     If sync Then sample.mediasubtype = 11 Else sample.mediasubtype = 12
                 Case SAMPLEVIDEOTYPE.H264
                     If sync Then sample.mediasubtype = 21 Else sample.mediasubtype = 23
-                Case SAMPLEVIDEOTYPE.HEVC
+                Case SAMPLEVIDEOTYPE.H265
                     If sync Then sample.mediasubtype = 30 Else sample.mediasubtype = 31
             End Select
             'Set timestamp
@@ -572,7 +572,7 @@ Process:
         Select Case mpsample.mediatype
             Case SAMPLEMEDIATYPE.VIDEO
                 Select Case videotrack.videotype
-                    Case SAMPLEVIDEOTYPE.MPEG4
+                    Case SAMPLEVIDEOTYPE.MPEG
                         If mpsample.mediasubtype = 11 Then
                             internalsyncstart = True
                             videosync = True
@@ -592,7 +592,7 @@ Process:
                             videoavc1 = True
                             datasize += (4 + videotrack.avc1header.mediatypeheader.Length + 2 + videotrack.avc1header.configurationheader.Length)
                         End If
-                    Case SAMPLEVIDEOTYPE.HEVC
+                    Case SAMPLEVIDEOTYPE.H265
                         Dim nalusize As Integer = videotrack.hevcheader.nalusize
                         nalulist = getnalulist(mpsample, nalusize)
                         If nalulist Is Nothing Then Return Nothing
@@ -633,14 +633,14 @@ Process:
         Select Case mpsample.mediatype
             Case SAMPLEMEDIATYPE.VIDEO
                 Select Case videotrack.videotype
-                    Case SAMPLEVIDEOTYPE.MPEG4
+                    Case SAMPLEVIDEOTYPE.MPEG
                         Try
                             internalstream.Position = mpsample.dataoffset
                             internalstream.Read(sample.samplebuffer, headeroff, mpsample.datasize)
                         Catch ex As Exception
                             Return Nothing
                         End Try
-                    Case SAMPLEVIDEOTYPE.H264, SAMPLEVIDEOTYPE.HEVC
+                    Case SAMPLEVIDEOTYPE.H264, SAMPLEVIDEOTYPE.H265
                         For i As Integer = 0 To nalulist.Count - 1
                             sample.samplebuffer(headeroff + 2) = 1
                             headeroff += 3
@@ -870,7 +870,7 @@ Complete:
         End If
         If track.mp4vheader IsNot Nothing AndAlso track.mp4vheader.supported Then
             track.mediatype = SAMPLEMEDIATYPE.VIDEO
-            track.videotype = SAMPLEVIDEOTYPE.MPEG4
+            track.videotype = SAMPLEVIDEOTYPE.MPEG
         End If
         If track.avc1header IsNot Nothing AndAlso track.avc1header.supported Then
             track.mediatype = SAMPLEMEDIATYPE.VIDEO
@@ -878,7 +878,7 @@ Complete:
         End If
         If track.hevcheader IsNot Nothing AndAlso track.hevcheader.supported Then
             track.mediatype = SAMPLEMEDIATYPE.VIDEO
-            track.videotype = SAMPLEVIDEOTYPE.HEVC
+            track.videotype = SAMPLEVIDEOTYPE.H265
         End If
         If track.stsztable Is Nothing Then Return Nothing
         If track.sttstable Is Nothing Then Return Nothing

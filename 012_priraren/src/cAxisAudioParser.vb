@@ -50,12 +50,12 @@ Public Class cAxisAudioParser
 
 		Select Case audiosubtype
 
-			Case SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_PCM_MONO_8KHZ8BITS_G711U, SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_PCM_MONO_8KHZ8BITS_32KADPCM, SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_PCM_MONO_8KHZ8BITS_24KADPCM
+			Case SAMPLEAUDIOSUBTYPE.G711_64, SAMPLEAUDIOSUBTYPE.G726_32, SAMPLEAUDIOSUBTYPE.G726_24
 				audiodatacallbackG(data, datasize)
 
 			' Relies on enum order: every AAC subtype that parseaaccontenttype sets must lie
 			' inside this range, or its data is dropped.
-			Case SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_8KHZ_PROFILE23 To SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_DOWN_8KHZ_PROFILE23
+			Case SAMPLEAUDIOSUBTYPE.SAAC_8_8 To SAMPLEAUDIOSUBTYPE.SAAC_48_XXX
 				audiodatacallbackAAC(data, datasize)
 
 		End Select
@@ -77,11 +77,11 @@ Public Class cAxisAudioParser
 		audiosubtype = 0
 		Select Case type
 			Case "audio/basic"
-				audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_PCM_MONO_8KHZ8BITS_G711U
+				audiosubtype = SAMPLEAUDIOSUBTYPE.G711_64
 			Case "audio/32KADPCM", "audio/G726-32"
-				audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_PCM_MONO_8KHZ8BITS_32KADPCM
+				audiosubtype = SAMPLEAUDIOSUBTYPE.G726_32
 			Case "audio/G723", "audio/G726-24"
-				audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_PCM_MONO_8KHZ8BITS_24KADPCM
+				audiosubtype = SAMPLEAUDIOSUBTYPE.G726_24
 			Case Else
 				If type.StartsWith("audio/mpeg4-generic") Then
 					parseaaccontenttype(type)
@@ -103,7 +103,7 @@ Public Class cAxisAudioParser
 			If (datasize - i) < n Then n = datasize - i
 			' A fresh MediaSample is allocated for every chunk, so this parser never writes
 			' into a sample after it has been fired.
-			If readoffset = 0 Then audiosample = MediaSample.FromParams(SAMPLEMEDIATYPE.SAMPLEMEDIATYPE_AUDIO, audiosubtype, parserdeviceid, AUDIOCHUNKSIZE, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
+			If readoffset = 0 Then audiosample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, audiosubtype, parserdeviceid, AUDIOCHUNKSIZE, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
 			Buffer.BlockCopy(data, i, audiosample.samplebuffer, 28 + readoffset, n)
 			i += n
 			readoffset += n
@@ -156,7 +156,7 @@ Public Class cAxisAudioParser
 						' Layout from offset 28 is one length byte, then the config bytes,
 						' then the access unit. For a 41-byte unit with 2 config bytes the
 						' sample is 44 bytes and the unit starts at 31.
-						audiosample = MediaSample.FromParams(SAMPLEMEDIATYPE.SAMPLEMEDIATYPE_AUDIO, audiosubtype, parserdeviceid, audatasize + savedaudiotypesize + 1, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
+						audiosample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, audiosubtype, parserdeviceid, audatasize + savedaudiotypesize + 1, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
 						audiosample.samplebuffer(28) = CByte(savedaudiotypesize)
 						Buffer.BlockCopy(savedaudiotype, 0, audiosample.samplebuffer, 29, savedaudiotypesize)
 					End If
@@ -196,63 +196,63 @@ Public Class cAxisAudioParser
 
 				Select Case andbitrate
 					Case "8000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_8KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_8_8
 					Case "12000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_12KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_8_12
 					Case "16000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_16KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_8_16
 					Case "24000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_24KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_8_24
 					Case "32000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_32KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_8_32
 				End Select
 
 			Case "1408"
 
 				Select Case andbitrate
 					Case "12000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_DOWN_12KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_16_12
 					Case "16000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_DOWN_16KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_16_16
 					Case "24000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_DOWN_24KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_16_24
 					Case "32000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_DOWN_32KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_16_32
 					Case "48000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_DOWN_48KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_16_48
 					Case "64000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_DOWN_64KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_16_64
 				End Select
 
 			Case "1288"
 
 				Select Case andbitrate
 					Case "16000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_16KHZ_PROFILE5
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_32_16
 					Case "24000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_24KHZ_PROFILE5
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_32_24
 					Case "32000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_32KHZ_PROFILE5
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_32_32
 					Case "48000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_48KHZ_PROFILE5
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_32_48
 					Case "64000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_64KHZ_PROFILE5
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_32_64
 					Case "128000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_128KHZ_PROFILE5
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_32_128
 				End Select
 
 			Case "1208", "1210"
 
 				Select Case andbitrate
 					Case "16000", "24000", "32000", "48000", "64000", "128000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_DOWN_16KHZ_PROFILE5
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_44_XXX
 				End Select
 
 			Case "1188", "1190"
 
 				Select Case andbitrate
 					Case "16000", "24000", "32000", "48000", "64000", "128000"
-						audiosubtype = SAMPLEAUDIOSUBTYPE.SAMPLEAUDIOSUBTYPE_AAC_DOWN_8KHZ_PROFILE23
+						audiosubtype = SAMPLEAUDIOSUBTYPE.SAAC_48_XXX
 				End Select
 
 		End Select

@@ -149,7 +149,7 @@ Public Class cAxisMJPEGParser
                                 parseerrorflag = True
                                 Exit Sub
                             End If
-                            newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.JPEG, 1, parserdeviceid, extractedvalue, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
+                            newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, 1, parserdeviceid, extractedvalue, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
                             readoffset = 0
                             readtype = 0
                             headerindex = 1

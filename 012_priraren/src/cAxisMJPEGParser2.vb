@@ -113,7 +113,7 @@ Public Class cAxisMJPEGParser2
                     ' For example, a CRLFCRLF at 40 and a boundary moved back to 5044 give a body
                     ' of 5044 - 44 = 5000 bytes.
                     Dim newlength As Integer = boundarypos - (mainpos + boundarylen)
-                    newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.JPEG, 1, parserdeviceid, newlength, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
+                    newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, 1, parserdeviceid, newlength, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
                     Buffer.BlockCopy(readbuffer, mainpos + boundarylen, newsample.samplebuffer, 28, newlength)
                     firesample(parserdeviceid, parserstreamindex, newsample)
                 End If

@@ -182,7 +182,7 @@ Public Class cIQeyeMJPEGParser
                             End If
 
                             'build sample
-                            newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.JPEG, 1, Me.parserdeviceid, extractedvalue, Me.globaltimer.GetAbsoluteTimeStamp, Me.globaltimer.GetRelativeTimeStamp)
+                            newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, 1, Me.parserdeviceid, extractedvalue, Me.globaltimer.GetAbsoluteTimeStamp, Me.globaltimer.GetRelativeTimeStamp)
 
                             'prepare for reading
                             readoffset = 0

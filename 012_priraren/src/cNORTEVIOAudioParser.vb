@@ -64,7 +64,7 @@ Public Class cNORTEVIOAudioParser
 		Do
 			n = AUDIOCHUNKSIZE - readoffset
 			If (datasize - i) < n Then n = datasize - i
-			If readoffset = 0 Then audiosample = MediaSample.FromParams(SAMPLEMEDIATYPE.SAMPLEMEDIATYPE_AUDIO, audiosubtype, parserdeviceid, AUDIOCHUNKSIZE, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
+			If readoffset = 0 Then audiosample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, audiosubtype, parserdeviceid, AUDIOCHUNKSIZE, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
 			Buffer.BlockCopy(data, i, audiosample.samplebuffer, 28 + readoffset, n)
 			i += n
 			readoffset += n

@@ -189,8 +189,8 @@ Public Class cPanasonicAudioParser
                                 ' already moved to the second header line, but an unknown type
                                 ' still stops the chunk with parseerrorflag set.
                                 Select Case textline.ToLowerInvariant()
-                                    Case "audio/g.711-64k" : Me.audiosubtype = SAMPLEAUDIOSUBTYPE.G711U
-                                    Case "audio/g.726-32k" : Me.audiosubtype = SAMPLEAUDIOSUBTYPE.G726
+                                    Case "audio/g.711-64k" : Me.audiosubtype = SAMPLEAUDIOSUBTYPE.G711_64
+                                    Case "audio/g.726-32k" : Me.audiosubtype = SAMPLEAUDIOSUBTYPE.G726_32
                                     Case Else
                                         Me.parseerrorflag = True
                                         Return

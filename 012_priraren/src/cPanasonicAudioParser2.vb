@@ -110,7 +110,7 @@ Public Class cPanasonicAudioParser2
                                 readtype = 4
                                 extractedtext = ""
                                 If (media = "audio/g726") Then
-                                    audiosubtype = belnotec.SAMPLEAUDIOSUBTYPE.G726_24000
+                                    audiosubtype = belnotec.SAMPLEAUDIOSUBTYPE.G726_24
                                 Else
                                     parseerrorflag = True
                                     Exit Sub

@@ -147,7 +147,7 @@ Public Class cPanasonicMJPEGParser
                                 Me.parseerrorflag = True
                                 Return
                             End If
-                            Me.newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.Video, SAMPLEVIDEOSUBTYPE.JPEG, Me.parserdeviceid, Me.extractedvalue, globaltimer.GetAbsoluteTimeStamp(), globaltimer.GetRelativeTimeStamp())
+                            Me.newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.Video, SAMPLEVIDEOSUBTYPE.MJPEG, Me.parserdeviceid, Me.extractedvalue, globaltimer.GetAbsoluteTimeStamp(), globaltimer.GetRelativeTimeStamp())
                             Me.readoffset = 0
                             ' The CR is consumed here. The LF and the blank line are skipped by
                             ' the 0xFF scan that follows.

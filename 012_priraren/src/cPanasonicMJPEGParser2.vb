@@ -220,7 +220,7 @@ Public Class cPanasonicMJPEGParser2
                                 Me.parseerrorflag = True
                                 Return
                             End If
-                            Me.newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.Video, SAMPLEVIDEOSUBTYPE.JPEG, Me.parserdeviceid, Me.extractedvalue, globaltimer.GetAbsoluteTimeStamp(), globaltimer.GetRelativeTimeStamp())
+                            Me.newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.Video, SAMPLEVIDEOSUBTYPE.MJPEG, Me.parserdeviceid, Me.extractedvalue, globaltimer.GetAbsoluteTimeStamp(), globaltimer.GetRelativeTimeStamp())
                             Me.readoffset = 0
                             Me.readtype = 0
                             Me.headerindex = 1

@@ -195,7 +195,7 @@ Public Class cSanyoAudioParser
 				End Select
 				
 				audiosample = MediaSample.FromParams( _
-					SAMPLEMEDIATYPE.MEDIATYPE_AUDIO, _
+					SAMPLEMEDIATYPE.AUDIO, _
 					CShort( audiosubtype ), _
 					parserdeviceid, _
 					packetdatasize, _

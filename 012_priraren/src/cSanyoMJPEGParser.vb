@@ -200,7 +200,7 @@ Public Class cSanyoMJPEGParser
 							Return
 						End If
 						
-						newsample = MediaSample.FromParams( SAMPLEMEDIATYPE.MEDIATYPE_VIDEO, 1, parserdeviceid, extractedvalue, globaltimer.GetAbsoluteTimeStamp(), globaltimer.GetRelativeTimeStamp() )
+						newsample = MediaSample.FromParams( SAMPLEMEDIATYPE.VIDEO, 1, parserdeviceid, extractedvalue, globaltimer.GetAbsoluteTimeStamp(), globaltimer.GetRelativeTimeStamp() )
 						
 						readoffset = 0
 
