@@ -153,6 +153,76 @@ Public Class PriarenTests
     End Sub
 
     <Fact>
+    Public Sub StrictAxisMJPEGParserStopsAtABrokenPart()
+        ' a part with Content-Length 0 breaks the fixed layout: the frame after it is not read
+        Using camera As New Camera(Sub(context)
+                                       context.Response.ContentType = "multipart/x-mixed-replace; boundary=myboundary"
+                                       Send(context, MultipartJpeg(Jpeg(1, 2000)))
+                                       Send(context, Encoding.ASCII.GetBytes("--myboundary" & vbCrLf & "Content-Type: image/jpeg" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf & vbCrLf))
+                                       Send(context, MultipartJpeg(Jpeg(3, 2000)))
+                                       Thread.Sleep(WAIT)
+                                   End Sub)
+            Dim timer As New dalbemex.MainTimer(0)
+            Dim parser As New cAxisMJPEGParser(camera.Address, "", "", 5000, 0, 4, 0, Trust, timer, 1, 2)
+            parser.InjectCustomParams(640, 480, 10, 0, 1)
+            Dim samples As New List(Of MediaSample)
+            AddHandler parser.SampleReceived, Sub(deviceid, streamindex, sample)
+                                                  SyncLock samples
+                                                      samples.Add(sample)
+                                                  End SyncLock
+                                              End Sub
+            parser.Attach()
+            WaitFor(samples, 1)
+            Thread.Sleep(500)
+            parser.Detach()
+
+            Assert.Equal("/axis-cgi/mjpg/video.cgi?camera=2&resolution=640x480&fps=10&rotation=0", camera.Requests(0))
+            Assert.Single(samples)
+            Assert.Equal(Jpeg(1, 2000), Payload(samples(0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SanyoMJPEGParserReconnectsToTheStreamWithTheSessionCookie()
+        ' the first page only hands out the session cookie; the parser then rebuilds its connection
+        ' on the server-push page and sends the cookie back
+        Dim cookies As New List(Of String)
+        Using camera As New Camera(Sub(context)
+                                       If context.Request.RawUrl = "/index.html" Then
+                                           context.Response.AddHeader("Set-Cookie", "NOBSESS=s3ss10n; path=/")
+                                           Reply(context, "<html>camera</html>", "text/html")
+                                           Return
+                                       End If
+                                       SyncLock cookies
+                                           cookies.Add(context.Request.Headers("Cookie"))
+                                       End SyncLock
+                                       context.Response.ContentType = "multipart/x-mixed-replace; boundary=myboundary"
+                                       Send(context, MultipartJpeg(Jpeg(5, 4000)))
+                                       Send(context, MultipartJpeg(Jpeg(6, 100)))
+                                       Thread.Sleep(WAIT)
+                                   End Sub)
+            Dim timer As New dalbemex.MainTimer(0)
+            Dim parser As New cSanyoMJPEGParser(camera.Address, "", "", 5000, 0, 4, 0, Trust, timer, 0, 0)
+            parser.InjectCustomParams(0, 0, 5, 0, 0)
+            Dim samples As New List(Of MediaSample)
+            AddHandler parser.SampleReceived, Sub(deviceid, streamindex, sample)
+                                                  SyncLock samples
+                                                      samples.Add(sample)
+                                                  End SyncLock
+                                              End Sub
+            parser.Attach()
+            WaitFor(samples, 2)
+            parser.Detach()
+
+            Assert.Equal({"/index.html", "/liveimg.cgi?serverpush=1&framerate=5"}, camera.Requests.ToArray())
+            Assert.Equal("NOBSESS=s3ss10n;", cookies(0))
+            Assert.Equal(2, samples.Count)
+            Assert.Equal(Jpeg(5, 4000), Payload(samples(0)))
+            Assert.Equal(Jpeg(6, 100), Payload(samples(1)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AxisAudioParserCutsG711IntoSamplesByContentType()
         Dim audio(599) As Byte
         For i As Integer = 0 To audio.Length - 1
