@@ -223,6 +223,29 @@ Public Class PriarenTests
     End Sub
 
     <Fact>
+    Public Sub FakeMJPEGParserSendsTheDevicesOwnPictureEachSecond()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "priraren-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Directory.CreateDirectory(folder)
+        File.WriteAllBytes(folder & "fake.jpg", Jpeg(1, 800))
+        File.WriteAllBytes(folder & "7.jpg", Jpeg(7, 1200))
+        Dim timer As New dalbemex.MainTimer(0)
+        Dim parser As New FakeMJPEGParser("", "", "", 0, 0, 7, 0, timer, 0, folder)
+        parser.InjectCustomParams(0, 0, 0, 0, 0)
+        Dim samples As New List(Of MediaSample)
+        AddHandler parser.SampleReceived, Sub(deviceid, streamindex, sample)
+                                              SyncLock samples
+                                                  samples.Add(sample)
+                                              End SyncLock
+                                          End Sub
+        parser.Attach()
+        WaitFor(samples, 1)
+        parser.Detach()
+        Directory.Delete(folder, True)
+
+        Assert.Equal(Jpeg(7, 1200), Payload(samples(0)))
+    End Sub
+
+    <Fact>
     Public Sub AxisAudioParserCutsG711IntoSamplesByContentType()
         Dim audio(599) As Byte
         For i As Integer = 0 To audio.Length - 1
