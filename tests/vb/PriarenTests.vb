@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Linq
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Security.Cryptography
@@ -278,6 +279,47 @@ Public Class PriarenTests
                 Dim expected(239) As Byte
                 Buffer.BlockCopy(audio, 240 * i, expected, 0, 240)
                 Assert.Equal(expected, Payload(samples(i)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AxisAudioParserFramesAACAccessUnitsWithTheirConfig()
+        ' AAC-LC 16 kHz at 32 kbit/s: each access unit comes behind a 16-bit AU-header section
+        ' whose top 13 bits give its size
+        Dim units As Byte()() = {New Byte(40) {}, New Byte(99) {}}
+        For u As Integer = 0 To 1
+            For i As Integer = 0 To units(u).Length - 1
+                units(u)(i) = CByte((u * 50 + i) Mod 256)
+            Next
+        Next
+        Using camera As New Camera(Sub(context)
+                                       context.Response.ContentType = "audio/mpeg4-generic; config=1408; sizeLength=13; bitrate=32000"
+                                       For Each unit As Byte() In units
+                                           Dim size As Integer = unit.Length << 3
+                                           Send(context, New Byte() {0, 16, CByte(size >> 8), CByte(size And 255)})
+                                           Send(context, unit)
+                                       Next
+                                       Thread.Sleep(WAIT)
+                                   End Sub)
+            Dim timer As New dalbemex.MainTimer(0)
+            Dim parser As New cAxisAudioParser(camera.Address, "", "", 5000, 0, 6, 0, Trust, timer)
+            Dim samples As New List(Of MediaSample)
+            AddHandler parser.SampleReceived, Sub(deviceid, streamindex, sample)
+                                                  SyncLock samples
+                                                      samples.Add(sample)
+                                                  End SyncLock
+                                              End Sub
+            parser.Attach()
+            WaitFor(samples, 2)
+            parser.Detach()
+
+            Assert.Equal(2, samples.Count)
+            For u As Integer = 0 To 1
+                Assert.Equal(CShort(SAMPLEAUDIOSUBTYPE.SAAC_16_32), samples(u).mediasubtype)
+                Dim data As Byte() = Payload(samples(u))
+                Assert.Equal({CByte(2), CByte(&H14), CByte(&H8)}, data.Take(3).ToArray())
+                Assert.Equal(units(u), data.Skip(3).ToArray())
             Next
         End Using
     End Sub
