@@ -10,6 +10,7 @@ runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 rm -rf TestResults && mkdir -p TestResults
 rc=0
 for t in tests/vb/bin/Debug/vbtests.dll tests/cs/bin/Debug/cstests.dll; do
-    mono "$runner" "$t" -noshadow -xml "TestResults/$(basename "$t" .dll).xml" || rc=1
+    # a test run that hangs gets Mono's thread dump (SIGQUIT) after 20 minutes, then is ended
+    timeout -k 20 -s QUIT 1200 mono "$runner" "$t" -noshadow -xml "TestResults/$(basename "$t" .dll).xml" || rc=1
 done
 exit $rc
