@@ -151,7 +151,7 @@ Public Class VideoAV1Receiver
 
             Select Case obustate.oheader.type
 
-                Case belnotec.OBUType.SEQUENCEHEADER
+                Case belnotec.OBUType.OBU_SEQUENCE_HEADER
 
                     framehascontent = True
                     If Not obuheaderparsed Then
@@ -169,7 +169,7 @@ Public Class VideoAV1Receiver
 
                     End If
 
-                Case belnotec.OBUType.FRAMEHEADER, belnotec.OBUType.FRAME
+                Case belnotec.OBUType.OBU_FRAME_HEADER, belnotec.OBUType.OBU_FRAME
 
                     If obuheaderok AndAlso Not obuframeparsed Then
 
@@ -189,7 +189,7 @@ Public Class VideoAV1Receiver
 
             End Select
 
-            If obustate.oheader.type = belnotec.OBUType.FRAME Then
+            If obustate.oheader.type = belnotec.OBUType.OBU_FRAME Then
 
                 lastIndexPlus1 = n
                 If obuframeok Then processobugroup(firstIndexPlus1, lastIndexPlus1, framehascontent)
@@ -218,10 +218,10 @@ Public Class VideoAV1Receiver
 
         Next
 
-        Dim samplesubtype As SAMPLEVIDEOSUBTYPE = If(iskey, SAMPLEVIDEOSUBTYPE.AV1_KEYOBUS, SAMPLEVIDEOSUBTYPE.AV1_DELTAOBUS)
+        Dim samplesubtype As SAMPLEVIDEOSUBTYPE = If(iskey, SAMPLEVIDEOSUBTYPE.AV1KEY, SAMPLEVIDEOSUBTYPE.AV1OTHER)
         Dim finalsamplesize As Integer = totalsize
         Dim headersize As Integer
-        If samplesubtype = SAMPLEVIDEOSUBTYPE.AV1_KEYOBUS Then
+        If samplesubtype = SAMPLEVIDEOSUBTYPE.AV1KEY Then
 
             headersize = 4 + mediasize + 2
             finalsamplesize += headersize
@@ -235,7 +235,7 @@ Public Class VideoAV1Receiver
         Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, CShort(samplesubtype), 0, finalsamplesize, samplestarttimestamp, sampleendtimestamp)
 
         Dim offset As Integer = 28
-        If samplesubtype = SAMPLEVIDEOSUBTYPE.AV1_KEYOBUS Then
+        If samplesubtype = SAMPLEVIDEOSUBTYPE.AV1KEY Then
 
             sample.InsertSyncHeader(offset, mediasize, mediadata, 0, Nothing)
 

@@ -251,10 +251,10 @@ Public Class VideoH265Receiver
             ' types are dropped.
             If (Me.isnalvclirap(nalutype)) Then
                 'key sample with config data
-                subtype = SAMPLEVIDEOSUBTYPE.H265
+                subtype = SAMPLEVIDEOSUBTYPE.H265KEY
             ElseIf (Me.isnalvclnonirap(nalutype)) Then
                 'non-key sample
-                subtype = SAMPLEVIDEOSUBTYPE.H265FRAG
+                subtype = SAMPLEVIDEOSUBTYPE.H265OTHER
             Else
                 Exit Sub
             End If
@@ -262,7 +262,7 @@ Public Class VideoH265Receiver
             samplesize = 5 + nalsize
             ' 5 covers the start code and NAL header. Key frames also reserve 4 + mediasize + 2 +
             ' configuration bytes for InsertSyncHeader.
-            If (subtype = SAMPLEVIDEOSUBTYPE.H265) Then samplesize += (4 + Me.mediasize + 2 + Me.h265configurationsize) 'always insert mediatype and configuration data
+            If (subtype = SAMPLEVIDEOSUBTYPE.H265KEY) Then samplesize += (4 + Me.mediasize + 2 + Me.h265configurationsize) 'always insert mediatype and configuration data
             If (Me.accnalusize > 0) Then samplesize += Me.accnalusize
 
             Dim absolutetimestamp As Long
@@ -272,7 +272,7 @@ Public Class VideoH265Receiver
             sample.mp4offsetlist = New List(Of Integer)
             ' The first 28 bytes of the buffer are left for the sample header.
             Dim writeposition As Integer = 28
-            If (subtype = SAMPLEVIDEOSUBTYPE.H265) Then
+            If (subtype = SAMPLEVIDEOSUBTYPE.H265KEY) Then
                 sample.InsertSyncHeader(writeposition, Me.mediasize, Me.mediadata, Me.h265configurationsize, Me.h265configurationdata)
             End If
             sample.rtptimestamp = rtptimestamp
@@ -345,22 +345,22 @@ Public Class VideoH265Receiver
 
         Dim subtype As SAMPLEVIDEOSUBTYPE
         If (Me.isnalvclirap(nalutype)) Then
-            subtype = SAMPLEVIDEOSUBTYPE.H265
+            subtype = SAMPLEVIDEOSUBTYPE.H265KEY
         ElseIf (Me.isnalvclnonirap(nalutype)) Then
-            subtype = SAMPLEVIDEOSUBTYPE.H265FRAG
+            subtype = SAMPLEVIDEOSUBTYPE.H265OTHER
         Else
             Exit Sub
         End If
         Dim samplesize As Integer
         ' 5 bytes cover the start code and the rebuilt header, plus the collected fragment data.
         samplesize = 5 + Me.fragmenttotalsize
-        If (subtype = SAMPLEVIDEOSUBTYPE.H265) Then samplesize += (4 + Me.mediasize + 2 + Me.h265configurationsize) 'always insert mediatype and configuration data
+        If (subtype = SAMPLEVIDEOSUBTYPE.H265KEY) Then samplesize += (4 + Me.mediasize + 2 + Me.h265configurationsize) 'always insert mediatype and configuration data
         If (Me.accnalusize > 0) Then samplesize += Me.accnalusize
 
         Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, subtype, 0, samplesize, Me.currentabsolutetimestamp, Me.currentrelativetimestamp)
         sample.mp4offsetlist = New List(Of Integer)
         Dim writeposition As Integer = 28
-        If (subtype = SAMPLEVIDEOSUBTYPE.H265) Then
+        If (subtype = SAMPLEVIDEOSUBTYPE.H265KEY) Then
             sample.InsertSyncHeader(writeposition, Me.mediasize, Me.mediadata, Me.h265configurationsize, Me.h265configurationdata)
         End If
         sample.rtptimestamp = Me.currentrtptimestamp

@@ -69,7 +69,7 @@ Public Class VideoMP4VESReceiver
         configsize = configurationsize
         configdata = configuration
 
-        mediasize = CommonShared.CreateShortMediaTypeData(mediadata, SAMPLEVIDEOTYPE.VIDEOTYPEMP4V, videowidth, videoheight)
+        mediasize = CommonShared.CreateShortMediaTypeData(mediadata, SAMPLEVIDEOTYPE.MPEG, videowidth, videoheight)
 
         expectingnewframe = True
     End Sub
@@ -223,27 +223,27 @@ Public Class VideoMP4VESReceiver
                 Case MP4CodingType.MP4VOPTYPEI
                     'do we get sure it is really a key frame ???
                     'in our test server its the only way to give a key frame
-                    mediasubtype = SAMPLEVIDEOSUBTYPE.VIDEOSUBTYPEMP4V_KEY
+                    mediasubtype = SAMPLEVIDEOSUBTYPE.MPEGKEY
                 Case Else
-                    mediasubtype = SAMPLEVIDEOSUBTYPE.VIDEOSUBTYPEMP4V
+                    mediasubtype = SAMPLEVIDEOSUBTYPE.MPEGOTHER
             End Select
             ' Key frames are sized for the sync header too. For example, 5000 fragment bytes, 20
             ' media type bytes and 30 config bytes give 5000 + 4 + 20 + 2 + 30 = 5056.
-            If mediasubtype = SAMPLEVIDEOSUBTYPE.VIDEOSUBTYPEMP4V_KEY Then
+            If mediasubtype = SAMPLEVIDEOSUBTYPE.MPEGKEY Then
                 'set MP4COMPLETEFRAGMENT header
                 'and config data
                 mediasize += 4 + Me.mediasize + 2 + Me.configsize
             End If
 
             'create sample
-            mediasample = MediaSample.FromParams(SAMPLEMEDIATYPE.MEDIATYPEVIDEO,
+            mediasample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO,
                                                  CShort(mediasubtype),
                                                  0, mediasize,
                                                  currentabsolutetimestamp, currentrelativetimestamp)
             'we will move the buffer pointer
             'start at the end of header of source
             packetoffset = 28
-            If mediasubtype = SAMPLEVIDEOSUBTYPE.VIDEOSUBTYPEMP4V_KEY Then
+            If mediasubtype = SAMPLEVIDEOSUBTYPE.MPEGKEY Then
                 'in our tests for MP4V the key frames must be sync frames
                 'so this will add sync header (with MP4Full - sync point)
                 'to have this in proper args we add it here

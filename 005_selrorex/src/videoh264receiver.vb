@@ -64,7 +64,7 @@ Public Class VideoH264Receiver
             generateconfigurationdata(spslist, ppslist)
             videowidth = width
             videoheight = height
-            mediasize = CommonShared.CreateShortMediaTypeData(mediadata, SAMPLEVIDEOTYPE.VIDEOTYPEH26X, videowidth, videoheight)
+            mediasize = CommonShared.CreateShortMediaTypeData(mediadata, SAMPLEVIDEOTYPE.H264, videowidth, videoheight)
         End If
     End Sub
     Protected Overrides Sub processrtppacket(packet As RTPPacket)
@@ -279,7 +279,7 @@ Public Class VideoH264Receiver
                 End If
                 Dim timestamp As Long, elapsedtimestamp As Long
                 getrealtimestamps(rtptimestamp, timestamp, elapsedtimestamp)
-                Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.MEDIAVIDEO, samplesubtype, 0, samplesize, timestamp, elapsedtimestamp)
+                Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, samplesubtype, 0, samplesize, timestamp, elapsedtimestamp)
                 sample.mp4offsetlist = New List(Of Integer)
                 Dim offset As Integer = 28
                 If samplesubtype = 21 Then
@@ -349,7 +349,7 @@ Public Class VideoH264Receiver
         If accnalusize > 0 Then
             samplesize += accnalusize
         End If
-        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.MEDIAVIDEO, samplesubtype, 0, samplesize, currentabsolutetimestamp, currentrelativetimestamp)
+        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, samplesubtype, 0, samplesize, currentabsolutetimestamp, currentrelativetimestamp)
         sample.mp4offsetlist = New List(Of Integer)
         Dim offset As Integer = 28
         If samplesubtype = 21 Then
@@ -517,6 +517,6 @@ Public Class VideoH264Receiver
         End If
         videowidth = videosize.width
         videoheight = videosize.height
-        mediasize = CommonShared.CreateShortMediaTypeData(mediadata, SAMPLEVIDEOTYPE.VIDEOTYPEH26X, videowidth, videoheight)
+        mediasize = CommonShared.CreateShortMediaTypeData(mediadata, SAMPLEVIDEOTYPE.H264, videowidth, videoheight)
     End Sub
 End Class

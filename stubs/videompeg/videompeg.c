@@ -10,7 +10,10 @@
      CheckIntelCaps, CheckCudaCaps, CheckAmfCaps, ShareAmfCaps, FreeAmfCaps (GPUUnitManager): this
        library decodes on the CPU only, so it reports no GPU device of any kind and shares nothing.
      SetDecodeStrictMode (GPUUnitManager): mode 0 passes pictures the decoder had to conceal errors
-       in; any other mode drops them, so a damaged access unit gives no picture. */
+       in; any other mode drops them, so a damaged access unit gives no picture.
+     ParseSizeMPEG4 (005's BaseRTSPParser, MP4V-ES config= of the SDP): width and height from the
+       MPEG-4 part 2 video object layer header (ISO/IEC 14496-2 6.2.3), read with a small bit
+       reader; 0 x 0 when the config holds no rectangular VOL. */
 #include <stdint.h>
 #include <stdlib.h>
 #include <string.h>
@@ -184,3 +187,61 @@ void ShareAmfCaps(const uint8_t *data, int devicecount) { }
 void FreeAmfCaps(void) { }
 
 void SetDecodeStrictMode(int mode) { strictmode = mode; }
+
+/* MPEG-4 part 2 VOL header: width and height of a rectangular layer */
+typedef struct { const uint8_t *data; int size, bit; } bitreader;
+
+static unsigned readbits(bitreader *b, int count)
+{
+    unsigned value = 0;
+    while (count-- > 0) {
+        int bit = 0;
+        if (b->bit < b->size * 8) bit = (b->data[b->bit >> 3] >> (7 - (b->bit & 7))) & 1;
+        value = (value << 1) | bit;
+        b->bit++;
+    }
+    return value;
+}
+
+void ParseSizeMPEG4(const uint8_t *configdata, int configsize, int *width, int *height)
+{
+    *width = 0;
+    *height = 0;
+    for (int i = 0; i + 4 <= configsize; i++) {
+        /* video_object_layer_start_code 00 00 01 20..2F */
+        if (configdata[i] != 0 || configdata[i + 1] != 0 || configdata[i + 2] != 1 || (configdata[i + 3] & 0xF0) != 0x20)
+            continue;
+        bitreader b = { configdata + i + 4, configsize - i - 4, 0 };
+        int verid = 1;
+        readbits(&b, 1);                            /* random_accessible_vol */
+        readbits(&b, 8);                            /* video_object_type_indication */
+        if (readbits(&b, 1)) {                      /* is_object_layer_identifier */
+            verid = readbits(&b, 4);
+            readbits(&b, 3);                        /* video_object_layer_priority */
+        }
+        if (readbits(&b, 4) == 15) readbits(&b, 16);    /* aspect_ratio_info, extended PAR */
+        if (readbits(&b, 1)) {                      /* vol_control_parameters */
+            readbits(&b, 3);                        /* chroma_format, low_delay */
+            if (readbits(&b, 1)) readbits(&b, 79);  /* vbv_parameters with their markers */
+        }
+        int shape = readbits(&b, 2);
+        if (shape == 3 && verid != 1) readbits(&b, 4);
+        readbits(&b, 1);                            /* marker */
+        unsigned resolution = readbits(&b, 16);     /* vop_time_increment_resolution */
+        readbits(&b, 1);                            /* marker */
+        if (readbits(&b, 1)) {                      /* fixed_vop_rate */
+            int bits = 1;
+            while (resolution > 1 && (1u << bits) < resolution) bits++;
+            readbits(&b, bits);                     /* fixed_vop_time_increment */
+        }
+        if (shape != 0) return;                     /* only a rectangular layer has a size */
+        readbits(&b, 1);
+        int w = readbits(&b, 13);
+        readbits(&b, 1);
+        int h = readbits(&b, 13);
+        if (b.bit > b.size * 8) return;
+        *width = w;
+        *height = h;
+        return;
+    }
+}
