@@ -101,6 +101,8 @@ Public Class SelrorexTests
         Public digestpassword As String
         Public closeafterplay As Boolean
         Public connections As Integer
+        Public soapanswer As String = ""
+        Private ReadOnly tunnels As New Dictionary(Of String, Socket)
 
         Public Sub New()
             listener.Start()
@@ -108,15 +110,28 @@ Public Class SelrorexTests
             thread.Start()
         End Sub
 
-        Public ReadOnly Property Url As String
+        Public ReadOnly Property Port As Integer
             Get
-                Return "rtsp://127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port.ToString() & "/test"
+                Return CType(listener.LocalEndpoint, IPEndPoint).Port
             End Get
         End Property
 
+        Public ReadOnly Property Url As String
+            Get
+                Return "rtsp://127.0.0.1:" & Port.ToString() & "/test"
+            End Get
+        End Property
+
+        ' the HTTP requests it got (tunnel GET and POST, SOAP calls)
+        Public Function HttpRequests() As String()
+            SyncLock requests
+                Return requests.Where(Function(r) r.Split(New String() {vbCrLf}, StringSplitOptions.None)(0).Contains("HTTP/1.")).ToArray()
+            End SyncLock
+        End Function
+
         Public Function Methods() As String()
             SyncLock requests
-                Return requests.Select(Function(r) r.Split(" "c)(0)).ToArray()
+                Return requests.Where(Function(r) Not r.Contains("HTTP/1.")).Select(Function(r) r.Split(" "c)(0)).ToArray()
             End SyncLock
         End Function
 
@@ -160,14 +175,28 @@ Public Class SelrorexTests
             Return fields("username") = digestuser AndAlso fields("nonce") = "n0nce" AndAlso fields("response") = expected
         End Function
 
+        ' A plain connection carries RTSP. In the HTTP tunnel a GET keeps the reply channel open
+        ' and the POST with the same x-sessioncookie carries the requests in Base64; a POST to
+        ' /vapix/services is the event service's SOAP call.
         Private Sub serve(client As Socket)
             Dim text As String = ""
+            Dim pending As String = ""
+            Dim tunnelled As Boolean
+            Dim output As Socket = client
             Dim buffer(65535) As Byte
             Try
                 Do
                     Dim count As Integer = client.Receive(buffer)
                     If count = 0 Then Exit Do
-                    text &= Encoding.ASCII.GetString(buffer, 0, count)
+                    If tunnelled Then
+                        ' Base64 groups of four decode on their own, so every whole group is used
+                        pending &= Encoding.ASCII.GetString(buffer, 0, count)
+                        Dim usable As Integer = (pending.Length \ 4) * 4
+                        text &= Encoding.ASCII.GetString(Convert.FromBase64String(pending.Substring(0, usable)))
+                        pending = pending.Substring(usable)
+                    Else
+                        text &= Encoding.ASCII.GetString(buffer, 0, count)
+                    End If
                     Dim ending As Integer = text.IndexOf(vbCrLf & vbCrLf)
                     While ending > -1
                         Dim request As String = text.Substring(0, ending + 4)
@@ -175,7 +204,36 @@ Public Class SelrorexTests
                         SyncLock requests
                             requests.Add(request)
                         End SyncLock
-                        If Not answer(client, request) Then
+                        If Not tunnelled AndAlso request.StartsWith("GET ") Then
+                            SyncLock tunnels
+                                tunnels(header(request, "x-sessioncookie")) = client
+                            End SyncLock
+                            client.Send(Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: application/x-rtsp-tunnelled" & vbCrLf & vbCrLf))
+                        ElseIf Not tunnelled AndAlso request.StartsWith("POST /vapix/services") Then
+                            If header(request, "Expect") <> "" Then client.Send(Encoding.ASCII.GetBytes("HTTP/1.1 100 Continue" & vbCrLf & vbCrLf))
+                            Dim length As Integer = Integer.Parse(header(request, "Content-Length"))
+                            While Encoding.UTF8.GetByteCount(text) < length
+                                count = client.Receive(buffer)
+                                If count = 0 Then Exit While
+                                text &= Encoding.UTF8.GetString(buffer, 0, count)
+                            End While
+                            SyncLock requests
+                                requests(requests.Count - 1) &= text
+                            End SyncLock
+                            Dim body As Byte() = Encoding.UTF8.GetBytes(soapanswer)
+                            client.Send(Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Type: application/soap+xml; charset=utf-8" & vbCrLf &
+                                                                "Content-Length: " & body.Length.ToString() & vbCrLf & "Connection: close" & vbCrLf & vbCrLf))
+                            client.Send(body)
+                            Exit Do
+                        ElseIf Not tunnelled AndAlso request.StartsWith("POST ") Then
+                            SyncLock tunnels
+                                output = tunnels(header(request, "x-sessioncookie"))
+                            End SyncLock
+                            tunnelled = True
+                            Dim usable As Integer = (text.Length \ 4) * 4
+                            pending = text.Substring(usable)
+                            text = Encoding.ASCII.GetString(Convert.FromBase64String(text.Substring(0, usable)))
+                        ElseIf Not answer(output, request) Then
                             client.Close()
                             Return
                         End If
@@ -257,6 +315,74 @@ Public Class SelrorexTests
             Assert.Equal(CShort(10), audio.mediasubtype)
             Assert.Equal(pcmu, Payload(audio))
             Assert.True(WaitFor(Function() camera.Methods().Contains("TEARDOWN"), 2000))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SessionThroughTheHttpTunnelDeliversSamples()
+        ' RTSP over HTTP with interleaved RTP: the HTTP port carries a GET for the replies and a POST
+        ' with the Base64 requests
+        Using camera As New Camera()
+            Dim parser As New BaseRTSPParser(1, 1, 3, 0, "127.0.0.1", "rtsp://127.0.0.1/test", 554, "", "", RTPTransport.RTSPOVERHTTP Or RTPTransport.RTPOVERRTSP, 0, True, timer, False, camera.Port, 0, "GET_PARAMETER", False, 0, Nothing, False)
+            Dim samples As New List(Of MediaSample)
+            AddHandler parser.SampleReceived, Sub(deviceid As Short, streamindex As Integer, sample As MediaSample)
+                                                   SyncLock samples
+                                                       samples.Add(sample)
+                                                   End SyncLock
+                                               End Sub
+            parser.Attach()
+            Assert.True(WaitFor(Function() samples.Count >= 3, 5000), "requests: " & String.Join(" ", camera.Methods()))
+            parser.Detach()
+            Dim http As String() = camera.HttpRequests()
+            Assert.StartsWith("GET /test HTTP/1.0", http(0))
+            Assert.StartsWith("POST /test HTTP/1.0", http(1))
+            Assert.Equal({"OPTIONS", "DESCRIBE", "SETUP", "SETUP", "PLAY"}, camera.Methods().Take(5).ToArray())
+            Assert.Contains(samples, Function(s) s.mediasubtype = SAMPLEVIDEOSUBTYPE.H264KEY AndAlso EndsWith(Payload(s), idrbody))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AxisEventsArePolledAndTheSubscribedTopicIsReported()
+        Dim eventxml As String = "<?xml version=""1.0"" encoding=""UTF-8""?><tt:MetadataStream xmlns:tt=""http://www.onvif.org/ver10/schema"" xmlns:wsnt=""http://docs.oasis-open.org/wsn/b-2"">" &
+            "<tt:Event><wsnt:NotificationMessage><wsnt:Topic Dialect=""http://www.onvif.org/ver10/tev/topicExpression/ConcreteSet"">tns1:Device/tnsaxis:IO/tnsaxis:Port</wsnt:Topic>" &
+            "<wsnt:Message><tt:Message UtcTime=""2024-01-01T00:00:00Z"" PropertyOperation=""Changed""><tt:Source><tt:SimpleItem Name=""port"" Value=""1""/></tt:Source>" &
+            "<tt:Data><tt:SimpleItem Name=""state"" Value=""1""/></tt:Data></tt:Message></wsnt:Message></wsnt:NotificationMessage></tt:Event></tt:MetadataStream>"
+        Dim payload As Byte() = Encoding.UTF8.GetBytes(eventxml)
+        Using camera As New Camera() With {
+            .sdp = "v=0" & vbCrLf & "m=application 0 RTP/AVP 98" & vbCrLf & "a=rtpmap:98 vnd.onvif.metadata/90000" & vbCrLf & "a=control:trackID=3" & vbCrLf,
+            .frames = New List(Of Byte()) From {Interleaved(0, Rtp(98, 1, 9000, False, payload.Take(300).ToArray())), Interleaved(0, Rtp(98, 2, 9000, True, payload.Skip(300).ToArray()))},
+            .soapanswer = "<?xml version=""1.0"" encoding=""UTF-8""?><SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://www.w3.org/2003/05/soap-envelope"" xmlns:wstop=""http://docs.oasis-open.org/wsn/t-1"" " &
+                "xmlns:aev=""http://www.axis.com/vapix/ws/event1"" xmlns:tns1=""http://www.onvif.org/ver10/topics"" xmlns:tnsaxis=""http://www.axis.com/2009/event/topics"" xmlns:wsnt=""http://docs.oasis-open.org/wsn/b-2"">" &
+                "<SOAP-ENV:Body><aev:GetEventInstancesResponse><wstop:TopicSet><tns1:Device aev:NiceName=""Device""><tnsaxis:IO aev:NiceName=""I/O""><tnsaxis:Port wstop:topic=""true"" aev:NiceName=""Digital port"">" &
+                "<aev:MessageInstance aev:isProperty=""true""><aev:SourceInstance><aev:SimpleItemInstance Type=""xsd:int"" Name=""port"" aev:NiceName=""Port""/></aev:SourceInstance>" &
+                "<aev:DataInstance><aev:SimpleItemInstance Type=""xsd:boolean"" Name=""state"" aev:NiceName=""Active""/></aev:DataInstance></aev:MessageInstance>" &
+                "</tnsaxis:Port></tnsaxis:IO></tns1:Device></wstop:TopicSet></aev:GetEventInstancesResponse></SOAP-ENV:Body></SOAP-ENV:Envelope>"}
+            ' As 019 sets it up: device address with its HTTP port, no SSL, the RTSP settings
+            Dim parser As New DynamicEventParser("127.0.0.1:" & camera.Port.ToString(), "", "", 0, 4, Nothing, timer)
+            parser.SetRTSP(1, 1, RTPTransport.RTSPOVERHTTP Or RTPTransport.RTPOVERRTSP, 0)
+            Dim events As New List(Of DynamicEventSource)
+            AddHandler parser.NotifyEvent, Sub(deviceid As Short, source As DynamicEventSource)
+                                                SyncLock events
+                                                    events.Add(source)
+                                                End SyncLock
+                                            End Sub
+            Assert.True(WaitFor(Function() parser.GetDynamicSources().Count = 1, 5000))
+            Dim topic As DynamicEventSource = parser.GetDynamicSources()(0)
+            Assert.Equal("tns1:Device/tnsaxis:IO/tnsaxis:Port", topic.namespacename)
+            Assert.Equal("Device\IO\Port", topic.realname)
+            Assert.Equal("Device - I/O - Digital port", topic.nicename)
+            Assert.Equal({"port"}, topic.sourcestore.Keys.ToArray())
+            Assert.Equal({"state"}, topic.datastore.Keys.ToArray())
+            Assert.Contains("GetEventInstances", camera.HttpRequests()(0))
+
+            parser.Subscribe({topic.namespacename})
+            Assert.True(WaitFor(Function() events.Count >= 1, 5000), "requests: " & String.Join(" ", camera.HttpRequests().Select(Function(r) r.Split(ChrW(13))(0))) & " " & String.Join(" ", camera.Methods()))
+            parser.Detach()
+            Assert.Contains(camera.HttpRequests(), Function(r) r.StartsWith("GET /axis-media/media.amp?video=0&audio=0&event=on&eventtopic=onvif:Device/axis:IO/axis:Port//. HTTP/1.0"))
+            Dim reported As DynamicEventSource = events(0)
+            Assert.Equal(topic.namespacename, reported.namespacename)
+            Assert.Equal("1", reported.sourcestore("port").dynamicvalue)
+            Assert.Equal("1", reported.datastore("state").dynamicvalue)
         End Using
     End Sub
 
