@@ -444,7 +444,7 @@ Public Class AxisEdgeStorage
         ' exists and the watchdog later discards the recording.
         ThreadPool.QueueUserWorkItem(Sub()
                                          If edgemutex.TryEnter() Then
-                                             recording.parser = New BaseRTSPParser(1, edgeserverid, edgedeviceid, 0, edgeaddress, address, 554, edgeusername, edgepassword, RTPTransport.EmbeddedTCPServer,
+                                             recording.parser = New BaseRTSPParser(1, edgeserverid, edgedeviceid, 0, edgeaddress, address, 554, edgeusername, edgepassword, RTPTransport.RTPOVERRTSP,
                                                                                    0, edgeallowaudio, globaltimer, True, port, edgeusessl, "", False, 0, edgecertificatecallback, False)
                                              ' Playback starts at the recording's own start time.
                                              recording.parser.SetRangeTimes(recording.starttimestamp, 0)

@@ -449,7 +449,7 @@ Public Class ONVIFEdgeStorage
         Dim recording As EdgeRecording = e.UserState
         AddHandler recording.SampleReceived, AddressOf downloadsamplehandler
         ' 554 is the standard RTSP port.
-        recording.parser = New BaseRTSPParser(SourceType.DirectORTSP, edgeserverid, edgedeviceid, 0, edgeaddress, mediauri, 554, edgeusername, edgepassword, selrorex.RTPTransport.auto, 0, edgeallowaudio, globaltimer, True, cameraport, edgeusessl, "SET_PARAMETER", False, 0, edgecertificatecallback, False)
+        recording.parser = New BaseRTSPParser(SourceType.DirectORTSP, edgeserverid, edgedeviceid, 0, edgeaddress, mediauri, 554, edgeusername, edgepassword, selrorex.RTPTransport.RTPOVERRTSP, 0, edgeallowaudio, globaltimer, True, cameraport, edgeusessl, "SET_PARAMETER", False, 0, edgecertificatecallback, False)
         ' Replay covers only the span from the resume point to the recording's end.
         recording.parser.SetRangeTimes(recording.starttimestamp, recording.stoptimestamp)
         recording.parser.Attach()

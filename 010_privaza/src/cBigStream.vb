@@ -459,7 +459,7 @@ skip:
 			Dim sb As String = filename.Substring(0, i)
 			Dim se As String = filename.Substring(i)
 			If se <> MEDIAEXTENSION Then Return False
-			If Not cCommon.ParseValue(sb, blocknumber) Then Return False
+			If Not CommonShared.ParseValue(sb, blocknumber) Then Return False
 			If blocknumber = 0 OrElse blocknumber > MAXBLOCKS Then Return False
 
 
