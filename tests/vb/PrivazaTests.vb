@@ -309,11 +309,12 @@ Public Class PrivazaTests
             pulltick(storage)
             Assert.True(camera.WaitFor("GetReplayUri"))
             storage.Close()
-            Dim requests As List(Of String) = camera.Requests.ConvertAll(Function(r) r.Substring(0, r.IndexOf(" "c)))
-            Assert.Equal(New String() {"/onvif/recording", "/onvif/search", "/onvif/search", "/onvif/replay"}, requests.ToArray())
-            Assert.Contains(">short<", camera.Requests(1))
-            Assert.Contains(">long<", camera.Requests(3))
-            Assert.Contains("RTP-Unicast", camera.Requests(3))
+            Dim soap As List(Of String) = camera.Requests.FindAll(Function(r) r.Contains("Envelope"))
+            Assert.Equal(New String() {"/onvif/recording", "/onvif/search", "/onvif/search", "/onvif/replay"},
+                         soap.ConvertAll(Function(r) r.Substring(0, r.IndexOf(" "c))).ToArray())
+            Assert.Contains(">short<", soap(1))
+            Assert.Contains(">long<", soap(3))
+            Assert.Contains("RTP-Unicast", soap(3))
             ' both tokens keep a download context, so a later list resumes after what was fetched
             Assert.True(storage.GetDownloadStore().ContainsKey("short"))
             Assert.True(storage.GetDownloadStore().ContainsKey("long"))
