@@ -15,7 +15,7 @@ Public Class DLNAMatrixStream
     Private Const DLNASAMPLEBUFFERSIZE As Integer = 30
     Private Const DLNACHECKINTERVAL As Integer = 15000
 
-    Private mp4sink As New MediaMP4Sink(MP4SINKMODES.NONE)
+    Private mp4sink As New MediaMP4Sink(MP4SINKMODES.LIVE)
     Private mp4init As Boolean
 
     Private dlnasocket As Socket
@@ -28,7 +28,7 @@ Public Class DLNAMatrixStream
 
     Public Sub New(ByVal timer As dalbemex.MainTimer)
         MyBase.New(timer)
-        streamtype = STREAMTYPE.DLNA
+        streamtype = zalvatra.STREAMTYPE.DLNA
         streamplain = True
     End Sub
 
@@ -54,7 +54,7 @@ Public Class DLNAMatrixStream
     End Sub
 
     Public Overrides Sub HandleSample(ByVal sample As MediaSample)
-        If sample.mediatype <> MEDIATYPE.AUDIO AndAlso Not sample.IsAction AndAlso auditvideosample(sample.videosubtype) Then
+        If sample.mediatype <> SAMPLEMEDIATYPE.AUDIO AndAlso Not sample.IsAction AndAlso auditvideosample(sample.videosubtype) Then
             Dim result As Boolean
             If keyframesubtype = 21 Then
 

@@ -31,7 +31,7 @@ Public Class DecodeMatrixStream
 
     Public Sub New(ByVal timer As dalbemex.MainTimer, ByVal type As DECODETYPE, ByVal manager As GPUUnitManager, ByVal usegpu As Integer, ByVal cudaindex As Integer)
         MyBase.New(timer)
-        streamtype = STREAMTYPE.DECODE
+        streamtype = zalvatra.STREAMTYPE.DECODE
         streamdecode = True
         decodetype = type
         gpumanager = manager
@@ -136,7 +136,8 @@ Public Class DecodeMatrixStream
         Dim width, height As Integer
         Dim videotype As SAMPLEVIDEOTYPE
 
-        If sample.videosubtype = VIDEOSUBTYPE.MJPEG Then
+        Dim sampletype As SAMPLEVIDEOTYPE = MediaSample.GetVideoType(sample.videosubtype)
+        If sampletype = SAMPLEVIDEOTYPE.MJPEG Then
             videotype = SAMPLEVIDEOTYPE.MJPEG
             If Not jpegdecoderset Then
                 jpegdecoderset = True
@@ -161,29 +162,29 @@ Public Class DecodeMatrixStream
                     End If
                 End If
             End If
-        ElseIf sample.videosubtype = VIDEOSUBTYPE.H264 OrElse sample.videosubtype = VIDEOSUBTYPE.H264DESKTOP Then
+        ElseIf sampletype = SAMPLEVIDEOTYPE.H264 Then
             videotype = SAMPLEVIDEOTYPE.H264
             If decodetype = DECODETYPE.POINTER Then
                 state = h264decoder.DecodeSamplePointer(sample, width, height)
             Else
                 buffer = h264decoder.DecodeSampleBitmap(sample, width, height)
             End If
-        ElseIf sample.videosubtype = VIDEOSUBTYPE.H265 OrElse sample.videosubtype = VIDEOSUBTYPE.H265DESKTOP Then
+        ElseIf sampletype = SAMPLEVIDEOTYPE.H265 Then
             videotype = SAMPLEVIDEOTYPE.H265
             If decodetype = DECODETYPE.POINTER Then
                 state = h265decoder.DecodeSamplePointer(sample, width, height)
             Else
                 buffer = h265decoder.DecodeSampleBitmap(sample, width, height)
             End If
-        ElseIf sample.videosubtype = VIDEOSUBTYPE.AV1 OrElse sample.videosubtype = VIDEOSUBTYPE.AV1DESKTOP Then
+        ElseIf sampletype = SAMPLEVIDEOTYPE.AV1 Then
             videotype = SAMPLEVIDEOTYPE.AV1
             If decodetype = DECODETYPE.POINTER Then
                 state = av1decoder.DecodeSamplePointer(sample, width, height)
             Else
                 buffer = av1decoder.DecodeSampleBitmap(sample, width, height)
             End If
-        ElseIf sample.videosubtype = VIDEOSUBTYPE.MPEG4 OrElse sample.videosubtype = VIDEOSUBTYPE.MPEG4V2 Then
-            videotype = SAMPLEVIDEOTYPE.MPEG4
+        ElseIf sampletype = SAMPLEVIDEOTYPE.MPEG Then
+            videotype = SAMPLEVIDEOTYPE.MPEG
             If decodetype = DECODETYPE.POINTER Then
                 state = mpeg4decoder.DecodeSamplePointer(sample, width, height)
             Else

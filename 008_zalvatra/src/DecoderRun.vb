@@ -108,7 +108,7 @@ Public Class DecoderRun
                 End If
                 readstart = -1
                 ' Each record is a 28 byte header followed by datasize - 28 payload bytes.
-                samplevalue = MediaSample.FromHeader(headerbuffer, SAMPLEMEDIATYPE.unknown, False, False)
+                samplevalue = MediaSample.FromHeader(headerbuffer, SAMPLEMEDIATYPE.ANY, False, False)
                 If samplevalue Is Nothing Then
                     result = False
                     Exit Do

@@ -103,7 +103,7 @@ Public Class FileMatrixStream : Inherits BaseMatrixStream
         If filevideotype = 0 Then filevideotype = MediaSample.GetVideoType(sample.videosubtype)
         If filevideotype = MediaSample.GetVideoType(sample.videosubtype) = False Then Exit Sub
 
-        If filevideotype = SAMPLEVIDEOTYPE.JPEG Then
+        If filevideotype = SAMPLEVIDEOTYPE.MJPEG Then
 
             If filetimestamp = 0 Then filetimestamp = sample.relativetimestamp
 
@@ -192,14 +192,14 @@ Public Class FileMatrixStream : Inherits BaseMatrixStream
 
         Select Case filevideotype
 
-            Case SAMPLEVIDEOTYPE.MP4V
-                decoder = New VideoMPEGDecoder(globaltimer, True, gpumanager, 3, 0, 1, 0, 0, -1, False, False)
+            Case SAMPLEVIDEOTYPE.MPEG
+                decoder = New VideoMPEGDecoder(globaltimer, True, gpumanager, VideoMPEGDecoder.DECODERTYPE.MPEG4, 0, 1, 0, 0, -1, False, False)
             Case SAMPLEVIDEOTYPE.H264
-                decoder = New VideoMPEGDecoder(globaltimer, True, gpumanager, 4, 0, 1, 0, 0, -1, False, False)
+                decoder = New VideoMPEGDecoder(globaltimer, True, gpumanager, VideoMPEGDecoder.DECODERTYPE.H264, 0, 1, 0, 0, -1, False, False)
             Case SAMPLEVIDEOTYPE.H265
-                decoder = New VideoMPEGDecoder(globaltimer, True, gpumanager, 5, 0, 1, 0, 0, -1, False, False)
+                decoder = New VideoMPEGDecoder(globaltimer, True, gpumanager, VideoMPEGDecoder.DECODERTYPE.H265, 0, 1, 0, 0, -1, False, False)
             Case SAMPLEVIDEOTYPE.MJPEG
-                decoder = New VideoMPEGDecoder(globaltimer, True, gpumanager, 2, 0, 1, 0, 0, -1, False, False)
+                decoder = New VideoMPEGDecoder(globaltimer, True, gpumanager, VideoMPEGDecoder.DECODERTYPE.MJPEG, 0, 1, 0, 0, -1, False, False)
 
         End Select
 

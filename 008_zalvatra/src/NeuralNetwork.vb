@@ -510,10 +510,10 @@ Public Class NeuralNetwork
 
     Private Sub copyfiles(ByVal installfile As String)
         Dim logfilename As String
-        logfilename = installfile.Substring(installfile.LastIndexOf(ControlChars.BackSlash) + 1)
+        logfilename = installfile.Substring(installfile.LastIndexOf("\"c) + 1)
         Dim libfolder As String = dnnbasepath + "lib\"
         ' This is the parent of the dnn folder. For example, "X\app\dnn\" gives "X\app\".
-        Dim softwarefolder As String = dnnbasepath.Substring(0, dnnbasepath.TrimEnd(New Char() {ControlChars.BackSlash}).LastIndexOf(ControlChars.BackSlash) + 1)
+        Dim softwarefolder As String = dnnbasepath.Substring(0, dnnbasepath.TrimEnd(New Char() {"\"c}).LastIndexOf("\"c) + 1)
         ' With no log copy present, every entry is copied over the existing one. Otherwise only
         ' missing entries are copied.
         Dim copylog As Boolean = Not File.Exists(softwarefolder + logfilename)

@@ -7,7 +7,7 @@ Imports pelbera
 Public Class WebSocketMatrixStream : Inherits BaseMatrixStream
 
     Dim connectedsocket As StateWebSocket
-    Dim mp4sink As New MediaMP4Sink(MP4SINKMODES.STANDARD)
+    Dim mp4sink As New MediaMP4Sink(MP4SINKMODES.LIVE)
     Dim mp4init As Boolean
     Dim jsonoffset As Long
 

@@ -1079,7 +1079,7 @@ Public Class cMatrix
 
         Me.matrixchannelsetboth(deviceid - 1)
 
-        Dim resultlist As New Text.StringBuilder()
+        Dim resultlist As New System.Text.StringBuilder()
         For Each kvp As KeyValuePair(Of Integer, Integer) In lockmap
             resultlist.Append(solrenor.Converter.ToString(kvp.Key) + " ")
         Next

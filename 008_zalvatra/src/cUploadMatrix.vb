@@ -434,16 +434,16 @@ Public Class cUploadMatrix
         Select Case profile
             Case "axrtpu"
                 If (noudp) Then
-                    Return RTPTransport.RTPoverTCP
+                    Return RTPTransport.RTPOVERRTSP
                 Else
-                    Return RTPTransport.RTPoverUDP
+                    Return RTPTransport.RTPOVERUDP
                 End If
             Case "axrtsp"
-                Return RTPTransport.RTPoverTCP
+                Return RTPTransport.RTPOVERRTSP
             Case "axrtsphttp"
-                Return RTPTransport.RTPoverHTTP
+                Return RTPTransport.RTSPOVERHTTP
             Case Else
-                Return RTPTransport.RTPoverTCP
+                Return RTPTransport.RTPOVERRTSP
         End Select
     End Function
 End Class
