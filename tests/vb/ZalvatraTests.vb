@@ -49,6 +49,15 @@ Public Class ZalvatraTests
         Return parser
     End Function
 
+    ''' <summary>
+    ''' the file source of a device (brand "file"): replays a two-second H.264 MP4 in real time
+    ''' </summary>
+    Private Shared Function H264FileSource(timer As dalbemex.MainTimer, deviceid As Short, folder As String) As FileParser
+        Dim encoder As Process = Process.Start(New ProcessStartInfo("ffmpeg", "-loglevel error -f lavfi -i testsrc=size=64x48:rate=10 -t 2 -c:v libx264 -profile:v baseline -pix_fmt yuv420p -g 5 """ & folder & "clip.mp4""") With {.UseShellExecute = False})
+        encoder.WaitForExit()
+        Return New FileParser(timer, deviceid, 0, "file://" & folder.TrimEnd(Path.DirectorySeparatorChar), 0, "", False)
+    End Function
+
     Private Shared Function ReadExactly(socket As Socket, count As Integer) As Byte()
         Dim data(count - 1) As Byte
         Dim offset As Integer
@@ -180,11 +189,8 @@ Public Class ZalvatraTests
     Public Sub WebSocketViewerGetsAnMP4InitSegmentAndFragmentsOfTheH264File()
         Dim timer As New dalbemex.MainTimer(0)
         Dim folder As String = TempFolder()
-        ' a two-second H.264 file that the file source (brand "file") replays in real time
-        Dim encoder As Process = Process.Start(New ProcessStartInfo("ffmpeg", "-loglevel error -f lavfi -i testsrc=size=64x48:rate=10 -t 2 -c:v libx264 -profile:v baseline -pix_fmt yuv420p -g 5 """ & folder & "clip.mp4""") With {.UseShellExecute = False})
-        encoder.WaitForExit()
         Dim matrix As New cMatrix(timer, Nothing, 0, folder, key128, key192, key256)
-        Dim source As New FileParser(timer, 6, 0, "file://" & folder.TrimEnd(Path.DirectorySeparatorChar), 0, "", False)
+        Dim source As FileParser = H264FileSource(timer, 6, folder)
         Try
             Using server As New LiveMediaServer(matrix)
                 matrix.OpenChannel(6, 0)
@@ -220,6 +226,48 @@ Public Class ZalvatraTests
                 End Using
             End Using
         Finally
+            source.Detach()
+            matrix.Close()
+            timer.Close()
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DLNARendererGetsAnHTTPHeadAndFragmentedMP4()
+        Dim timer As New dalbemex.MainTimer(0)
+        Dim folder As String = TempFolder()
+        Dim matrix As New cMatrix(timer, Nothing, 0, folder, key128, key192, key256)
+        Dim source As FileParser = H264FileSource(timer, 8, folder)
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim renderer As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        Try
+            renderer.Connect(CType(listener.LocalEndpoint, IPEndPoint))
+            Dim accepted As Socket = listener.AcceptSocket()
+            ' a device without an open channel has nothing to stream
+            Assert.False(matrix.OpenDLNAStream(8, 0, accepted))
+            matrix.OpenChannel(8, 0)
+            matrix.SetVideoParserReference(8, 0, source)
+            Assert.True(matrix.OpenDLNAStream(8, 0, accepted))
+
+            Dim received As New MemoryStream
+            Dim buffer(65535) As Byte
+            renderer.ReceiveTimeout = WAIT
+            Do
+                Dim n As Integer = renderer.Receive(buffer)
+                If n = 0 Then Exit Do
+                received.Write(buffer, 0, n)
+            Loop Until Contains(received.ToArray(), "moof")
+            Dim text As String = Encoding.ASCII.GetString(received.ToArray())
+            Assert.StartsWith("HTTP/1.1 200 OK" & vbCrLf, text)
+            Assert.Contains("Content-Type: video/mp4" & vbCrLf, text)
+            ' the init segment comes after the head and before the first fragment
+            Dim body As Integer = text.IndexOf(vbCrLf & vbCrLf)
+            Assert.True(body < text.IndexOf("ftyp") AndAlso text.IndexOf("moov") < text.IndexOf("moof"))
+        Finally
+            renderer.Close()
+            listener.Stop()
             source.Detach()
             matrix.Close()
             timer.Close()
@@ -326,6 +374,38 @@ Public Class ZalvatraTests
             camera.Stop()
             uploads.Stop()
             timer.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub NeuralNetworkCountsTheInstalledEngineAndReportsAMissingModel()
+        Dim timer As New dalbemex.MainTimer(0)
+        Dim folder As String = TempFolder()
+        Dim network As New NeuralNetwork(timer)
+        Dim opened As New List(Of Integer)
+        Dim done As New ManualResetEvent(False)
+        AddHandler network.Opened, Sub(context, result)
+                                       opened.Add(context)
+                                       opened.Add(result)
+                                       done.Set()
+                                   End Sub
+        Try
+            ' the engine counts only with its library and a version file of 5.1.5 or later
+            Assert.Equal(0, NeuralNetwork.GetInstallCount(folder & "dnn\"))
+            Directory.CreateDirectory(folder & "dnn\lib")
+            File.WriteAllBytes(folder & "dnn\lib\nortevio.neural.dll", New Byte() {})
+            Assert.Equal(0, NeuralNetwork.GetInstallCount(folder & "dnn\"))
+            File.WriteAllText(folder & "dnn\lib\version-25-2-1.txt", "")
+            Assert.Equal(5, NeuralNetwork.GetInstallCount(folder & "dnn\"))
+
+            ' without the model's data file the detector is not opened: code -10
+            network.Open(3, 0, folder, 0, 0, 80, False, New AutoResetEvent(True), New AutoResetEvent(True))
+            Assert.True(done.WaitOne(WAIT))
+            Assert.Equal(New Integer() {3, -10}, opened.ToArray())
+        Finally
+            network.Close()
+            timer.Close()
+            Directory.Delete(folder, True)
         End Try
     End Sub
 
