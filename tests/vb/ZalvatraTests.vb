@@ -276,6 +276,41 @@ Public Class ZalvatraTests
     End Sub
 
     <Fact>
+    Public Sub FileStreamExportsDecodedH264FramesAsJpegFiles()
+        Dim timer As New dalbemex.MainTimer(0)
+        Dim folder As String = TempFolder()
+        Dim matrix As New cMatrix(timer, Nothing, 0, folder, key128, key192, key256)
+        Dim source As FileParser = H264FileSource(timer, 4, folder)
+        Dim exported As String = Nothing
+        Dim userdata As Object = Nothing
+        Dim done As New ManualResetEvent(False)
+        AddHandler matrix.FileData, Sub(path, user)
+                                        exported = path
+                                        userdata = user
+                                        done.Set()
+                                    End Sub
+        Try
+            matrix.OpenChannel(4, 0)
+            matrix.SetVideoParserReference(4, 0, source)
+            Assert.True(matrix.OpenFileStream(1, 4, 0, "snap", 2, 0, "request"))
+            Assert.True(done.WaitOne(WAIT))
+            Assert.Equal("request", userdata)
+            ' two frames, decoded from H.264 and encoded again as JPEG: snap-<server>-<device>-<n>.jpg
+            For n As Integer = 1 To 2
+                Using image As New Bitmap(New MemoryStream(File.ReadAllBytes(exported & "snap-1-4-" & n & ".jpg")))
+                    Assert.Equal(64, image.Width)
+                    Assert.Equal(48, image.Height)
+                End Using
+            Next
+        Finally
+            source.Detach()
+            matrix.Close()
+            timer.Close()
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DecodeFanOutRunsServerMotionOnDecodedJpegFramesUntilUnregistered()
         Dim timer As New dalbemex.MainTimer(0)
         Dim folder As String = TempFolder()
