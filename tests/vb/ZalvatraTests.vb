@@ -186,7 +186,7 @@ Public Class ZalvatraTests
     End Function
 
     <Fact>
-    Public Sub WebSocketViewerGetsAnMP4InitSegmentAndFragmentsOfTheH264File()
+    Public Sub WebSocketViewerGetsMP4FragmentsOfTheH264FileUntilItLosesTheViewRight()
         Dim timer As New dalbemex.MainTimer(0)
         Dim folder As String = TempFolder()
         Dim matrix As New cMatrix(timer, Nothing, 0, folder, key128, key192, key256)
@@ -215,7 +215,7 @@ Public Class ZalvatraTests
                     Dim payload As Byte() = Nothing
                     Assert.Equal(1, ReadFrame(stream, payload))
                     Dim id As Long = Long.Parse(Encoding.ASCII.GetString(payload))
-                    Assert.True(matrix.OpenWebSocketStream(0, 0, 6, 0, id, 0, 0, False, False))
+                    Assert.True(matrix.OpenWebSocketStream(77, 0, 6, 0, id, 0, 0, False, False))
 
                     ' first the init segment (ftyp/moov), then one fragment (moof/mdat) per sample
                     Assert.Equal(2, ReadFrame(stream, payload))
@@ -223,6 +223,18 @@ Public Class ZalvatraTests
                     Assert.Equal(2, ReadFrame(stream, payload))
                     Assert.True(Contains(payload, "moof") AndAlso Contains(payload, "mdat"))
                     Assert.False(Contains(payload, "moov"))
+
+                    ' rights re-check: another user's check leaves the stream; user 77 without
+                    ' the View right loses it and gets a close frame
+                    Dim users As New Dictionary(Of Long, BaseClientContext) From {{77, New BaseClientContext(New StateWebSocket(), "viewer", 1, 77, "", "", "")}}
+                    matrix.ApplySecurity(users, 78)
+                    Assert.Equal(2, ReadFrame(stream, payload))
+                    matrix.ApplySecurity(users, 0)
+                    Dim opcode As Integer
+                    Do
+                        opcode = ReadFrame(stream, payload)
+                    Loop While opcode = 2
+                    Assert.Equal(8, opcode)
                 End Using
             End Using
         Finally
