@@ -186,6 +186,64 @@ Public Class ZalvatraTests
     End Function
 
     <Fact>
+    Public Sub AnonymizationHoldsSamplesBackAndAttachesTheActionsOfDetectionsInTheZone()
+        Dim timer As New dalbemex.MainTimer(0)
+        Dim netmanager As New cNetManager
+        netmanager.Open(timer)
+        Dim folder As String = TempFolder()
+        Dim matrix As New cMatrix(timer, Nothing, 0, folder, key128, key192, key256) With {.netmanager = netmanager}
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim viewer As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        Try
+            Dim jpeg As Byte() = EncodeJpeg(32, 24)
+            matrix.OpenChannel(3, 0)
+            Dim camera As FakeMJPEGParser = FakeCamera(timer, 3, folder, jpeg)
+            matrix.SetVideoParserReference(3, 0, camera)
+
+            ' source 1 blurs (effect 2, level 9) objects in closed zone 4, 1.5 s before and after
+            ' their detection, with the box grown by 10 % on each side
+            Dim zone As New NeuralZone(4, "door", False, 0, {New PointF(10000, 10000), New PointF(90000, 10000), New PointF(90000, 90000), New PointF(10000, 90000)}, False, True, 0, "0 0", "100000 100000", 0, 0, 0, 0, 0, "")
+            Dim source As New NeuralSource(1, "people", 4, 50, 0, 0, 0, "", 0, 0, 0, 0, 0, Nothing)
+            source.SetupAnonym(2, 9, 1500, 10)
+            matrix.PrepareAnonymization(3, New Dictionary(Of Integer, NeuralSource) From {{1, source}}, New Dictionary(Of Integer, NeuralZone) From {{4, zone}})
+
+            viewer.Connect(CType(listener.LocalEndpoint, IPEndPoint))
+            Assert.Equal(0, matrix.AddSocket(listener.AcceptSocket()))
+            Dim id As Long = BitConverter.ToInt64(ReadExactly(viewer, 8), 0)
+            Assert.True(matrix.OpenUnicastStream(0, 3, 0, id, 0, 0))
+            Dim opened As Long = timer.GetRelativeTimeStamp()
+
+            ' a person inside the zone (base point 30000, 56000) and a car outside it
+            Dim detections As New NeuralDetectionList()
+            detections.Add(New NeuralDetection() With {.classid = 0, .left = 20000, .top = 20000, .right = 40000, .bottom = 60000, .objectconfidence = 0.9F})
+            detections.Add(New NeuralDetection() With {.classid = 2, .left = 91000, .top = 91000, .right = 99000, .bottom = 99000, .objectconfidence = 0.9F})
+            matrix.NeuralImageCallback(0, 0, New ImageState() With {.deviceid = 3, .relativetimestamp = opened + 10000000}, detections)
+
+            Dim header As Byte() = ReadExactly(viewer, MediaSample.HEADERSIZE)
+            Dim sample As MediaSample = MediaSample.FromHeader(header, SAMPLEMEDIATYPE.ANY)
+            ' the first JPEG is held back until a sample 1.5 s newer arrives
+            Assert.True(timer.GetRelativeTimeStamp() - sample.relativetimestamp >= 15000000)
+            Dim data As Byte() = ReadExactly(viewer, sample.datasize - MediaSample.HEADERSIZE)
+            Dim mediasize As Integer = BitConverter.ToInt32(data, data.Length - 4)
+            Assert.Equal(jpeg.Length + MediaSample.HEADERSIZE, mediasize)
+            Assert.Equal(jpeg, data.Take(jpeg.Length).ToArray())
+            ' one action: the person's box 20000,20000-40000,60000 grown by 2000 and 4000
+            Dim actions As Integer = mediasize - MediaSample.HEADERSIZE
+            Assert.Equal(VideoAction.SIZE, BitConverter.ToInt32(data, actions + 2))
+            Assert.Equal(New Byte() {2, 9}, data.Skip(actions + 6).Take(2).ToArray())
+            Assert.Equal({18000, 16000, 24000, 48000}, Enumerable.Range(0, 4).Select(Function(i) BitConverter.ToInt32(data, actions + 8 + i * 4)).ToArray())
+            camera.Detach()
+        Finally
+            viewer.Close()
+            listener.Stop()
+            matrix.Close()
+            timer.Close()
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub WebSocketViewerGetsMP4FragmentsOfTheH264FileUntilItLosesTheViewRight()
         Dim timer As New dalbemex.MainTimer(0)
         Dim folder As String = TempFolder()
