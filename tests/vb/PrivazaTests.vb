@@ -322,4 +322,111 @@ Public Class PrivazaTests
         Directory.Delete(folder, True)
     End Sub
 
+    ' A video sample of the device recorded at timestamp, as the record streams pass it; its payload starts with marker.
+    Private Shared Function recordsample(subtype As Short, deviceid As Short, marker As Byte, timestamp As Long) As MediaSample
+        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, subtype, deviceid, 64, timestamp, timestamp)
+        sample.samplebuffer(MediaSample.HEADERSIZE) = marker
+        Return sample
+    End Function
+
+    ' A replay viewer connection that keeps the markers of the samples the recorder sends it.
+    Private Class ReplayViewer : Inherits pelbera.cMediaSender
+        Public Markers As New List(Of Byte)
+        Public Overrides Function SendSample(sample As MediaSample) As Boolean
+            Markers.Add(sample.samplebuffer(MediaSample.HEADERSIZE))
+            Return True
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub RecorderReplaysThePictureOfTheDeviceAtTheRequestedTimeToTheWebSocket()
+        Dim root As String = newfolder()
+        Dim recorder As New MediaRecorder(root)
+        For i As Integer = 1 To 3
+            Assert.Equal(0, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.MJPEG, 3, CByte(i), i * 10000000L), 0))
+            Assert.Equal(0, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.MJPEG, 4, CByte(10 + i), i * 10000000L), 0))
+        Next
+        recorder.Close()
+
+        ' read back from the store by a new recorder, as after a restart
+        Dim replay As New MediaRecorder(root)
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Using client As New TcpClient()
+            client.Connect(IPAddress.Loopback, CType(listener.LocalEndpoint, IPEndPoint).Port)
+            client.ReceiveTimeout = 10000
+            Dim websocket As New StateWebSocket With {.socket = listener.AcceptSocket()}
+            websocket.CreateSender(False)
+            Dim context As New MediaReplayContext(websocket)
+            Dim stream As NetworkStream = client.GetStream()
+            ' nothing was recorded before the first second; then the picture at or before each time, by device
+            replay.LoadSample(3, 5000000L, 1, 1, 0, 0, False, False, context)
+            For Each request As Long() In {New Long() {3, 25000000L, 2}, New Long() {4, 35000000L, 13}, New Long() {3, 10000000L, 1}}
+                replay.LoadSample(CShort(request(0)), request(1), 1, 1, 0, 0, False, False, context)
+                Dim header(1) As Byte
+                Assert.Equal(2, stream.Read(header, 0, 2))
+                Assert.Equal(&H82, CInt(header(0)))
+                Assert.Equal(64, CInt(header(1)))
+                Dim payload(63) As Byte
+                Dim got As Integer = 0
+                Do While got < 64
+                    got += stream.Read(payload, got, 64 - got)
+                Loop
+                Assert.Equal(CByte(request(2)), payload(0))
+            Next
+            websocket.CloseSender()
+        End Using
+        listener.Stop()
+        replay.Close()
+        Directory.Delete(root, True)
+    End Sub
+
+    <Fact>
+    Public Sub RecorderKeepsTheKeyframeChainAndReplaysForwardWithoutRepeats()
+        Dim root As String = newfolder()
+        Dim recorder As New MediaRecorder(root)
+        ' a delta frame before any keyframe is refused, so the record stream resyncs
+        Assert.Equal(-1, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264OTHER, 5, 0, 9L), 0))
+        Assert.Equal(0, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264KEY, 5, 1, 10L), 0))
+        Assert.Equal(0, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264OTHER, 5, 2, 11L), 0))
+        Assert.Equal(0, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264OTHER, 5, 3, 12L), 0))
+        ' a live sample older than the newest is refused; a flushed pre-alarm buffer (priority 1) may reach back
+        Assert.Equal(-1, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264OTHER, 5, 9, 11L), 0))
+        Assert.Equal(0, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264KEY, 5, 4, 5L), 1))
+        Assert.Equal(0, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264OTHER, 5, 5, 6L), 1))
+
+        ' a picture comes with the frames from its keyframe on
+        Dim viewer As New ReplayViewer
+        recorder.LoadSample(5, 12L, 1, LOADSAMPLEOPTIONS.FORCETIME, 0, 0, False, False, New MediaReplayContext(viewer))
+        Assert.Equal(New Byte() {1, 2, 3}, viewer.Markers.ToArray())
+        viewer.Markers.Clear()
+        recorder.LoadSample(5, 7L, 1, LOADSAMPLEOPTIONS.FORCETIME, 0, 0, False, False, New MediaReplayContext(viewer))
+        Assert.Equal(New Byte() {4, 5}, viewer.Markers.ToArray())
+
+        ' forward replay sends only what the context has not had
+        viewer.Markers.Clear()
+        Dim context As New MediaReplayContext(viewer)
+        recorder.LoadSample(5, 11L, 1, 0, 0, 0, False, False, context)
+        recorder.LoadSample(5, 12L, 1, 0, 0, 0, False, False, context)
+        recorder.LoadSample(5, 12L, 1, 0, 0, 0, False, False, context)
+        Assert.Equal(New Byte() {1, 2, 3}, viewer.Markers.ToArray())
+        recorder.Close()
+        Directory.Delete(root, True)
+    End Sub
+
+    <Fact>
+    Public Sub RecorderRefusesSamplesWhileItsStoreCannotBeWrittenAndResumesAtAKeyframe()
+        Dim root As String = newfolder()
+        Dim blocked As String = Path.Combine(root, "store")
+        File.WriteAllText(blocked, "not a folder")
+        Dim recorder As New MediaRecorder(blocked)
+        Assert.Equal(-1, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264KEY, 2, 1, 10L), 0))
+        File.Delete(blocked)
+        Assert.Equal(-1, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264OTHER, 2, 2, 11L), 0))
+        Assert.Equal(0, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264KEY, 2, 3, 12L), 0))
+        recorder.Close()
+        Assert.Equal(-1, recorder.QueueSample(recordsample(SAMPLEVIDEOSUBTYPE.H264KEY, 2, 4, 13L), 0))
+        Directory.Delete(root, True)
+    End Sub
+
 End Class
