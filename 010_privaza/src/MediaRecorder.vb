@@ -84,7 +84,8 @@ Public Class MediaRecorder
     ''' Sends the video sample recorded at or before timestamp to the context, with the samples from
     ''' its keyframe on. Without FORCETIME (forward replay) a context that already got part of that
     ''' chain gets only the samples after it, and nothing when it got this sample. The context keeps
-    ''' the position of the last sample sent. Action data is removed unless loadmetadata. Nothing is
+    ''' the position of the last sample sent. Action data is removed from plain samples unless
+    ''' loadmetadata; samples are sent as stored, encrypted ones encrypted. Nothing is
     ''' sent when the device has no recording at that time. 019 passes 0, 0 and False for the three
     ''' reserved values.
     ''' </summary>
@@ -138,7 +139,7 @@ Public Class MediaRecorder
         End SyncLock
 
         For Each sample As MediaSample In samples
-            If sample.IsAction AndAlso Not loadmetadata Then
+            If sample.IsAction AndAlso Not loadmetadata AndAlso sample.encryptionstatus = 0 Then
                 sample.ApplyAction()
                 sample.ResetAction()
             End If
