@@ -11,6 +11,6 @@ rm -rf TestResults && mkdir -p TestResults
 rc=0
 for t in tests/vb/bin/Debug/vbtests.dll tests/cs/bin/Debug/cstests.dll; do
     # a test run that hangs gets Mono's thread dump (SIGQUIT) after 20 minutes, then is ended
-    timeout -k 20 -s QUIT 1200 mono "$runner" "$t" -noshadow -xml "TestResults/$(basename "$t" .dll).xml" || rc=1
+    timeout -k 20 -s QUIT 1200 mono "$runner" "$t" -noshadow -parallel none -xml "TestResults/$(basename "$t" .dll).xml" || rc=1
 done
 exit $rc
