@@ -102,6 +102,10 @@ Public Class SelrorexTests
         Public closeafterplay As Boolean
         Public connections As Integer
         Public soapanswer As String = ""
+        Public udp As Boolean
+        Public ReadOnly received As New List(Of Byte())
+        Private ReadOnly clientports As New List(Of Integer)
+        Private Shared ReadOnly latin1 As Encoding = Encoding.GetEncoding(28591)
         Private ReadOnly tunnels As New Dictionary(Of String, Socket)
 
         Public Sub New()
@@ -195,8 +199,16 @@ Public Class SelrorexTests
                         text &= Encoding.ASCII.GetString(Convert.FromBase64String(pending.Substring(0, usable)))
                         pending = pending.Substring(usable)
                     Else
-                        text &= Encoding.ASCII.GetString(buffer, 0, count)
+                        text &= latin1.GetString(buffer, 0, count)
                     End If
+                    ' interleaved frames the client sends (back channel audio, RTCP)
+                    While text.StartsWith("$") AndAlso text.Length >= 4 AndAlso text.Length >= 4 + (AscW(text(2)) << 8) + AscW(text(3))
+                        Dim size As Integer = 4 + (AscW(text(2)) << 8) + AscW(text(3))
+                        SyncLock received
+                            received.Add(latin1.GetBytes(text.Substring(0, size)))
+                        End SyncLock
+                        text = text.Substring(size)
+                    End While
                     Dim ending As Integer = text.IndexOf(vbCrLf & vbCrLf)
                     While ending > -1
                         Dim request As String = text.Substring(0, ending + 4)
@@ -263,14 +275,27 @@ Public Class SelrorexTests
                     reply &= "Content-Type: application/sdp" & vbCrLf & "Content-Base: " & Url & "/" & vbCrLf &
                              "Content-Length: " & Encoding.ASCII.GetByteCount(body).ToString() & vbCrLf
                 Case "SETUP"
-                    reply &= "Session: 4711;timeout=60" & vbCrLf & "Transport: " & header(request, "Transport") & vbCrLf
+                    Dim transport As String = header(request, "Transport")
+                    If udp Then
+                        Dim ports As String = transport.Substring(transport.IndexOf("client_port=") + 12)
+                        clientports.Add(Integer.Parse(ports.Split("-"c)(0)))
+                        transport &= ";server_port=6970-6971"
+                    End If
+                    reply &= "Session: 4711;timeout=60" & vbCrLf & "Transport: " & transport & vbCrLf
                 Case "PLAY", "GET_PARAMETER", "TEARDOWN"
                     reply &= "Session: 4711" & vbCrLf
             End Select
             client.Send(Encoding.ASCII.GetBytes(reply & vbCrLf & body))
             If method = "PLAY" Then
                 For Each frame As Byte() In frames
-                    client.Send(frame)
+                    If udp Then
+                        ' the RTP packet of the frame to the client port of its subsession
+                        Using sender As New UdpClient()
+                            sender.Send(frame.Skip(4).ToArray(), frame.Length - 4, "127.0.0.1", clientports(frame(1) \ 2))
+                        End Using
+                    Else
+                        client.Send(frame)
+                    End If
                 Next
                 If closeafterplay Then Return False
             End If
@@ -383,6 +408,88 @@ Public Class SelrorexTests
             Assert.Equal(topic.namespacename, reported.namespacename)
             Assert.Equal("1", reported.sourcestore("port").dynamicvalue)
             Assert.Equal("1", reported.datastore("state").dynamicvalue)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SessionOverUdpDeliversH264AndPCMU()
+        Using camera As New Camera() With {.udp = True}
+            ' eight client ports from a free one, as 019 gives each device its block
+            Dim probe As New UdpClient(0)
+            Dim startport As Integer = CType(probe.Client.LocalEndPoint, IPEndPoint).Port
+            probe.Close()
+            Dim parser As New BaseRTSPParser(1, 1, 3, 0, "127.0.0.1", camera.Url, 554, "", "", RTPTransport.RTPOVERUDP, startport, True, timer, False, 80, 0, "GET_PARAMETER", False, 0, Nothing, False)
+            Dim samples As New List(Of MediaSample)
+            AddHandler parser.SampleReceived, Sub(deviceid As Short, streamindex As Integer, sample As MediaSample)
+                                                   SyncLock samples
+                                                       samples.Add(sample)
+                                                   End SyncLock
+                                               End Sub
+            parser.Attach()
+            Assert.True(WaitFor(Function() samples.Count >= 3, 5000), "samples: " & samples.Count.ToString() & ", requests: " & String.Join(" ", camera.Methods()))
+            parser.Detach()
+            Dim setups As String() = camera.requests.Where(Function(r) r.StartsWith("SETUP")).ToArray()
+            Assert.Contains("client_port=" & startport.ToString() & "-" & (startport + 1).ToString(), setups(0))
+            Assert.Contains("client_port=" & (startport + 2).ToString() & "-" & (startport + 3).ToString(), setups(1))
+            Assert.Contains(samples, Function(s) s.mediasubtype = SAMPLEVIDEOSUBTYPE.H264KEY AndAlso EndsWith(Payload(s), idrbody))
+            Assert.Contains(samples, Function(s) s.mediatype = SAMPLEMEDIATYPE.AUDIO AndAlso Payload(s).SequenceEqual(pcmu))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Mpeg4VisualSessionTakesItsSizeFromTheConfig()
+        ' the VOL header (352 x 288) is read by the MPEG video library stand-in; without a size the
+        ' video subsession is dropped
+        Dim vop As Byte() = {0, 0, 1, &HB6, &H10, &H20, &H30, &H40}
+        Using camera As New Camera() With {
+            .sdp = "v=0" & vbCrLf & "m=video 0 RTP/AVP 96" & vbCrLf & "a=rtpmap:96 MP4V-ES/90000" & vbCrLf &
+                   "a=fmtp:96 profile-level-id=1;config=000001B001000001B58913000001000000012000C48D8800CD0B04241443" & vbCrLf & "a=control:trackID=1" & vbCrLf,
+            .frames = New List(Of Byte()) From {Interleaved(0, Rtp(96, 1, 3000, True, vop))}}
+            Dim parser As BaseRTSPParser = NewParser(camera, RTPTransport.RTPOVERRTSP, "", "", False)
+            Dim samples As New List(Of MediaSample)
+            AddHandler parser.SampleReceived, Sub(deviceid As Short, streamindex As Integer, sample As MediaSample)
+                                                   SyncLock samples
+                                                       samples.Add(sample)
+                                                   End SyncLock
+                                               End Sub
+            parser.Attach()
+            Assert.True(WaitFor(Function() samples.Count >= 1, 5000), "requests: " & String.Join(" ", camera.Methods()))
+            parser.Detach()
+            Dim key As MediaSample = samples(0)
+            Assert.Equal(CShort(SAMPLEVIDEOSUBTYPE.MPEGKEY), key.mediasubtype)
+            Assert.True(EndsWith(Payload(key), vop))
+            ' the sync header carries the size taken from the config
+            Dim mediadata As Byte() = Nothing
+            Dim mediasize As Integer = CommonShared.CreateShortMediaTypeData(mediadata, SAMPLEVIDEOTYPE.MPEG, 352, 288)
+            Dim data As Byte() = Payload(key)
+            Assert.True(Enumerable.Range(0, data.Length - mediasize).Any(Function(i) data.Skip(i).Take(mediasize).SequenceEqual(mediadata.Take(mediasize))))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BackChannelSendsTalkDownAudioInterleaved()
+        Dim sdp As String = "v=0" & vbCrLf & "m=audio 0 RTP/AVP 0" & vbCrLf & "a=rtpmap:0 PCMU/8000" & vbCrLf & "a=control:trackID=5" & vbCrLf & "a=sendonly" & vbCrLf
+        Using camera As New Camera() With {.sdp = sdp, .frames = New List(Of Byte())}
+            Dim parser As New BaseRTSPParser(1, 1, 3, 0, "127.0.0.1", camera.Url, 554, "", "", RTPTransport.RTPOVERRTSP, 0, True, timer, False, 80, 0, "GET_PARAMETER", False, 0, Nothing, True)
+            Dim upload As pelbera.IAudioUpload = parser
+            parser.Attach()
+            Assert.True(WaitFor(Function() camera.Methods().Contains("PLAY"), 5000))
+            Thread.Sleep(200)
+            Dim audio As Byte() = Enumerable.Range(0, 160).Select(Function(i) CByte(255 - i)).ToArray()
+            upload.AudioData(audio, audio.Length)
+            upload.AudioData(audio, audio.Length)
+            Assert.True(WaitFor(Function() camera.received.Count >= 2, 5000))
+            upload.AudioClose()
+            Assert.Contains("Require: www.onvif.org/ver20/backchannel", camera.requests.First(Function(r) r.StartsWith("DESCRIBE")))
+            Assert.Contains("interleaved=0-1", camera.requests.First(Function(r) r.StartsWith("SETUP")))
+            Dim first As Byte() = camera.received(0)
+            Dim second As Byte() = camera.received(1)
+            ' channel 0, PCMU payload type, consecutive sequence numbers, the audio unchanged
+            Assert.Equal(0, CInt(first(1)))
+            Assert.Equal(0, first(5) And &H7F)
+            Assert.Equal(((first(6) * 256 + first(7)) + 1) Mod 65535, second(6) * 256 + second(7))
+            Assert.Equal(audio, first.Skip(16).ToArray())
+            Assert.True(WaitFor(Function() camera.Methods().Contains("TEARDOWN"), 2000))
         End Using
     End Sub
 
