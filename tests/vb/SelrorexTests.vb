@@ -472,14 +472,18 @@ Public Class SelrorexTests
         Using camera As New Camera() With {.sdp = sdp, .frames = New List(Of Byte())}
             Dim parser As New BaseRTSPParser(1, 1, 3, 0, "127.0.0.1", camera.Url, 554, "", "", RTPTransport.RTPOVERRTSP, 0, True, timer, False, 80, 0, "GET_PARAMETER", False, 0, Nothing, True)
             Dim upload As pelbera.IAudioUpload = parser
-            parser.Attach()
-            Assert.True(WaitFor(Function() camera.Methods().Contains("PLAY"), 5000))
-            Thread.Sleep(200)
             Dim audio As Byte() = Enumerable.Range(0, 160).Select(Function(i) CByte(255 - i)).ToArray()
-            upload.AudioData(audio, audio.Length)
-            upload.AudioData(audio, audio.Length)
-            Assert.True(WaitFor(Function() camera.received.Count >= 2, 5000))
-            upload.AudioClose()
+            parser.Attach()
+            Try
+                ' blocks given before the PLAY reply is read are dropped
+                Assert.True(WaitFor(Function()
+                                        upload.AudioData(audio, audio.Length)
+                                        Return camera.received.Count >= 2
+                                    End Function, 5000))
+            Finally
+                ' stops the sending thread
+                upload.AudioClose()
+            End Try
             Assert.Contains("Require: www.onvif.org/ver20/backchannel", camera.requests.First(Function(r) r.StartsWith("DESCRIBE")))
             Assert.Contains("interleaved=0-1", camera.requests.First(Function(r) r.StartsWith("SETUP")))
             Dim first As Byte() = camera.received(0)
