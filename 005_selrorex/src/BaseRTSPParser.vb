@@ -38,10 +38,12 @@ Public Class BaseRTSPParser
 		Public sendstreamstate As Stream
 		Public sendcount As Integer
 		Public sendlock As Boolean
+		Public sendbuffer As Byte()
 
 		Public Sub New(rtspstate As MainRTSPState, socketstate As Socket)
 			sendrtspstate = rtspstate
 			sendsocketstate = socketstate
+			sendbuffer = rtspstate.sendbuffer
 		End Sub
 
 		Public Sub New(rtspstate As MainRTSPState, requeststate As HttpWebRequest)
@@ -1252,6 +1254,13 @@ Public Class BaseRTSPParser
 				creatertspconnection(rtspstate)
 			End If
 
+			Return
+		End If
+
+		' A completion that comes after the next command has replaced the buffer belongs to a send
+		' that is over; it must not move the offset of the new command.
+		If state.sendbuffer IsNot rtspstate.sendbuffer Then
+			If state.sendlock Then rtspstate.sendsynchandle.Set()
 			Return
 		End If
 

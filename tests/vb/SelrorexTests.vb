@@ -202,14 +202,14 @@ Public Class SelrorexTests
                         text &= latin1.GetString(buffer, 0, count)
                     End If
                     ' interleaved frames the client sends (back channel audio, RTCP)
-                    While text.StartsWith("$") AndAlso text.Length >= 4 AndAlso text.Length >= 4 + (AscW(text(2)) << 8) + AscW(text(3))
+                    While text.StartsWith("$", StringComparison.Ordinal) AndAlso text.Length >= 4 AndAlso text.Length >= 4 + (AscW(text(2)) << 8) + AscW(text(3))
                         Dim size As Integer = 4 + (AscW(text(2)) << 8) + AscW(text(3))
                         SyncLock received
                             received.Add(latin1.GetBytes(text.Substring(0, size)))
                         End SyncLock
                         text = text.Substring(size)
                     End While
-                    Dim ending As Integer = text.IndexOf(vbCrLf & vbCrLf)
+                    Dim ending As Integer = text.IndexOf(vbCrLf & vbCrLf, StringComparison.Ordinal)
                     While ending > -1
                         Dim request As String = text.Substring(0, ending + 4)
                         text = text.Substring(ending + 4)
@@ -249,7 +249,7 @@ Public Class SelrorexTests
                             client.Close()
                             Return
                         End If
-                        ending = text.IndexOf(vbCrLf & vbCrLf)
+                        ending = text.IndexOf(vbCrLf & vbCrLf, StringComparison.Ordinal)
                     End While
                 Loop
             Catch ex As Exception
@@ -277,7 +277,7 @@ Public Class SelrorexTests
                 Case "SETUP"
                     Dim transport As String = header(request, "Transport")
                     If udp Then
-                        Dim ports As String = transport.Substring(transport.IndexOf("client_port=") + 12)
+                        Dim ports As String = transport.Substring(transport.IndexOf("client_port=", StringComparison.Ordinal) + 12)
                         clientports.Add(Integer.Parse(ports.Split("-"c)(0)))
                         transport &= ";server_port=6970-6971"
                     End If
