@@ -498,6 +498,54 @@ Public Class SelrorexTests
     End Sub
 
     <Fact>
+    Public Sub WisenetProfileIsCreatedForTheStreamAndRemovedOnCleanup()
+        ' brand 6: the stream's own profile on the device, read, created or updated over HTTP
+        Using camera As New Camera()
+            Dim listener As New HttpListener()
+            Dim probe As New TcpListener(IPAddress.Loopback, 0)
+            probe.Start()
+            Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+            probe.Stop()
+            listener.Prefixes.Add("http://127.0.0.1:" & port.ToString() & "/")
+            listener.Start()
+            Dim pages As New List(Of String)
+            Dim server As New Thread(Sub()
+                                         Do
+                                             Try
+                                                 Dim context As HttpListenerContext = listener.GetContext()
+                                                 Dim page As String = context.Request.RawUrl
+                                                 SyncLock pages
+                                                     pages.Add(page)
+                                                 End SyncLock
+                                                 Dim answer As String = "OK" & vbCrLf
+                                                 If page.Contains("action=view") Then answer = "Channel.0.Profile.1.Name=MJPEG" & vbCrLf & "Channel.0.Profile.1.EncodingType=MJPEG" & vbCrLf
+                                                 If page.Contains("action=add") Then answer = "Profile=7" & vbCrLf & "OK" & vbCrLf
+                                                 Dim data As Byte() = Encoding.ASCII.GetBytes(answer)
+                                                 context.Response.ContentLength64 = data.Length
+                                                 context.Response.OutputStream.Write(data, 0, data.Length)
+                                                 context.Response.Close()
+                                             Catch ex As Exception
+                                                 Return
+                                             End Try
+                                         Loop
+                                     End Sub) With {.IsBackground = True}
+            server.Start()
+
+            Dim parser As New BaseRTSPParser(6, 1, 3, 0, "127.0.0.1:" & port.ToString(), camera.Url, 554, "", "", RTPTransport.RTPOVERRTSP, 0, True, timer, False, 80, 0, "GET_PARAMETER", False, 0, Nothing, False)
+            parser.InjectCustomParams(1, 1, 3, 1920, 1080, 25, 0, 5, 4000)
+            parser.Attach()
+            ' after the profile is made, the stream is started again on it
+            Assert.True(WaitFor(Function() camera.Methods().Count(Function(m) m = "PLAY") >= 2, 8000), "pages: " & String.Join(" ", pages))
+            parser.Detach(True)
+            Assert.True(WaitFor(Function() pages.Count >= 3, 3000))
+            listener.Close()
+            Assert.Equal("/stw-cgi/media.cgi?msubmenu=videoprofile&action=view", pages(0))
+            Assert.Equal("/stw-cgi/media.cgi?msubmenu=videoprofile&action=add&Channel=0&Name=NORTEVIO3C&EncodingType=H264&Resolution=1920x1080&FrameRate=25&CompressionLevel=5&Bitrate=4000", pages(1))
+            Assert.Equal("/stw-cgi/media.cgi?msubmenu=videoprofile&action=remove&Channel=0&Profile=7", pages(2))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DigestChallengeIsAnsweredWithTheCredentials()
         Using camera As New Camera() With {.digestuser = "admin", .digestpassword = "s3cret"}
             Dim parser As BaseRTSPParser = NewParser(camera, RTPTransport.RTPOVERRTSP, "admin", "s3cret", False)
