@@ -441,7 +441,7 @@ Public Class cUploadMatrix
             Case "axrtsp"
                 Return RTPTransport.RTPOVERRTSP
             Case "axrtsphttp"
-                Return RTPTransport.RTSPOVERHTTP
+                Return RTPTransport.RTSPOVERHTTP Or RTPTransport.RTPOVERRTSP
             Case Else
                 Return RTPTransport.RTPOVERRTSP
         End Select

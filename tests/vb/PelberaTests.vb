@@ -290,12 +290,16 @@ Public Class PelberaTests
         Assert.DoesNotContain("Authorization", firstheaders)
         first.Send(Encoding.ASCII.GetBytes("HTTP/1.1 401 Unauthorized" & vbCrLf &
                                            "WWW-Authenticate: Digest realm=""cam"", nonce=""abc123""" & vbCrLf & vbCrLf))
-        Thread.Sleep(200)
-
         Dim audio(479) As Byte
         audio(0) = 42
-        sender.AudioData(audio, 480)
         sender.AudioData(New Byte(99) {}, 100) ' other sizes are not sent
+        ' the sender reconnects with the answer at the first buffer after it has read the 401
+        Dim waituntil As Date = Date.Now.AddMilliseconds(WAIT)
+        While Not listener.Pending() AndAlso Date.Now < waituntil
+            sender.AudioData(audio, 480)
+            Thread.Sleep(50)
+        End While
+        Assert.True(listener.Pending())
 
         Dim second As Socket = listener.AcceptSocket()
         Dim secondheaders As String = ReadHeaders(second)
