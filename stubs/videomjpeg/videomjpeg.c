@@ -1,4 +1,4 @@
-/* Stand-in for the product's native MJPEG video library nortevio.video.mjpeg.dll, which is not in the
+/* Stand-in for the product's native MJPEG video library (the DLL that 020 VideoMJPEGViewer declares), which is not in the
    repository. Only the functions the code calls (belnotec.VideoMJPEGViewer as 018's
    VideoMJPEGDecoder drives it): CreateViewer, DisposeViewer, ViewerOpen, ViewerClose and
    ViewerRenderMJPEGSampleDec1Flip, which decodes one JPEG picture with libjpeg-turbo (TurboJPEG

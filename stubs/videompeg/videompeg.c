@@ -1,4 +1,4 @@
-/* Stand-in for the product's native MPEG video library nortevio.video.mpeg.dll, which is not in the
+/* Stand-in for the product's native MPEG video library (the DLL that 020 VideoMPEGViewer declares), which is not in the
    repository. Only the functions the code calls:
      CreateViewer, DisposeViewer, ViewerOpen, ViewerClose, ViewerRenderMPEGVideoSampleDec
        (belnotec.VideoMPEGViewer as 018's VideoMPEGDecoder drives it): decodes MJPEG (1), MPEG-4
