@@ -264,7 +264,7 @@ Public Class cDLNAStream
     Private h264sink As New pelbera.cH264MP4Sink(pelbera.MP4SINKMODES.NORMAL)
     Private mp4init As Boolean
     Private dlnasocket As Net.Sockets.Socket
-    Private dlnasender As solrenor.cSocketSender
+    Private dlnasender As solrenor.BaseSocketSender
     Private dlnabuffer(BUFFERSIZE - 1) As Byte
     Private dlnatimer As Threading.Timer
     Private dlnatimerhandle As New AutoResetEvent(True)
@@ -279,7 +279,7 @@ Public Class cDLNAStream
 
     Public Sub Open(ByVal socket As System.Net.Sockets.Socket)
         dlnasocket = socket
-        dlnasender = New solrenor.cSocketSender(socket, Net.Sockets.SocketType.Stream)
+        dlnasender = New solrenor.BaseSocketSender(socket, Net.Sockets.SocketType.Stream)
         dlnatimer = New Threading.Timer(New TimerCallback(AddressOf timercallback), Nothing, DLNACHECKINTERVAL, DLNACHECKINTERVAL)
         Try
             ' Reads only detect the client closing; the bytes are discarded.

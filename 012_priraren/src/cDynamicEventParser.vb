@@ -7,7 +7,7 @@ Imports System.Xml
 Imports belnotec.cCommon
 
 Imports solrenor.cConvert
-Imports solrenor.mStrings
+Imports solrenor.StringHelper
 
 Imports dalbemex
 Imports selrorex
@@ -615,7 +615,7 @@ Public Class cDynamicEventParser
 		'replaces all chars with the empty string
 		Dim res As String = source
 		For i = 0 To UBound(chars)
-			res = AReplace(res, chars(i), "", False, False)
+			res = SafeReplace(res, chars(i), "", False, False)
 		Next
 		Return res
 	End Function
@@ -625,8 +625,8 @@ Public Class cDynamicEventParser
 		Dim res = ""
 		For i = 0 To UBound(namespaces)
 			part = namespaces(i)
-			part = AReplace(part, "tns1:", "onvif:", False, False)
-			part = AReplace(part, "tnsaxis:", "axis:", False, False)
+			part = SafeReplace(part, "tns1:", "onvif:", False, False)
+			part = SafeReplace(part, "tnsaxis:", "axis:", False, False)
 			res &= IIf(res = "", "", "|") & part & "//."
 		Next
 		Return res

@@ -728,7 +728,7 @@ Public Class cONVIFEventParser
         Dim index As Integer
 
         For index = 0 To UBound(chars)
-            result = solrenor.mStrings.AReplace(result, CStr(chars(index)), "", False, False)
+            result = solrenor.StringHelper.SafeReplace(result, CStr(chars(index)), "", False, False)
         Next
         Return result
     End Function

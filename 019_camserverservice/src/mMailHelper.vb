@@ -40,7 +40,7 @@ Module mMailHelper
   Public Function EscapeHTML(ByVal text As String) As String
     ' The ampersand is escaped first, otherwise the entities added for the other characters would
     ' get escaped again.
-    Return mStrings.AReplace(mStrings.AReplace(mStrings.AReplace(mStrings.AReplace(mStrings.AReplace(text, "&", "&amp;", False, False), "<", "&lt;", False, False), ">", "&gt;", False, False), """", "&quot;", False, False), "'", "&#039;", False, False)
+    Return StringHelper.SafeReplace(StringHelper.SafeReplace(StringHelper.SafeReplace(StringHelper.SafeReplace(StringHelper.SafeReplace(text, "&", "&amp;", False, False), "<", "&lt;", False, False), ">", "&gt;", False, False), """", "&quot;", False, False), "'", "&#039;", False, False)
   End Function
 
 #End Region

@@ -42,12 +42,12 @@ Public Class cWebSocket
     Public refusecommand As Boolean
     Public userobject As Object
 
-    Public socketstream As solrenor.cSocketStream
+    Public socketstream As solrenor.BaseSocketStream
     Public sslstream As Net.Security.SslStream
     Public engine As BROWSERENGINE
 
-    Private socketsender As solrenor.cSocketSender
-    Private streamsender As solrenor.cStreamSender
+    Private socketsender As solrenor.BaseSocketSender
+    Private streamsender As solrenor.BaseStreamSender
 
     Private receivemessagereadtype As Integer
     Private receivemessageaccumulated As Integer
@@ -180,9 +180,9 @@ Public Class cWebSocket
     Public Sub CreateSender(isencrypted As Boolean)
 
         If (Not isencrypted) Then
-            socketsender = New solrenor.cSocketSender(socket, Net.Sockets.SocketType.Stream)
+            socketsender = New solrenor.BaseSocketSender(socket, Net.Sockets.SocketType.Stream)
         Else
-            streamsender = New solrenor.cStreamSender(sslstream)
+            streamsender = New solrenor.BaseStreamSender(sslstream)
         End If
 
     End Sub
