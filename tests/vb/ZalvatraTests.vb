@@ -154,6 +154,19 @@ Public Class ZalvatraTests
             http = New belsarel.ATEASHTTPServer(port, 0, root, Nothing, "", False, SslProtocols.None)
             http.AttachWebSocketServer(websockets)
             http.Listen()
+            ' Listen binds on a pool thread: wait until the port answers
+            Dim watch As Stopwatch = Stopwatch.StartNew()
+            Do
+                Try
+                    Using probeclient As New TcpClient()
+                        probeclient.Connect(IPAddress.Loopback, port)
+                    End Using
+                    Exit Do
+                Catch ex As SocketException
+                    If watch.ElapsedMilliseconds > WAIT Then Throw
+                    Thread.Sleep(20)
+                End Try
+            Loop
         End Sub
 
         Private Sub websockets_Status1(websocket As StateWebSocket) Handles websockets.Status1

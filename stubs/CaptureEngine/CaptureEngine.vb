@@ -22,7 +22,7 @@ Public Class CaptureStatus
     Private handlers As New Dictionary(Of Integer, FrameHandler)    'card * 256 + channel
     Private closed As Boolean
 
-    Friend Function Register(cardid As Integer, channelindex As Integer, gpuindex As Integer, framerate As Integer, bitrate As Integer, handler As FrameHandler) As Boolean
+    Public Function Register(cardid As Integer, channelindex As Integer, gpuindex As Integer, framerate As Integer, bitrate As Integer, handler As FrameHandler) As Boolean
         SyncLock handlers
             If closed OrElse cardid >= cardcount Then Return False
             handlers(cardid * 256 + channelindex) = handler
@@ -30,7 +30,7 @@ Public Class CaptureStatus
         Return True
     End Function
 
-    Friend Sub Unregister(cardid As Integer, channelindex As Integer)
+    Public Sub Unregister(cardid As Integer, channelindex As Integer)
         SyncLock handlers
             handlers.Remove(cardid * 256 + channelindex)
         End SyncLock
