@@ -8,10 +8,7 @@ Imports quavetra
 Partial Public Class sServer
 Inherits System.ServiceProcess.ServiceBase
 
-    Private Const SECOND As Long = 10000000L
-    Private Const MINUTES As Long = 600000000L
 
-    Private Property clientcommander As BaseCommander
 
     Private Sub handleneuraleventsourceupdate(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal sourceid As Integer, ByVal name As String, ByVal zoneid As Integer, ByVal level As Integer, ByVal objectdata As String, ByVal time As Integer, ByVal comparer As Integer, ByVal objectcount As Integer, ByVal window As Integer, ByVal colors As Integer, ByVal similarity As Integer, ByVal facegroup As Integer, ByVal anonymeffect As Integer, ByVal anonymlevel As Integer, ByVal anonymdelay As Integer, ByVal anonyminflate As Integer, ByVal moving As Integer, ByVal stoptime As Integer)
 

@@ -50,7 +50,6 @@ Partial Public Class sServer
 
 #Region "WEBSOCKETCLIENTS"
 
-    Private Property clientcommander As BaseCommander
 #End Region
 
     Private Sub sslhandleptzzoom(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal zoom As Integer)

@@ -18,7 +18,6 @@ Imports System.Xml.Serialization
 Partial Public Class sServer
     Inherits System.ServiceProcess.ServiceBase
 
-    Private Property clientcommander As BaseCommander
 
     Private Sub onvifmediagetprofilescallback(ByVal sender As Object, ByVal e As OnvifMedia.GetProfilesCompletedEventArgs)
 

@@ -197,7 +197,6 @@ Partial Public Class sServer
     Private basemotiondetectors() As MotionDetector
     Private basenativeedgestorage() As NativeEdgeStorage
     Private baseonvifedgestorage() As ONVIFEdgeStorage
-    Private basecustomobjectparsers()() As ExternalObjectParser
     Private baseonvifobjectparsers() As ONVIFObjectParser
     Private basedynamiceventparsers() As DynamicEventParser
     Private baseprotectcontrollers() As ProtectController

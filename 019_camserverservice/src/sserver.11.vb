@@ -9,7 +9,6 @@ Partial Public Class sServer
     ''' client through SendCommandToAll; most of them also write the change to the server database
     ''' first.
     ''' </summary>
-    Private Property clientcommander As BaseCommander
 
     Private Sub handlesystemdlna(ByVal clientcontext As Short, ByVal status As Boolean, ByVal channeldata As String)
         ' When sharing is switched off, the running server is detached before the new setting is

@@ -25,7 +25,6 @@ Imports atsonvif
 
 Partial Public Class sServer
     Inherits ServiceBase
-    Private Property clientcommander As solrenor.BaseCommander
 
 
     ''' <summary>
