@@ -31,7 +31,7 @@ Partial Public Class sServer
                 attachdlnaserver()
             Else
                 Dim dlnalist As New DLNAChannelList
-                dlnalist.Import(channeldata)
+                dlnalist.Import(channeldata, False)
                 dlnacoreserver.Import(dlnalist)
             End If
         End If
