@@ -7,6 +7,8 @@ Imports solrenor
 Imports belnotec
 Imports belsarel
 Imports zalvatra
+Imports privaza
+Imports priraren
 
 Partial Public Class sServer
     Inherits ServiceProcess.ServiceBase
@@ -93,6 +95,13 @@ Partial Public Class sServer
         AddHandler swiftserver.CreateDevice, AddressOf swiftcreatedevicehandler
         AddHandler swiftserver.UploadMedia, AddressOf swiftuploadmediahandler
 
+        ' Uploads completed before the last stop are queued again.
+        For Each kvp As KeyValuePair(Of String, List(Of String)) In swiftserver.GetMediaFolders()
+            For Each subcontainer As String In kvp.Value
+                If File.Exists(connectpath & kvp.Key & "\" & subcontainer & "\complete.sid") Then swiftuploadmediahandler(kvp.Key, subcontainer)
+            Next
+        Next
+
         swiftuploadthread = New Thread(AddressOf swiftuploadcore)
         swiftuploadthread.IsBackground = True
         swiftuploadthread.Start()
@@ -126,13 +135,70 @@ Partial Public Class sServer
             If swiftuploadqueue.Count > 0 Then upload = swiftuploadqueue.Dequeue()
             If swiftuploadqueue.Count = 0 Then swiftuploadhandle.Reset()
             swiftqueuehandle.Set()
-            If upload IsNot Nothing Then swiftuploadstep(upload(0), upload(1))
+            If upload IsNot Nothing Then
+                Try
+                    swiftuploadstep(upload(0), upload(1))
+                Catch ex As Exception
+                    writeloginfo("Swift upload " & upload(0) & "/" & upload(1) & " failed: " & ex.Message, EventLogEntryType.Warning)
+                End Try
+            End If
         Loop
     End Sub
 
+    ''' <summary>
+    ''' Records one completed upload: the camera id is the user id of the main container (its
+    ''' "<uid>.uid", mapped through the Users container when a user of that name was created),
+    ''' the start time the "<starttime>.tid" (milliseconds since 1970) of the sub container. The
+    ''' samples of mediacontainer.mp4 go to the camera's recorder as buffered samples, then the sub
+    ''' container is removed.
+    ''' </summary>
     Private Sub swiftuploadstep(ByVal maincontainer As String, ByVal subcontainer As String)
-        ' TODO
+        Dim mainpath As String = connectpath & maincontainer & "\"
+        Dim subpath As String = mainpath & subcontainer & "\"
+
+        Dim uid As String = getswiftcontainervalue(mainpath, "uid")
+        Dim devicetext As String = getswiftcontainervalue(connectpath & "Users\" & uid & "\", "uid")
+        If devicetext = "" Then devicetext = uid
+        Dim deviceid As Short
+        If Not CommonShared.ParseValue(devicetext, deviceid) OrElse deviceid < 1 OrElse deviceid > 999 Then Return
+        If serverdataset.DEVICES.Select("id=" & Converter.ToString(deviceid)).Length = 0 Then Return
+
+        Dim starttext As String = getswiftcontainervalue(subpath, "tid")
+        Dim starttime As Long
+        If Not CommonShared.ParseValue(starttext, starttime) Then Return
+        starttime = convertjavatimestamp(starttime)
+        If starttime < 1 Then Return
+
+        Dim recorderid As Integer = getrecordercontext(deviceid, starttime, False, True)
+        If recorderid = -1 Then recorderid = 0
+        Dim recorder As MediaRecorder = recorders(recorderid)
+        If recorder Is Nothing Then Return
+
+        Dim parser As New MP4Parser(deviceid, starttime, True)
+        AddHandler parser.ParsedSample, Sub(sample As MediaSample) recorder.QueueSample(sample, 1)
+        If parser.ParseFileSync(subpath & "mediacontainer.mp4") Then
+            writeloginfo("Swift upload " & maincontainer & "/" & subcontainer & " recorded for camera " & Converter.ToString(deviceid) & ".", EventLogEntryType.Information)
+            Try
+                Directory.Delete(subpath, True)
+            Catch ex As Exception
+            End Try
+        End If
     End Sub
+
+    ''' <summary>
+    ''' The name (without extension) of the first "*.extension" file in a container, "" when
+    ''' there is none.
+    ''' </summary>
+    Private Function getswiftcontainervalue(ByVal containerpath As String, ByVal extension As String) As String
+        Dim files() As String
+        Try
+            files = Directory.GetFiles(containerpath, "*." & extension)
+        Catch ex As Exception
+            Return ""
+        End Try
+        If files.Length = 0 Then Return ""
+        Return Path.GetFileNameWithoutExtension(files(0))
+    End Function
 
 #End Region
 
