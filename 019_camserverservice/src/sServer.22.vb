@@ -38,24 +38,17 @@ Partial Public Class sServer
     End Sub
 
     ''' <summary>
-    ''' Clean-up after the administrator dropped (queued by administratordisconnectedhandler): the
-    ''' link is closed, the web clients stop being accepted and every running event action ends, as
-    ''' the rules that drive them came from the administrator. The watchdog reconnects in 30 s.
+    ''' Clean-up after the administrator dropped (queued by administratordisconnectedhandler, which
+    ''' already stopped the heartbeat and dataset timers and armed the watchdog): the dead link is
+    ''' closed so no command reaches this server through it any more, and the drop is logged. The
+    ''' administrator dataset stays, so logins and event rules keep working until it reconnects.
     ''' </summary>
     Private Sub ca()
         If centrallock() Then
             closeadministratorcommander()
-
-            If websocketserver IsNot Nothing Then websocketserver.AcceptConnections(False)
-
-            Dim runningsources As New List(Of Integer)(eventhandletimers.Keys)
-            Dim stoptime As DateTime = Now
-            For Each eventsourceid As Integer In runningsources
-                handleeventstop(eventsourceid, False, stoptime)
-            Next
-
             centralunlock()
         End If
+        writeloginfo("Administrator disconnected - " & keyadmin, EventLogEntryType.Warning)
     End Sub
 
     ''' <summary>
