@@ -8,7 +8,7 @@ Imports pelbera
 ''' MediaIndex entry per video sample, ordered by time. A position is cycle 1 and the byte offset
 ''' in media.dat. LoadSample reads back by device and time into a replay context.
 ''' </summary>
-Public Class MediaRecorder
+Partial Public Class MediaRecorder
 
     Private Const MEDIAFILE As String = "media.dat"
     Private Const INDEXFILE As String = "index.dat"
@@ -47,7 +47,7 @@ Public Class MediaRecorder
         SyncLock device
 
             If device.mediastream Is Nothing Then Return -1
-            If priority = 0 AndAlso sample.absolutetimestamp < device.lasttimestamp Then Return -1
+            If priority = 0 AndAlso sample.absolutetimestamp < device.lasttimestamp Then RaiseEvent VerifyTimestamp(Me, sample.deviceid, sample.absolutetimestamp, device.lasttimestamp) : Return -1
 
             Dim isvideo As Boolean = (sample.mediatype = SAMPLEMEDIATYPE.VIDEO)
             If isvideo AndAlso Not sample.videokeyframe AndAlso Not device.syncmediaposition.IsValid() Then Return -1
@@ -69,6 +69,7 @@ Public Class MediaRecorder
                 End If
             Catch ex As Exception
                 device.syncmediaposition.Reset()
+                RaiseEvent DiskStatus(Me, recorderrootpath, 1)
                 Return -1
             End Try
 
