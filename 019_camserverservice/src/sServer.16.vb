@@ -103,7 +103,7 @@ Partial Public Class sServer
 
         If userid > 0 AndAlso confirmeduserstore.Contains(userid) = False Then
             If allowrace Then
-                ThreadPool.QueueUserWorkItem(AddressOf asynclogin)
+                ThreadPool.QueueUserWorkItem(AddressOf asynclogin, New AsyncLoginState With {.websocket = websocket, .username = username, .password = password, .platform = platform})
                 Return
             End If
             userid = 0
@@ -129,7 +129,7 @@ Partial Public Class sServer
                         Dim confdomain As String = getsystemvalue(0, "LDAPDOMAIN")
                         If confdomain <> "" Then
                             Dim ldaptlsport As Integer = Converter.ToInteger(getsystemvalue(0, "LDAPTLSPORT"), True)
-                            ThreadPool.QueueUserWorkItem(AddressOf asyncldaplogin)
+                            ThreadPool.QueueUserWorkItem(AddressOf asyncldaplogin, New AsyncLoginState With {.websocket = websocket, .username = username, .password = password, .platform = platform, .ldapdomain = confdomain, .ldaptlsport = ldaptlsport})
                             Return
                         End If
                     ElseIf domain = "ok" Then

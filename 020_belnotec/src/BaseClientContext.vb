@@ -80,6 +80,15 @@ Public Class BaseClientContext
         updateadminsectionscore(adminsection)
     End Sub
 
+    ''' <summary>
+    ''' Passes function requests on to this client (see ClientFunctionInterface).
+    ''' </summary>
+    Public ReadOnly Property ClientInterface As ClientFunctionInterface
+        Get
+            Return New ClientFunctionInterface(Me)
+        End Get
+    End Property
+
     Public Sub UpdateAdminSections(ByVal adminsection As String)
         updateadminsectionscore(adminsection)
     End Sub

@@ -3044,6 +3044,18 @@ Partial Public Class MainAdministratorDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columnhost As System.Data.DataColumn
+
+		Private columnname As System.Data.DataColumn
+
+		Private columnusername As System.Data.DataColumn
+
+		Private columnpassword As System.Data.DataColumn
+
+		Private columnaddress As System.Data.DataColumn
+
+		Private columnport As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("SMTP")
 			Me.InitClass
@@ -3083,6 +3095,42 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property hostColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnhost
+			End Get
+		End Property
+
+		Friend ReadOnly Property nameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnname
+			End Get
+		End Property
+
+		Friend ReadOnly Property usernameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnusername
+			End Get
+		End Property
+
+		Friend ReadOnly Property passwordColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnpassword
+			End Get
+		End Property
+
+		Friend ReadOnly Property addressColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnaddress
+			End Get
+		End Property
+
+		Friend ReadOnly Property portColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnport
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As SMTPRow
 			Get
 				Return CType(Me.Rows(index),SMTPRow)
@@ -3105,11 +3153,29 @@ Partial Public Class MainAdministratorDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnhost = Me.Columns("host")
+			Me.columnname = Me.Columns("name")
+			Me.columnusername = Me.Columns("username")
+			Me.columnpassword = Me.Columns("password")
+			Me.columnaddress = Me.Columns("address")
+			Me.columnport = Me.Columns("port")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnhost = New System.Data.DataColumn("host", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnhost)
+			Me.columnname = New System.Data.DataColumn("name", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnname)
+			Me.columnusername = New System.Data.DataColumn("username", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnusername)
+			Me.columnpassword = New System.Data.DataColumn("password", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnpassword)
+			Me.columnaddress = New System.Data.DataColumn("address", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnaddress)
+			Me.columnport = New System.Data.DataColumn("port", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnport)
 		End Sub
 
 		Public Function NewSMTPRow() As SMTPRow
@@ -3150,6 +3216,84 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 			Set
 				Me(Me.tableSMTP.idColumn) = value
+			End Set
+		End Property
+
+		Public Property host() As String
+			Get
+				Try
+					Return CType(Me(Me.tableSMTP.hostColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableSMTP.hostColumn) = value
+			End Set
+		End Property
+
+		Public Property name() As String
+			Get
+				Try
+					Return CType(Me(Me.tableSMTP.nameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableSMTP.nameColumn) = value
+			End Set
+		End Property
+
+		Public Property username() As String
+			Get
+				Try
+					Return CType(Me(Me.tableSMTP.usernameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableSMTP.usernameColumn) = value
+			End Set
+		End Property
+
+		Public Property password() As String
+			Get
+				Try
+					Return CType(Me(Me.tableSMTP.passwordColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableSMTP.passwordColumn) = value
+			End Set
+		End Property
+
+		Public Property address() As String
+			Get
+				Try
+					Return CType(Me(Me.tableSMTP.addressColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableSMTP.addressColumn) = value
+			End Set
+		End Property
+
+		Public Property port() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableSMTP.portColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableSMTP.portColumn) = value
 			End Set
 		End Property
 
@@ -7682,6 +7826,16 @@ Partial Public Class MainAdministratorDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columnname As System.Data.DataColumn
+
+		Private columnsubject As System.Data.DataColumn
+
+		Private column_date As System.Data.DataColumn
+
+		Private columnfilename As System.Data.DataColumn
+
+		Private columnpassword As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("DEVICECERT")
 			Me.InitClass
@@ -7721,6 +7875,36 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property nameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnname
+			End Get
+		End Property
+
+		Friend ReadOnly Property subjectColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnsubject
+			End Get
+		End Property
+
+		Friend ReadOnly Property _dateColumn() As System.Data.DataColumn
+			Get
+				Return Me.column_date
+			End Get
+		End Property
+
+		Friend ReadOnly Property filenameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnfilename
+			End Get
+		End Property
+
+		Friend ReadOnly Property passwordColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnpassword
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As DEVICECERTRow
 			Get
 				Return CType(Me.Rows(index),DEVICECERTRow)
@@ -7743,11 +7927,26 @@ Partial Public Class MainAdministratorDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnname = Me.Columns("name")
+			Me.columnsubject = Me.Columns("subject")
+			Me.column_date = Me.Columns("date")
+			Me.columnfilename = Me.Columns("filename")
+			Me.columnpassword = Me.Columns("password")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnname = New System.Data.DataColumn("name", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnname)
+			Me.columnsubject = New System.Data.DataColumn("subject", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnsubject)
+			Me.column_date = New System.Data.DataColumn("date", GetType(Long), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.column_date)
+			Me.columnfilename = New System.Data.DataColumn("filename", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnfilename)
+			Me.columnpassword = New System.Data.DataColumn("password", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnpassword)
 		End Sub
 
 		Public Function NewDEVICECERTRow() As DEVICECERTRow
@@ -7788,6 +7987,71 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 			Set
 				Me(Me.tableDEVICECERT.idColumn) = value
+			End Set
+		End Property
+
+		Public Property name() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICECERT.nameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICECERT.nameColumn) = value
+			End Set
+		End Property
+
+		Public Property subject() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICECERT.subjectColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICECERT.subjectColumn) = value
+			End Set
+		End Property
+
+		Public Property _date() As Long
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICECERT._dateColumn),Long)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICECERT._dateColumn) = value
+			End Set
+		End Property
+
+		Public Property filename() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICECERT.filenameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICECERT.filenameColumn) = value
+			End Set
+		End Property
+
+		Public Property password() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICECERT.passwordColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICECERT.passwordColumn) = value
 			End Set
 		End Property
 
@@ -8390,6 +8654,12 @@ Partial Public Class MainAdministratorDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columnname As System.Data.DataColumn
+
+		Private columnjson As System.Data.DataColumn
+
+		Private columnformsectionid As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("CUSTOMOBJECT")
 			Me.InitClass
@@ -8429,6 +8699,24 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property nameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnname
+			End Get
+		End Property
+
+		Friend ReadOnly Property jsonColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnjson
+			End Get
+		End Property
+
+		Friend ReadOnly Property formsectionidColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnformsectionid
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As CUSTOMOBJECTRow
 			Get
 				Return CType(Me.Rows(index),CUSTOMOBJECTRow)
@@ -8451,11 +8739,20 @@ Partial Public Class MainAdministratorDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnname = Me.Columns("name")
+			Me.columnjson = Me.Columns("json")
+			Me.columnformsectionid = Me.Columns("formsectionid")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnname = New System.Data.DataColumn("name", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnname)
+			Me.columnjson = New System.Data.DataColumn("json", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnjson)
+			Me.columnformsectionid = New System.Data.DataColumn("formsectionid", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnformsectionid)
 		End Sub
 
 		Public Function NewCUSTOMOBJECTRow() As CUSTOMOBJECTRow
@@ -8496,6 +8793,45 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 			Set
 				Me(Me.tableCUSTOMOBJECT.idColumn) = value
+			End Set
+		End Property
+
+		Public Property name() As String
+			Get
+				Try
+					Return CType(Me(Me.tableCUSTOMOBJECT.nameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableCUSTOMOBJECT.nameColumn) = value
+			End Set
+		End Property
+
+		Public Property json() As String
+			Get
+				Try
+					Return CType(Me(Me.tableCUSTOMOBJECT.jsonColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableCUSTOMOBJECT.jsonColumn) = value
+			End Set
+		End Property
+
+		Public Property formsectionid() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableCUSTOMOBJECT.formsectionidColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableCUSTOMOBJECT.formsectionidColumn) = value
 			End Set
 		End Property
 

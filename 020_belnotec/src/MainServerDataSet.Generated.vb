@@ -5047,6 +5047,18 @@ Partial Public Class MainServerDataSet
 
 		Private columnname As System.Data.DataColumn
 
+		Private columnstarttime As System.Data.DataColumn
+
+		Private columnduration As System.Data.DataColumn
+
+		Private columninterval As System.Data.DataColumn
+
+		Private columnrepetitions As System.Data.DataColumn
+
+		Private columnweekdays As System.Data.DataColumn
+
+		Private columnoptions As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("TIMESOURCE")
 			Me.InitClass
@@ -5092,6 +5104,42 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property starttimeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnstarttime
+			End Get
+		End Property
+
+		Friend ReadOnly Property durationColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnduration
+			End Get
+		End Property
+
+		Friend ReadOnly Property intervalColumn() As System.Data.DataColumn
+			Get
+				Return Me.columninterval
+			End Get
+		End Property
+
+		Friend ReadOnly Property repetitionsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnrepetitions
+			End Get
+		End Property
+
+		Friend ReadOnly Property weekdaysColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnweekdays
+			End Get
+		End Property
+
+		Friend ReadOnly Property optionsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnoptions
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As TIMESOURCERow
 			Get
 				Return CType(Me.Rows(index),TIMESOURCERow)
@@ -5119,6 +5167,12 @@ Partial Public Class MainServerDataSet
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
 			Me.columnname = Me.Columns("name")
+			Me.columnstarttime = Me.Columns("starttime")
+			Me.columnduration = Me.Columns("duration")
+			Me.columninterval = Me.Columns("interval")
+			Me.columnrepetitions = Me.Columns("repetitions")
+			Me.columnweekdays = Me.Columns("weekdays")
+			Me.columnoptions = Me.Columns("options")
 		End Sub
 
 		Private Sub InitClass()
@@ -5126,6 +5180,18 @@ Partial Public Class MainServerDataSet
 			Me.Columns.Add(Me.columnid)
 			Me.columnname = New System.Data.DataColumn("name", GetType(String), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnname)
+			Me.columnstarttime = New System.Data.DataColumn("starttime", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnstarttime)
+			Me.columnduration = New System.Data.DataColumn("duration", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnduration)
+			Me.columninterval = New System.Data.DataColumn("interval", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columninterval)
+			Me.columnrepetitions = New System.Data.DataColumn("repetitions", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnrepetitions)
+			Me.columnweekdays = New System.Data.DataColumn("weekdays", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnweekdays)
+			Me.columnoptions = New System.Data.DataColumn("options", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnoptions)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -5178,6 +5244,84 @@ Partial Public Class MainServerDataSet
 			End Get
 			Set
 				Me(Me.tableTIMESOURCE.nameColumn) = value
+			End Set
+		End Property
+
+		Public Property starttime() As String
+			Get
+				Try
+					Return CType(Me(Me.tableTIMESOURCE.starttimeColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableTIMESOURCE.starttimeColumn) = value
+			End Set
+		End Property
+
+		Public Property duration() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableTIMESOURCE.durationColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableTIMESOURCE.durationColumn) = value
+			End Set
+		End Property
+
+		Public Property interval() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableTIMESOURCE.intervalColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableTIMESOURCE.intervalColumn) = value
+			End Set
+		End Property
+
+		Public Property repetitions() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableTIMESOURCE.repetitionsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableTIMESOURCE.repetitionsColumn) = value
+			End Set
+		End Property
+
+		Public Property weekdays() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableTIMESOURCE.weekdaysColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableTIMESOURCE.weekdaysColumn) = value
+			End Set
+		End Property
+
+		Public Property options() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableTIMESOURCE.optionsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableTIMESOURCE.optionsColumn) = value
 			End Set
 		End Property
 
