@@ -289,7 +289,7 @@ Partial Public Class sServer
         row.id = id
         row.name = name
         row.subject = subject
-        row.date = [date]
+        row._date = [date]
         row.filename = filename
         row.password = password
         administratordataset.DEVICECERT.AddDEVICECERTRow(row)
