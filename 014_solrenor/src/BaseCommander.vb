@@ -50,8 +50,8 @@ Public Class BaseCommander
 	Public Event Connected(ByVal sender As BaseCommander, ByVal result As Integer, ByVal address As String, ByVal servercontext As Short)
 
 	''' <summary>
-	''' A connection ended (by the peer, a failed send, an invalid command or Close(context, code)).
-	''' Close() ends all connections without raising it.
+	''' A connection ended (by the peer, a failed send, an invalid command or Close(context, code));
+	''' raised on a thread-pool thread. Close() ends all connections without raising it.
 	''' </summary>
 	Public Event Disconnected(ByVal sender As BaseCommander, ByVal state As BaseCommanderState, ByVal servercontext As Short)
 
@@ -367,7 +367,8 @@ Public Class BaseCommander
 		link.sender.Close()
 		closesocket(link.socket)
 
-		If notify Then RaiseEvent Disconnected(Me, link.state, link.state.context)
+		' Raised on a pool thread: a connection may end inside a caller's lock (a send, Close).
+		If notify Then ThreadPool.QueueUserWorkItem(Sub() RaiseEvent Disconnected(Me, link.state, link.state.context))
 
 	End Sub
 

@@ -46,7 +46,8 @@ Partial Public Class sServer
     ''' </summary>
     Private Function getclientserverdataset(ByVal context As BaseClientContext, ByVal filter As String, ByVal sort As Short, ByVal cameraid As Long, ByVal offset As Integer, ByVal limit As Long, Optional ByRef total As Integer = 0) As MainServerDataSet
 
-        Dim dataset As MainServerDataSet = CType(serverdataset.Copy(), MainServerDataSet)
+        Dim dataset As New MainServerDataSet
+        dataset.Merge(serverdataset)
 
         Dim devicerows As IEnumerable(Of MainServerDataSet.DEVICESRow) = dataset.DEVICES.Select().Where(Function(r) (cameraid <= 0 OrElse r.id = cameraid) AndAlso context.GetCameraPermission(CShort(r.id), SecurityCommon.CameraPermissions.View, dualloginmap))
         If sort = 1 Then
