@@ -30,6 +30,19 @@ Public Class ObjectSearchContext
     Public objecttracker As New Dictionary(Of Int32, SearchTrackerContext)
 
     ''' <summary>
+    ''' The search over the stored object data; the service sets it once at start.
+    ''' </summary>
+    Public Shared SearchCore As Action(Of ObjectSearchContext)
+
+    ''' <summary>
+    ''' Thread entry of a search: runs SearchCore on this context.
+    ''' </summary>
+    Public Sub runsearchcore()
+        Dim core As Action(Of ObjectSearchContext) = SearchCore
+        If core IsNot Nothing Then core(Me)
+    End Sub
+
+    ''' <summary>
     ''' Sets movetimestamp on each tracked object to the time of its last significant move. Objects
     ''' with id 0 are skipped.
     ''' </summary>
