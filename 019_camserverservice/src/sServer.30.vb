@@ -296,7 +296,7 @@ Partial Public Class sServer
         If lprengine Is Nothing Then
             lprengine = New DeepLPREngine(globaltimer, rootpath, addonlprpath, threads)
             lprengine.ProvideMetaData(AddressOf metadatahandlerasync)
-            lprengine.ProvideStateCallbacks(Sub(licensed As Boolean) lprenginelicensenotified = If(licensed, 0, 1))
+            lprengine.ProvideStateCallbacks(Sub(licensed As Boolean) enginelicensestate("Plate reading", licensed, lprenginelicensenotified))
             If atssystem.lprthreshold > 0 Then lprengine.SetParams(atssystem.lprthreshold)
             If atssystem.lprcodelist IsNot Nothing Then lprengine.SetCodeList(atssystem.lprcodelist)
             Dim installed As Boolean
@@ -309,7 +309,7 @@ Partial Public Class sServer
         If uicengine Is Nothing Then
             uicengine = New DeepUICEngine(globaltimer, rootpath, addonuicpath, threads)
             uicengine.ProvideMetaData(AddressOf metadatahandlerasync)
-            uicengine.ProvideStateCallbacks(Sub(licensed As Boolean) uicenginelicensenotified = If(licensed, 0, 1))
+            uicengine.ProvideStateCallbacks(Sub(licensed As Boolean) enginelicensestate("Wagon number", licensed, uicenginelicensenotified))
             If atssystem.uicthreshold > 0 Then uicengine.SetParams(atssystem.uicthreshold)
             Dim installed As Boolean
             Try
@@ -330,6 +330,17 @@ Partial Public Class sServer
 
         attachneuralnetworks()
         attachtcpreceiver()
+    End Sub
+
+    ''' <summary>
+    ''' An engine that loses its licence is logged once until it is licensed again.
+    ''' </summary>
+    Private Sub enginelicensestate(ByVal name As String, ByVal licensed As Boolean, ByRef notified As Integer)
+        If licensed Then
+            notified = 0
+        ElseIf Interlocked.CompareExchange(notified, 1, 0) = 0 Then
+            writeloginfo(name & " engine is not licensed.", EventLogEntryType.Warning)
+        End If
     End Sub
 
     Private Sub managelicenseplatesources(ByVal devicerow As MainServerDataSet.DEVICESRow, ByVal streamrow As MainServerDataSet.STREAMSRow, ByVal secondstreamrow As MainServerDataSet.SECONDSTREAMRow, ByVal day As Integer, ByVal quarter As Integer)
@@ -463,7 +474,8 @@ Partial Public Class sServer
                         analyticeventset(deviceid, DEVICESOURCE.BASICLOSS, ping.pingstatus = 0, True, "", 0, "", "")
                     Case "Q"c
                         Dim quality As QualityItem = CType(item, QualityItem)
-                        analyticeventset(deviceid, DEVICESOURCE.BASICQUALITY, quality.qualitystatus <> 0, True, Converter.ToString(quality.qualitylevel), 0, "", "")
+                        ' Status 1 means the frame rate met the watch level; 0 raises the quality source.
+                        analyticeventset(deviceid, DEVICESOURCE.BASICQUALITY, quality.qualitystatus = 0, True, Converter.ToString(quality.qualitylevel), 0, "", "")
                     Case "N"c
                         Dim motion As ServerMotionItem = CType(item, ServerMotionItem)
                         If motion.servermotionlevel >= motion.servermotionthreshold AndAlso motion.servermotionthreshold > 0 Then
@@ -621,20 +633,25 @@ Partial Public Class sServer
         Dim zonestore As Dictionary(Of Integer, NeuralZone) = Nothing
         neuralzonestore.TryGetValue(deviceid, zonestore)
 
-        For Each source As NeuralSource In sourcestore.Values
-            Dim active As Boolean = False
-            If Not activesources.TryGetValue(source.sourceid, active) OrElse Not active Then Continue For
-            Dim count As Integer = countsourceobjects(source, zonestore, data)
-            If count > 0 AndAlso count >= Math.Max(1, source.sourceobjectcount) Then
-                Dim devsource As DEVICESOURCE = CType(DEVICESOURCE.NEURALFIRST + source.sourceid - 1, DEVICESOURCE)
-                Dim alarmkey As Integer = CommonShared.GetDeviceEventSource(serverrealid, deviceid, devsource)
-                Dim lastalarm As Long = 0
-                neuraldevicealarmstore.TryGetValue(alarmkey, lastalarm)
-                If data.absolutetimestamp - lastalarm < NEURALMAXALARMTIME Then Continue For
-                neuraldevicealarmstore(alarmkey) = data.absolutetimestamp
-                analyticeventset(deviceid, devsource, True, False, source.sourcename, streamid, Converter.ToString(count), "")
-            End If
-        Next
+        If Not centrallock() Then Return
+        Try
+            For Each source As NeuralSource In sourcestore.Values
+                Dim active As Boolean = False
+                If Not activesources.TryGetValue(source.sourceid, active) OrElse Not active Then Continue For
+                Dim count As Integer = countsourceobjects(source, zonestore, data)
+                If count > 0 AndAlso count >= Math.Max(1, source.sourceobjectcount) Then
+                    Dim devsource As DEVICESOURCE = CType(DEVICESOURCE.NEURALFIRST + source.sourceid - 1, DEVICESOURCE)
+                    Dim alarmkey As Integer = CommonShared.GetDeviceEventSource(serverrealid, deviceid, devsource)
+                    Dim lastalarm As Long = 0
+                    neuraldevicealarmstore.TryGetValue(alarmkey, lastalarm)
+                    If data.absolutetimestamp - lastalarm < NEURALMAXALARMTIME Then Continue For
+                    neuraldevicealarmstore(alarmkey) = data.absolutetimestamp
+                    analyticeventset(deviceid, devsource, True, False, source.sourcename, streamid, Converter.ToString(count), "")
+                End If
+            Next
+        Finally
+            centralunlock()
+        End Try
     End Sub
 
     Private Function countsourceobjects(ByVal source As NeuralSource, ByVal zonestore As Dictionary(Of Integer, NeuralZone), ByVal data As ObjectData) As Integer

@@ -456,7 +456,12 @@ Partial Public Class sServer
 
     Private Sub apiservermetahandler(ByVal deviceid As Short, ByVal time As Long, ByVal eventcode As String, ByVal metatext As String)
         If deviceid < 1 OrElse deviceid > 999 Then Return
-        writemetadatastart(deviceid, DEVICESOURCE.NONE, If(eventcode, ""), If(metatext, ""), If(time > 0, time, globaltimer.GetAbsoluteTimeStamp))
+        If Not centrallock() Then Return
+        Try
+            writemetadatastart(deviceid, DEVICESOURCE.NONE, If(eventcode, ""), If(metatext, ""), If(time > 0, time, globaltimer.GetAbsoluteTimeStamp))
+        Finally
+            centralunlock()
+        End Try
     End Sub
 
     ''' <summary>
