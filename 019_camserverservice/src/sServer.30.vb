@@ -130,9 +130,22 @@ Partial Public Class sServer
                 finished = True
             End If
         End SyncLock
+        If result <> 0 Then
+            ' A network that did not open (no model, no engine library) leaves its slot free.
+            neuralhandle.WaitOne()
+            Dim network As NeuralNetwork = neuralnetworks(neuralindex, networktype)
+            neuralnetworks(neuralindex, networktype) = Nothing
+            neuralhandle.Set()
+            If network IsNot Nothing Then
+                Try
+                    network.Close()
+                Catch ex As Exception
+                End Try
+            End If
+        End If
         If Not finished Then Return
 
-        If result <> 0 OrElse opencontext.failed > 0 Then
+        If opencontext.failed > 0 Then
             writeloginfo("Neural network " & Converter.ToString(neuralindex + 1) & " could not be opened (" & Converter.ToString(result) & ").", EventLogEntryType.Warning)
         End If
 

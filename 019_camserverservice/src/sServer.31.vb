@@ -23,7 +23,7 @@ Partial Public Class sServer
     Private Const QUERYLPRMASKSAVE As Integer = 9108
     Private Const QUERYSYSTEMSAVE As Integer = 9109
     Private Const QUERYMOTIONSELECT As Integer = 9110
-    Private Const QUERYTRANSACTLOAD As Integer = 102
+    Private Const QUERYTRANSACTLOAD As Integer = 9130
 
     Private Const ADDONOPTIONCOUNT As Integer = 7
     Private transactqueryregistered As Boolean
@@ -255,13 +255,14 @@ Partial Public Class sServer
     End Sub
 
     ''' <summary>
-    ''' Writes the rows of a metadata search as a CSV file into the HTTP export folder; the
-    ''' requester (a client, or the administrator for -1) gets the file name and row count.
+    ''' Writes the stored items whose text contains pattern, of kind token, as a CSV file into
+    ''' the HTTP export folder; the requester (a client, or the administrator for -1, each naming
+    ''' the requesting user) gets the file name and row count.
     ''' </summary>
-    Private Sub handlemetadataexport(ByVal clientcontext As Short, ByVal exportid As Long, ByVal filename As String, ByVal pattern As String, ByVal token As String, ByVal firststamp As Long, ByVal laststamp As Long, ByVal offset As Integer, ByVal length As Integer, ByVal deviceids As String)
+    Private Sub handlemetadataexport(ByVal clientcontext As Short, ByVal exportid As Long, ByVal filename As String, ByVal pattern As String, ByVal token As String, ByVal firststamp As Long, ByVal laststamp As Long, ByVal offset As Integer, ByVal length As Integer, ByVal userid As String)
         Dim safename As String = Path.GetFileName(If(filename, "").Replace("\", "/"))
         If safename = "" Then safename = "metadata-" & Converter.ToString(exportid) & ".csv"
-        Dim rows As List(Of String()) = readmetadatarows(deviceids, pattern, token, firststamp, laststamp, offset, length)
+        Dim rows As List(Of String()) = readmetadatarows("", pattern, token, firststamp, laststamp, offset, length)
         Dim status As String = "ok"
         Try
             Using writer As New StreamWriter(httpexportpath & safename, False, Encoding.UTF8)
@@ -277,7 +278,7 @@ Partial Public Class sServer
         Catch ex As Exception
             status = "error"
         End Try
-        Dim commanditem() As String = {"metadata", "exportresult", Converter.ToString(exportid), safename, Converter.ToString(rows.Count), status}
+        Dim commanditem() As String = {"metadata", "exportresult", Converter.ToString(exportid), safename, Converter.ToString(rows.Count), status, If(userid, "")}
         If clientcontext >= 0 Then
             clientcommander.SendCommand(commanditem, clientcontext)
         ElseIf administratorcommander IsNot Nothing Then
@@ -357,7 +358,10 @@ Partial Public Class sServer
         Else
             If Not transactqueryregistered Then
                 transactqueryregistered = True
-                transactsplitdata.RegisterQuery(QUERYTRANSACTLOAD, "SELECT id,offset,time,text FROM transactline WHERE deviceid=? AND time>=? AND time<? ORDER BY time LIMIT 1000")
+                Try
+                    transactsplitdata.RegisterQuery(QUERYTRANSACTLOAD, "SELECT id,offset,time,text FROM transactline WHERE deviceid=? AND time>=? AND time<? ORDER BY time LIMIT 1000")
+                Catch ex As ArgumentException
+                End Try
             End If
             Dim result As SQLiteResultSet = transactsplitdata.RunResult(4, firststamp, laststamp, QUERYTRANSACTLOAD, 1000, CInt(deviceid), firststamp, laststamp)
             If result.ColumnCount = 0 Then
