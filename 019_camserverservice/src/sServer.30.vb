@@ -20,7 +20,7 @@ Partial Public Class sServer
     Private Const DECODEREASONUIC As Integer = 4
     Private Const NEURALNETWORKTYPES As Integer = 7
     Private Const STREAMIDMOTION As Integer = 100
-    Private Const STREAMIDNEURAL As Integer = 101
+    Private Const DECODERTESTTIMEOUT As Integer = 600000
 
     Private metaenginesattached As Boolean
     Private analyticinputstates As New Dictionary(Of Integer, Integer)
@@ -732,6 +732,33 @@ Partial Public Class sServer
         Catch ex As Exception
         End Try
 
+        ' Flag 1 adds the CPU decoder test, flag 2 the GPU decoder test (first GPU); both read
+        ' the sample files of the benchmark folder.
+        If (benchmarkflags And 1) <> 0 AndAlso gpumanager IsNot Nothing Then
+            Dim cputest As New DecoderCPUTest(globaltimer, gpumanager, dnnbenchmarkpath)
+            benchmarkcputest = cputest
+            Dim done As New ManualResetEvent(False)
+            AddHandler cputest.TestPart, Sub(format As String, resolution As String) neuralbenchmarkparthandler(1, format, resolution)
+            AddHandler cputest.Tested, Sub(result As Integer(,))
+                                           benchmarkcpumatrix = serializedecodermatrix(result)
+                                           done.Set()
+                                       End Sub
+            cputest.Test()
+            done.WaitOne(DECODERTESTTIMEOUT)
+        End If
+        If (benchmarkflags And 2) <> 0 AndAlso gpumanager IsNot Nothing Then
+            Dim gputest As New DecoderGPUTest(globaltimer, gpumanager, 0, dnnbenchmarkpath)
+            benchmarkgputest = gputest
+            Dim done As New ManualResetEvent(False)
+            AddHandler gputest.TestPart, Sub(format As String, resolution As String) neuralbenchmarkparthandler(1, format, resolution)
+            AddHandler gputest.Tested, Sub(result As Integer(,))
+                                           benchmarkgpumatrix = serializedecodermatrix(result)
+                                           done.Set()
+                                       End Sub
+            gputest.Test()
+            done.WaitOne(DECODERTESTTIMEOUT)
+        End If
+
         Dim neuralindex As Integer = benchmarkneuralid - 1
         Dim network As NeuralNetwork = Nothing
         If neuralindex >= 0 AndAlso neuralindex < NEURALMAXGPUCOUNT Then
@@ -751,6 +778,22 @@ Partial Public Class sServer
         End If
         network.RunBenchmark()
     End Sub
+
+    ''' <summary>
+    ''' Decoder counts per format (rows) and resolution (columns).
+    ''' </summary>
+    Private Function serializedecodermatrix(ByVal result As Integer(,)) As String
+        If result Is Nothing Then Return ""
+        Dim rows As New List(Of String)
+        For r As Integer = 0 To result.GetUpperBound(0)
+            Dim cells As New List(Of String)
+            For c As Integer = 0 To result.GetUpperBound(1)
+                cells.Add(Converter.ToString(result(r, c)))
+            Next
+            rows.Add(String.Join(",", cells))
+        Next
+        Return String.Join(";", rows)
+    End Function
 
     Private Sub neuralbenchmarkparthandler(ByVal part As Integer, ByVal format As String, ByVal resolution As String)
         If Not benchmarkrunning Then Return
