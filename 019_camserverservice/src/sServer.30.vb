@@ -23,6 +23,8 @@ Partial Public Class sServer
     Private Const DECODERTESTTIMEOUT As Integer = 600000
 
     Private metaenginesattached As Boolean
+    Private metamatrixattached As Boolean
+    Private neuralopenmasks(NEURALMAXGPUCOUNT - 1) As Integer
     Private analyticinputstates As New Dictionary(Of Integer, Integer)
 
 #Region " neural networks "
@@ -103,6 +105,7 @@ Partial Public Class sServer
                 End Try
             End If
         Next
+        neuralopenmasks(neuralindex) = 0
         If basematrix IsNot Nothing Then
             basematrix.networktypemask(neuralindex) = 0
             basematrix.networkretarget(neuralindex) = 0
@@ -121,9 +124,12 @@ Partial Public Class sServer
             opencontext.pending -= 1
             If result <> 0 Then
                 opencontext.failed += 1
-            ElseIf basematrix IsNot Nothing Then
-                basematrix.networktypemask(neuralindex) = basematrix.networktypemask(neuralindex) Or (1 << networktype)
-                If networktype = 2 Then basematrix.networkretarget(neuralindex) = 1
+            Else
+                neuralopenmasks(neuralindex) = neuralopenmasks(neuralindex) Or (1 << networktype)
+                If basematrix IsNot Nothing Then
+                    basematrix.networktypemask(neuralindex) = neuralopenmasks(neuralindex)
+                    If networktype = 2 Then basematrix.networkretarget(neuralindex) = 1
+                End If
             End If
             If opencontext.pending = 0 Then
                 neuralopenstore.Remove(CShort(neuralindex))
@@ -281,13 +287,18 @@ Partial Public Class sServer
 #Region " plate, wagon number and server motion engines "
 
     ''' <summary>
-    ''' Engines shared by all devices are set up with the first device; then the device's own
-    ''' object data stores are opened.
+    ''' Engines shared by all devices are set up on the first call (a deviceid of 0 sets up only
+    ''' these), the matrix is joined to them once it exists; then the device's own object data
+    ''' stores are opened.
     ''' </summary>
     Private Sub attachmetaengines(ByVal deviceid As Short)
         If Not metaenginesattached Then
             metaenginesattached = True
             attachmetaenginescore()
+        End If
+        If Not metamatrixattached AndAlso basematrix IsNot Nothing Then
+            metamatrixattached = True
+            attachmetamatrix()
         End If
 
         If deviceid < 1 OrElse deviceid > 999 Then Return
@@ -332,17 +343,24 @@ Partial Public Class sServer
             End Try
         End If
 
-        If basematrix IsNot Nothing Then
-            basematrix.lprengine = lprengine
-            basematrix.uicengine = uicengine
-            basematrix.motiondetectors = basemotiondetectors
-            basematrix.neuralnetworks = neuralnetworks
-            AddHandler basematrix.MetaData, AddressOf metadatahandlerasync
-            AddHandler basematrix.ObjectData, AddressOf objectdatahandlerasync
-        End If
-
         attachneuralnetworks()
         attachtcpreceiver()
+    End Sub
+
+    ''' <summary>
+    ''' The matrix decodes for the engines and reports server motion and network results.
+    ''' </summary>
+    Private Sub attachmetamatrix()
+        basematrix.lprengine = lprengine
+        basematrix.uicengine = uicengine
+        basematrix.motiondetectors = basemotiondetectors
+        basematrix.neuralnetworks = neuralnetworks
+        For i As Integer = 0 To NEURALMAXGPUCOUNT - 1
+            basematrix.networktypemask(i) = neuralopenmasks(i)
+            basematrix.networkretarget(i) = If(((neuralopenmasks(i) >> 2) And 1) = 1, 1, 0)
+        Next
+        AddHandler basematrix.MetaData, AddressOf metadatahandlerasync
+        AddHandler basematrix.ObjectData, AddressOf objectdatahandlerasync
     End Sub
 
     ''' <summary>

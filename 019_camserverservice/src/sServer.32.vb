@@ -11,7 +11,6 @@ Partial Public Class sServer
     ' Stored metadata (plates, wagon numbers) and the searches over stored object data; counters;
     ' mail notifications; the external event API and the port forwarder.
 
-    Private Const QUERYMETADATAINIT As Integer = 9120
     Private Const QUERYMETADATAINSERT As Integer = 9121
     Private Const QUERYMETADATASTOP As Integer = 9122
     Private Const QUERYMETADATASELECT As Integer = 9123
