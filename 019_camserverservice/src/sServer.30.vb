@@ -65,7 +65,7 @@ Partial Public Class sServer
         Next
 
         Dim opencontext As New OpenNetworksContext With {.clientcontext = clientcontext, .neuralindex = neuralindex}
-        Dim opened As New List(Of Integer)
+        Dim opened As New List(Of KeyValuePair(Of Integer, NeuralNetwork))
 
         neuralhandle.WaitOne()
         For t As Integer = 0 To NEURALNETWORKTYPES - 1
@@ -78,7 +78,7 @@ Partial Public Class sServer
             AddHandler network.Benchmarked, AddressOf neuralbenchmarkedhandler
             neuralnetworks(neuralindex, t) = network
             opencontext.pending += 1
-            opened.Add(t)
+            opened.Add(New KeyValuePair(Of Integer, NeuralNetwork)(t, network))
         Next
         neuralinputs(neuralindex) = input
         SyncLock neuralopenstore
@@ -87,8 +87,8 @@ Partial Public Class sServer
         If basematrix IsNot Nothing Then basematrix.neuralnetworks = neuralnetworks
         neuralhandle.Set()
 
-        For Each t As Integer In opened
-            neuralnetworks(neuralindex, t).Open(CShort(neuralindex), neuralindex, rootpath, t, input, classes, keepbuffer, neuralintrahandles(neuralindex), neuralinterhandles(t))
+        For Each entry As KeyValuePair(Of Integer, NeuralNetwork) In opened
+            entry.Value.Open(CShort(neuralindex), neuralindex, rootpath, entry.Key, input, classes, keepbuffer, neuralintrahandles(neuralindex), neuralinterhandles(entry.Key))
         Next
     End Sub
 
