@@ -17,7 +17,7 @@ Imports PrivaZa
 Imports TALRITO
 Imports System.Data.SqlClient
 
-Public Class cComplexSource
+Public Class ComplexEventSource
     Public maindeviceid As Short
     Public mainsourceid As Integer
     Public maindevicesourceid As BelnoTec.DEVICESOURCE
@@ -128,7 +128,7 @@ Public Class cComplexSource
         maindeviceid = deviceid
         mainsourceid = sourceid
         maindevicesourceid = sourceid + 131 - 1
-        maineventsourceid = GetDeviceEventSource(serverid, deviceid, maindevicesourceid)
+        maineventsourceid = CommonShared.GetDeviceEventSource(serverid, deviceid, maindevicesourceid)
         maindomid = domid
 
         If condition <> "" Then

@@ -75,6 +75,8 @@ namespace OnvifMedia {
         
         private System.Threading.SendOrPostCallback GetVideoAnalyticsConfigurationsOperationCompleted;
         
+        private System.Threading.SendOrPostCallback SetVideoEncoderConfigurationOperationCompleted;
+        
         private System.Threading.SendOrPostCallback GetVideoEncoderConfigurationOptionsOperationCompleted;
         
         private System.Threading.SendOrPostCallback GetStreamUriOperationCompleted;
@@ -152,6 +154,9 @@ namespace OnvifMedia {
         
         /// <remarks/>
         public event GetVideoAnalyticsConfigurationsCompletedEventHandler GetVideoAnalyticsConfigurationsCompleted;
+        
+        /// <remarks/>
+        public event SetVideoEncoderConfigurationCompletedEventHandler SetVideoEncoderConfigurationCompleted;
         
         /// <remarks/>
         public event GetVideoEncoderConfigurationOptionsCompletedEventHandler GetVideoEncoderConfigurationOptionsCompleted;
@@ -820,6 +825,36 @@ namespace OnvifMedia {
             if ((this.GetVideoAnalyticsConfigurationsCompleted != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
                 this.GetVideoAnalyticsConfigurationsCompleted(this, new GetVideoAnalyticsConfigurationsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+            }
+        }
+        
+        /// <remarks/>
+        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.onvif.org/ver10/media/wsdl/SetVideoEncoderConfiguration", RequestNamespace="http://www.onvif.org/ver10/media/wsdl", ResponseNamespace="http://www.onvif.org/ver10/media/wsdl", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
+        public void SetVideoEncoderConfiguration(VideoEncoderConfiguration Configuration, bool ForcePersistence) {
+            this.Invoke("SetVideoEncoderConfiguration", new object[] {
+                        Configuration,
+                        ForcePersistence});
+        }
+        
+        /// <remarks/>
+        public void SetVideoEncoderConfigurationAsync(VideoEncoderConfiguration Configuration, bool ForcePersistence) {
+            this.SetVideoEncoderConfigurationAsync(Configuration, ForcePersistence, null);
+        }
+        
+        /// <remarks/>
+        public void SetVideoEncoderConfigurationAsync(VideoEncoderConfiguration Configuration, bool ForcePersistence, object userState) {
+            if ((this.SetVideoEncoderConfigurationOperationCompleted == null)) {
+                this.SetVideoEncoderConfigurationOperationCompleted = new System.Threading.SendOrPostCallback(this.OnSetVideoEncoderConfigurationOperationCompleted);
+            }
+            this.InvokeAsync("SetVideoEncoderConfiguration", new object[] {
+                        Configuration,
+                        ForcePersistence}, this.SetVideoEncoderConfigurationOperationCompleted, userState);
+        }
+        
+        private void OnSetVideoEncoderConfigurationOperationCompleted(object arg) {
+            if ((this.SetVideoEncoderConfigurationCompleted != null)) {
+                System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
+                this.SetVideoEncoderConfigurationCompleted(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -6876,6 +6911,10 @@ namespace OnvifMedia {
             }
         }
     }
+    
+    /// <remarks/>
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "0.0.0.0")]
+    public delegate void SetVideoEncoderConfigurationCompletedEventHandler(object sender, System.ComponentModel.AsyncCompletedEventArgs e);
     
     /// <remarks/>
     [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "0.0.0.0")]

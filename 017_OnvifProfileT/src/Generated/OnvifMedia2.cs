@@ -36,6 +36,8 @@ namespace OnvifMedia2 {
         
         private System.Threading.SendOrPostCallback GetMetadataConfigurationsOperationCompleted;
         
+        private System.Threading.SendOrPostCallback SetVideoEncoderConfigurationOperationCompleted;
+        
         private System.Threading.SendOrPostCallback GetVideoEncoderConfigurationOptionsOperationCompleted;
         
         private System.Threading.SendOrPostCallback GetStreamUriOperationCompleted;
@@ -53,6 +55,9 @@ namespace OnvifMedia2 {
         
         /// <remarks/>
         public event GetMetadataConfigurationsCompletedEventHandler GetMetadataConfigurationsCompleted;
+        
+        /// <remarks/>
+        public event SetVideoEncoderConfigurationCompletedEventHandler SetVideoEncoderConfigurationCompleted;
         
         /// <remarks/>
         public event GetVideoEncoderConfigurationOptionsCompletedEventHandler GetVideoEncoderConfigurationOptionsCompleted;
@@ -153,6 +158,34 @@ namespace OnvifMedia2 {
             if ((this.GetMetadataConfigurationsCompleted != null)) {
                 System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
                 this.GetMetadataConfigurationsCompleted(this, new GetMetadataConfigurationsCompletedEventArgs(invokeArgs.Results, invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
+            }
+        }
+        
+        /// <remarks/>
+        [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.onvif.org/ver20/media/wsdl/SetVideoEncoderConfiguration", RequestNamespace="http://www.onvif.org/ver20/media/wsdl", ResponseNamespace="http://www.onvif.org/ver20/media/wsdl", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
+        public void SetVideoEncoderConfiguration(VideoEncoder2Configuration Configuration) {
+            this.Invoke("SetVideoEncoderConfiguration", new object[] {
+                        Configuration});
+        }
+        
+        /// <remarks/>
+        public void SetVideoEncoderConfigurationAsync(VideoEncoder2Configuration Configuration) {
+            this.SetVideoEncoderConfigurationAsync(Configuration, null);
+        }
+        
+        /// <remarks/>
+        public void SetVideoEncoderConfigurationAsync(VideoEncoder2Configuration Configuration, object userState) {
+            if ((this.SetVideoEncoderConfigurationOperationCompleted == null)) {
+                this.SetVideoEncoderConfigurationOperationCompleted = new System.Threading.SendOrPostCallback(this.OnSetVideoEncoderConfigurationOperationCompleted);
+            }
+            this.InvokeAsync("SetVideoEncoderConfiguration", new object[] {
+                        Configuration}, this.SetVideoEncoderConfigurationOperationCompleted, userState);
+        }
+        
+        private void OnSetVideoEncoderConfigurationOperationCompleted(object arg) {
+            if ((this.SetVideoEncoderConfigurationCompleted != null)) {
+                System.Web.Services.Protocols.InvokeCompletedEventArgs invokeArgs = ((System.Web.Services.Protocols.InvokeCompletedEventArgs)(arg));
+                this.SetVideoEncoderConfigurationCompleted(this, new System.ComponentModel.AsyncCompletedEventArgs(invokeArgs.Error, invokeArgs.Cancelled, invokeArgs.UserState));
             }
         }
         
@@ -5773,6 +5806,10 @@ namespace OnvifMedia2 {
             }
         }
     }
+    
+    /// <remarks/>
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "0.0.0.0")]
+    public delegate void SetVideoEncoderConfigurationCompletedEventHandler(object sender, System.ComponentModel.AsyncCompletedEventArgs e);
     
     /// <remarks/>
     [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "0.0.0.0")]
