@@ -430,7 +430,7 @@ Public Class cUploadMatrix
     ''' <summary>
     ''' Unknown profiles fall back to TCP. noudp moves only "axrtpu" from UDP to TCP.
     ''' </summary>
-    Private Function gettransportfromprofile(profile As String, Optional noudp As Boolean = False) As RTPTransport
+    Public Shared Function gettransportfromprofile(profile As String, Optional noudp As Boolean = False) As RTPTransport
         Select Case profile
             Case "axrtpu"
                 If (noudp) Then

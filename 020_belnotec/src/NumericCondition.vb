@@ -7,7 +7,7 @@ Imports System.Globalization
 ''' </summary>
 Public Class NumericCondition
 
-    Public Enum OPERATOR As Integer
+    Public Enum COMPARISON As Integer
         EQUAL = 0
         NOTEQUAL = 1
         GREATER = 2
@@ -17,7 +17,7 @@ Public Class NumericCondition
         RANGE = 6
     End Enum
 
-    Public conditionoperator As OPERATOR
+    Public conditionoperator As COMPARISON
     Public conditionvalue As Double
     Public conditionnextvalue As Double
 
@@ -33,13 +33,13 @@ Public Class NumericCondition
         Dim rangepos As Integer = text.IndexOf("..", StringComparison.Ordinal)
         If rangepos > 0 Then
             If Not tryparse(text.Substring(0, rangepos), result.conditionvalue) OrElse Not tryparse(text.Substring(rangepos + 2), result.conditionnextvalue) Then Return Nothing
-            result.conditionoperator = OPERATOR.RANGE
+            result.conditionoperator = COMPARISON.RANGE
             Return result
         End If
 
         Dim prefixes() As String = {">=", "<=", "<>", "!=", "==", ">", "<", "="}
-        Dim operators() As OPERATOR = {OPERATOR.GREATEROREQUAL, OPERATOR.LESSOREQUAL, OPERATOR.NOTEQUAL, OPERATOR.NOTEQUAL, OPERATOR.EQUAL, OPERATOR.GREATER, OPERATOR.LESS, OPERATOR.EQUAL}
-        result.conditionoperator = OPERATOR.EQUAL
+        Dim operators() As COMPARISON = {COMPARISON.GREATEROREQUAL, COMPARISON.LESSOREQUAL, COMPARISON.NOTEQUAL, COMPARISON.NOTEQUAL, COMPARISON.EQUAL, COMPARISON.GREATER, COMPARISON.LESS, COMPARISON.EQUAL}
+        result.conditionoperator = COMPARISON.EQUAL
         For i As Integer = 0 To prefixes.Length - 1
             If text.StartsWith(prefixes(i), StringComparison.Ordinal) Then
                 result.conditionoperator = operators(i)
@@ -54,13 +54,13 @@ Public Class NumericCondition
 
     Public Function Verify(ByVal value As Double) As Boolean
         Select Case conditionoperator
-            Case OPERATOR.EQUAL : Return value = conditionvalue
-            Case OPERATOR.NOTEQUAL : Return value <> conditionvalue
-            Case OPERATOR.GREATER : Return value > conditionvalue
-            Case OPERATOR.GREATEROREQUAL : Return value >= conditionvalue
-            Case OPERATOR.LESS : Return value < conditionvalue
-            Case OPERATOR.LESSOREQUAL : Return value <= conditionvalue
-            Case OPERATOR.RANGE : Return value >= conditionvalue AndAlso value <= conditionnextvalue
+            Case COMPARISON.EQUAL : Return value = conditionvalue
+            Case COMPARISON.NOTEQUAL : Return value <> conditionvalue
+            Case COMPARISON.GREATER : Return value > conditionvalue
+            Case COMPARISON.GREATEROREQUAL : Return value >= conditionvalue
+            Case COMPARISON.LESS : Return value < conditionvalue
+            Case COMPARISON.LESSOREQUAL : Return value <= conditionvalue
+            Case COMPARISON.RANGE : Return value >= conditionvalue AndAlso value <= conditionnextvalue
         End Select
         Return False
     End Function
