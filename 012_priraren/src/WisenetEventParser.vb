@@ -14,21 +14,16 @@ Public Class WisenetEventParser
 
     Public Sub New(ByVal address As String, ByVal username As String, ByVal password As String, ByVal timeout As Integer, ByVal usessl As Integer, ByVal deviceid As Short, ByVal callback As DeviceCertificateCallback, ByVal deviceport As Integer)
         MyBase.New(address, username, password, timeout, usessl, deviceid, callback, deviceport)
-    End Sub
-
-    Public Overrides Sub Attach()
-        attachcore(0, CMDMONITOR, Nothing)
-    End Sub
-
-    Public Overrides Sub Detach()
-        detachcore()
+        parserfirstpage = CMDMONITOR
     End Sub
 
     Protected Overrides Sub attachdatacallback(ByVal state As HTTPParser.HTTPParserState, ByVal data() As Byte, ByVal datasize As Integer)
         Dim restart As Boolean = parserstartflag
+        Dim previous As Integer = If(parsereventdata Is Nothing, 0, parsereventdata.Length)
         MyBase.attachdatacallback(state, data, datasize)
-        ' The base empties the text at a new stream or at its limit; the read position follows.
-        If restart OrElse eventposition > parsereventdata.Length Then eventposition = 0
+        ' The base empties the text at a new stream or at its limit (the text then got shorter);
+        ' the read position follows.
+        If restart OrElse parsereventdata.Length < previous Then eventposition = 0
 
         Dim lastlf As Integer = parsereventdata.LastIndexOf(vbLf)
         If lastlf < eventposition Then Exit Sub

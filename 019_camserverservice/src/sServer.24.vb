@@ -469,7 +469,7 @@ Partial Public Class sServer
     ''' resettime replaces the source's stored reset time.
     ''' </summary>
     Private Sub customeventhandlersource(ByVal status As Integer, ByVal deviceid As Short, ByVal source As DEVICESOURCE, ByVal streamid As Integer, ByVal data As String, ByVal activesource As Boolean, ByVal resettime As Integer, ByVal detailtext As String, ByVal imagetext As String)
-        If deviceid < 1 OrElse deviceid > basedevicedescriptors.Length OrElse basedevicedescriptors(deviceid - 1) Is Nothing Then Return
+        If basedevicedescriptors Is Nothing OrElse deviceid < 1 OrElse deviceid > basedevicedescriptors.Length OrElse basedevicedescriptors(deviceid - 1) Is Nothing Then Return
         Dim eventsourceid As Integer = CommonShared.GetDeviceEventSource(serverrealid, deviceid, source)
         devicesourceeventchange(eventsourceid, status <> 0, activesource, data, streamid, resettime, detailtext, imagetext)
     End Sub

@@ -22,7 +22,7 @@ Partial Public Class sServer
     ''' True while the device still exists in this server, so a late ONVIF reply can be applied.
     ''' </summary>
     Private Function checkdevicecontext(ByVal deviceid As Short) As Boolean
-        Return deviceid >= 1 AndAlso deviceid <= basedevicedescriptors.Length AndAlso basedevicedescriptors(deviceid - 1) IsNot Nothing
+        Return basedevicedescriptors IsNot Nothing AndAlso deviceid >= 1 AndAlso deviceid <= basedevicedescriptors.Length AndAlso basedevicedescriptors(deviceid - 1) IsNot Nothing
     End Function
 
     ''' <summary>
@@ -261,7 +261,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Function commonptzhandlerex(ByVal deviceid As Short, ByVal userinternalid As Long, ByVal ptzpriority As Integer, ByVal presetid As Integer, ByVal ismove As Boolean, ByRef manual As Boolean, ByVal force As Boolean) As Boolean
         manual = False
-        If deviceid < 1 OrElse deviceid > basedevicedescriptors.Length Then Return False
+        If Not checkdevicecontext(deviceid) Then Return False
         Dim descriptor As DeviceDescriptor = basedevicedescriptors(deviceid - 1)
         If descriptor Is Nothing OrElse baseptzdrivers(deviceid - 1) Is Nothing Then Return False
 
