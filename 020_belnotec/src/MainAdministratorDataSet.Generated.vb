@@ -4208,6 +4208,12 @@ Partial Public Class MainAdministratorDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columnname As System.Data.DataColumn
+
+		Private columnwidth As System.Data.DataColumn
+
+		Private columnheight As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("RESOLUTIONS")
 			Me.InitClass
@@ -4247,6 +4253,24 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property nameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnname
+			End Get
+		End Property
+
+		Friend ReadOnly Property widthColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnwidth
+			End Get
+		End Property
+
+		Friend ReadOnly Property heightColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnheight
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As RESOLUTIONSRow
 			Get
 				Return CType(Me.Rows(index),RESOLUTIONSRow)
@@ -4269,11 +4293,20 @@ Partial Public Class MainAdministratorDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnname = Me.Columns("name")
+			Me.columnwidth = Me.Columns("width")
+			Me.columnheight = Me.Columns("height")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnname = New System.Data.DataColumn("name", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnname)
+			Me.columnwidth = New System.Data.DataColumn("width", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnwidth)
+			Me.columnheight = New System.Data.DataColumn("height", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnheight)
 		End Sub
 
 		Public Function NewRESOLUTIONSRow() As RESOLUTIONSRow
@@ -4317,6 +4350,45 @@ Partial Public Class MainAdministratorDataSet
 			End Set
 		End Property
 
+		Public Property name() As String
+			Get
+				Try
+					Return CType(Me(Me.tableRESOLUTIONS.nameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableRESOLUTIONS.nameColumn) = value
+			End Set
+		End Property
+
+		Public Property width() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableRESOLUTIONS.widthColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableRESOLUTIONS.widthColumn) = value
+			End Set
+		End Property
+
+		Public Property height() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableRESOLUTIONS.heightColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableRESOLUTIONS.heightColumn) = value
+			End Set
+		End Property
+
 	End Class
 
 	<System.Serializable(),  _
@@ -4331,6 +4403,38 @@ Partial Public Class MainAdministratorDataSet
 		Private columnbrandid As System.Data.DataColumn
 
 		Private columnsharedtypeid As System.Data.DataColumn
+
+		Private columnautptz As System.Data.DataColumn
+
+		Private columnports As System.Data.DataColumn
+
+		Private columninputs As System.Data.DataColumn
+
+		Private columnoutputs As System.Data.DataColumn
+
+		Private columnaudiomode As System.Data.DataColumn
+
+		Private columncustomstreams As System.Data.DataColumn
+
+		Private columnautotracking As System.Data.DataColumn
+
+		Private columnpatrolling As System.Data.DataColumn
+
+		Private columnrelativezoom As System.Data.DataColumn
+
+		Private columnfakevideo As System.Data.DataColumn
+
+		Private columnvirtualports As System.Data.DataColumn
+
+		Private columnauthtype As System.Data.DataColumn
+
+		Private columnoptions As System.Data.DataColumn
+
+		Private columnmediaservice As System.Data.DataColumn
+
+		Private columnhybridbrandid As System.Data.DataColumn
+
+		Private columnfriendname As System.Data.DataColumn
 
 		Public Sub New()
 			MyBase.New("DEVICETYPES")
@@ -4389,6 +4493,102 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property autptzColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnautptz
+			End Get
+		End Property
+
+		Friend ReadOnly Property portsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnports
+			End Get
+		End Property
+
+		Friend ReadOnly Property inputsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columninputs
+			End Get
+		End Property
+
+		Friend ReadOnly Property outputsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnoutputs
+			End Get
+		End Property
+
+		Friend ReadOnly Property audiomodeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnaudiomode
+			End Get
+		End Property
+
+		Friend ReadOnly Property customstreamsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columncustomstreams
+			End Get
+		End Property
+
+		Friend ReadOnly Property autotrackingColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnautotracking
+			End Get
+		End Property
+
+		Friend ReadOnly Property patrollingColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnpatrolling
+			End Get
+		End Property
+
+		Friend ReadOnly Property relativezoomColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnrelativezoom
+			End Get
+		End Property
+
+		Friend ReadOnly Property fakevideoColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnfakevideo
+			End Get
+		End Property
+
+		Friend ReadOnly Property virtualportsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnvirtualports
+			End Get
+		End Property
+
+		Friend ReadOnly Property authtypeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnauthtype
+			End Get
+		End Property
+
+		Friend ReadOnly Property optionsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnoptions
+			End Get
+		End Property
+
+		Friend ReadOnly Property mediaserviceColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnmediaservice
+			End Get
+		End Property
+
+		Friend ReadOnly Property hybridbrandidColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnhybridbrandid
+			End Get
+		End Property
+
+		Friend ReadOnly Property friendnameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnfriendname
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As DEVICETYPESRow
 			Get
 				Return CType(Me.Rows(index),DEVICETYPESRow)
@@ -4418,6 +4618,22 @@ Partial Public Class MainAdministratorDataSet
 			Me.columntypename = Me.Columns("typename")
 			Me.columnbrandid = Me.Columns("brandid")
 			Me.columnsharedtypeid = Me.Columns("sharedtypeid")
+			Me.columnautptz = Me.Columns("autptz")
+			Me.columnports = Me.Columns("ports")
+			Me.columninputs = Me.Columns("inputs")
+			Me.columnoutputs = Me.Columns("outputs")
+			Me.columnaudiomode = Me.Columns("audiomode")
+			Me.columncustomstreams = Me.Columns("customstreams")
+			Me.columnautotracking = Me.Columns("autotracking")
+			Me.columnpatrolling = Me.Columns("patrolling")
+			Me.columnrelativezoom = Me.Columns("relativezoom")
+			Me.columnfakevideo = Me.Columns("fakevideo")
+			Me.columnvirtualports = Me.Columns("virtualports")
+			Me.columnauthtype = Me.Columns("authtype")
+			Me.columnoptions = Me.Columns("options")
+			Me.columnmediaservice = Me.Columns("mediaservice")
+			Me.columnhybridbrandid = Me.Columns("hybridbrandid")
+			Me.columnfriendname = Me.Columns("friendname")
 		End Sub
 
 		Private Sub InitClass()
@@ -4429,6 +4645,38 @@ Partial Public Class MainAdministratorDataSet
 			Me.Columns.Add(Me.columnbrandid)
 			Me.columnsharedtypeid = New System.Data.DataColumn("sharedtypeid", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnsharedtypeid)
+			Me.columnautptz = New System.Data.DataColumn("autptz", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnautptz)
+			Me.columnports = New System.Data.DataColumn("ports", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnports)
+			Me.columninputs = New System.Data.DataColumn("inputs", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columninputs)
+			Me.columnoutputs = New System.Data.DataColumn("outputs", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnoutputs)
+			Me.columnaudiomode = New System.Data.DataColumn("audiomode", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnaudiomode)
+			Me.columncustomstreams = New System.Data.DataColumn("customstreams", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columncustomstreams)
+			Me.columnautotracking = New System.Data.DataColumn("autotracking", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnautotracking)
+			Me.columnpatrolling = New System.Data.DataColumn("patrolling", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnpatrolling)
+			Me.columnrelativezoom = New System.Data.DataColumn("relativezoom", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnrelativezoom)
+			Me.columnfakevideo = New System.Data.DataColumn("fakevideo", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnfakevideo)
+			Me.columnvirtualports = New System.Data.DataColumn("virtualports", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnvirtualports)
+			Me.columnauthtype = New System.Data.DataColumn("authtype", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnauthtype)
+			Me.columnoptions = New System.Data.DataColumn("options", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnoptions)
+			Me.columnmediaservice = New System.Data.DataColumn("mediaservice", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnmediaservice)
+			Me.columnhybridbrandid = New System.Data.DataColumn("hybridbrandid", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnhybridbrandid)
+			Me.columnfriendname = New System.Data.DataColumn("friendname", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnfriendname)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -4507,6 +4755,214 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 			Set
 				Me(Me.tableDEVICETYPES.sharedtypeidColumn) = value
+			End Set
+		End Property
+
+		Public Property autptz() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.autptzColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.autptzColumn) = value
+			End Set
+		End Property
+
+		Public Property ports() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.portsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.portsColumn) = value
+			End Set
+		End Property
+
+		Public Property inputs() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.inputsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.inputsColumn) = value
+			End Set
+		End Property
+
+		Public Property outputs() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.outputsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.outputsColumn) = value
+			End Set
+		End Property
+
+		Public Property audiomode() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.audiomodeColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.audiomodeColumn) = value
+			End Set
+		End Property
+
+		Public Property customstreams() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.customstreamsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.customstreamsColumn) = value
+			End Set
+		End Property
+
+		Public Property autotracking() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.autotrackingColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.autotrackingColumn) = value
+			End Set
+		End Property
+
+		Public Property patrolling() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.patrollingColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.patrollingColumn) = value
+			End Set
+		End Property
+
+		Public Property relativezoom() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.relativezoomColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.relativezoomColumn) = value
+			End Set
+		End Property
+
+		Public Property fakevideo() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.fakevideoColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.fakevideoColumn) = value
+			End Set
+		End Property
+
+		Public Property virtualports() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.virtualportsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.virtualportsColumn) = value
+			End Set
+		End Property
+
+		Public Property authtype() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.authtypeColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.authtypeColumn) = value
+			End Set
+		End Property
+
+		Public Property options() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.optionsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.optionsColumn) = value
+			End Set
+		End Property
+
+		Public Property mediaservice() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.mediaserviceColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.mediaserviceColumn) = value
+			End Set
+		End Property
+
+		Public Property hybridbrandid() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.hybridbrandidColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.hybridbrandidColumn) = value
+			End Set
+		End Property
+
+		Public Property friendname() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICETYPES.friendnameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICETYPES.friendnameColumn) = value
 			End Set
 		End Property
 
@@ -7918,6 +8374,12 @@ Partial Public Class MainAdministratorDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columnuserid As System.Data.DataColumn
+
+		Private columndeviceid As System.Data.DataColumn
+
+		Private columneventsourceid As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("GUARD")
 			Me.InitClass
@@ -7957,6 +8419,24 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property useridColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnuserid
+			End Get
+		End Property
+
+		Friend ReadOnly Property deviceidColumn() As System.Data.DataColumn
+			Get
+				Return Me.columndeviceid
+			End Get
+		End Property
+
+		Friend ReadOnly Property eventsourceidColumn() As System.Data.DataColumn
+			Get
+				Return Me.columneventsourceid
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As GUARDRow
 			Get
 				Return CType(Me.Rows(index),GUARDRow)
@@ -7979,11 +8459,20 @@ Partial Public Class MainAdministratorDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnuserid = Me.Columns("userid")
+			Me.columndeviceid = Me.Columns("deviceid")
+			Me.columneventsourceid = Me.Columns("eventsourceid")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnuserid = New System.Data.DataColumn("userid", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnuserid)
+			Me.columndeviceid = New System.Data.DataColumn("deviceid", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columndeviceid)
+			Me.columneventsourceid = New System.Data.DataColumn("eventsourceid", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columneventsourceid)
 		End Sub
 
 		Public Function NewGUARDRow() As GUARDRow
@@ -8024,6 +8513,45 @@ Partial Public Class MainAdministratorDataSet
 			End Get
 			Set
 				Me(Me.tableGUARD.idColumn) = value
+			End Set
+		End Property
+
+		Public Property userid() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableGUARD.useridColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableGUARD.useridColumn) = value
+			End Set
+		End Property
+
+		Public Property deviceid() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableGUARD.deviceidColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableGUARD.deviceidColumn) = value
+			End Set
+		End Property
+
+		Public Property eventsourceid() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableGUARD.eventsourceidColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableGUARD.eventsourceidColumn) = value
 			End Set
 		End Property
 
