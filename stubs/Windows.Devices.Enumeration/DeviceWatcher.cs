@@ -4,7 +4,7 @@
 // Added, Updated and Removed events, DeviceInformation/DeviceInformationUpdate with Name and
 // Properties, and DeviceInformationKind. The watcher browses DNS-SD services over multicast DNS
 // (Makaretu.Dns.Multicast): it asks for the service type named in the query's
-// System.Devices.Dnssd.ServiceName (e.g. "_http._tcp") every minute and reports each instance once
+// System.Devices.Dnssd.ServiceName (e.g. "_http._tcp") when an interface comes up and every minute, and reports each instance once
 // its host, port and addresses are known, with the properties System.Devices.Dnssd.HostName,
 // System.Devices.Dnssd.InstanceName, System.Devices.Dnssd.PortNumber (UInt16) and
 // System.Devices.IpAddress (string[]).
@@ -96,9 +96,10 @@ namespace Windows.Devices.Enumeration
                 mdns = new MulticastService();
                 discovery = new ServiceDiscovery(mdns);
                 mdns.AnswerReceived += answerreceived;
+                mdns.NetworkInterfaceDiscovered += interfacediscovered;
                 discovery.ServiceInstanceShutdown += instanceshutdown;
                 mdns.Start();
-                querytimer = new Timer(querytimercallback, null, 0, QUERYINTERVAL);
+                querytimer = new Timer(querytimercallback, null, QUERYINTERVAL, QUERYINTERVAL);
             }
         }
 
@@ -110,6 +111,7 @@ namespace Windows.Devices.Enumeration
                 querytimer.Dispose();
                 querytimer = null;
                 mdns.AnswerReceived -= answerreceived;
+                mdns.NetworkInterfaceDiscovered -= interfacediscovered;
                 discovery.ServiceInstanceShutdown -= instanceshutdown;
                 discovery.Dispose();
                 mdns.Stop();
@@ -121,13 +123,20 @@ namespace Windows.Devices.Enumeration
             }
         }
 
+        // The first query goes out once the service has joined the multicast group on an interface
+        // (a query sent before is lost), and again whenever another interface comes up.
+        private void interfacediscovered(object sender, NetworkInterfaceEventArgs e)
+        {
+            querytimercallback(null);
+        }
+
         private void querytimercallback(object state)
         {
             try
             {
                 lock (sync)
                 {
-                    discovery?.QueryServiceInstances(servicename);
+                    mdns?.SendQuery(servicename, DnsClass.IN, DnsType.PTR);
                 }
             }
             catch (Exception)
@@ -146,7 +155,8 @@ namespace Windows.Devices.Enumeration
             {
                 foreach (var ptr in records.OfType<PTRRecord>())
                 {
-                    if (ptr.Name != servicename) continue;
+                    // a zero time to live is a goodbye: ServiceInstanceShutdown removes the instance
+                    if (ptr.Name != servicename || ptr.TTL == TimeSpan.Zero) continue;
                     var key = ptr.DomainName.ToString();
                     if (!instances.ContainsKey(key))
                     {
