@@ -24,5 +24,4 @@ Public Class AsyncONVIFParams
     Public uuid As String
     Public clientcontext As Short
     Public commandname As String
-    Public service As ONVIFSERVICE
 End Class

@@ -62,16 +62,6 @@ Public Class DeviceDescriptor
         End SyncLock
     End Sub
 
-    Public Sub Close()
-        SyncLock Me
-            ptzunlocktimer?.Change(Timeout.Infinite, Timeout.Infinite)
-            ptzunlocktimer?.Dispose()
-            ptzunlocktimer = Nothing
-        End SyncLock
-        remotesender?.Close(False)
-        remotesender = Nothing
-    End Sub
-
     Private Sub ptzunlocktimercallback(ByVal state As Object)
         unlockcallback?.Invoke(deviceid)
     End Sub

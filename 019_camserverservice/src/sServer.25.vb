@@ -37,7 +37,7 @@ Partial Public Class sServer
 
         Dim devicerow As MainServerDataSet.DEVICESRow = devicerows(0)
         Dim devicetype As MainDeviceType = getdevicetype(devicerow)
-        Dim asyncparams As New AsyncONVIFParams With {.service = service, .commandname = commandname, .clientcontext = clientcontext, .deviceid = deviceid, .uuid = uuid, .userparams = userparams}
+        Dim asyncparams As New AsyncONVIFParams With {.commandname = commandname, .clientcontext = clientcontext, .deviceid = deviceid, .uuid = uuid, .userparams = userparams}
 
         Dim protocol As OnvifClientProtocol
         Dim serviceaddress As String
