@@ -248,14 +248,24 @@ Partial Public Class sServer
 
     ''' <summary>
     ''' Starts or stops the event of one source. A start is only made while the source's schedule
-    ''' is significant now; a start of a running timed source restarts its reset time. Combined
-    ''' events that depend on the source are reviewed afterwards.
+    ''' is significant now (after the source's event delay, if it has one); a start of a running
+    ''' timed source restarts its reset time. Combined events that depend on the source are
+    ''' reviewed afterwards.
     ''' </summary>
     Private Sub devicesourceeventchange(ByVal eventsourceid As Integer, ByVal start As Boolean, ByVal activesource As Boolean, ByVal data As String, ByVal streamid As Integer, ByVal resettimeoverride As Integer, ByVal detailtext As String, ByVal imagetext As String)
         Dim timedeventsource As EventMainTimer = Nothing
         Dim running As Boolean = eventsourcetimers.TryGetValue(eventsourceid, timedeventsource)
 
+        Dim delaytimer As EventDelayTimer = Nothing
+        If eventdelaytimers Is Nothing Then eventdelaytimers = New Dictionary(Of Integer, EventDelayTimer)
+
         If Not start Then
+            ' A stop before the delay ran out means the event never starts.
+            If eventdelaytimers.TryGetValue(eventsourceid, delaytimer) Then
+                eventdelaytimers.Remove(eventsourceid)
+                RemoveHandler delaytimer.StartEvent, AddressOf eventdelaytimerstarthandler
+                delaytimer.Close()
+            End If
             If Not running Then Return
             eventstopcore(eventsourceid, False)
         ElseIf running Then
@@ -272,16 +282,49 @@ Partial Public Class sServer
             Dim siaparams As String = ""
             Dim serverid, deviceid As Short
             Dim devicesource As DEVICESOURCE
-            If siaalarm > 0 AndAlso CommonShared.IsEventSourceDevice(eventsourceid) Then
-                CommonShared.ParseDeviceEventSource(eventsourceid, serverid, deviceid, devicesource)
+            If CommonShared.IsEventSourceDevice(eventsourceid) Then CommonShared.ParseDeviceEventSource(eventsourceid, serverid, deviceid, devicesource)
+            If siaalarm > 0 AndAlso deviceid > 0 Then
                 Dim descriptor As DeviceDescriptor = If(deviceid >= 1 AndAlso deviceid <= basedevicedescriptors.Length, basedevicedescriptors(deviceid - 1), Nothing)
                 If descriptor IsNot Nothing Then siaparams = StringHelper.SafeJoin(0, descriptor.siaaccount, Converter.ToString(descriptor.siadevice), Converter.ToString(siaalarm))
+            End If
+
+            ' With an event delay the event starts only if no stop comes within eventdelay seconds;
+            ' a repeated start while waiting keeps the first one.
+            If eventdelay > 0 Then
+                If eventdelaytimers.ContainsKey(eventsourceid) Then Return
+                delaytimer = New EventDelayTimer(globaltimer.GetRelativeTimeStamp(), deviceid, devicesource, eventsourceid, significancy, usermessage, resettime, duration, data, activesource, extendedhandling, hidden, streamid, siaparams, "", detailtext, imagetext, "")
+                AddHandler delaytimer.StartEvent, AddressOf eventdelaytimerstarthandler
+                eventdelaytimers.Add(eventsourceid, delaytimer)
+                delaytimer.Run(eventdelay)
+                Return
             End If
 
             eventstartcore(Now, eventsourceid, significancy, usermessage, resettime, duration, data, activesource, extendedhandling, hidden, streamid, siaparams, "", detailtext, imagetext)
         End If
 
         managecomplexsources(eventsourceid, False, False)
+    End Sub
+
+    ''' <summary>
+    ''' The event delay of a source ran out without a stop: the event starts with what was given
+    ''' at its start.
+    ''' </summary>
+    Private Sub eventdelaytimerstarthandler(ByVal sender As EventDelayTimer, ByVal delaystate As EventDelayState)
+        If centrallock() = False Then Return
+        Try
+            Dim current As EventDelayTimer = Nothing
+            If eventdelaytimers.TryGetValue(delaystate.delayeventsourceid, current) AndAlso current Is sender Then
+                eventdelaytimers.Remove(delaystate.delayeventsourceid)
+                RemoveHandler sender.StartEvent, AddressOf eventdelaytimerstarthandler
+                sender.Close()
+                If Not eventsourcetimers.ContainsKey(delaystate.delayeventsourceid) Then
+                    eventstartcore(Now, delaystate.delayeventsourceid, delaystate.delaysignificancy, delaystate.delayusermessage, delaystate.delayresettime, delaystate.delayduration, delaystate.delaydata, delaystate.delayactivesource, delaystate.delayextendedhandling, delaystate.delayhidden, delaystate.delaystreamid, delaystate.delaysiaparams, delaystate.delayuuid, delaystate.delaydetailtext, delaystate.delayimagetext, delaystate.delayparams)
+                    managecomplexsources(delaystate.delayeventsourceid, False, False)
+                End If
+            End If
+        Finally
+            centralunlock()
+        End Try
     End Sub
 
     ''' <summary>
