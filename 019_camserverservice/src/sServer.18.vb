@@ -139,7 +139,7 @@ Partial Public Class sServer
     End Function
 
     ''' <summary>
-    ''' The folders the service writes to, the schema files and the scene template.
+    ''' The folders the service writes to, the mail languages and the schema files.
     ''' </summary>
     Private Function checkfiles() As Boolean
         preparepaths()
@@ -150,6 +150,14 @@ Partial Public Class sServer
                                                      rootpath & "license\"}
                 Directory.CreateDirectory(folder)
             Next
+            ' the languages of the mail templates: a folder per language code under mail\
+            Dim codes As New List(Of String) From {"en"}
+            For Each folder As String In Directory.GetDirectories(mailpath.Replace("\"c, Path.DirectorySeparatorChar))
+                Dim code As String = Path.GetFileName(folder).ToLowerInvariant()
+                If code <> "" AndAlso Not codes.Contains(code) Then codes.Add(code)
+            Next
+            keylanguagecodes = codes.ToArray()
+            Directory.CreateDirectory(mailpath & "en\")
             For Each schemaname As String In New String() {"server.sql", "control.sql", "metadata.sql", "recordindex.sql", "scene.sql",
                                                            "face.sql", "person.sql", "vehicle.sql", "transact.sql"}
                 If Not File.Exists(exepath & SCHEMAFOLDER & schemaname) Then
@@ -298,14 +306,15 @@ Partial Public Class sServer
             If index >= 0 Then keyindexes.Add(index)
         Next
 
-        Dim existing As New Dictionary(Of String, DataRow)
+        ' A key may hold several rows (RESTRICTIONS by user): they are taken over in order.
+        Dim existing As New Dictionary(Of String, Queue(Of DataRow))
         For Each row As DataRow In table.Rows
             If row.RowState = DataRowState.Deleted Then Continue For
             Dim rowkey As String = getrowkey(row, keyindexes)
-            If Not existing.ContainsKey(rowkey) Then existing.Add(rowkey, row)
+            If Not existing.ContainsKey(rowkey) Then existing.Add(rowkey, New Queue(Of DataRow))
+            existing(rowkey).Enqueue(row)
         Next
 
-        Dim seen As New HashSet(Of DataRow)
         Dim values(table.Columns.Count - 1) As Object
         While resultset.Read()
             For i As Integer = 0 To table.Columns.Count - 1
@@ -316,25 +325,28 @@ Partial Public Class sServer
                 parts.Add(Convert.ToString(values(index), CultureInfo.InvariantCulture))
             Next
             Dim rowkey As String = String.Join(",", parts)
-            Dim row As DataRow = Nothing
+            Dim rows As Queue(Of DataRow) = Nothing
             Try
-                If existing.TryGetValue(rowkey, row) AndAlso Not seen.Contains(row) Then
+                If existing.TryGetValue(rowkey, rows) AndAlso rows.Count > 0 Then
+                    Dim row As DataRow = rows.Dequeue()
                     For i As Integer = 0 To table.Columns.Count - 1
                         If Not row(i).Equals(values(i)) Then row(i) = values(i)
                     Next
                 Else
-                    row = table.NewRow()
+                    Dim row As DataRow = table.NewRow()
                     row.ItemArray = values
                     table.Rows.Add(row)
                 End If
-                seen.Add(row)
             Catch e As Exception
                 writeloginfo("Refresh of " & tablename & " (" & rowkey & "): " & e.Message, EventLogEntryType.Warning)
             End Try
         End While
 
-        For Each row As DataRow In existing.Values
-            If Not seen.Contains(row) Then table.Rows.Remove(row)
+        ' rows no longer in the database (or outside the filter) leave the table
+        For Each rows As Queue(Of DataRow) In existing.Values
+            For Each row As DataRow In rows
+                table.Rows.Remove(row)
+            Next
         Next
     End Sub
 
