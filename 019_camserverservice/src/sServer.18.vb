@@ -54,8 +54,8 @@ Partial Public Class sServer
     ' the rest of the code does (MONO_IOMAP=all under Mono).
     Private Sub preparepaths()
         If rootpath IsNot Nothing Then Return
-        exepath = AppDomain.CurrentDomain.BaseDirectory
-        If Not exepath.EndsWith("\") AndAlso Not exepath.EndsWith("/") Then exepath &= "\"
+        ' the folder of this assembly: under mono-service the domain's base folder is the host's
+        exepath = programfolder()
         rootpath = exepath
         datapath = rootpath & "data\"
         mailpath = rootpath & "mail\"
@@ -79,6 +79,10 @@ Partial Public Class sServer
         setmetapaths(rootpath & "meta\")
         logfilepath = logpath & LOGFILENAME
     End Sub
+
+    Private Shared Function programfolder() As String
+        Return Path.GetDirectoryName(GetType(sServer).Assembly.Location) & Path.DirectorySeparatorChar
+    End Function
 
     Private Sub setmetapaths(ByVal metaroot As String)
         If Not metaroot.EndsWith("\") AndAlso Not metaroot.EndsWith("/") Then metaroot &= "\"
@@ -771,9 +775,11 @@ Partial Public Class sServer
             Catch
             End Try
             Dim target As String = logfilepath
-            If target Is Nothing Then target = AppDomain.CurrentDomain.BaseDirectory & LOGFILENAME
+            If target Is Nothing Then target = programfolder() & LOGFILENAME
+            ' the log is written also where MONO_IOMAP is not set
+            target = target.Replace("\"c, Path.DirectorySeparatorChar)
             Try
-                Directory.CreateDirectory(Path.GetDirectoryName(target.Replace("\"c, Path.DirectorySeparatorChar)))
+                Directory.CreateDirectory(Path.GetDirectoryName(target))
                 File.AppendAllText(target, line & Environment.NewLine)
             Catch
             End Try
@@ -785,12 +791,13 @@ Partial Public Class sServer
     ' The log is kept to LOGMAXSIZE: a larger one moves to service.log.old.
     Private Sub resetlogfile()
         If logfilepath Is Nothing Then Return
+        Dim target As String = logfilepath.Replace("\"c, Path.DirectorySeparatorChar)
         eventloghandle.WaitOne()
         Try
-            Dim info As New FileInfo(logfilepath)
+            Dim info As New FileInfo(target)
             If info.Exists AndAlso info.Length > LOGMAXSIZE Then
-                If File.Exists(logfilepath & ".old") Then File.Delete(logfilepath & ".old")
-                File.Move(logfilepath, logfilepath & ".old")
+                If File.Exists(target & ".old") Then File.Delete(target & ".old")
+                File.Move(target, target & ".old")
             End If
         Catch
         Finally
