@@ -98,9 +98,7 @@ Public Class HTTPDetector
 
         devicetypetable = typetable
 
-        If password <> "" Then
-            commands(2) &= Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(password))
-        End If
+        commands(2) = ATEASCMDTYPE & If(password <> "", Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(password)), "")
 
         ThreadPool.QueueUserWorkItem(AddressOf detectdevicecore, params)
 

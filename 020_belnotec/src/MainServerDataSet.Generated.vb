@@ -86,6 +86,8 @@ Partial Public Class MainServerDataSet
 
 	Private tableSECONDSTREAM As SECONDSTREAMDataTable
 
+	Private tableDEVICEGEO As DEVICEGEODataTable
+
 	Public Sub New()
 		MyBase.New
 		Me.BeginInit
@@ -216,6 +218,9 @@ Partial Public Class MainServerDataSet
 			End If
 			If (Not (ds.Tables("SECONDSTREAM")) Is Nothing) Then
 				Me.Tables.Add(New SECONDSTREAMDataTable(ds.Tables("SECONDSTREAM")))
+			End If
+			If (Not (ds.Tables("DEVICEGEO")) Is Nothing) Then
+				Me.Tables.Add(New DEVICEGEODataTable(ds.Tables("DEVICEGEO")))
 			End If
 			Me.DataSetName = ds.DataSetName
 			Me.Prefix = ds.Prefix
@@ -516,6 +521,14 @@ Partial Public Class MainServerDataSet
 		End Get
 	End Property
 
+	<System.ComponentModel.Browsable(false),  _
+	System.ComponentModel.DesignerSerializationVisibilityAttribute(System.ComponentModel.DesignerSerializationVisibility.Content)>  _
+	Public ReadOnly Property DEVICEGEO() As DEVICEGEODataTable
+		Get
+			Return Me.tableDEVICEGEO
+		End Get
+	End Property
+
 	Public Shared Function GetTypedDataSetSchema(ByVal xs As System.Xml.Schema.XmlSchemaSet) As System.Xml.Schema.XmlSchemaComplexType
 		Dim ds As MainServerDataSet = New MainServerDataSet()
 		xs.Add(ds.GetSchemaSerializable)
@@ -617,6 +630,10 @@ Partial Public Class MainServerDataSet
 	End Function
 
 	Private Function ShouldSerializeSECONDSTREAM() As Boolean
+		Return false
+	End Function
+
+	Private Function ShouldSerializeDEVICEGEO() As Boolean
 		Return false
 	End Function
 
@@ -5190,6 +5207,20 @@ Partial Public Class MainServerDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columnsensitivity As System.Data.DataColumn
+
+		Private columnthreshold As System.Data.DataColumn
+
+		Private columnminimumsize As System.Data.DataColumn
+
+		Private columnmaximumsize As System.Data.DataColumn
+
+		Private columnzones As System.Data.DataColumn
+
+		Private columninterval As System.Data.DataColumn
+
+		Private columnmode As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("MOTIONCONFIGURATION")
 			Me.InitClass
@@ -5229,6 +5260,48 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property sensitivityColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnsensitivity
+			End Get
+		End Property
+
+		Friend ReadOnly Property thresholdColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnthreshold
+			End Get
+		End Property
+
+		Friend ReadOnly Property minimumsizeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnminimumsize
+			End Get
+		End Property
+
+		Friend ReadOnly Property maximumsizeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnmaximumsize
+			End Get
+		End Property
+
+		Friend ReadOnly Property zonesColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnzones
+			End Get
+		End Property
+
+		Friend ReadOnly Property intervalColumn() As System.Data.DataColumn
+			Get
+				Return Me.columninterval
+			End Get
+		End Property
+
+		Friend ReadOnly Property modeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnmode
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As MOTIONCONFIGURATIONRow
 			Get
 				Return CType(Me.Rows(index),MOTIONCONFIGURATIONRow)
@@ -5255,11 +5328,32 @@ Partial Public Class MainServerDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnsensitivity = Me.Columns("sensitivity")
+			Me.columnthreshold = Me.Columns("threshold")
+			Me.columnminimumsize = Me.Columns("minimumsize")
+			Me.columnmaximumsize = Me.Columns("maximumsize")
+			Me.columnzones = Me.Columns("zones")
+			Me.columninterval = Me.Columns("interval")
+			Me.columnmode = Me.Columns("mode")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnsensitivity = New System.Data.DataColumn("sensitivity", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnsensitivity)
+			Me.columnthreshold = New System.Data.DataColumn("threshold", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnthreshold)
+			Me.columnminimumsize = New System.Data.DataColumn("minimumsize", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnminimumsize)
+			Me.columnmaximumsize = New System.Data.DataColumn("maximumsize", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnmaximumsize)
+			Me.columnzones = New System.Data.DataColumn("zones", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnzones)
+			Me.columninterval = New System.Data.DataColumn("interval", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columninterval)
+			Me.columnmode = New System.Data.DataColumn("mode", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnmode)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -5301,6 +5395,98 @@ Partial Public Class MainServerDataSet
 				Me(Me.tableMOTIONCONFIGURATION.idColumn) = value
 			End Set
 		End Property
+
+		Public Property sensitivity() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableMOTIONCONFIGURATION.sensitivityColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMOTIONCONFIGURATION.sensitivityColumn) = value
+			End Set
+		End Property
+
+		Public Property threshold() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableMOTIONCONFIGURATION.thresholdColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMOTIONCONFIGURATION.thresholdColumn) = value
+			End Set
+		End Property
+
+		Public Property minimumsize() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableMOTIONCONFIGURATION.minimumsizeColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMOTIONCONFIGURATION.minimumsizeColumn) = value
+			End Set
+		End Property
+
+		Public Property maximumsize() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableMOTIONCONFIGURATION.maximumsizeColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMOTIONCONFIGURATION.maximumsizeColumn) = value
+			End Set
+		End Property
+
+		Public Property zones() As String
+			Get
+				Try
+					Return CType(Me(Me.tableMOTIONCONFIGURATION.zonesColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMOTIONCONFIGURATION.zonesColumn) = value
+			End Set
+		End Property
+
+		Public Property interval() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableMOTIONCONFIGURATION.intervalColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMOTIONCONFIGURATION.intervalColumn) = value
+			End Set
+		End Property
+
+		Public Property mode() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableMOTIONCONFIGURATION.modeColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMOTIONCONFIGURATION.modeColumn) = value
+			End Set
+		End Property
+
 	End Class
 
 	<System.Serializable(),  _
@@ -6032,6 +6218,14 @@ Partial Public Class MainServerDataSet
 
 		Private columnname As System.Data.DataColumn
 
+		Private columnstartsource As System.Data.DataColumn
+
+		Private columnstopsource As System.Data.DataColumn
+
+		Private columninclude As System.Data.DataColumn
+
+		Private columnoptions As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("DYNAMICEVENT")
 			Me.InitClass
@@ -6083,6 +6277,30 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property startsourceColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnstartsource
+			End Get
+		End Property
+
+		Friend ReadOnly Property stopsourceColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnstopsource
+			End Get
+		End Property
+
+		Friend ReadOnly Property includeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columninclude
+			End Get
+		End Property
+
+		Friend ReadOnly Property optionsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnoptions
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As DYNAMICEVENTRow
 			Get
 				Return CType(Me.Rows(index),DYNAMICEVENTRow)
@@ -6111,6 +6329,10 @@ Partial Public Class MainServerDataSet
 			Me.columndeviceid = Me.Columns("deviceid")
 			Me.columnsourceid = Me.Columns("sourceid")
 			Me.columnname = Me.Columns("name")
+			Me.columnstartsource = Me.Columns("startsource")
+			Me.columnstopsource = Me.Columns("stopsource")
+			Me.columninclude = Me.Columns("include")
+			Me.columnoptions = Me.Columns("options")
 		End Sub
 
 		Private Sub InitClass()
@@ -6120,6 +6342,14 @@ Partial Public Class MainServerDataSet
 			Me.Columns.Add(Me.columnsourceid)
 			Me.columnname = New System.Data.DataColumn("name", GetType(String), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnname)
+			Me.columnstartsource = New System.Data.DataColumn("startsource", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnstartsource)
+			Me.columnstopsource = New System.Data.DataColumn("stopsource", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnstopsource)
+			Me.columninclude = New System.Data.DataColumn("include", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columninclude)
+			Me.columnoptions = New System.Data.DataColumn("options", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnoptions)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columndeviceid, Me.columnsourceid}, true))
 			Me.columndeviceid.AllowDBNull = false
 			Me.columnsourceid.AllowDBNull = false
@@ -6181,6 +6411,58 @@ Partial Public Class MainServerDataSet
 			End Get
 			Set
 				Me(Me.tableDYNAMICEVENT.nameColumn) = value
+			End Set
+		End Property
+
+		Public Property startsource() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICEVENT.startsourceColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICEVENT.startsourceColumn) = value
+			End Set
+		End Property
+
+		Public Property stopsource() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICEVENT.stopsourceColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICEVENT.stopsourceColumn) = value
+			End Set
+		End Property
+
+		Public Property include() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICEVENT.includeColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICEVENT.includeColumn) = value
+			End Set
+		End Property
+
+		Public Property options() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICEVENT.optionsColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICEVENT.optionsColumn) = value
 			End Set
 		End Property
 
@@ -9867,6 +10149,223 @@ Partial Public Class MainServerDataSet
 			End Get
 			Set
 				Me(Me.tableSECONDSTREAM.streamindexColumn) = value
+			End Set
+		End Property
+
+	End Class
+
+	<System.Serializable(),  _
+	System.Diagnostics.DebuggerStepThrough()>  _
+	Public Class DEVICEGEODataTable
+		Inherits AutoDataTable(Of DEVICEGEORow)
+
+		Private columnid As System.Data.DataColumn
+
+		Private columngeolevel As System.Data.DataColumn
+
+		Private columnlatitude As System.Data.DataColumn
+
+		Private columnlongitude As System.Data.DataColumn
+
+		Private columnsymbol As System.Data.DataColumn
+
+		Public Sub New()
+			MyBase.New("DEVICEGEO")
+			Me.InitClass
+		End Sub
+
+		Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
+			MyBase.New(info, context)
+			Me.InitVars
+		End Sub
+
+		Friend Sub New(ByVal table As System.Data.DataTable)
+			MyBase.New(table.TableName)
+			If (table.CaseSensitive <> table.DataSet.CaseSensitive) Then
+				Me.CaseSensitive = table.CaseSensitive
+			End If
+			If (table.Locale.ToString <> table.DataSet.Locale.ToString) Then
+				Me.Locale = table.Locale
+			End If
+			If (table.Namespace <> table.DataSet.Namespace) Then
+				Me.Namespace = table.Namespace
+			End If
+			Me.Prefix = table.Prefix
+			Me.MinimumCapacity = table.MinimumCapacity
+			Me.DisplayExpression = table.DisplayExpression
+		End Sub
+
+		<System.ComponentModel.Browsable(false)>  _
+		Public ReadOnly Property Count() As Integer
+			Get
+				Return Me.Rows.Count
+			End Get
+		End Property
+
+		Friend ReadOnly Property idColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnid
+			End Get
+		End Property
+
+		Friend ReadOnly Property geolevelColumn() As System.Data.DataColumn
+			Get
+				Return Me.columngeolevel
+			End Get
+		End Property
+
+		Friend ReadOnly Property latitudeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnlatitude
+			End Get
+		End Property
+
+		Friend ReadOnly Property longitudeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnlongitude
+			End Get
+		End Property
+
+		Friend ReadOnly Property symbolColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnsymbol
+			End Get
+		End Property
+
+		Public Default ReadOnly Property Item(ByVal index As Integer) As DEVICEGEORow
+			Get
+				Return CType(Me.Rows(index),DEVICEGEORow)
+			End Get
+		End Property
+
+		Public Overloads Sub AddDEVICEGEORow(ByVal row As DEVICEGEORow)
+			Me.Rows.Add(row)
+		End Sub
+
+		Public Function FindByid(ByVal id As Integer) As DEVICEGEORow
+			Return CType(Me.Rows.Find(New Object() {id}),DEVICEGEORow)
+		End Function
+
+		Public Overrides Function Clone() As System.Data.DataTable
+			Dim cln As DEVICEGEODataTable = CType(MyBase.Clone,DEVICEGEODataTable)
+			cln.InitVars
+			Return cln
+		End Function
+
+		Protected Overrides Function CreateInstance() As System.Data.DataTable
+			Return New DEVICEGEODataTable()
+		End Function
+
+		Friend Sub InitVars()
+			Me.columnid = Me.Columns("id")
+			Me.columngeolevel = Me.Columns("geolevel")
+			Me.columnlatitude = Me.Columns("latitude")
+			Me.columnlongitude = Me.Columns("longitude")
+			Me.columnsymbol = Me.Columns("symbol")
+		End Sub
+
+		Private Sub InitClass()
+			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnid)
+			Me.columngeolevel = New System.Data.DataColumn("geolevel", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columngeolevel)
+			Me.columnlatitude = New System.Data.DataColumn("latitude", GetType(Double), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnlatitude)
+			Me.columnlongitude = New System.Data.DataColumn("longitude", GetType(Double), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnlongitude)
+			Me.columnsymbol = New System.Data.DataColumn("symbol", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnsymbol)
+			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
+			Me.columnid.AllowDBNull = false
+			Me.columnid.Unique = true
+		End Sub
+
+		Public Function NewDEVICEGEORow() As DEVICEGEORow
+			Return CType(Me.NewRow,DEVICEGEORow)
+		End Function
+
+		Protected Overrides Function NewRowFromBuilder(ByVal builder As System.Data.DataRowBuilder) As System.Data.DataRow
+			Return New DEVICEGEORow(builder)
+		End Function
+
+		Protected Overrides Function GetRowType() As System.Type
+			Return GetType(DEVICEGEORow)
+		End Function
+
+		Public Sub RemoveDEVICEGEORow(ByVal row As DEVICEGEORow)
+			Me.Rows.Remove(row)
+		End Sub
+	End Class
+
+	<System.Diagnostics.DebuggerStepThrough()>  _
+	Public Class DEVICEGEORow
+		Inherits System.Data.DataRow
+
+		Private tableDEVICEGEO As DEVICEGEODataTable
+
+		Friend Sub New(ByVal rb As System.Data.DataRowBuilder)
+			MyBase.New(rb)
+			Me.tableDEVICEGEO = CType(Me.Table,DEVICEGEODataTable)
+		End Sub
+
+		Public Property id() As Integer
+			Get
+				Return CType(Me(Me.tableDEVICEGEO.idColumn),Integer)
+			End Get
+			Set
+				Me(Me.tableDEVICEGEO.idColumn) = value
+			End Set
+		End Property
+
+		Public Property geolevel() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICEGEO.geolevelColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICEGEO.geolevelColumn) = value
+			End Set
+		End Property
+
+		Public Property latitude() As Double
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICEGEO.latitudeColumn),Double)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICEGEO.latitudeColumn) = value
+			End Set
+		End Property
+
+		Public Property longitude() As Double
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICEGEO.longitudeColumn),Double)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICEGEO.longitudeColumn) = value
+			End Set
+		End Property
+
+		Public Property symbol() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICEGEO.symbolColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICEGEO.symbolColumn) = value
 			End Set
 		End Property
 
