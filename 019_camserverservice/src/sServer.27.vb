@@ -606,7 +606,11 @@ Partial Public Class sServer
         senddeviceupdate(clientcontext, "geosymbol", deviceid, True, row.symbol)
     End Sub
 
+    ''' <summary>
+    ''' The device's map place. The table is read again first: the service start does not load it.
+    ''' </summary>
     Private Function getgeorow(ByVal deviceid As Short) As MainServerDataSet.DEVICEGEORow
+        refreshserverdataset("DEVICEGEO", "id", "")
         Dim rows() As MainServerDataSet.DEVICEGEORow = serverdataset.DEVICEGEO.Select("id=" & Converter.ToString(deviceid))
         If rows.Length > 0 Then Return rows(0)
         Dim row As MainServerDataSet.DEVICEGEORow = serverdataset.DEVICEGEO.NewDEVICEGEORow()
