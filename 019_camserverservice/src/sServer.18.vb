@@ -843,8 +843,14 @@ Partial Public Class sServer
             detachclientcommander()
             detachvirtualserver()
             detachnetmanager()
+            For Each searcher As Object In New Object() {searcher1, searcher2, searcher3}
+                If searcher IsNot Nothing Then searcher.Detach()
+            Next
+            If dlnacoreserver IsNot Nothing Then detachdlnaserver()
+            If streaminghttpserver IsNot Nothing Then streaminghttpserver.Close()
             detachcaptureengine()
             detachrecorders()
+            mailsender.Close()
             For Each split As SQLiteSplitData In New SQLiteSplitData() {facesplitdata, personsplitdata, vehiclesplitdata, transactsplitdata}
                 If split IsNot Nothing Then split.Close()
             Next

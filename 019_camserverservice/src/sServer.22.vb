@@ -94,7 +94,13 @@ Partial Public Class sServer
     ''' attached, the record streams computed and the clients told the states.
     ''' </summary>
     Private Sub start2()
+        attachrecorders()
+        attachmatrix()
+        attachnetmanager()
+        attachmetaengines(0)
+        attachsearchers()
         attachbasedevices(False)
+        If getsystemvalue(1, "DLNA") = Converter.ToString(True) Then attachdlnaserver()
 
         managerecordstreams(globaltimer.GetDayIndex(), globaltimer.GetQuarterIndex())
 
@@ -298,7 +304,7 @@ Partial Public Class sServer
 
         If changes.Count = 0 Then Exit Sub
 
-        Const UPDATEEVENTSOURCEKEY As Integer = 9101
+        Const UPDATEEVENTSOURCEKEY As Integer = 9301
         serverdata.PrepareQuery(UPDATEEVENTSOURCEKEY, "UPDATE EVENTSOURCES SET id=? WHERE id=?")
         serverdata.EnsureAtomicStart()
         For Each change As KeyValuePair(Of Integer, Integer) In changes

@@ -13,17 +13,17 @@ Partial Public Class sServer
 
     ' Keys of the prepared statements of this file (server database, metadata database and the
     ' transaction split database).
-    Private Const QUERYLPROPTIONSELECT As Integer = 9101
-    Private Const QUERYLPROPTIONSAVE As Integer = 9102
-    Private Const QUERYLPROPTIONDELETE As Integer = 9103
-    Private Const QUERYUICOPTIONSELECT As Integer = 9104
-    Private Const QUERYUICOPTIONSAVE As Integer = 9105
-    Private Const QUERYUICOPTIONDELETE As Integer = 9106
-    Private Const QUERYLPRMASKSELECT As Integer = 9107
-    Private Const QUERYLPRMASKSAVE As Integer = 9108
-    Private Const QUERYSYSTEMSAVE As Integer = 9109
-    Private Const QUERYMOTIONSELECT As Integer = 9110
-    Private Const QUERYTRANSACTLOAD As Integer = 9130
+    Private Const QUERYLPROPTIONSELECT As Integer = 9501
+    Private Const QUERYLPROPTIONSAVE As Integer = 9502
+    Private Const QUERYLPROPTIONDELETE As Integer = 9503
+    Private Const QUERYUICOPTIONSELECT As Integer = 9504
+    Private Const QUERYUICOPTIONSAVE As Integer = 9505
+    Private Const QUERYUICOPTIONDELETE As Integer = 9506
+    Private Const QUERYLPRMASKSELECT As Integer = 9507
+    Private Const QUERYLPRMASKSAVE As Integer = 9508
+    Private Const QUERYSYSTEMSAVE As Integer = 9509
+    Private Const QUERYMOTIONSELECT As Integer = 9510
+    Private Const QUERYTRANSACTLOAD As Integer = 9530
 
     Private Const ADDONOPTIONCOUNT As Integer = 7
     Private transactqueryregistered As Boolean

@@ -11,12 +11,12 @@ Partial Public Class sServer
     ' Stored metadata (plates, wagon numbers) and the searches over stored object data; counters;
     ' mail notifications; the external event API and the port forwarder.
 
-    Private Const QUERYMETADATAINSERT As Integer = 9121
-    Private Const QUERYMETADATASTOP As Integer = 9122
-    Private Const QUERYMETADATASELECT As Integer = 9123
-    Private Const QUERYMETADATAROW As Integer = 9124
-    Private Const QUERYMETADATAPLATES As Integer = 9125
-    Private Const QUERYADMINEMAILSMTP As Integer = 9126
+    Private Const QUERYMETADATAINSERT As Integer = 9521
+    Private Const QUERYMETADATASTOP As Integer = 9522
+    Private Const QUERYMETADATASELECT As Integer = 9523
+    Private Const QUERYMETADATAROW As Integer = 9524
+    Private Const QUERYMETADATAPLATES As Integer = 9525
+    Private Const QUERYADMINEMAILSMTP As Integer = 9526
     Private Const SEARCHRESULTBATCH As Integer = 50
 
     Private metadatatableready As Boolean
