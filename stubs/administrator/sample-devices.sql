@@ -10,6 +10,6 @@ VALUES(1,'File replay','/srv/replay',0,'','',0,202,0,0,0,0,0,0,0,0,0,0,'',0,0,0)
 INSERT INTO DEVICES(id,name,address,port,username,password,usessl,devicetypeid,ptz,audiomode,audiodeviceid,detailoffset,recordoffset,dewarptype,encrypt,iomodel,persistent,recordingruleid,siaaccount,siadevice,syncedge,tourid)
 VALUES(2,'Fake MJPEG','127.0.0.1',80,'','',0,9001,0,0,0,0,0,0,0,0,0,0,'',0,0,0);
 INSERT INTO STREAMS(deviceid,streamid,mediatypeid,resolutionid,framerate,primaryframerate,secondaryframerate,compression,profile,bitrate,maxbitrate,bitratepriority,rotation,custom,virtual,token,buffer,noaspect,secondstream,streamindex)
-VALUES(1,0,1,0,10,10,5,50,'',0,0,0,0,0,0,'',0,0,0,0);
+VALUES(1,1,1,0,10,10,5,50,'',0,0,0,0,0,0,'',0,0,0,0);
 INSERT INTO STREAMS(deviceid,streamid,mediatypeid,resolutionid,framerate,primaryframerate,secondaryframerate,compression,profile,bitrate,maxbitrate,bitratepriority,rotation,custom,virtual,token,buffer,noaspect,secondstream,streamindex)
-VALUES(2,0,1,0,10,10,5,50,'',0,0,0,0,0,0,'',0,0,0,0);
+VALUES(2,1,1,0,10,10,5,50,'',0,0,0,0,0,0,'',0,0,0,0);
