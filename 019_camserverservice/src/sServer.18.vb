@@ -848,6 +848,7 @@ Partial Public Class sServer
             Next
             If dlnacoreserver IsNot Nothing Then detachdlnaserver()
             If streaminghttpserver IsNot Nothing Then streaminghttpserver.Close()
+            detachbasedevices()
             detachcaptureengine()
             detachrecorders()
             mailsender.Close()

@@ -161,6 +161,17 @@ Partial Public Class sServer
         Next
     End Sub
 
+    ''' <summary>
+    ''' At shutdown: the parsers of every attached device stop (a file device's replay thread would
+    ''' keep the process alive).
+    ''' </summary>
+    Private Sub detachbasedevices()
+        If basedevicedescriptors Is Nothing Then Exit Sub
+        For index As Integer = 0 To basedevicedescriptors.Length - 1
+            If basedevicedescriptors(index) IsNot Nothing Then detachdeviceparsers(CShort(index + 1))
+        Next
+    End Sub
+
 #End Region
 
 #Region "States and uploads"

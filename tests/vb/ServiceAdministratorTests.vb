@@ -109,27 +109,34 @@ Public Class ServiceAdministratorTests
             Dim store As String = Path.Combine(service.Folder, "store")
             Dim replay As String = Path.Combine(service.Folder, "replay")
             Directory.CreateDirectory(replay)
-            Dim always As New String("3"c, 96)
-            service.Sql("server.db", File.ReadAllText(Path.Combine(sampledir(), "sample-devices.sql")) & vbLf &
-                        "UPDATE DEVICES SET address='" & replay & "' WHERE id=1;" & vbLf &
-                        "INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(1,0,'" & store & "',1000,0);" & vbLf &
-                        "INSERT INTO RECORDINGRULES(id,name,low,average,high,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(1,'always',1,1,5,'" & String.Join("','", Enumerable.Repeat(always, 7)) & "');" & vbLf &
-                        "UPDATE DEVICES SET recordingruleid=1 WHERE id=2;")
+            ' the file device replays an H.264 clip (baseline: the MP4 reader takes no B-frames)
+            Using encoder As Process = Process.Start(New ProcessStartInfo("ffmpeg", "-loglevel error -f lavfi -i testsrc=size=160x120:rate=10 -t 10 -c:v libx264 -profile:v baseline -pix_fmt yuv420p -g 10 """ & Path.Combine(replay, "clip.mp4") & """") With {.UseShellExecute = False})
+                encoder.WaitForExit()
+            End Using
+            ' the fake MJPEG camera sends fake\fake.jpg beside the program
             Directory.CreateDirectory(Path.Combine(service.Folder, "fake"))
             File.WriteAllBytes(Path.Combine(service.Folder, "fake", "fake.jpg"), Convert.FromBase64String(FAKEJPEG))
+            ' both record all day (rule 1: type 3 in every quarter, 5 pictures a minute) into store
+            Dim always As New String("3"c, 96)
+            service.Sql("server.db", File.ReadAllText(Path.Combine(sampledir(), "sample-devices.sql")) & vbLf &
+                        "UPDATE DEVICES SET address='file://" & replay & "' WHERE id=1;" & vbLf &
+                        "INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(1,0,'" & store & "',1000,0);" & vbLf &
+                        "INSERT INTO RECORDINGRULES(id,name,low,average,high,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(1,'always',1,1,5,'" & String.Join("','", Enumerable.Repeat(always, 7)) & "');" & vbLf &
+                        "UPDATE DEVICES SET recordingruleid=1;")
 
             Using administrator As StandInRun = newadministrator(service, 10230)
                 service.Start()
                 Assert.True(service.WaitLog("Devices attached - 2"), service.Log)
-                ' both have a descriptor; the fake camera records by its rule (5 pictures a minute, high)
-                Assert.True(administrator.WaitText("1 < recorder | states | 1 | 1:-1:0,2:5:1"), administrator.Text)
-                ' its matrix channel is open: the fake parser's pictures reach the recorder
-                Dim media As String = Path.Combine(store, "2", "media.dat")
-                Dim watch As Stopwatch = Stopwatch.StartNew()
-                While watch.ElapsedMilliseconds < 15000 AndAlso Not (File.Exists(media) AndAlso New FileInfo(media).Length > 0)
-                    Thread.Sleep(200)
-                End While
-                Assert.True(File.Exists(media) AndAlso New FileInfo(media).Length > 0, "nothing recorded for device 2")
+                Assert.True(administrator.WaitText("1 < recorder | states | 1 | 1:5:1,2:5:1"), administrator.Text)
+                ' their matrix channels are open: the pictures of both parsers reach the recorder
+                For Each deviceid As String In {"1", "2"}
+                    Dim media As String = Path.Combine(store, deviceid, "media.dat")
+                    Dim watch As Stopwatch = Stopwatch.StartNew()
+                    While watch.ElapsedMilliseconds < 15000 AndAlso Not (File.Exists(media) AndAlso New FileInfo(media).Length > 0)
+                        Thread.Sleep(200)
+                    End While
+                    Assert.True(File.Exists(media) AndAlso New FileInfo(media).Length > 0, "nothing recorded for device " & deviceid)
+                Next
                 Assert.True(service.Stop())
             End Using
             Assert.Equal("1|202" & vbLf & "2|9001", service.Sql("server.db", "SELECT id, devicetypeid FROM DEVICES ORDER BY id;"))
