@@ -3,6 +3,7 @@
 -- them after the administrator stand-in has identified it and sent dataset.xml (start2 -> attachbasedevices).
 -- Device 1: "file" device (type 202, brand 202) replaying the recordings in a folder (address = folder).
 -- Device 2: fake MJPEG camera (type 9001, fakevideo), its pictures come from the service's fake folder.
+-- Stream 1 is a device's primary stream (live view and recording read it).
 -- Columns as the service reads them (MainServerDataSet DEVICES and STREAMS); a column the database
 -- holds beyond these keeps its default.
 INSERT INTO DEVICES(id,name,address,port,username,password,usessl,devicetypeid,ptz,audiomode,audiodeviceid,detailoffset,recordoffset,dewarptype,encrypt,iomodel,persistent,recordingruleid,siaaccount,siadevice,syncedge,tourid)
@@ -10,6 +11,6 @@ VALUES(1,'File replay','/srv/replay',0,'','',0,202,0,0,0,0,0,0,0,0,0,0,'',0,0,0)
 INSERT INTO DEVICES(id,name,address,port,username,password,usessl,devicetypeid,ptz,audiomode,audiodeviceid,detailoffset,recordoffset,dewarptype,encrypt,iomodel,persistent,recordingruleid,siaaccount,siadevice,syncedge,tourid)
 VALUES(2,'Fake MJPEG','127.0.0.1',80,'','',0,9001,0,0,0,0,0,0,0,0,0,0,'',0,0,0);
 INSERT INTO STREAMS(deviceid,streamid,mediatypeid,resolutionid,framerate,primaryframerate,secondaryframerate,compression,profile,bitrate,maxbitrate,bitratepriority,rotation,custom,virtual,token,buffer,noaspect,secondstream,streamindex)
-VALUES(1,0,1,0,10,10,5,50,'',0,0,0,0,0,0,'',0,0,0,0);
+VALUES(1,1,1,0,10,10,5,50,'',0,0,0,0,0,0,'',0,0,0,0);
 INSERT INTO STREAMS(deviceid,streamid,mediatypeid,resolutionid,framerate,primaryframerate,secondaryframerate,compression,profile,bitrate,maxbitrate,bitratepriority,rotation,custom,virtual,token,buffer,noaspect,secondstream,streamindex)
-VALUES(2,0,1,0,10,10,5,50,'',0,0,0,0,0,0,'',0,0,0,0);
+VALUES(2,1,1,0,10,10,5,50,'',0,0,0,0,0,0,'',0,0,0,0);
