@@ -1867,7 +1867,7 @@ Partial Public Class sServer
                             If uvalues < 5 Then valid = False
                             If Not valid Then Exit Select
 
-                            handlesystem2set(values(4), values(5))
+                            handlesystem2set(clientcontext.clientcontext, values(4), values(5))
 
                     End Select
 

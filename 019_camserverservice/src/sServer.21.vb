@@ -112,6 +112,19 @@ Partial Public Class sServer
 
     End Sub
 
+    ''' <summary>
+    ''' "system2 set" of a client: a setting of this server (SYSTEM2 of server.db, as the GPU and
+    ''' DLNA settings are kept); every client hears the new value.
+    ''' </summary>
+    Private Sub handlesystem2set(ByVal clientcontext As Short, ByVal variable As String, ByVal value As String)
+
+        setserversystemvalue(variable, value)
+        refreshserverdataset("SYSTEM2", "variable", "")
+        clientcommander.SendCommandToAll(New String() {"system2", "set", variable, value})
+        clientcommander.SendCommand(New String() {"system2", "setresult", "ok"}, clientcontext)
+
+    End Sub
+
 #End Region
 
 #Region "Administrator e-mail"
