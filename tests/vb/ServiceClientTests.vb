@@ -6,8 +6,9 @@ Imports solrenor
 Imports Xunit
 
 ' The service (019) started once for the client link tests, with ports of its own (10150-10158),
-' the administrator stand-in connected with a dataset of three users (admin with every right,
-' viewer with none, old3 to be renamed), all confirmed, and Debian's aiosmtpd as the mail server.
+' the administrator stand-in connected with a dataset of five users (admin with every right,
+' viewer with none, old3 to be renamed, late confirmed only by a test, Same123 with its name as
+' password), and Debian's aiosmtpd as the mail server.
 Public Class ServiceClientFixture
     Implements IDisposable
 
@@ -53,10 +54,10 @@ Public Class ServiceClientFixture
         Assert.True(Administrator.WaitText("listening on"), Administrator.Text)
         Service.Start()
         Assert.True(Administrator.WaitText("> dataset | get | administrator |"), Administrator.Text)
-        For Each userid As String In {"1", "2", "3"}
+        For Each userid As String In {"1", "2", "3", "5"}
             Administrator.Send("user|confirm|" & userid & "|en")
         Next
-        Assert.True(Administrator.WaitText("> user | confirm | 3 | en"), Administrator.Text)
+        Assert.True(Administrator.WaitText("> user | confirm | 5 | en"), Administrator.Text)
     End Sub
 
     ''' <summary>
@@ -68,12 +69,13 @@ Public Class ServiceClientFixture
         Dim sampleadmin As String = Regex.Match(sample, "<USERS>.*?</USERS>", RegexOptions.Singleline).Value
         Dim admin As String = Regex.Replace(sampleadmin, "<password>[^<]*</password>", "<password>" & hash & "</password>")
         Dim users As New StringBuilder(admin & vbLf)
-        For Each user As String() In {New String() {"2", "viewer"}, New String() {"3", "old3"}}
+        For Each user As String() In {New String() {"2", "viewer"}, New String() {"3", "old3"}, New String() {"4", "late"}, New String() {"5", "Same123"}}
             Dim row As String = admin.Replace("<id>1</id>", "<id>" & user(0) & "</id>").Replace("<internalid>1001</internalid>", "<internalid>100" & user(0) & "</internalid>")
             row = row.Replace("<username>admin</username>", "<username>" & user(1) & "</username>").Replace("<group>ADMINISTRATOR</group>", "<group>USER</group>")
+            If user(1) = "Same123" Then row = row.Replace(hash, belnotec.HashHelper.MD5Hash(user(1)))
             users.Append(row.Replace("<adminsection>11111111</adminsection>", "<adminsection>00000000</adminsection>") & vbLf)
         Next
-        For Each userid As String In {"1", "2", "3"}
+        For Each userid As String In {"1", "2", "3", "4", "5"}
             users.Append("<USERPROFILES><userid>" & userid & "</userid><serverid>1</serverid><profile></profile></USERPROFILES>" & vbLf)
         Next
         Return sample.Replace(sampleadmin, users.ToString())
@@ -140,6 +142,24 @@ Public Class ServiceClientTests
         text = fixture.RunClient(exitcode, "admin", ServiceClientFixture.PASSWORD, "net ping")
         Assert.True(exitcode = 0, text)
         Assert.Contains("<< user loginresult ok 1 1", text)
+
+        ' A password equal to the user name counts as expired.
+        text = fixture.RunClient(exitcode, "Same123", "Same123", "net ping")
+        Assert.Equal(2, exitcode)
+        Assert.Contains("<< user loginresult passwordexpired", text)
+    End Sub
+
+    <Fact>
+    Public Sub LoginWaitsForTheAdministratorsConfirmation()
+        Dim exitcode As Integer
+        Dim text As String = ""
+        Dim client As New Thread(Sub() text = fixture.RunClient(exitcode, "late", ServiceClientFixture.PASSWORD, "net ping"))
+        client.Start()
+        Thread.Sleep(1500)
+        fixture.Administrator.Send("user|confirm|4|en")
+        client.Join()
+        Assert.True(exitcode = 0, text)
+        Assert.Contains("<< user loginresult ok 4 1", text)
     End Sub
 
     <Fact>
