@@ -62,7 +62,7 @@ Public Class ServiceClientFixture
 
     ''' <summary>
     ''' The stand-in's sample dataset with PASSWORD for admin (a password equal to the user name
-    ''' counts as expired), two more users and a profile on server 1 for each (no profile, no login).
+    ''' counts as expired), four more users and a profile on server 1 for each (no profile, no login).
     ''' </summary>
     Private Shared Function makedataset(ByVal sample As String) As String
         Dim hash As String = belnotec.HashHelper.MD5Hash(PASSWORD)
@@ -76,6 +76,7 @@ Public Class ServiceClientFixture
             users.Append(row.Replace("<adminsection>11111111</adminsection>", "<adminsection>00000000</adminsection>") & vbLf)
         Next
         For Each userid As String In {"1", "2", "3", "4", "5"}
+            If userid = "1" AndAlso sample.Contains("<USERPROFILES>") Then Continue For
             users.Append("<USERPROFILES><userid>" & userid & "</userid><serverid>1</serverid><profile></profile></USERPROFILES>" & vbLf)
         Next
         Return sample.Replace(sampleadmin, users.ToString())
