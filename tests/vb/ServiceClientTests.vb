@@ -51,13 +51,18 @@ Public Class ServiceClientFixture
         mailserver.BeginOutputReadLine()
 
         Administrator = New StandInRun("stubs/administrator", "administrator.exe", "-port " & ADMINISTRATORPORT.ToString() & " -identification """ & Path.Combine(stubs, "identification.txt") & """ -dataset """ & dataset & """")
-        Assert.True(Administrator.WaitText("listening on"), Administrator.Text)
-        Service.Start()
-        Assert.True(Administrator.WaitText("> dataset | get | administrator |"), Administrator.Text)
-        For Each userid As String In {"1", "2", "3", "5"}
-            Administrator.Send("user|confirm|" & userid & "|en")
-        Next
-        Assert.True(Administrator.WaitText("> user | confirm | 5 | en"), Administrator.Text)
+        Try
+            Assert.True(Administrator.WaitText("listening on"), Administrator.Text)
+            Service.Start()
+            Assert.True(Administrator.WaitText("> dataset | get | administrator |"), Administrator.Text)
+            For Each userid As String In {"1", "2", "3", "5"}
+                Administrator.Send("user|confirm|" & userid & "|en")
+            Next
+            Assert.True(Administrator.WaitText("> user | confirm | 5 | en"), Administrator.Text)
+        Catch
+            Dispose()
+            Throw
+        End Try
     End Sub
 
     ''' <summary>
