@@ -3,6 +3,7 @@
 -- them after the administrator stand-in has identified it and sent dataset.xml (start2 -> attachbasedevices).
 -- Device 1: "file" device (type 202, brand 202) replaying the recordings in a folder (address = file:// and the folder's full path; it replays the .mp4 and .ats files in it).
 -- Device 2: fake MJPEG camera (type 9001, fakevideo), its pictures come from the service's fake folder.
+-- Stream 1 is a device's primary stream (live view and recording read it).
 -- Columns as the service reads them (MainServerDataSet DEVICES and STREAMS); a column the database
 -- holds beyond these keeps its default.
 INSERT INTO DEVICES(id,name,address,port,username,password,usessl,devicetypeid,ptz,audiomode,audiodeviceid,detailoffset,recordoffset,dewarptype,encrypt,iomodel,persistent,recordingruleid,siaaccount,siadevice,syncedge,tourid)
