@@ -12,17 +12,14 @@ Partial Public Class sServer
 #Region "Administrator link"
 
     ''' <summary>
-    ''' Builds a fresh administrator commander and wires its three events. The heartbeat and
-    ''' dataset timers are made once, stopped; the identification and the dataset arm them.
+    ''' Builds a fresh administrator commander and wires its three events (the heartbeat and
+    ''' dataset timers are made at the start, attachspecialtimers).
     ''' </summary>
     Private Sub openadministratorcommander()
         administratorcommander = New BaseCommander()
         AddHandler administratorcommander.Command, AddressOf administratorcommandhandler
         AddHandler administratorcommander.Connected, AddressOf administratorconnectedhandler
         AddHandler administratorcommander.Disconnected, AddressOf administratordisconnectedhandler
-
-        If heartbeattimer Is Nothing Then heartbeattimer = New Timer(AddressOf administratorheartbeatelapsed, Nothing, Timeout.Infinite, Timeout.Infinite)
-        If datasettimer Is Nothing Then datasettimer = New Timer(AddressOf administratordatasetelapsed, Nothing, Timeout.Infinite, Timeout.Infinite)
     End Sub
 
     ''' <summary>
@@ -49,40 +46,6 @@ Partial Public Class sServer
             centralunlock()
         End If
         writeloginfo("Administrator disconnected - " & keyadmin, EventLogEntryType.Warning)
-    End Sub
-
-    ''' <summary>
-    ''' One heartbeat a second while the administrator asked for it ("heartbeat start").
-    ''' </summary>
-    Private Sub administratorheartbeatelapsed(ByVal state As Object)
-        If sharedmutex.TryEnter Then
-            If administratorcommander IsNot Nothing AndAlso administratorcommander.ServerConnected Then
-                administratorcommander.SendCommand(New String() {"heartbeat", Converter.ToString(serverrealid)}, 0, 0, False, 0, Nothing)
-            End If
-            sharedmutex.Leave()
-        End If
-    End Sub
-
-    ''' <summary>
-    ''' Sends the dataset status (the server dataset, so the administrator knows the devices, their
-    ''' streams and event sources) 2 s after the administrator dataset arrived and then every
-    ''' DATASETINTERVAL.
-    ''' </summary>
-    Private Sub administratordatasetelapsed(ByVal state As Object)
-        If sharedmutex.TryEnter Then
-            If datasetdueinterval <> -1 AndAlso administratorcommander IsNot Nothing AndAlso administratorcommander.ServerConnected Then
-                Dim datasetxml As String = ""
-                If centrallock() Then
-                    datasetxml = serverdataset.GetXml()
-                    centralunlock()
-                End If
-                If datasetxml <> "" Then
-                    administratorcommander.SendCommand(New String() {"dataset", "status", Converter.ToString(serverrealid), Converter.ToString(CommonShared.GetLicensedNumber(serverdataset, 3, False)), datasetxml}, 0, 0, False, 0, Nothing)
-                End If
-                datasetdueinterval = DATASETINTERVAL
-            End If
-            sharedmutex.Leave()
-        End If
     End Sub
 
 #End Region
