@@ -82,11 +82,14 @@ Public Class ServiceAdministratorTests
     End Sub
 
     <Fact>
-    Public Sub IdentificationRefusedForOtherTrialAndLowerLevel()
-        ' SYSTEM TRIALID 5 against the administrator's trial 7; FEATURELEVEL 3 against level 1
+    Public Sub IdentificationRefusedDropsTheLink()
+        ' SYSTEM TRIALID 5 against the administrator's trial 7; FEATURELEVEL 3 against level 1;
+        ' server id 1000 up while a device id is above 128; a backup server that has devices
         Dim cases()() As String = {
             New String() {"UPDATE SYSTEM SET value='5' WHERE variable='TRIALID';", "trialid=7", "5|0"},
-            New String() {"UPDATE SYSTEM SET value='3' WHERE variable='FEATURELEVEL';", "level=1", "0|3"}}
+            New String() {"UPDATE SYSTEM SET value='3' WHERE variable='FEATURELEVEL';", "level=1", "0|3"},
+            New String() {"INSERT INTO DEVICES(id,name,devicetypeid) VALUES(129,'Camera 129',9001);", "id=1000", "0|0"},
+            New String() {"INSERT INTO DEVICES(id,name,devicetypeid) VALUES(1,'Camera 1',9001);", "backup=1", "0|0"}}
         For Each item() As String In cases
             Using service As ServiceRun = newservice(10220, item(0))
                 Using administrator As StandInRun = newadministrator(service, 10220, item(1))
