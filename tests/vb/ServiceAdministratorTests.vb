@@ -154,14 +154,30 @@ Public Class ServiceAdministratorTests
                 Assert.True(administrator.WaitText("1 < dataset | status | 1"), administrator.Text)
                 Dim mark As Integer = administrator.Text.Length
 
-                ' families whose handlers only change the administrator dataset or tell clients
+                ' a desktop client of user 1 (admin), let in once the administrator confirmed it
+                administrator.Send("user|confirm|1|en")
+                Assert.True(waitafter(administrator, mark, "1 > user | confirm | 1 | en"), administrator.Text)
+                Using client As New StandInRun("stubs/client", "client.exe", "-port 10241 -user admin -password Admin1pass -wait 20 ""net ping""")
+                    Assert.True(client.WaitText("<< user loginresult ok"), client.Text)
+                    ' families the service passes on to the clients
+                    administrator.Send("dynamicschedule|updateall|3,4")
+                    administrator.Send("deviceeventsource|add|77|Door|1|")
+                    administrator.Send("guard|table|1|g1")
+                    administrator.Send("eventchannel|close|1")
+                    Assert.True(client.WaitText("<< dynamicschedule updateall 3,4"), client.Text)
+                    Assert.True(client.WaitText("<< deviceeventsource add 77 Door 1"), client.Text)
+                    Assert.True(client.WaitText("<< guard table g1"), client.Text)
+                    Assert.True(client.WaitText("<< eventchannel close"), client.Text)
+                End Using
+
+                ' families whose handlers only change the service's copy of the administrator dataset
                 For Each command As String In {
                     "system|autobackup|3|2", "objectdata|target|5|1|0|0|AAAA", "device|add|7|1|Cam|127.0.0.1|p|2|1",
-                    "eventex|confirm|none", "lpr|plate|1", "server|update2|1|0", "deviceeventsource|remove|99999",
-                    "object|remove|5", "objectelement|remove|5|1", "dynamicschedule|updateall|", "timesource|remove|1|99",
-                    "custombutton|run|1|1|0|0", "user|confirm|1|en", "system2|set|AUTOBACKUPDAYS|4", "smtp|delete|99",
+                    "eventex|confirm|none", "lpr|plate|1", "server|update2|1|0",
+                    "object|remove|5", "objectelement|remove|5|1", "timesource|remove|1|99",
+                    "custombutton|run|1|1|0|0", "system2|set|AUTOBACKUPDAYS|4", "smtp|delete|99",
                     "cert|delete|99", "policy|user|update|1|8|0|0|0|0|0|0|0", "adminemail|centralize|0|0|0",
-                    "guard|table|1|", "eventchannel|close|1", "customobject|remove|99"}
+                    "customobject|remove|99"}
                     administrator.Send(command)
                 Next
 
