@@ -148,7 +148,7 @@ Public Class ServiceAdministratorTests
 
     <Fact>
     Public Sub RouterRunsOneCommandOfEachFamily()
-        Using service As ServiceRun = newservice(10240, "")
+        Using service As ServiceRun = newservice(10240, "", File.ReadAllText(Path.Combine(sampledir(), "sample-devices.sql")))
             Using administrator As StandInRun = newadministrator(service, 10240)
                 service.Start()
                 Assert.True(administrator.WaitText("1 < dataset | status | 1"), administrator.Text)
@@ -181,10 +181,14 @@ Public Class ServiceAdministratorTests
                     administrator.Send(command)
                 Next
 
-                ' an event rule for a source of server 2 that records device 2 here, then that event
+                ' an event rule for a source of server 2 that records device 2 here, then that event:
+                ' device 2 takes the record request and the recorder states go up again
                 Dim now As Long = DateTime.UtcNow.ToFileTimeUtc()
+                mark = administrator.Text.Length
                 administrator.Send("eventdevice|add|255745|1|2|1|1||0")
                 administrator.Send("event|255745|" & now.ToString() & "|2|msg|10|0|srv|src|dev|p1|p2|0|d2|")
+                Assert.True(waitafter(administrator, mark, "1 < recorder | states | 1 | 1:-1:0,2:-1:0"), administrator.Text)
+
                 administrator.Send("heartbeat|start|1")
                 administrator.Send("eventlist|1")
                 administrator.Send("face|detect|1|1|50||jpg|1")
@@ -193,7 +197,6 @@ Public Class ServiceAdministratorTests
                 administrator.Send("cluster|resume|5")
                 administrator.Send("dataset|get|administrator|" & File.ReadAllText(Path.Combine(sampledir(), "dataset.xml")).Replace(vbCr, "").Replace(vbLf, " ").Replace("<?xml version=""1.0"" standalone=""yes""?>", "") & "|0")
 
-                Assert.True(waitafter(administrator, mark, "1 < recorder | states | 1 |"), administrator.Text)
                 Assert.True(waitafter(administrator, mark, "1 < heartbeat | beat | 1"), administrator.Text)
                 Assert.True(waitafter(administrator, mark, "1 < eventlist | 1"), administrator.Text)
                 Assert.True(waitafter(administrator, mark, "1 < face | detect | 1 | 1"), administrator.Text)
