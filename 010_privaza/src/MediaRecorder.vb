@@ -168,8 +168,8 @@ Partial Public Class MediaRecorder
     End Sub
 
     ''' <summary>
-    ''' Opens the device's files on first use. On failure nothing is kept, so the next sample tries
-    ''' again. New time order and keyframe chains start after every open.
+    ''' Opens the device's files on first use. On failure DiskStatus tells it and nothing is kept,
+    ''' so the next sample tries again. New time order and keyframe chains start after every open.
     ''' </summary>
     Private Function getdevice(ByVal deviceid As Short) As RecordDevice
         Dim device As RecordDevice = Nothing
@@ -187,6 +187,7 @@ Partial Public Class MediaRecorder
             Catch ex As Exception
                 safeclose(device.mediastream)
                 safeclose(device.indexstream)
+                RaiseEvent DiskStatus(Me, recorderrootpath, 1)
                 Return Nothing
             End Try
             recorderdevices.Add(deviceid, device)

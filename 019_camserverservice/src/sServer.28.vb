@@ -262,7 +262,7 @@ Partial Public Class sServer
         If index < 0 Then Exit Sub
         Dim ticks As Long = DateTime.UtcNow.Ticks
         SyncLock recorderstatusticks
-            If ticks - recorderstatusticks(index) < RECORDERLOGINTERVAL \ 10 Then Exit Sub
+            If ticks - recorderstatusticks(index) < RECORDERLOGINTERVAL Then Exit Sub
             recorderstatusticks(index) = ticks
         End SyncLock
         writeloginfo("Recorder " & Converter.ToString(index + 1) & " cannot write to the media store " & path, EventLogEntryType.Error)
@@ -278,7 +278,7 @@ Partial Public Class sServer
         SyncLock recordertimestampticks
             Dim last As Long
             recordertimestampticks.TryGetValue(deviceid, last)
-            If ticks - last < RECORDERLOGINTERVAL \ 10 Then Exit Sub
+            If ticks - last < RECORDERLOGINTERVAL Then Exit Sub
             recordertimestampticks(deviceid) = ticks
         End SyncLock
         writeloginfo("Device " & Converter.ToString(deviceid) & " sent a sample " & Converter.ToString((lasttimestamp - timestamp) \ 10000) & " ms older than its last recorded one; it was not recorded", EventLogEntryType.Warning)

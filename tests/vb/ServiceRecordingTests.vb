@@ -1,0 +1,221 @@
+Imports System.IO
+Imports System.Threading
+Imports belnotec
+Imports privaza
+
+' Recording, replay, export, bookmarks and media stores of the running service (019): a "file"
+' device (brand 202) replays a folder holding one small .ats recording, the service records it
+' into the media store of its MEDIASTORES row under a recording rule of the server database, and
+' a client (stubs/client) logged in over the command link works on the recorded time. One
+' service serves the class; ports 10400-10499.
+Public Class ServiceRecordingFixture
+    Implements IDisposable
+
+    Public Const ADMINPORT As Integer = 10400
+    Public Const SERVERPORT As Integer = 10401
+    Public Const PICTURES As Integer = 20
+
+    Public ReadOnly Service As ServiceRun
+    Public ReadOnly Administrator As StandInRun
+    Public ReadOnly Work As String
+    Public ReadOnly Store As String
+    Public ReadOnly Unwritable As String
+
+    Public Sub New()
+        Work = Path.Combine(Path.GetTempPath(), "recording-" & Guid.NewGuid().ToString("N"))
+        Dim replay As String = Path.Combine(Work, "replay")
+        Directory.CreateDirectory(replay)
+        Store = Path.Combine(Work, "store1")
+        ' A store below a plain file can never be created.
+        File.WriteAllText(Path.Combine(Work, "plainfile"), "")
+        Unwritable = Path.Combine(Work, "plainfile", "store2")
+        writerecording(Path.Combine(replay, "a.ats"))
+
+        Service = New ServiceRun()
+        Service.WriteIni("ADMIN=127.0.0.1")
+        Service.Start()
+        Service.WaitLog("Service started")
+        Service.Stop()
+        Dim ports() As String = {"ADMINISTRATORPORT", "10400", "SERVERPORT", "10401", "EVENTPORT", "10402", "VIRTUALPORT", "10403", "CLOUDPORT", "10404", "SERVERWEBPORT", "10480", "DLNAPORT", "10490", "MULTICASTMEDIAPORT", "10410"}
+        Dim sql As New Text.StringBuilder
+        For n As Integer = 0 To ports.Length - 1 Step 2
+            sql.AppendLine("UPDATE SYSTEM SET value='" & ports(n + 1) & "' WHERE variable='" & ports(n) & "';")
+        Next
+        ' Rule 1 records every frame (type 3, high) in every quarter of every day.
+        Dim schedule As String = New String("3"c, 96)
+        sql.AppendLine("INSERT INTO RECORDINGRULES(id,name,low,average,high,speedup,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(1,'always',9999,9999,9999,0,'" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "');")
+        sql.AppendLine("INSERT INTO DEVICES(id,name,address,devicetypeid,recordingruleid) VALUES(1,'File replay','file://" & replay & "',202,1);")
+        sql.AppendLine("INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate,compression) VALUES(1,1,1,10,10,5,50);")
+        sql.AppendLine("INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(1,0,'" & Store & "',1000000000,0);")
+        sql.AppendLine("INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(2,1,'" & Unwritable & "',1000000000,0);")
+        ' Recorder context 1 (the client's recorder 2) records the device under rule 1 as well.
+        sql.AppendLine("INSERT INTO DEVICERECORDINGRULE(deviceid,recordingruleid2) VALUES(1,1);")
+        Service.Sql("server.db", sql.ToString())
+
+        ' The sample dataset of the administrator stand-in, with a password other than the user
+        ' name ("recorder1"; the service refuses a password equal to the name as expired) and a
+        ' profile of user 1 on this server (without one the login is refused).
+        Dim stub As String = Path.Combine(ServiceRun.RepoRoot(), "stubs", "administrator")
+        Dim dataset As String = File.ReadAllText(Path.Combine(stub, "dataset.xml"))
+        dataset = dataset.Replace("ISMvKXpXpadDiUoOSoAfww==", "/yNCqdjxOLg/h6YGI0rIiA==")
+        dataset = dataset.Replace("</MainAdministratorDataSet>", "  <USERPROFILES><userid>1</userid><serverid>1</serverid><profile>1</profile></USERPROFILES>" & vbLf & "</MainAdministratorDataSet>")
+        File.WriteAllText(Path.Combine(Work, "dataset.xml"), dataset)
+        Administrator = New StandInRun("stubs/administrator", "administrator.exe", "-port " & ADMINPORT & " -identification """ & Path.Combine(stub, "identification.txt") & """ -dataset """ & Path.Combine(Work, "dataset.xml") & """")
+        Service.Start()
+        ' The administrator confirms its user 1 ("admin") for this server once the devices run.
+        Service.WaitLog("Devices attached")
+        Administrator.Send("user|confirm|1|en")
+    End Sub
+
+    ''' <summary>
+    ''' PICTURES MJPEG pictures 100 ms apart, each marked with its number at byte 40.
+    ''' </summary>
+    Private Shared Sub writerecording(ByVal file As String)
+        Using stream As New FileStream(file, FileMode.Create)
+            Dim header(15) As Byte
+            header(0) = 10 : header(1) = 10 : header(2) = 10 : header(3) = 11
+            Buffer.BlockCopy(BitConverter.GetBytes(PICTURES), 0, header, 4, 4)
+            stream.Write(header, 0, 16)
+            For i As Integer = 0 To PICTURES - 1
+                Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, SAMPLEVIDEOSUBTYPE.MJPEG, 1, 64, 1000000L + i * 1000000L, 100L * i)
+                sample.samplebuffer(40) = CByte(i + 1)
+                stream.Write(sample.samplebuffer, 0, sample.datasize)
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A logged-in client; commands are typed with Send, replies read with WaitText.
+    ''' </summary>
+    Public Function NewClient() As StandInRun
+        Dim client As New StandInRun("stubs/client", "client.exe", "-port " & SERVERPORT & " -user admin -password recorder1 -wait 1")
+        Return client
+    End Function
+
+    ''' <summary>
+    ''' Waits until the device has recorded at least count pictures into the store.
+    ''' </summary>
+    Public Function WaitRecorded(ByVal count As Integer) As Boolean
+        Dim index As String = Path.Combine(Store, "1", "index.dat")
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While watch.ElapsedMilliseconds < 30000
+            If File.Exists(index) AndAlso New FileInfo(index).Length >= count * MediaIndex.SIZE Then Return True
+            Thread.Sleep(100)
+        End While
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' The fields of the nth line (1: the first) the client received that starts with the given
+    ''' fields.
+    ''' </summary>
+    Public Shared Function Reply(ByVal client As StandInRun, ByVal start As String, Optional ByVal nth As Integer = 1) As String()
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Do
+            Dim count As Integer = 0
+            For Each line As String In client.Text.Split(ControlChars.Lf)
+                If line.StartsWith("<< " & start) Then count += 1
+                If count = nth Then Return line.Trim().Substring(3).Split(" "c)
+            Next
+            If watch.ElapsedMilliseconds > 15000 Then Throw New Xunit.Sdk.XunitException("no reply " & start & ":" & vbLf & client.Text)
+            Thread.Sleep(100)
+        Loop
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Service.Dispose()
+        Administrator.Dispose()
+        Try
+            Directory.Delete(Work, True)
+        Catch ex As Exception
+        End Try
+    End Sub
+End Class
+
+Public Class ServiceRecordingTests
+    Implements IClassFixture(Of ServiceRecordingFixture)
+
+    Private ReadOnly fixture As ServiceRecordingFixture
+
+    Public Sub New(ByVal fixture As ServiceRecordingFixture)
+        Me.fixture = fixture
+    End Sub
+
+    Private Shared Function now() As Long
+        Return DateTime.UtcNow.ToFileTimeUtc()
+    End Function
+
+    <Fact>
+    Public Sub ADeviceRecordsToItsMediaStore()
+        Assert.True(fixture.WaitRecorded(5), fixture.Service.Log)
+        Assert.True(New FileInfo(Path.Combine(fixture.Store, "1", "media.dat")).Length > 0)
+    End Sub
+
+    <Fact>
+    Public Sub AnExportIsReadBackInOrder()
+        Assert.True(fixture.WaitRecorded(ServiceRecordingFixture.PICTURES))
+        Using client As StandInRun = fixture.NewClient()
+            client.Send("media load -1 0 1 " & (now() - 6000000000L) & " " & now() & " 1 0 label note")
+            Dim result() As String = ServiceRecordingFixture.Reply(client, "media loadresult")
+            Assert.NotNull(result)
+            Assert.Equal("1", result(2))
+            Dim file As String = Path.Combine(fixture.Service.Folder, "http", "export", result(3))
+            Assert.True(IO.File.Exists(file), client.Text)
+
+            Dim engine As New FileReplayEngine(Nothing, 1, "", False)
+            Assert.True(engine.ParseFileAsync(file))
+            Dim marks As New List(Of Byte)
+            Dim sample As MediaSample = engine.GetNextSample(False)
+            While sample IsNot Nothing
+                marks.Add(sample.samplebuffer(40))
+                sample = engine.GetNextSample(False)
+            End While
+            Assert.True(marks.Count >= ServiceRecordingFixture.PICTURES)
+            ' the file device replays pictures 1 to 20 again and again
+            For n As Integer = 1 To marks.Count - 1
+                Assert.Equal(marks(n - 1) Mod ServiceRecordingFixture.PICTURES + 1, CInt(marks(n)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ABookmarkIsSetAndFound()
+        Dim start As Long = now() - 20000000L
+        Using client As StandInRun = fixture.NewClient()
+            client.Send("bookmark create 1 " & start & " " & now() & " door entrance 0")
+            Dim created() As String = ServiceRecordingFixture.Reply(client, "bookmark createresult")
+            Assert.Equal("ok", created(2))
+            client.Send("media smart bookmark -1 1 1 " & (start - 10000000L))
+            Dim found() As String = ServiceRecordingFixture.Reply(client, "media smart bookmark")
+            Assert.Equal({"media", "smart", "bookmark", "1", start.ToString()}, found)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AMediaStoreIsCreatedAndRemoved()
+        Dim store As String = Path.Combine(fixture.Work, "store3")
+        Using client As StandInRun = fixture.NewClient()
+            client.Send("mediastore create " & store & " 1000000 2 0 0")
+            Dim created() As String = ServiceRecordingFixture.Reply(client, "mediastore createresult")
+            Assert.Equal("ok", created(3))
+            Assert.True(fixture.Service.WaitLog("Recorder 3 records to the media store " & store))
+            Assert.True(Directory.Exists(store))
+            client.Send("mediastore map " & store)
+            Dim mapped() As String = ServiceRecordingFixture.Reply(client, "mediastore mapresult")
+            Assert.Equal({created(4), "2", "1000000"}, {mapped(3), mapped(4), mapped(5)})
+
+            client.Send("mediastore remove " & created(4))
+            Assert.Equal("ok", ServiceRecordingFixture.Reply(client, "mediastore removeresult")(3))
+            Assert.NotNull(ServiceRecordingFixture.Reply(client, "mediastore deleted 3 " & store & " 1"))
+            Assert.False(Directory.Exists(store))
+            client.Send("mediastore map " & store)
+            Assert.Equal("-1", ServiceRecordingFixture.Reply(client, "mediastore mapresult", 2)(3))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnUnwritableStoreIsReported()
+        Assert.True(fixture.Service.WaitLog("Recorder 2 cannot write to the media store " & fixture.Unwritable), fixture.Service.Log)
+    End Sub
+
+End Class
