@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Threading
+Imports System.Net.WebSockets
 Imports belnotec
 Imports privaza
 
@@ -13,6 +14,7 @@ Public Class ServiceRecordingFixture
 
     Public Const ADMINPORT As Integer = 10400
     Public Const SERVERPORT As Integer = 10401
+    Public Const WEBPORT As Integer = 10480
     Public Const PICTURES As Integer = 20
 
     Public ReadOnly Service As ServiceRun
@@ -32,7 +34,7 @@ Public Class ServiceRecordingFixture
         writerecording(Path.Combine(replay, "a.ats"))
 
         Service = New ServiceRun()
-        Service.WriteIni("ADMIN=127.0.0.1")
+        Service.WriteIni("ADMIN=127.0.0.1", "HTTPPORT=10485")
         Service.Start()
         Service.WaitLog("Service started")
         Service.Stop()
@@ -60,7 +62,9 @@ Public Class ServiceRecordingFixture
         dataset = dataset.Replace("ISMvKXpXpadDiUoOSoAfww==", "/yNCqdjxOLg/h6YGI0rIiA==")
         dataset = dataset.Replace("</MainAdministratorDataSet>", "  <USERPROFILES><userid>1</userid><serverid>1</serverid><profile>1</profile></USERPROFILES>" & vbLf & "</MainAdministratorDataSet>")
         File.WriteAllText(Path.Combine(Work, "dataset.xml"), dataset)
-        Administrator = New StandInRun("stubs/administrator", "administrator.exe", "-port " & ADMINPORT & " -identification """ & Path.Combine(stub, "identification.txt") & """ -dataset """ & Path.Combine(Work, "dataset.xml") & """")
+        ' Its identification, with the web client server (HTTP + WebSockets on SERVERWEBPORT) on.
+        File.WriteAllText(Path.Combine(Work, "identification.txt"), File.ReadAllText(Path.Combine(stub, "identification.txt")).Replace("webclient=0", "webclient=1"))
+        Administrator = New StandInRun("stubs/administrator", "administrator.exe", "-port " & ADMINPORT & " -identification """ & Path.Combine(Work, "identification.txt") & """ -dataset """ & Path.Combine(Work, "dataset.xml") & """")
         Service.Start()
         ' The administrator confirms its user 1 ("admin") for this server once the devices run.
         Service.WaitLog("Devices attached")
@@ -216,6 +220,78 @@ Public Class ServiceRecordingTests
     <Fact>
     Public Sub AnUnwritableStoreIsReported()
         Assert.True(fixture.Service.WaitLog("Recorder 2 cannot write to the media store " & fixture.Unwritable), fixture.Service.Log)
+    End Sub
+
+    Private Shared Sub sendweb(ByVal socket As ClientWebSocket, ByVal ParamArray values() As String)
+        Dim data() As Byte = Text.Encoding.UTF8.GetBytes("<web>nortevio<|>observer<|>" & String.Join("<|>", values) & "</web>")
+        socket.SendAsync(New ArraySegment(Of Byte)(data), WebSocketMessageType.Text, True, CancellationToken.None).Wait(5000)
+    End Sub
+
+    ''' <summary>
+    ''' The next whole message: its type and bytes.
+    ''' </summary>
+    Private Shared Function receiveweb(ByVal socket As ClientWebSocket, ByRef kind As WebSocketMessageType, Optional ByVal timeoutms As Integer = 10000) As Byte()
+        Dim message As New MemoryStream
+        Dim buffer(65535) As Byte
+        Using cancel As New CancellationTokenSource(timeoutms)
+            Do
+                Dim result As WebSocketReceiveResult = socket.ReceiveAsync(New ArraySegment(Of Byte)(buffer), cancel.Token).Result
+                message.Write(buffer, 0, result.Count)
+                kind = result.MessageType
+                If result.EndOfMessage Then Return message.ToArray()
+            Loop
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub AReplayOfARecordedTimeGivesItsPicturesInOrder()
+        Assert.True(fixture.WaitRecorded(ServiceRecordingFixture.PICTURES + 5))
+        ' the recorded times, from the store's index
+        Dim times As New List(Of Long)
+        Dim index() As Byte
+        Using stream As New FileStream(Path.Combine(fixture.Store, "1", "index.dat"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            ReDim index(CInt(stream.Length) - 1)
+            stream.Read(index, 0, index.Length)
+        End Using
+        For offset As Integer = 0 To index.Length - MediaIndex.SIZE Step MediaIndex.SIZE
+            times.Add(BitConverter.ToInt64(index, offset))
+        Next
+
+        ' A login of a user already logged in closes the older login and is refused: the second
+        ' one goes through.
+        Dim control As ClientWebSocket = Nothing
+        Dim kind As WebSocketMessageType
+        For attempt As Integer = 1 To 2
+            control = New ClientWebSocket
+            ' the service takes WebSockets from browsers only: with an Origin
+            control.Options.SetRequestHeader("Origin", "http://127.0.0.1")
+            control.ConnectAsync(New Uri("ws://127.0.0.1:" & ServiceRecordingFixture.WEBPORT & "/control"), CancellationToken.None).Wait(10000)
+            sendweb(control, "login", "admin", "recorder1", "1.0.0")
+            Dim answer As String = Text.Encoding.UTF8.GetString(receiveweb(control, kind))
+            If answer.Contains("<|>ok") Then Exit For
+            control.Dispose()
+            control = Nothing
+        Next
+        Assert.NotNull(control)
+        Using replay As New ClientWebSocket
+            replay.Options.SetRequestHeader("Origin", "http://127.0.0.1")
+            replay.ConnectAsync(New Uri("ws://127.0.0.1:" & ServiceRecordingFixture.WEBPORT & "/replaymedia"), CancellationToken.None).Wait(10000)
+            Dim connectionid As String = Text.Encoding.UTF8.GetString(receiveweb(replay, kind))
+
+            ' ten recorded pictures one after another, forward (direction 1); times in ms since 1970
+            Dim javabase As Long = New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToFileTimeUtc()
+            Dim marks As New List(Of Integer)
+            For n As Integer = 2 To 11
+                sendweb(control, "media", "loadsample", "1", ((times(n) - javabase + 9999) \ 10000).ToString(), connectionid, "1")
+                Dim picture() As Byte = receiveweb(replay, kind)
+                Assert.Equal(WebSocketMessageType.Binary, kind)
+                marks.Add(picture(40 - MediaSample.HEADERSIZE))
+            Next
+            For n As Integer = 1 To marks.Count - 1
+                Assert.Equal(marks(n - 1) Mod ServiceRecordingFixture.PICTURES + 1, marks(n))
+            Next
+        End Using
+        control.Dispose()
     End Sub
 
 End Class
