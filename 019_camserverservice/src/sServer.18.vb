@@ -592,11 +592,13 @@ Partial Public Class sServer
     End Sub
 
     ''' <summary>
-    ''' Every minute: free disk space, the daily split data clean-up, the time zone and the log size.
+    ''' Every minute: due backup tasks, free disk space, the daily split data clean-up, the time zone
+    ''' and the log size.
     ''' </summary>
     Private Sub periodictimerelapsed(ByVal state As Object)
         If Not centrallock() Then Return
         Try
+            runbackuptasks()
             periodicspacecheckcounter += 1
             If periodicspacecheckcounter >= PERIODICSPACECHECKTICKS Then
                 periodicspacecheckcounter = 0

@@ -394,6 +394,55 @@ Partial Public Class sServer
 
     End Sub
 
+    Private Const RECORDERQUERYBACKUPSELECT As Integer = 2933
+    Private backuptasksdone As New HashSet(Of Integer)
+
+    ''' <summary>
+    ''' Runs every backup task whose time (first date and time to last date and time, times in
+    ''' seconds of the day) has passed and that has not run since the service started: each
+    ''' device of its list is written by the recorder that holds its recording at the start, in
+    ''' half-hour backup files under the target (MediaBackupTask). retention is the task's day
+    ''' limit; options bits 0 to 3 the naming (server name and camera name in the folders, both
+    ''' in the file name, date folder above the camera); a password encrypts the files (128 bit).
+    ''' Called every minute and when a task is created or updated.
+    ''' </summary>
+    Private Sub runbackuptasks()
+        Dim rows As SQLiteResultSet = runrecorderresult(serverdata, RECORDERQUERYBACKUPSELECT, "SELECT id,target,password,firstdate,firsttime,lastdate,lasttime,retention,options,devices FROM BACKUPTASK")
+        While rows.Read()
+            Dim id As Integer = Converter.ToInteger(rows.Item(0), True)
+            Dim first As Date = New Date(Converter.ToLong(rows.Item(3), True)).AddSeconds(Converter.ToInteger(rows.Item(4), True))
+            Dim last As Date = New Date(Converter.ToLong(rows.Item(5), True)).AddSeconds(Converter.ToInteger(rows.Item(6), True))
+            If last <= first OrElse last > Now Then Continue While
+            Dim isnew As Boolean
+            SyncLock backuptasksdone
+                isnew = backuptasksdone.Add(id)
+            End SyncLock
+            If Not isnew Then Continue While
+
+            Dim options As Integer = Converter.ToInteger(rows.Item(8), True)
+            Dim naming As String = Converter.ToString(options And 1) & " " & Converter.ToString((options >> 1) And 1) & " " & Converter.ToString((options >> 2) And 1) & " " & Converter.ToString((options >> 3) And 1)
+            Dim password As String = rows.Item(2)
+            For Each deviceid As Short In parsedevicelist(rows.Item(9))
+                Dim devicerows() As MainServerDataSet.DEVICESRow = serverdataset.DEVICES.Select("id=" & Converter.ToString(deviceid))
+                If devicerows.Length = 0 Then Continue For
+                Dim context As Integer = getrecordercontext(deviceid, first.ToUniversalTime().ToFileTimeUtc(), False, True)
+                If context = -1 Then Continue For
+                Dim task As New MediaBackupTask(serverrealid, id, rows.Item(1), password, deviceid, first, CInt((last - first).TotalSeconds), 0, Converter.ToInteger(rows.Item(7), True), "", If(password = "", 0, 2), naming)
+                task.SetNames(servername, devicerows(0).name)
+                task.SetCallback(AddressOf backuptaskcallback)
+                recorders(context).Backup(task, serveraeskey128, serveraeskey192, serveraeskey256)
+            Next
+        End While
+    End Sub
+
+    Private Sub backuptaskcallback(ByVal task As MediaBackupTask)
+        If task.writeerror Then
+            writeloginfo("Backup task " & Converter.ToString(task.basetaskid) & " could not write device " & Converter.ToString(task.basedeviceid) & " to " & task.basetargetpath, EventLogEntryType.Error)
+        Else
+            writeloginfo("Backup task " & Converter.ToString(task.basetaskid) & " wrote device " & Converter.ToString(task.basedeviceid) & " to " & task.basetargetpath, EventLogEntryType.Information)
+        End If
+    End Sub
+
     Private Sub edgeuploadmediahandler(ByVal filelist As List(Of String))
         Dim files As New List(Of String)(filelist)
         ThreadPool.QueueUserWorkItem(Sub(state)

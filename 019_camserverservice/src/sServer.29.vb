@@ -651,6 +651,7 @@ Partial Public Class sServer
             Return
         End If
         refreshserverdataset("BACKUPTASK", "id", "")
+        runbackuptasks()
 
         clientcommander.SendCommandToAll(New String() {"backuptask", "create", Converter.ToString(id), name, target, username, Converter.ToString(schedule), Converter.ToString(firstdate), Converter.ToString(firsttime), Converter.ToString(lastdate), Converter.ToString(lasttime), Converter.ToString(period), Converter.ToString(retention), Converter.ToString(options), devices})
         clientcommander.SendCommand(New String() {"backuptask", "createresult", name, "ok", Converter.ToString(id)}, clientcontext)
@@ -666,6 +667,10 @@ Partial Public Class sServer
             Return
         End If
         refreshserverdataset("BACKUPTASK", "id", "")
+        SyncLock backuptasksdone
+            backuptasksdone.Remove(id)
+        End SyncLock
+        runbackuptasks()
 
         clientcommander.SendCommandToAll(New String() {"backuptask", "update", Converter.ToString(id), name, target, username, Converter.ToString(schedule), Converter.ToString(firstdate), Converter.ToString(firsttime), Converter.ToString(lastdate), Converter.ToString(lasttime), Converter.ToString(period), Converter.ToString(retention), Converter.ToString(options), devices})
         clientcommander.SendCommand(New String() {"backuptask", "updateresult", Converter.ToString(id), "ok"}, clientcontext)

@@ -149,6 +149,17 @@ Public Class ServiceRecordingTests
         Return DateTime.UtcNow.ToFileTimeUtc()
     End Function
 
+    ''' <summary>
+    ''' The pictures 1 to 20 of the file device one after another; the device replays its file
+    ''' again and again and the recorder drops a picture that comes older than the last one
+    ''' recorded, which may happen where a new round starts.
+    ''' </summary>
+    Private Shared Sub assertinorder(ByVal marks As List(Of Integer))
+        For n As Integer = 1 To marks.Count - 1
+            Assert.True(marks(n) = marks(n - 1) + 1 OrElse marks(n) < marks(n - 1), String.Join(",", marks))
+        Next
+    End Sub
+
     <Fact>
     Public Sub ADeviceRecordsToItsMediaStore()
         Assert.True(fixture.WaitRecorded(5), fixture.Service.Log)
@@ -157,7 +168,7 @@ Public Class ServiceRecordingTests
 
     <Fact>
     Public Sub AnExportIsReadBackInOrder()
-        Assert.True(fixture.WaitRecorded(ServiceRecordingFixture.PICTURES))
+        Assert.True(fixture.WaitRecorded(2 * ServiceRecordingFixture.PICTURES))
         Using client As StandInRun = fixture.NewClient()
             client.Send("media load -1 0 1 " & (now() - 6000000000L) & " " & now() & " 1 0 label note")
             Dim result() As String = ServiceRecordingFixture.Reply(client, "media loadresult")
@@ -168,7 +179,7 @@ Public Class ServiceRecordingTests
 
             Dim engine As New FileReplayEngine(Nothing, 1, "", False)
             Assert.True(engine.ParseFileAsync(file))
-            Dim marks As New List(Of Byte)
+            Dim marks As New List(Of Integer)
             Dim sample As MediaSample = engine.GetNextSample(False)
             While sample IsNot Nothing
                 marks.Add(sample.samplebuffer(40))
@@ -176,9 +187,7 @@ Public Class ServiceRecordingTests
             End While
             Assert.True(marks.Count >= ServiceRecordingFixture.PICTURES)
             ' the file device replays pictures 1 to 20 again and again
-            For n As Integer = 1 To marks.Count - 1
-                Assert.Equal(marks(n - 1) Mod ServiceRecordingFixture.PICTURES + 1, CInt(marks(n)))
-            Next
+            assertinorder(marks)
         End Using
     End Sub
 
@@ -287,11 +296,40 @@ Public Class ServiceRecordingTests
                 Assert.Equal(WebSocketMessageType.Binary, kind)
                 marks.Add(picture(40 - MediaSample.HEADERSIZE))
             Next
-            For n As Integer = 1 To marks.Count - 1
-                Assert.Equal(marks(n - 1) Mod ServiceRecordingFixture.PICTURES + 1, marks(n))
-            Next
+            assertinorder(marks)
         End Using
         control.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub ABackupTaskWritesABackupThatIsReadBack()
+        Assert.True(fixture.WaitRecorded(2 * ServiceRecordingFixture.PICTURES))
+        Dim target As String = Path.Combine(fixture.Work, "backup")
+        ' the last 30 s, dates as the client sends them (Date.ToBinary), times in seconds of the day
+        Dim last As Date = DateTime.Now.AddSeconds(-1)
+        Dim first As Date = last.AddSeconds(-30)
+        Using client As StandInRun = fixture.NewClient()
+            client.Send("backuptask create nightly " & target & " user  0 " & first.Date.ToBinary() & " " & CInt(first.TimeOfDay.TotalSeconds) & " " & last.Date.ToBinary() & " " & CInt(last.TimeOfDay.TotalSeconds) & " 0 7 0 1")
+            Dim created() As String = ServiceRecordingFixture.Reply(client, "backuptask createresult")
+            Assert.Equal("ok", created(3))
+            Assert.True(fixture.Service.WaitLog("Backup task " & created(4) & " wrote device 1 to " & target), fixture.Service.Log)
+        End Using
+
+        Dim files() As String = Directory.GetFiles(target, "*.galvefen", SearchOption.AllDirectories)
+        Assert.NotEmpty(files)
+        Array.Sort(files)
+        Dim marks As New List(Of Integer)
+        For Each file As String In files
+            Dim engine As New FileReplayEngine(Nothing, 1, "", False)
+            Assert.True(engine.ParseFileAsync(file))
+            Dim sample As MediaSample = engine.GetNextSample(False)
+            While sample IsNot Nothing
+                marks.Add(sample.samplebuffer(40))
+                sample = engine.GetNextSample(False)
+            End While
+        Next
+        Assert.True(marks.Count >= ServiceRecordingFixture.PICTURES)
+        assertinorder(marks)
     End Sub
 
 End Class
