@@ -48,6 +48,11 @@ Public Class ServiceRecordingFixture
         sql.AppendLine("INSERT INTO RECORDINGRULES(id,name,low,average,high,speedup,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(1,'always',9999,9999,9999,0,'" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "');")
         sql.AppendLine("INSERT INTO DEVICES(id,name,address,devicetypeid,recordingruleid) VALUES(1,'File replay','file://" & replay & "',202,1);")
         sql.AppendLine("INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate,compression) VALUES(1,1,1,10,10,5,50);")
+        ' Device 2 replays the same folder under rule 2, which records in no quarter.
+        Dim never As String = New String("0"c, 96)
+        sql.AppendLine("INSERT INTO RECORDINGRULES(id,name,low,average,high,speedup,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(2,'never',9999,9999,9999,0,'" & never & "','" & never & "','" & never & "','" & never & "','" & never & "','" & never & "','" & never & "');")
+        sql.AppendLine("INSERT INTO DEVICES(id,name,address,devicetypeid,recordingruleid) VALUES(2,'File replay 2','file://" & replay & "',202,2);")
+        sql.AppendLine("INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate,compression) VALUES(2,1,1,10,10,5,50);")
         sql.AppendLine("INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(1,0,'" & Store & "',1000000000,0);")
         sql.AppendLine("INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(2,1,'" & Unwritable & "',1000000000,0);")
         ' Recorder context 1 (the client's recorder 2) records the device under rule 1 as well.
@@ -161,9 +166,12 @@ Public Class ServiceRecordingTests
     End Sub
 
     <Fact>
-    Public Sub ADeviceRecordsToItsMediaStore()
-        Assert.True(fixture.WaitRecorded(5), fixture.Service.Log)
+    Public Sub ADeviceRecordsToItsMediaStoreWhenItsRuleSaysSo()
+        Assert.True(fixture.WaitRecorded(2 * ServiceRecordingFixture.PICTURES), fixture.Service.Log)
         Assert.True(New FileInfo(Path.Combine(fixture.Store, "1", "media.dat")).Length > 0)
+        ' device 2 sends the same pictures, but its rule records in no quarter
+        Assert.True(fixture.Service.WaitLog("Devices attached - 2"))
+        Assert.False(File.Exists(Path.Combine(fixture.Store, "2", "index.dat")))
     End Sub
 
     <Fact>
@@ -228,7 +236,15 @@ Public Class ServiceRecordingTests
 
     <Fact>
     Public Sub AnUnwritableStoreIsReported()
+        ' recorder 2 records device 1 into a store below a plain file
         Assert.True(fixture.Service.WaitLog("Recorder 2 cannot write to the media store " & fixture.Unwritable), fixture.Service.Log)
+        ' a store that cannot be created
+        Dim store As String = Path.Combine(fixture.Work, "plainfile", "store4")
+        Using client As StandInRun = fixture.NewClient()
+            client.Send("mediastore create " & store & " 1000000 3 0 0")
+            Assert.NotNull(ServiceRecordingFixture.Reply(client, "mediastore created 4 " & store & " 0"))
+            Assert.True(fixture.Service.WaitLog("The media store " & store & " could not be created"))
+        End Using
     End Sub
 
     Private Shared Sub sendweb(ByVal socket As ClientWebSocket, ByVal ParamArray values() As String)
