@@ -404,9 +404,10 @@ Partial Public Class sServer
     ''' half-hour backup files under the target (MediaBackupTask). retention is the task's day
     ''' limit; options bits 0 to 3 the naming (server name and camera name in the folders, both
     ''' in the file name, date folder above the camera); a password encrypts the files (128 bit).
-    ''' Called every minute and when a task is created or updated.
+    ''' Called every minute and when a task is created or updated, once the devices are attached.
     ''' </summary>
     Private Sub runbackuptasks()
+        If Not startupcompleted Then Exit Sub
         Dim rows As SQLiteResultSet = runrecorderresult(serverdata, RECORDERQUERYBACKUPSELECT, "SELECT id,target,password,firstdate,firsttime,lastdate,lasttime,retention,options,devices FROM BACKUPTASK")
         While rows.Read()
             Dim id As Integer = Converter.ToInteger(rows.Item(0), True)
