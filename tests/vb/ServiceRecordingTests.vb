@@ -59,14 +59,10 @@ Public Class ServiceRecordingFixture
         sql.AppendLine("INSERT INTO DEVICERECORDINGRULE(deviceid,recordingruleid2) VALUES(1,1);")
         Service.Sql("server.db", sql.ToString())
 
-        ' The sample dataset of the administrator stand-in, with a password other than the user
-        ' name ("recorder1"; the service refuses a password equal to the name as expired) and a
-        ' profile of user 1 on this server (without one the login is refused).
+        ' The sample dataset of the administrator stand-in: user "admin" with the password "Admin1pass"
+        ' and a profile on this server.
         Dim stub As String = Path.Combine(ServiceRun.RepoRoot(), "stubs", "administrator")
-        Dim dataset As String = File.ReadAllText(Path.Combine(stub, "dataset.xml"))
-        dataset = dataset.Replace("ISMvKXpXpadDiUoOSoAfww==", "/yNCqdjxOLg/h6YGI0rIiA==")
-        dataset = dataset.Replace("</MainAdministratorDataSet>", "  <USERPROFILES><userid>1</userid><serverid>1</serverid><profile>1</profile></USERPROFILES>" & vbLf & "</MainAdministratorDataSet>")
-        File.WriteAllText(Path.Combine(Work, "dataset.xml"), dataset)
+        File.Copy(Path.Combine(stub, "dataset.xml"), Path.Combine(Work, "dataset.xml"))
         ' Its identification, with the web client server (HTTP + WebSockets on SERVERWEBPORT) on.
         File.WriteAllText(Path.Combine(Work, "identification.txt"), File.ReadAllText(Path.Combine(stub, "identification.txt")).Replace("webclient=0", "webclient=1"))
         Administrator = New StandInRun("stubs/administrator", "administrator.exe", "-port " & ADMINPORT & " -identification """ & Path.Combine(Work, "identification.txt") & """ -dataset """ & Path.Combine(Work, "dataset.xml") & """")
@@ -97,7 +93,7 @@ Public Class ServiceRecordingFixture
     ''' A logged-in client; commands are typed with Send, replies read with WaitText.
     ''' </summary>
     Public Function NewClient() As StandInRun
-        Dim client As New StandInRun("stubs/client", "client.exe", "-port " & SERVERPORT & " -user admin -password recorder1 -wait 1")
+        Dim client As New StandInRun("stubs/client", "client.exe", "-port " & SERVERPORT & " -user admin -password Admin1pass -wait 1")
         Return client
     End Function
 
@@ -291,7 +287,7 @@ Public Class ServiceRecordingTests
             ' the service takes WebSockets from browsers only: with an Origin
             control.Options.SetRequestHeader("Origin", "http://127.0.0.1")
             control.ConnectAsync(New Uri("ws://127.0.0.1:" & ServiceRecordingFixture.WEBPORT & "/control"), CancellationToken.None).Wait(10000)
-            sendweb(control, "login", "admin", "recorder1", "1.0.0")
+            sendweb(control, "login", "admin", "Admin1pass", "1.0.0")
             Dim answer As String = Text.Encoding.UTF8.GetString(receiveweb(control, kind))
             If answer.Contains("<|>ok") Then Exit For
             control.Dispose()
