@@ -1,0 +1,21 @@
+-- One device of each wiring path that works against the camera stand-in (stubs/camera) and the
+-- service's own folders, for the service's server database. Run with sqlite3 on data/server.db
+-- while the service is stopped; the service attaches them after the administrator stand-in sent
+-- camera-dataset.xml (which holds their device types). Paths: /srv/camera/replay holds the
+-- camera's replay/clip.mp4, /srv/camera/media is the recording folder; change them to yours.
+-- Device 1: file source (type 202, brand 202), replays the MP4 files of a folder.
+-- Device 2: fake MJPEG camera (type 9001, fakevideo): pictures from fake/2.jpg in the service's folder.
+-- Device 3: Axis MJPEG camera (type 101, brand 1, mediatypeid 1) at the camera stand-in, with PTZ
+--           (ptz 1) and I/O (port 1: 2 inputs, 2 outputs).
+-- All three record every frame (recording rule 1, type 3 in every quarter) into media store 1,
+-- and input 1 of device 3 is an event source (id (1-1)*255744 + (3-1)*256 + 3 = 515, significant
+-- in every quarter).
+INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(1,'File replay','file:///srv/camera/replay',0,202,0,1);
+INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(2,'Fake MJPEG','127.0.0.1',80,9001,0,1);
+INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(3,'Axis camera','127.0.0.1:10310',1,101,1,1);
+INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(1,1,1,10,600,300);
+INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(2,1,1,10,600,300);
+INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(3,1,1,5,300,300);
+INSERT INTO RECORDINGRULES(id,name,low,average,high,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(1,'always',9999,9999,9999,'333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333');
+INSERT INTO MEDIASTORES(id,recorderid,path) VALUES(1,0,'/srv/camera/media');
+INSERT INTO EVENTSOURCES(id,active,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(515,1,'222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222');
