@@ -326,12 +326,16 @@ Partial Public Class sServer
                         basematrix.SetVideoParserReference(deviceid, index, basefileparsers(deviceid - 1, index))
                 End Select
             Else
-                ' This choice must mirror the parsers built per media type. Type 0 uses the ONVIF
-                ' parser, type 1 uses MJPEG (or RTSP for real Wisenet video), and every other type
-                ' uses RTSP.
+                ' This choice must mirror the parsers built per media type. Types 0 and 100 use the
+                ' ONVIF parser (RTSP for shared types), type 1 uses MJPEG (or RTSP for real Wisenet
+                ' video), and every other type uses RTSP.
                 Select Case If(index = 0, streamrow.mediatypeid, secondstreamrow.mediatypeid)
-                    Case 0
-                        basematrix.SetVideoParserReference(deviceid, index, baseonvifrtspparsers(deviceid - 1, index))
+                    Case 0, 100
+                        If devicetype.sharedtypeid = 0 Then
+                            basematrix.SetVideoParserReference(deviceid, index, baseonvifrtspparsers(deviceid - 1, index))
+                        Else
+                            basematrix.SetVideoParserReference(deviceid, index, basertspparsers(deviceid - 1, index))
+                        End If
                     Case 1
                         If devicetype.brandid = 6 AndAlso devicetype.fakevideo = 0 Then
                             basematrix.SetVideoParserReference(deviceid, index, basertspparsers(deviceid - 1, index))
