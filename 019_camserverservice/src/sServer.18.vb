@@ -827,7 +827,7 @@ Partial Public Class sServer
 
 #Region " shutdown "
     ''' <summary>
-    ''' Stops the links, recorders and timers, marks a clean stop (SYSTEM.RUNNING 0) and closes the
+    ''' Stops the links, devices, recorders and timers, marks a clean stop (SYSTEM.RUNNING 0) and closes the
     ''' databases.
     ''' </summary>
     Private Sub shutdowncore()
@@ -848,6 +848,12 @@ Partial Public Class sServer
             Next
             If dlnacoreserver IsNot Nothing Then detachdlnaserver()
             If streaminghttpserver IsNot Nothing Then streaminghttpserver.Close()
+            ' The devices' parsers stop first (the file parser's thread would keep the process).
+            If basedevicedescriptors IsNot Nothing Then
+                For deviceid As Integer = 1 To basedevicedescriptors.Length
+                    If basedevicedescriptors(deviceid - 1) IsNot Nothing Then detachdeviceparsers(CShort(deviceid))
+                Next
+            End If
             detachcaptureengine()
             detachrecorders()
             mailsender.Close()
