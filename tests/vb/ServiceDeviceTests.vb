@@ -3,8 +3,8 @@ Imports System.IO
 ' Service 4/7, devices: the service (019) run from its start with the camera stand-in
 ' (stubs/camera), the administrator stand-in (stubs/administrator, with the camera's dataset) and
 ' one logged-in client (stubs/client). The devices of stubs/camera/camera-devices.sql (file
-' replay, fake MJPEG, Axis MJPEG at the camera stand-in) are written into data/server.db before
-' the start; start2 attaches them once the administrator sent its dataset.
+' replay, fake MJPEG, Axis MJPEG and plain RTSP at the camera stand-in) are written into
+' data/server.db before the start; start2 attaches them once the administrator sent its dataset.
 Public Class ServiceDeviceFixture
     Implements IDisposable
 
@@ -12,6 +12,7 @@ Public Class ServiceDeviceFixture
     Public Const ADMINISTRATORPORT As Integer = 10340
     Public Const SERVERPORT As Integer = 10341
     Public Const CAMERAPORT As Integer = 10350
+    Public Const CAMERARTSPPORT As Integer = 10351
 
     Public ReadOnly Service As ServiceRun
     Public ReadOnly Camera As StandInRun
@@ -20,35 +21,14 @@ Public Class ServiceDeviceFixture
     Public ReadOnly Media As String
 
     Public Sub New()
-        Dim cameradir As String = Path.Combine(ServiceRun.RepoRoot(), "stubs", "camera")
-        Camera = New StandInRun("stubs/camera", "camera.exe", "-port " & CAMERAPORT)
-        Camera.WaitText("listening on", 10000)
+        Camera = New StandInRun("stubs/camera", "camera.exe", "-port " & CAMERAPORT & " -rtspport " & CAMERARTSPPORT)
+        Camera.WaitText("rtsp on", 10000)
 
-        Service = New ServiceRun()
+        Service = PrepareService(ADMINISTRATORPORT, "")
         Media = Path.Combine(Service.Folder, "media")
-        Directory.CreateDirectory(Media)
-        Directory.CreateDirectory(Path.Combine(Service.Folder, "data"))
-        Directory.CreateDirectory(Path.Combine(Service.Folder, "fake"))
-        File.Copy(Path.Combine(cameradir, "images", "frame1.jpg"), Path.Combine(Service.Folder, "fake", "2.jpg"))
-        Service.Sql("server.db", File.ReadAllText(Path.Combine(Service.Folder, "schema", "server.sql")))
-        Dim ports As New Dictionary(Of String, Integer) From {
-            {"ADMINISTRATORPORT", ADMINISTRATORPORT}, {"SERVERPORT", SERVERPORT}, {"EVENTPORT", 10342}, {"VIRTUALPORT", 10343},
-            {"CLOUDPORT", 10344}, {"SERVERWEBPORT", 10345}, {"DLNAPORT", 10346}, {"MULTICASTMEDIAPORT", 10347}}
-        For Each port As KeyValuePair(Of String, Integer) In ports
-            Service.Sql("server.db", "UPDATE SYSTEM SET value='" & port.Value & "' WHERE variable='" & port.Key & "';")
-        Next
-        Dim devices As String = File.ReadAllText(Path.Combine(cameradir, "camera-devices.sql"))
-        devices = devices.Replace("file:///srv/camera/replay", "file://" & Path.Combine(ServiceRun.BuildFolder("stubs/camera"), "replay"))
-        devices = devices.Replace("/srv/camera/media", Media).Replace("127.0.0.1:10310", "127.0.0.1:" & CAMERAPORT)
-        Service.Sql("server.db", devices)
-        Service.WriteIni("ADMIN=127.0.0.1")
-
-        Administrator = New StandInRun("stubs/administrator", "administrator.exe",
-                                       "-port " & ADMINISTRATORPORT & " -identification """ & Path.Combine(ServiceRun.RepoRoot(), "stubs", "administrator", "identification.txt") &
-                                       """ -dataset """ & Path.Combine(cameradir, "camera-dataset.xml") & """")
-        Administrator.WaitText("listening on", 10000)
+        Administrator = StartAdministrator(ADMINISTRATORPORT)
         Service.Start()
-        If Not Service.WaitLog("Devices attached - 3") Then Throw New Exception("devices not attached: " & Service.Log)
+        If Not Service.WaitLog("Devices attached - 4") Then Throw New Exception("devices not attached: " & Service.Log)
         ' The administrator confirms the user for this server; only then may it log in.
         Administrator.Send("user|confirm|1|en")
         Administrator.WaitText("> user | confirm", 10000)
@@ -56,6 +36,42 @@ Public Class ServiceDeviceFixture
         Client = New StandInRun("stubs/client", "client.exe", "-port " & SERVERPORT & " -user admin -password Secret-2026 -wait 1")
         If Not Client.WaitText("<< user loginresult ok", 20000) Then Throw New Exception("login failed: " & Client.Text)
     End Sub
+
+    ''' <summary>
+    ''' A copy of the service with its own ports from administratorport on, the rows of
+    ''' camera-devices.sql pointed at this class's camera stand-in (only the devices of the comma
+    ''' list onlydevices when one is given) and fake/2.jpg; not started.
+    ''' </summary>
+    Public Shared Function PrepareService(ByVal administratorport As Integer, ByVal onlydevices As String) As ServiceRun
+        Dim cameradir As String = Path.Combine(ServiceRun.RepoRoot(), "stubs", "camera")
+        Dim service As New ServiceRun()
+        Dim media As String = Path.Combine(service.Folder, "media")
+        Directory.CreateDirectory(media)
+        Directory.CreateDirectory(Path.Combine(service.Folder, "data"))
+        Directory.CreateDirectory(Path.Combine(service.Folder, "fake"))
+        File.Copy(Path.Combine(cameradir, "images", "frame1.jpg"), Path.Combine(service.Folder, "fake", "2.jpg"))
+        service.Sql("server.db", File.ReadAllText(Path.Combine(service.Folder, "schema", "server.sql")))
+        Dim names() As String = {"ADMINISTRATORPORT", "SERVERPORT", "EVENTPORT", "VIRTUALPORT", "CLOUDPORT", "SERVERWEBPORT", "DLNAPORT", "MULTICASTMEDIAPORT"}
+        For index As Integer = 0 To names.Length - 1
+            service.Sql("server.db", "UPDATE SYSTEM SET value='" & (administratorport + index).ToString() & "' WHERE variable='" & names(index) & "';")
+        Next
+        Dim devices As String = File.ReadAllText(Path.Combine(cameradir, "camera-devices.sql"))
+        devices = devices.Replace("file:///srv/camera/replay", "file://" & Path.Combine(ServiceRun.BuildFolder("stubs/camera"), "replay"))
+        devices = devices.Replace("/srv/camera/media", media).Replace("127.0.0.1:10310", "127.0.0.1:" & CAMERAPORT).Replace("127.0.0.1:10311", "127.0.0.1:" & CAMERARTSPPORT)
+        service.Sql("server.db", devices)
+        If onlydevices <> "" Then service.Sql("server.db", "DELETE FROM DEVICES WHERE id NOT IN (" & onlydevices & ");")
+        service.WriteIni("ADMIN=127.0.0.1")
+        Return service
+    End Function
+
+    Public Shared Function StartAdministrator(ByVal port As Integer) As StandInRun
+        Dim root As String = ServiceRun.RepoRoot()
+        Dim administrator As New StandInRun("stubs/administrator", "administrator.exe",
+                                            "-port " & port & " -identification """ & Path.Combine(root, "stubs", "administrator", "identification.txt") &
+                                            """ -dataset """ & Path.Combine(root, "stubs", "camera", "camera-dataset.xml") & """")
+        administrator.WaitText("listening on", 10000)
+        Return administrator
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Client?.Dispose()
@@ -75,8 +91,8 @@ Public Class ServiceDeviceTests
         run = fixture
     End Sub
 
-    Private Function recorded(ByVal deviceid As Integer) As Boolean
-        Dim file As String = Path.Combine(run.Media, deviceid.ToString(), "media.dat")
+    Friend Shared Function Recorded(ByVal media As String, ByVal deviceid As Integer) As Boolean
+        Dim file As String = Path.Combine(media, deviceid.ToString(), "media.dat")
         Dim watch As Stopwatch = Stopwatch.StartNew()
         While watch.ElapsedMilliseconds < 20000
             If IO.File.Exists(file) AndAlso New FileInfo(file).Length > 0 Then Return True
@@ -85,14 +101,17 @@ Public Class ServiceDeviceTests
         Return False
     End Function
 
-    ' File replay (brand 202), fake MJPEG (fakevideo) and Axis MJPEG (brand 1, mediatypeid 1)
-    ' attach from the database and their samples pass the matrix into the recorder.
+    ' File replay (brand 202), fake MJPEG (fakevideo), Axis MJPEG (brand 1, mediatypeid 1) and
+    ' plain RTSP (type 1000000: H.264 and PCMU) attach from the database and their samples pass
+    ' the matrix into the recorder.
     <Fact>
     Public Sub DevicesOfEachWiringPathAttachAndTheirSamplesReachTheMatrix()
         Assert.True(run.Camera.WaitText("GET /axis-cgi/mjpg/video.cgi?camera=1", 20000), run.Camera.Text)
-        Assert.True(recorded(1), "file replay: " & run.Service.Log)
-        Assert.True(recorded(2), "fake MJPEG: " & run.Service.Log)
-        Assert.True(recorded(3), "Axis MJPEG: " & run.Service.Log)
+        Assert.True(run.Camera.WaitText("PLAY rtsp://127.0.0.1/stream", 20000), run.Camera.Text)
+        Assert.True(Recorded(run.Media, 1), "file replay: " & run.Service.Log)
+        Assert.True(Recorded(run.Media, 2), "fake MJPEG: " & run.Service.Log)
+        Assert.True(Recorded(run.Media, 3), "Axis MJPEG: " & run.Service.Log)
+        Assert.True(Recorded(run.Media, 4), "RTSP: " & run.Service.Log)
     End Sub
 
     <Fact>
@@ -129,6 +148,23 @@ Public Class ServiceDeviceTests
         Assert.True(run.Client.WaitText("<< discovery getall ", 10000), run.Client.Text)
         Assert.Contains("uuid:5ca1ab1e-0000-4000-8000-0000000" & ServiceDeviceFixture.CAMERAPORT & "~", run.Client.Text)
         Assert.Contains("~127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT, run.Client.Text)
+    End Sub
+
+End Class
+
+' The stop with a device attached: the service process ends (the file parser's thread kept it).
+Public Class ServiceDeviceStopTests
+
+    <Fact>
+    Public Sub ServiceWithAFileDeviceEndsAtStop()
+        Using administrator As StandInRun = ServiceDeviceFixture.StartAdministrator(10370)
+            Using service As ServiceRun = ServiceDeviceFixture.PrepareService(10370, "1")
+                service.Start()
+                Assert.True(service.WaitLog("Devices attached - 1"), service.Log)
+                Assert.True(ServiceDeviceTests.Recorded(Path.Combine(service.Folder, "media"), 1), service.Log)
+                Assert.True(service.Stop(10000), "still running after the stop: " & service.Log)
+            End Using
+        End Using
     End Sub
 
 End Class
