@@ -9,17 +9,23 @@
 --           (ptz 1) and I/O (port 1: 2 inputs, 2 outputs).
 -- Device 4: RTSP camera (type 1000000: a plain RTSP address, the URI is the address) at the camera
 --           stand-in's RTSP port, audiomode 1: H.264 and PCMU over the RTSP connection.
--- All four record every frame (recording rule 1, type 3 in every quarter) into media store 1,
+-- Device 5: ONVIF camera (type 999999: a plain ONVIF device, Media 1) at the camera stand-in; its
+--           services' paths are in DYNAMICADDRESS, STREAMS.token is the media profile; the RTSP
+--           address comes from GetStreamUri (the stand-in's RTSP port).
+-- All five record every frame (recording rule 1, type 3 in every quarter) into media store 1,
 -- and input 1 of device 3 is an event source (id (1-1)*255744 + (3-1)*256 + 3 = 515, significant
 -- in every quarter).
 INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(1,'File replay','file:///srv/camera/replay',0,202,0,1);
 INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(2,'Fake MJPEG','127.0.0.1',80,9001,0,1);
 INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(3,'Axis camera','127.0.0.1:10310',1,101,1,1);
 INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,audiomode,recordingruleid) VALUES(4,'RTSP camera','rtsp://127.0.0.1:10311/stream',0,1000000,0,1,1);
+INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,audiomode,recordingruleid) VALUES(5,'ONVIF camera','127.0.0.1:10310',0,999999,0,1,1);
+INSERT INTO DYNAMICADDRESS(id,deviceservice,eventservice,imagingservice,mediaservice,media2service,ptzservice) VALUES(5,'/onvif/device_service','/onvif/event_service','/onvif/imaging_service','/onvif/media_service','','/onvif/ptz_service');
 INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(1,1,1,10,600,300);
 INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(2,1,1,10,600,300);
 INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(3,1,1,5,300,300);
 INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(4,1,0,5,300,300);
+INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate,token) VALUES(5,1,0,5,300,300,'profile_1');
 INSERT INTO RECORDINGRULES(id,name,low,average,high,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(1,'always',9999,9999,9999,'333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333','333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333333');
 INSERT INTO MEDIASTORES(id,recorderid,path) VALUES(1,0,'/srv/camera/media');
 INSERT INTO EVENTSOURCES(id,active,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(515,1,'222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222','222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222222');

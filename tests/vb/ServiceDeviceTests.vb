@@ -3,7 +3,7 @@ Imports System.IO
 ' Service 4/7, devices: the service (019) run from its start with the camera stand-in
 ' (stubs/camera), the administrator stand-in (stubs/administrator, with the camera's dataset) and
 ' one logged-in client (stubs/client). The devices of stubs/camera/camera-devices.sql (file
-' replay, fake MJPEG, Axis MJPEG and plain RTSP at the camera stand-in) are written into
+' replay, fake MJPEG, Axis MJPEG, plain RTSP and ONVIF at the camera stand-in) are written into
 ' data/server.db before the start; start2 attaches them once the administrator sent its dataset.
 Public Class ServiceDeviceFixture
     Implements IDisposable
@@ -28,7 +28,7 @@ Public Class ServiceDeviceFixture
         Media = Path.Combine(Service.Folder, "media")
         Administrator = StartAdministrator(ADMINISTRATORPORT)
         Service.Start()
-        If Not Service.WaitLog("Devices attached - 4") Then Throw New Exception("devices not attached: " & Service.Log)
+        If Not Service.WaitLog("Devices attached - 5") Then Throw New Exception("devices not attached: " & Service.Log)
         ' The administrator confirms the user for this server; only then may it log in.
         Administrator.Send("user|confirm|1|en")
         Administrator.WaitText("> user | confirm", 10000)
@@ -101,9 +101,10 @@ Public Class ServiceDeviceTests
         Return False
     End Function
 
-    ' File replay (brand 202), fake MJPEG (fakevideo), Axis MJPEG (brand 1, mediatypeid 1) and
-    ' plain RTSP (type 1000000: H.264 and PCMU) attach from the database and their samples pass
-    ' the matrix into the recorder.
+    ' File replay (brand 202), fake MJPEG (fakevideo), Axis MJPEG (brand 1, mediatypeid 1), plain
+    ' RTSP (type 1000000: H.264 and PCMU) and ONVIF (brand 0, mediatypeid 0: the stream URI from
+    ' the media service) attach from the database and their samples pass the matrix into the
+    ' recorder.
     <Fact>
     Public Sub DevicesOfEachWiringPathAttachAndTheirSamplesReachTheMatrix()
         Assert.True(run.Camera.WaitText("GET /axis-cgi/mjpg/video.cgi?camera=1", 20000), run.Camera.Text)
@@ -112,6 +113,8 @@ Public Class ServiceDeviceTests
         Assert.True(Recorded(run.Media, 2), "fake MJPEG: " & run.Service.Log)
         Assert.True(Recorded(run.Media, 3), "Axis MJPEG: " & run.Service.Log)
         Assert.True(Recorded(run.Media, 4), "RTSP: " & run.Service.Log)
+        Assert.True(run.Camera.WaitText("PLAY rtsp://127.0.0.1/onvif", 20000), run.Camera.Text)
+        Assert.True(Recorded(run.Media, 5), "ONVIF: " & run.Service.Log)
     End Sub
 
     <Fact>
