@@ -6,7 +6,7 @@
 -- Device 1: file source (type 202, brand 202), replays the MP4 files of a folder.
 -- Device 2: fake MJPEG camera (type 9001, fakevideo): pictures from fake/2.jpg in the service's folder.
 -- Device 3: Axis MJPEG camera (type 101, brand 1, mediatypeid 1) at the camera stand-in, with PTZ
---           (ptz 1) and I/O (port 1: 2 inputs, 2 outputs).
+--           (ptz 1), I/O (port 1: 2 inputs, 2 outputs) and tour 1 (presets 1 and 2 in turn).
 -- Device 4: RTSP camera (type 1000000: a plain RTSP address, the URI is the address) at the camera
 --           stand-in's RTSP port, audiomode 1: H.264 and PCMU over the RTSP connection.
 -- Device 5: ONVIF camera (type 999999: a plain ONVIF device, Media 1) at the camera stand-in; its
@@ -18,6 +18,10 @@
 INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(1,'File replay','file:///srv/camera/replay',0,202,0,1);
 INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(2,'Fake MJPEG','127.0.0.1',80,9001,0,1);
 INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(3,'Axis camera','127.0.0.1:10310',1,101,1,1);
+UPDATE DEVICES SET tourid=1 WHERE id=3;
+INSERT INTO TOURS(id,deviceid,random,resumetime) VALUES(1,3,0,30);
+INSERT INTO TOURACTIONS(tourid,actionid,deviceid,presetid,speed,delay) VALUES(1,1,3,1,50,2);
+INSERT INTO TOURACTIONS(tourid,actionid,deviceid,presetid,speed,delay) VALUES(1,2,3,2,50,2);
 INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,audiomode,recordingruleid) VALUES(4,'RTSP camera','rtsp://127.0.0.1:10311/stream',0,1000000,0,1,1);
 INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,audiomode,recordingruleid) VALUES(5,'ONVIF camera','127.0.0.1:10310',0,999999,0,1,1);
 INSERT INTO DYNAMICADDRESS(id,deviceservice,eventservice,imagingservice,mediaservice,media2service,ptzservice) VALUES(5,'/onvif/device_service','/onvif/event_service','/onvif/imaging_service','/onvif/media_service','','/onvif/ptz_service');

@@ -117,8 +117,12 @@ Public Class ServiceDeviceTests
         Assert.True(Recorded(run.Media, 5), "ONVIF: " & run.Service.Log)
     End Sub
 
+    ' The device's tour (TOURS 1: presets 1 and 2) runs from the start; a client's pan and tilt
+    ' reach the camera too.
     <Fact>
-    Public Sub PanTiltOfAClientReachesTheCamera()
+    Public Sub TourAndPanTiltOfAClientReachTheCamera()
+        Assert.True(run.Camera.WaitText("ptz gotoserverpresetno=1&speed=50", 10000), run.Camera.Text)
+        Assert.True(run.Camera.WaitText("ptz gotoserverpresetno=2&speed=50", 10000), run.Camera.Text)
         run.Client.Send("ptz pantilt 3 10 5 1 1001 100")
         Assert.True(run.Camera.WaitText("ptz continuouspantiltmove=10,5", 10000), run.Camera.Text)
     End Sub
