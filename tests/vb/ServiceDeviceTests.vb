@@ -101,10 +101,33 @@ Public Class ServiceDeviceTests
         Return False
     End Function
 
+    ' Whether the recording of the device holds an audio sample (the samples as received, one
+    ' after the other: byte 3 the media type, bytes 14-17 the sample's size).
+    Private Shared Function RecordedAudio(ByVal media As String, ByVal deviceid As Integer) As Boolean
+        Dim file As String = Path.Combine(media, deviceid.ToString(), "media.dat")
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While watch.ElapsedMilliseconds < 20000
+            Dim data() As Byte
+            Using stream As New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                ReDim data(CInt(stream.Length) - 1)
+                stream.Read(data, 0, data.Length)
+            End Using
+            Dim position As Integer = 0
+            While position + 28 <= data.Length
+                If data(position + 3) = belnotec.SAMPLEMEDIATYPE.AUDIO Then Return True
+                Dim size As Integer = BitConverter.ToInt32(data, position + 14)
+                If size <= 0 Then Exit While
+                position += size
+            End While
+            Threading.Thread.Sleep(200)
+        End While
+        Return False
+    End Function
+
     ' File replay (brand 202), fake MJPEG (fakevideo), Axis MJPEG (brand 1, mediatypeid 1), plain
     ' RTSP (type 1000000: H.264 and PCMU) and ONVIF (brand 0, mediatypeid 0: the stream URI from
-    ' the media service) attach from the database and their samples pass the matrix into the
-    ' recorder.
+    ' the media service) attach from the database and their samples, the audio of the RTSP ones
+    ' too, pass the matrix into the recorder.
     <Fact>
     Public Sub DevicesOfEachWiringPathAttachAndTheirSamplesReachTheMatrix()
         Assert.True(run.Camera.WaitText("GET /axis-cgi/mjpg/video.cgi?camera=1", 20000), run.Camera.Text)
@@ -115,6 +138,8 @@ Public Class ServiceDeviceTests
         Assert.True(Recorded(run.Media, 4), "RTSP: " & run.Service.Log)
         Assert.True(run.Camera.WaitText("PLAY rtsp://127.0.0.1/onvif", 20000), run.Camera.Text)
         Assert.True(Recorded(run.Media, 5), "ONVIF: " & run.Service.Log)
+        Assert.True(RecordedAudio(run.Media, 4), "RTSP audio")
+        Assert.True(RecordedAudio(run.Media, 5), "ONVIF audio")
     End Sub
 
     ' The device's tour (TOURS 1: presets 1 and 2) runs from the start; a client's pan and tilt
@@ -141,11 +166,16 @@ Public Class ServiceDeviceTests
         Assert.True(run.Administrator.WaitText("< event | 515 |", 10000), run.Administrator.Text)
     End Sub
 
+    ' Detection finds the stand-in as an Axis camera; adding it is refused, as the administrator
+    ' licenses no camera.
     <Fact>
-    Public Sub DetectionFindsTheCameraStandIn()
+    Public Sub DetectionFindsTheCameraStandInAndItsAddIsRefusedWithoutLicence()
         run.Client.Send("device detect 127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT & " root pass 5000 0 0 0 0")
         Assert.True(run.Client.WaitText("<< device detectresult 0 ", 20000), run.Client.Text)
         Assert.Contains("127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT & " 999999 AXISP1365 1 ", run.Client.Text)
+
+        run.Client.Send("device add 6 New 101 127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT & " 1 root pass 1 0")
+        Assert.True(run.Client.WaitText("<< device addresult error 0", 10000), run.Client.Text)
     End Sub
 
     ' The UPnP searcher ran at start2; the camera stand-in answered its SSDP search.
