@@ -23,7 +23,7 @@ INSERT INTO TOURS(id,deviceid,random,resumetime) VALUES(1,3,0,30);
 INSERT INTO TOURACTIONS(tourid,actionid,deviceid,presetid,speed,delay) VALUES(1,1,3,1,50,2);
 INSERT INTO TOURACTIONS(tourid,actionid,deviceid,presetid,speed,delay) VALUES(1,2,3,2,50,2);
 INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,audiomode,recordingruleid) VALUES(4,'RTSP camera','rtsp://127.0.0.1:10311/stream',0,1000000,0,1,1);
-INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,audiomode,recordingruleid) VALUES(5,'ONVIF camera','127.0.0.1:10310',0,999999,0,1,1);
+INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,audiomode,recordingruleid) VALUES(5,'ONVIF camera','127.0.0.1:10310',0,999999,1,1,1);
 INSERT INTO DYNAMICADDRESS(id,deviceservice,eventservice,imagingservice,mediaservice,media2service,ptzservice) VALUES(5,'/onvif/device_service','/onvif/event_service','/onvif/imaging_service','/onvif/media_service','','/onvif/ptz_service');
 INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(1,1,1,10,600,300);
 INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(2,1,1,10,600,300);

@@ -142,14 +142,18 @@ Public Class ServiceDeviceTests
         Assert.True(RecordedAudio(run.Media, 5), "ONVIF audio")
     End Sub
 
-    ' The device's tour (TOURS 1: presets 1 and 2) runs from the start; a client's pan and tilt
-    ' reach the camera too.
+    ' The Axis device's tour (TOURS 1: presets 1 and 2) runs from the start; a client's pan and
+    ' tilt reach the camera through the Axis and the ONVIF driver.
     <Fact>
     Public Sub TourAndPanTiltOfAClientReachTheCamera()
         Assert.True(run.Camera.WaitText("ptz gotoserverpresetno=1&speed=50", 10000), run.Camera.Text)
         Assert.True(run.Camera.WaitText("ptz gotoserverpresetno=2&speed=50", 10000), run.Camera.Text)
         run.Client.Send("ptz pantilt 3 10 5 1 1001 100")
         Assert.True(run.Camera.WaitText("ptz continuouspantiltmove=10,5", 10000), run.Camera.Text)
+        ' the ONVIF driver moves once it read the profile's PTZ configuration and its options
+        Assert.True(run.Camera.WaitText("onvif GetConfigurationOptions", 10000), run.Camera.Text)
+        run.Client.Send("ptz pantilt 5 10 5 1 1001 100")
+        Assert.True(run.Camera.WaitText("onvif ContinuousMove x=0.1 y=0.05", 10000), run.Camera.Text)
     End Sub
 
     ' An output pulse switches the camera's output on and off again; an input change the I/O
