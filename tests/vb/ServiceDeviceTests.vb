@@ -156,8 +156,9 @@ Public Class ServiceDeviceTests
         Assert.True(run.Camera.WaitText("onvif ContinuousMove x=0.1 y=0.05", 10000), run.Camera.Text)
     End Sub
 
-    ' An output pulse switches the camera's output on and off again; an input change the I/O
-    ' parser polls raises the input's event, which reaches the administrator.
+    ' An output pulse switches the camera's output on and off again; an input change raises the
+    ' input's event (the Axis I/O parser polls it) and the ONVIF topic's dynamic event (the
+    ' ONVIF event parser pulls it), which reach the administrator.
     <Fact>
     Public Sub OutputPulseReachesTheCameraAndAnInputChangeRaisesAnEventAtTheAdministrator()
         run.Client.Send("output pulse 3 2 1")
@@ -168,6 +169,8 @@ Public Class ServiceDeviceTests
         Assert.True(run.Camera.WaitText("GET /axis-cgi/io/input.cgi?check=1", 10000), run.Camera.Text)
         run.Camera.Send("input 1 1")
         Assert.True(run.Administrator.WaitText("< event | 515 |", 10000), run.Administrator.Text)
+        ' the same change as ONVIF event (pull point) of device 5: its dynamic event 1
+        Assert.True(run.Administrator.WaitText("< event | 1135 |", 10000), run.Administrator.Text)
     End Sub
 
     ' Detection finds the stand-in as an Axis camera; adding it is refused, as the administrator
