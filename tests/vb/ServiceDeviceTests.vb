@@ -185,13 +185,15 @@ Public Class ServiceDeviceTests
         Assert.True(run.Client.WaitText("<< device addresult error 0", 10000), run.Client.Text)
     End Sub
 
-    ' The UPnP searcher ran at start2; the camera stand-in answered its SSDP search.
+    ' The searchers ran at start2; the camera stand-in answered the UPnP (SSDP) search and the
+    ' ONVIF (WS-Discovery) probe.
     <Fact>
     Public Sub DiscoveryListsTheCameraStandIn()
         run.Client.Send("discovery getall")
         Assert.True(run.Client.WaitText("<< discovery getall ", 10000), run.Client.Text)
-        Assert.Contains("uuid:5ca1ab1e-0000-4000-8000-0000000" & ServiceDeviceFixture.CAMERAPORT & "~", run.Client.Text)
-        Assert.Contains("~127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT, run.Client.Text)
+        Dim uuid As String = "uuid:5ca1ab1e-0000-4000-8000-0000000" & ServiceDeviceFixture.CAMERAPORT
+        Assert.Contains(uuid & "~Camera\ stand-in\ " & ServiceDeviceFixture.CAMERAPORT & "~127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT, run.Client.Text)
+        Assert.Contains("urn:" & uuid & "~Camera\ stand-in\ " & ServiceDeviceFixture.CAMERAPORT & "\ ONVIF~127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT, run.Client.Text)
     End Sub
 
 End Class
