@@ -829,7 +829,7 @@ Partial Public Class sServer
 
 #Region " shutdown "
     ''' <summary>
-    ''' Stops the links, recorders and timers, marks a clean stop (SYSTEM.RUNNING 0) and closes the
+    ''' Stops the links, devices, recorders and timers, marks a clean stop (SYSTEM.RUNNING 0) and closes the
     ''' databases.
     ''' </summary>
     Private Sub shutdowncore()
