@@ -177,7 +177,7 @@ namespace drasario
         {
             productid = this.lprproductid;
             productkey = this.lprproductkey;
-            productversion = (this.lprproductversion != null) ? this.lprproductversion.ToUserString(true) : "";
+            productversion = ((object)this.lprproductversion != null) ? this.lprproductversion.ToUserString(true) : "";
         }
 
         public void GetDemo(out string demodigest, out long demoexpiration)

@@ -434,7 +434,7 @@ Partial Public Class sServer
         AddHandler tcpreceiver.IPFilter, AddressOf apiipfilterhandler
         AddHandler tcpreceiver.APIServerEvent, AddressOf apiservereventhandler
         AddHandler tcpreceiver.APIServerMeta, AddressOf apiservermetahandler
-        If tcpreceiver.Open(atssystem.eventport, atssystem.eventencoding, False) <> 0 Then
+        If tcpreceiver.Open(atssystem.eventport, atssystem.eventencoding, True) <> 0 Then
             writeloginfo("Event port " & Converter.ToString(atssystem.eventport) & " could not be opened.", EventLogEntryType.Warning)
         End If
     End Sub

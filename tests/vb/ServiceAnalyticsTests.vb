@@ -1,0 +1,269 @@
+Imports System.Drawing
+Imports System.Drawing.Imaging
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Threading
+
+' Service 6/7 from the service's start: server motion, counters, transactions, the external event
+' API, notification mail and the plate engine. One service (ports 10540-10559) with the
+' administrator and client stand-ins runs for the whole class; the programs it talks to here are
+' small listeners of this file: an SMTP server, a TCP text source (transactions) and an MJPEG camera.
+Public Class ServiceAnalyticsFixture
+    Implements IDisposable
+
+    Public Const ADMINPORT As Integer = 10540
+    Public Const SERVERPORT As Integer = 10541
+    Public Const EVENTPORT As Integer = 10542
+    Public Const SMTPPORT As Integer = 10548
+    Public Const TEXTPORT As Integer = 10549
+    Public Const CAMERAPORT As Integer = 10550
+    Public Const PASSWORD As String = "Observer7"
+
+    ' Event source ids of server 1: (deviceid - 1) * 256 + source (custom 1 = 51, server motion = 40).
+    Public Const APIEVENTSOURCE As Integer = 307
+    Public Const MOTIONEVENTSOURCE As Integer = 552
+
+    Public ReadOnly Service As ServiceRun
+    Public ReadOnly Administrator As StandInRun
+    Public ReadOnly Client As StandInRun
+    Public ReadOnly Mail As New StringBuilder
+    Public TextSource As Socket
+
+    Private ReadOnly listeners As New List(Of TcpListener)
+    Private ReadOnly frames As New List(Of Byte())
+    Private closing As Boolean
+
+    Public Sub New()
+        frames.Add(jpeg(Color.Black))
+        frames.Add(jpeg(Color.White))
+        listen(SMTPPORT, AddressOf smtpsession)
+        listen(TEXTPORT, Sub(socket As Socket) TextSource = socket)
+        listen(CAMERAPORT, AddressOf camerasession)
+
+        Service = New ServiceRun()
+        Directory.CreateDirectory(Path.Combine(Service.Folder, "data"))
+        Service.Sql("server.db", File.ReadAllText(Path.Combine(Service.Folder, "schema", "server.sql")))
+        Dim schedule As String = New String("2"c, 96)
+        Dim sql As New StringBuilder
+        For Each setting As String() In {New String() {"ADMINISTRATORPORT", "10540"}, New String() {"SERVERPORT", "10541"}, New String() {"EVENTPORT", "10542"},
+                                        New String() {"VIRTUALPORT", "10543"}, New String() {"CLOUDPORT", "10544"}, New String() {"SERVERWEBPORT", "10545"},
+                                        New String() {"DLNAPORT", "10546"}, New String() {"MULTICASTMEDIAPORT", "10547"}}
+            sql.AppendLine("UPDATE SYSTEM SET value='" & setting(1) & "' WHERE variable='" & setting(0) & "';")
+        Next
+        ' Device 2: fake MJPEG camera with a transaction source; device 3: MJPEG camera (type 1100, brand 1).
+        For Each device As String() In {New String() {"2", "Fake MJPEG", "127.0.0.1", "9001"}, New String() {"3", "Camera", "127.0.0.1:" & CAMERAPORT, "1100"}}
+            sql.AppendLine("INSERT INTO DEVICES(id,name,address,port,devicetypeid) VALUES(" & device(0) & ",'" & device(1) & "','" & device(2) & "',1," & device(3) & ");")
+            sql.AppendLine("INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate,compression) VALUES(" & device(0) & ",0,1,10,10,5,50);")
+        Next
+        sql.AppendLine("INSERT INTO TRANSACT(id,connector,networkname,networkport,transactstart,transactend) VALUES(2,2,'127.0.0.1'," & TEXTPORT & ",'BEGIN','END');")
+        sql.AppendLine("INSERT INTO ADMINEMAIL(id,server,addressfrom,addressto,notifications) VALUES(1,'127.0.0.1:" & SMTPPORT & "','service@localhost','admin@localhost',1);")
+        For Each source As Integer In {APIEVENTSOURCE, MOTIONEVENTSOURCE}
+            sql.AppendLine("INSERT INTO EVENTSOURCES(id,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(" & source & ",'" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "');")
+        Next
+        Service.Sql("server.db", sql.ToString())
+        Service.WriteIni("ADMIN=127.0.0.1")
+
+        ' The sample dataset with a password other than the user name (else "passwordexpired"), the
+        ' user's profile on server 1, the custom event code DOOR and the camera type.
+        Dim stubs As String = Path.Combine(ServiceRun.RepoRoot(), "stubs", "administrator")
+        Dim dataset As String = File.ReadAllText(Path.Combine(stubs, "dataset.xml"))
+        dataset = dataset.Replace("ISMvKXpXpadDiUoOSoAfww==", Convert.ToBase64String(System.Security.Cryptography.MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(PASSWORD))))
+        dataset = dataset.Replace("</MainAdministratorDataSet>",
+            "<USERPROFILES><userid>1</userid><serverid>1</serverid><profile>ADMIN</profile></USERPROFILES>" &
+            "<DEVICEEVENTSOURCES><id>1</id><code>DOOR</code></DEVICEEVENTSOURCES>" &
+            "<DEVICETYPES><id>1100</id><typename>MJPEG camera</typename><brandid>1</brandid><sharedtypeid>0</sharedtypeid><fakevideo>0</fakevideo></DEVICETYPES>" &
+            "<DEVICETYPEMEDIATYPES><devicetypeid>1100</devicetypeid><mediatypeid>1</mediatypeid></DEVICETYPEMEDIATYPES></MainAdministratorDataSet>")
+        Dim datasetfile As String = Path.Combine(Service.Folder, "dataset.xml")
+        File.WriteAllText(datasetfile, dataset)
+
+        Administrator = New StandInRun("stubs/administrator", "administrator.exe", "-port " & ADMINPORT & " -identification """ & Path.Combine(stubs, "identification.txt") & """ -dataset """ & datasetfile & """")
+        Administrator.WaitText("listening")
+        Service.Start()
+        If Not Service.WaitLog("Devices attached", 60000) Then Throw New Exception("service did not attach its devices: " & Service.Log)
+        Administrator.Send("user|confirm|1|en")
+        Client = New StandInRun("stubs/client", "client.exe", "-port " & SERVERPORT & " -user admin -password " & PASSWORD & " -wait 300")
+        If Not Client.WaitText("<< user loginresult ok") Then Throw New Exception("login failed: " & Client.Text)
+    End Sub
+
+    Private Sub listen(ByVal port As Integer, ByVal session As Action(Of Socket))
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        listener.Start()
+        listeners.Add(listener)
+        Dim accept As New Thread(Sub()
+                                     Try
+                                         Do
+                                             Dim socket As Socket = listener.AcceptSocket()
+                                             Dim worker As New Thread(Sub() session(socket)) With {.IsBackground = True}
+                                             worker.Start()
+                                         Loop
+                                     Catch ex As Exception
+                                     End Try
+                                 End Sub) With {.IsBackground = True}
+        accept.Start()
+    End Sub
+
+    ' A minimal SMTP server: takes every message and keeps the whole dialogue.
+    Private Sub smtpsession(ByVal socket As Socket)
+        Try
+            Using stream As New NetworkStream(socket, True), reader As New StreamReader(stream, Encoding.ASCII), writer As New StreamWriter(stream, Encoding.ASCII)
+                writer.NewLine = vbCrLf
+                writer.AutoFlush = True
+                writer.WriteLine("220 localhost")
+                Dim data As Boolean = False
+                Dim line As String = reader.ReadLine()
+                While line IsNot Nothing
+                    SyncLock Mail
+                        Mail.AppendLine(line)
+                    End SyncLock
+                    If data Then
+                        If line = "." Then
+                            data = False
+                            writer.WriteLine("250 queued")
+                        End If
+                    ElseIf line.StartsWith("DATA", StringComparison.OrdinalIgnoreCase) Then
+                        data = True
+                        writer.WriteLine("354 go on")
+                    ElseIf line.StartsWith("QUIT", StringComparison.OrdinalIgnoreCase) Then
+                        writer.WriteLine("221 bye")
+                        Exit While
+                    Else
+                        writer.WriteLine("250 ok")
+                    End If
+                    line = reader.ReadLine()
+                End While
+            End Using
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ' An MJPEG camera in the multipart layout of the brand-1 parser: black and white pictures in turn.
+    Private Sub camerasession(ByVal socket As Socket)
+        Try
+            Dim request As New StringBuilder
+            Dim buffer(4095) As Byte
+            While Not request.ToString().Contains(vbCrLf & vbCrLf)
+                Dim count As Integer = socket.Receive(buffer)
+                If count <= 0 Then Return
+                request.Append(Encoding.ASCII.GetString(buffer, 0, count))
+            End While
+            socket.Send(Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: multipart/x-mixed-replace; boundary=myboundary" & vbCrLf & vbCrLf))
+            Dim index As Integer = 0
+            While Not closing
+                Dim frame() As Byte = frames(index Mod 2)
+                socket.Send(Encoding.ASCII.GetBytes("--myboundary" & vbCrLf & "Content-Type: image/jpeg" & vbCrLf & "Content-Length: " & frame.Length & vbCrLf & vbCrLf))
+                socket.Send(frame)
+                socket.Send(Encoding.ASCII.GetBytes(vbCrLf))
+                index += 1
+                Thread.Sleep(100)
+            End While
+        Catch ex As Exception
+        Finally
+            socket.Close()
+        End Try
+    End Sub
+
+    Private Shared Function jpeg(ByVal fill As Color) As Byte()
+        Using picture As New Bitmap(320, 240), graphics As Graphics = Graphics.FromImage(picture), stream As New MemoryStream
+            graphics.Clear(fill)
+            picture.Save(stream, ImageFormat.Jpeg)
+            Return stream.ToArray()
+        End Using
+    End Function
+
+    Public Function MailText() As String
+        SyncLock Mail
+            Return Mail.ToString()
+        End SyncLock
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        closing = True
+        Client?.Dispose()
+        Service.Stop()
+        Administrator?.Dispose()
+        Service.Dispose()
+        For Each listener As TcpListener In listeners
+            listener.Stop()
+        Next
+        TextSource?.Close()
+    End Sub
+End Class
+
+Public Class ServiceAnalyticsTests
+    Implements IClassFixture(Of ServiceAnalyticsFixture)
+
+    Private ReadOnly run As ServiceAnalyticsFixture
+
+    Public Sub New(ByVal fixture As ServiceAnalyticsFixture)
+        run = fixture
+    End Sub
+
+    Private Shared Function Stamp(ByVal offset As TimeSpan) As String
+        Return DateTime.UtcNow.Add(offset).ToFileTimeUtc().ToString()
+    End Function
+
+    <Fact>
+    Public Sub ServerMotionOnChangingPictureRaisesItsEvent()
+        Assert.True(run.Administrator.WaitText("< event | " & ServiceAnalyticsFixture.MOTIONEVENTSOURCE & " |", 30000), run.Administrator.Text)
+    End Sub
+
+    <Fact>
+    Public Sub CounterIsSetLiveAndReadBack()
+        run.Client.Send("counter open 0 11 2 1 " & Stamp(TimeSpan.Zero) & " 0")
+        Assert.True(run.Client.WaitText("<< counter live 11 2 1 "), run.Client.Text)
+        run.Client.Send("counter reset 2 1 7")
+        Assert.True(run.Client.WaitText("<< counter resetresult 2 1 ok"), run.Client.Text)
+        Assert.True(run.Client.WaitText("<< counter live 11 2 1 7"), run.Client.Text)
+        Dim first As String = Stamp(TimeSpan.FromHours(-1))
+        Dim last As String = Stamp(TimeSpan.FromHours(1))
+        run.Client.Send("counter load 2 1 " & first & " " & last)
+        Assert.True(run.Client.WaitText("<< counter loadresult 2 1 " & first & "  " & last & " 7"), run.Client.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TransactionFromTextSourceIsRelayedStoredAndSearched()
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While run.TextSource Is Nothing AndAlso watch.ElapsedMilliseconds < 30000
+            Thread.Sleep(100)
+        End While
+        Assert.NotNull(run.TextSource)
+        run.Client.Send("transact open 0 12 2 0 0")
+        Assert.True(run.Client.WaitText("<< transact openresult 12 2 ok"), run.Client.Text)
+        run.TextSource.Send(Encoding.ASCII.GetBytes("BEGIN" & vbCrLf & "bread 1.20" & vbCrLf & "milk 0.80" & vbCrLf & "END" & vbCrLf))
+        Assert.True(run.Client.WaitText("<< transact live 12 LINE milk\ 0.80"), run.Client.Text)
+        run.Client.Send("transact load 2 " & Stamp(TimeSpan.FromHours(-1)) & " " & Stamp(TimeSpan.FromHours(1)))
+        Assert.True(run.Client.WaitText("<< transact loadresult 2 ok 2 "), run.Client.Text)
+        Assert.Contains("milk", run.Client.Text.Substring(run.Client.Text.IndexOf("<< transact loadresult")))
+    End Sub
+
+    <Fact>
+    Public Sub TextOnEventPortRaisesTheCustomEvent()
+        Using sender As New TcpClient("127.0.0.1", ServiceAnalyticsFixture.EVENTPORT)
+            Dim text() As Byte = Encoding.ASCII.GetBytes("[NORTEVIO EVENT START 2 DOOR front door open]")
+            sender.GetStream().Write(text, 0, text.Length)
+            Assert.True(run.Administrator.WaitText("< event | " & ServiceAnalyticsFixture.APIEVENTSOURCE & " |"), run.Administrator.Text)
+            Assert.True(run.Client.WaitText("<< event " & ServiceAnalyticsFixture.APIEVENTSOURCE & " "), run.Client.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartNotificationMailReachesTheSmtpServer()
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While Not run.MailText().Contains(vbCrLf & "." & vbCrLf) AndAlso watch.ElapsedMilliseconds < 30000
+            Thread.Sleep(100)
+        End While
+        Dim mail As String = run.MailText()
+        Assert.Contains("RCPT TO:<admin@localhost>", mail)
+        Assert.Contains("Subject: Local administrator - 2001", mail)
+    End Sub
+
+    <Fact>
+    Public Sub PlateEngineIsNotInstalledAndItsDemoLicenceRefused()
+        run.Client.Send("addon lpr configuration read")
+        Assert.True(run.Client.WaitText("<< addon lpr configuration "), run.Client.Text)
+        run.Client.Send("addon lpr demo 0123456789")
+        Assert.True(run.Client.WaitText("<< addon lpr demoresult error"), run.Client.Text)
+    End Sub
+End Class
