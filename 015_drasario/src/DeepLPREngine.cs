@@ -132,7 +132,7 @@ namespace drasario
 
 		public override void ActivateDemo(string activation)
 		{
-			if (lprruntimefile == "") { return; }
+			if (string.IsNullOrEmpty(lprruntimefile)) { return; }
 			string licfile = lprruntimefile.Substring(0, lprruntimefile.Length - 3) + "lic";
 			StreamWriter w = null;
 			try

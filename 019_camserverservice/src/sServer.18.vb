@@ -230,6 +230,7 @@ Partial Public Class sServer
         Next
         transactsplitdata.RegisterQuery(PTZMAXTOURS, "INSERT INTO transact(id,time,deviceid) VALUES(?,?,?)")
         transactsplitdata.RegisterQuery(101, "INSERT INTO transactline(id,offset,deviceid,time,text) VALUES(?,?,?,?,?)")
+        transactsplitdata.RegisterQuery(QUERYTRANSACTLOAD, "SELECT id,offset,time,text FROM transactline WHERE deviceid=? AND time>=? AND time<? ORDER BY time LIMIT 1000")
     End Sub
 
     ''' <summary>

@@ -26,7 +26,6 @@ Partial Public Class sServer
     Private Const QUERYTRANSACTLOAD As Integer = 9530
 
     Private Const ADDONOPTIONCOUNT As Integer = 7
-    Private transactqueryregistered As Boolean
 
 #Region " prepared statements "
 
@@ -356,13 +355,6 @@ Partial Public Class sServer
         If Not context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Metadata, Nothing) OrElse Not metadatapathattached OrElse transactsplitdata Is Nothing Then
             status = "error"
         Else
-            If Not transactqueryregistered Then
-                transactqueryregistered = True
-                Try
-                    transactsplitdata.RegisterQuery(QUERYTRANSACTLOAD, "SELECT id,offset,time,text FROM transactline WHERE deviceid=? AND time>=? AND time<? ORDER BY time LIMIT 1000")
-                Catch ex As ArgumentException
-                End Try
-            End If
             Dim result As SQLiteResultSet = transactsplitdata.RunResult(4, firststamp, laststamp, QUERYTRANSACTLOAD, 1000, CInt(deviceid), firststamp, laststamp)
             If result.ColumnCount = 0 Then
                 status = "error"

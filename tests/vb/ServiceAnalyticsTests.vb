@@ -30,6 +30,7 @@ Public Class ServiceAnalyticsFixture
     Public ReadOnly Client As StandInRun
     Public ReadOnly Mail As New StringBuilder
     Public TextSource As Socket
+    Public CameraRequest As String = ""
 
     Private ReadOnly listeners As New List(Of TcpListener)
     Private ReadOnly frames As New List(Of Byte())
@@ -60,7 +61,7 @@ Public Class ServiceAnalyticsFixture
         sql.AppendLine("INSERT INTO TRANSACT(id,connector,networkname,networkport,transactstart,transactend) VALUES(2,2,'127.0.0.1'," & TEXTPORT & ",'BEGIN','END');")
         sql.AppendLine("INSERT INTO ADMINEMAIL(id,server,addressfrom,addressto,notifications) VALUES(1,'127.0.0.1:" & SMTPPORT & "','service@localhost','admin@localhost',1);")
         For Each source As Integer In {APIEVENTSOURCE, MOTIONEVENTSOURCE}
-            sql.AppendLine("INSERT INTO EVENTSOURCES(id,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(" & source & ",'" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "');")
+            sql.AppendLine("INSERT INTO EVENTSOURCES(id,active,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(" & source & ",1,'" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "','" & schedule & "');")
         Next
         Service.Sql("server.db", sql.ToString())
         Service.WriteIni("ADMIN=127.0.0.1")
@@ -148,6 +149,7 @@ Public Class ServiceAnalyticsFixture
                 If count <= 0 Then Return
                 request.Append(Encoding.ASCII.GetString(buffer, 0, count))
             End While
+            CameraRequest &= request.ToString()
             socket.Send(Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: multipart/x-mixed-replace; boundary=myboundary" & vbCrLf & vbCrLf))
             Dim index As Integer = 0
             While Not closing
@@ -206,7 +208,7 @@ Public Class ServiceAnalyticsTests
 
     <Fact>
     Public Sub ServerMotionOnChangingPictureRaisesItsEvent()
-        Assert.True(run.Administrator.WaitText("< event | " & ServiceAnalyticsFixture.MOTIONEVENTSOURCE & " |", 30000), run.Administrator.Text)
+        Assert.True(run.Administrator.WaitText("< event | " & ServiceAnalyticsFixture.MOTIONEVENTSOURCE & " |", 30000), run.CameraRequest & run.Administrator.Text & run.Service.Log)
     End Sub
 
     <Fact>
