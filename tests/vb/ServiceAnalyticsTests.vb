@@ -253,7 +253,7 @@ Public Class ServiceAnalyticsTests
     <Fact>
     Public Sub StartNotificationMailReachesTheSmtpServer()
         Dim watch As Stopwatch = Stopwatch.StartNew()
-        While Not run.MailText().Contains(vbCrLf & "." & vbCrLf) AndAlso watch.ElapsedMilliseconds < 30000
+        While Not run.MailText().Contains(Environment.NewLine & "." & Environment.NewLine) AndAlso watch.ElapsedMilliseconds < 30000
             Thread.Sleep(100)
         End While
         Dim mail As String = run.MailText()
@@ -263,8 +263,9 @@ Public Class ServiceAnalyticsTests
 
     <Fact>
     Public Sub PlateEngineIsNotInstalledAndItsDemoLicenceRefused()
+        ' threshold, code list, product id, key, version, demo digest, expiry, devices, attached, installed
         run.Client.Send("addon lpr configuration read")
-        Assert.True(run.Client.WaitText("<< addon lpr configuration "), run.Client.Text)
+        Assert.True(run.Client.WaitText("<< addon lpr configuration 80  0    0 0 0 0"), run.Client.Text)
         run.Client.Send("addon lpr demo 0123456789")
         Assert.True(run.Client.WaitText("<< addon lpr demoresult error"), run.Client.Text)
     End Sub
