@@ -851,6 +851,7 @@ Partial Public Class sServer
             If streaminghttpserver IsNot Nothing Then streaminghttpserver.Close()
             detachcaptureengine()
             detachrecorders()
+            If basematrix IsNot Nothing Then basematrix.Close()
             mailsender.Close()
             For Each split As SQLiteSplitData In New SQLiteSplitData() {facesplitdata, personsplitdata, vehiclesplitdata, transactsplitdata}
                 If split IsNot Nothing Then split.Close()
