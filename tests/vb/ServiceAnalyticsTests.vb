@@ -241,12 +241,21 @@ Public Class ServiceAnalyticsTests
     End Sub
 
     <Fact>
-    Public Sub TextOnEventPortRaisesTheCustomEvent()
+    Public Sub TextOnEventPortStartsAndStopsTheCustomEvent()
         Using sender As New TcpClient("127.0.0.1", ServiceAnalyticsFixture.EVENTPORT)
             Dim text() As Byte = Encoding.ASCII.GetBytes("[NORTEVIO EVENT START 2 DOOR front door open]")
             sender.GetStream().Write(text, 0, text.Length)
             Assert.True(run.Administrator.WaitText("< event | " & ServiceAnalyticsFixture.APIEVENTSOURCE & " |"), run.Administrator.Text)
             Assert.True(run.Client.WaitText("<< event " & ServiceAnalyticsFixture.APIEVENTSOURCE & " "), run.Client.Text)
+            ' The source stays active until its STOP (significancy 0).
+            text = Encoding.ASCII.GetBytes("[NORTEVIO EVENT STOP 2 DOOR]")
+            sender.GetStream().Write(text, 0, text.Length)
+            Dim watch As Stopwatch = Stopwatch.StartNew()
+            Dim stopped As New RegularExpressions.Regex("< event \| " & ServiceAnalyticsFixture.APIEVENTSOURCE & " \| [^|]* \| 0 \|")
+            While Not stopped.IsMatch(run.Administrator.Text) AndAlso watch.ElapsedMilliseconds < 30000
+                Thread.Sleep(100)
+            End While
+            Assert.Matches(stopped, run.Administrator.Text)
         End Using
     End Sub
 
