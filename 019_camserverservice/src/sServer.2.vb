@@ -150,6 +150,8 @@ Partial Public Class sServer
         sharedmutex.ReleaseWait()
         If startflag Then
             shutdowncore()
+        Else
+            mailsender.Close()
         End If
 
         writeloginfo("Service stopped" & vr, EventLogEntryType.Information)
@@ -165,6 +167,8 @@ Partial Public Class sServer
         sharedmutex.ReleaseWait()
         If startflag Then
             shutdowncore()
+        Else
+            mailsender.Close()
         End If
 
         writeloginfo("Service stopped" & vr, EventLogEntryType.Information)
