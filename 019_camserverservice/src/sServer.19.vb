@@ -102,14 +102,8 @@ Partial Public Class sServer
         serverdata.EnsureAtomicStop(True)
         savedataset(restored)
 
-        For Each table As DataTable In restored.Tables
-            If selected.Count > 0 AndAlso Not selected.Contains(table.TableName) Then Continue For
-            Dim keys As New List(Of String)
-            For Each column As DataColumn In serverdataset.Tables(table.TableName).PrimaryKey
-                keys.Add(column.ColumnName)
-            Next
-            refreshserverdataset(table.TableName, String.Join(",", keys), "")
-        Next
+        ' the tables are loaded again as at the start: rows matched by their keys, the same filters
+        readserverdataset()
         refreshspecialdates()
         refreshgpusettings()
         refreshservercertstore()

@@ -193,11 +193,18 @@ Public Class ServiceStartTests
                     Dim backup As String = client.Ask({"system", "backup"}, "system", "backupresult")(3)
                     Assert.Contains("<name>Gate</name>", backup)
 
-                    ' all tables: the edited backup replaces the rows, in the database and in the service
-                    Assert.Equal("ok", client.Ask({"system", "restore", backup.Replace("<name>Gate</name>", "<name>Yard</name>"), ""}, "system", "restoreresult")(2))
+                    ' all tables: the edited backup replaces the rows, in the database and in the service,
+                    ' which loads them as at its start (a removed special date stays in the database only)
+                    Dim dates As String = "<SPECIALDATES><id>5</id><specialdate>1</specialdate><removed>0</removed></SPECIALDATES>" &
+                                          "<SPECIALDATES><id>6</id><specialdate>2</specialdate><removed>1</removed></SPECIALDATES></MainServerDataSet>"
+                    Assert.Equal("ok", client.Ask({"system", "restore", backup.Replace("<name>Gate</name>", "<name>Yard</name>").Replace("</MainServerDataSet>", dates), ""}, "system", "restoreresult")(2))
                     Assert.Equal("1|Yard|202", run.Sql("server.db", "SELECT id,name,devicetypeid FROM DEVICES;"))
                     Assert.Equal("1|0|1|10", run.Sql("server.db", "SELECT deviceid,streamid,mediatypeid,framerate FROM STREAMS;"))
-                    Assert.Contains("<name>Yard</name>", client.Ask({"system", "backup"}, "system", "backupresult")(3))
+                    Assert.Equal("5|0" & vbLf & "6|1", run.Sql("server.db", "SELECT id,removed FROM SPECIALDATES ORDER BY id;"))
+                    Dim restored As String = client.Ask({"system", "backup"}, "system", "backupresult")(3)
+                    Assert.Contains("<name>Yard</name>", restored)
+                    Assert.Contains("<id>5</id>", restored)
+                    Assert.DoesNotContain("<id>6</id>", restored)
 
                     ' one table: only SYSTEM2 takes the backup's rows; the devices stay
                     Dim edited As String = backup.Replace("<name>Gate</name>", "<name>Other</name>").Replace("<variable>GPUMAP</variable>" & vbLf & "    <value />", "<variable>GPUMAP</variable><value>1,2</value>")
