@@ -61,7 +61,7 @@ Public Class ServiceStartTests
     End Sub
 
     <Fact>
-    Public Sub SecondStartKeepsRows()
+    Public Sub SecondStartKeepsRowsAndClearsTemporaryFiles()
         Using run As ServiceRun = newservice(10010)
             run.Start()
             Assert.True(run.WaitLog("Service started - 1.0.0."), run.Log)
@@ -69,6 +69,11 @@ Public Class ServiceStartTests
 
             run.Sql("server.db", "INSERT INTO SPECIALDATES(id,specialdate,treatasday) VALUES(7,20261224,6);")
             run.Sql("control.db", "INSERT INTO protection(id,lockdata) VALUES(3,'x');")
+            ' temporary files go at each start; other folders keep theirs
+            Dim exported As String = Path.Combine(run.Folder, "http", "export", "old.jpg")
+            Dim kept As String = Path.Combine(run.Folder, "fake", "keep.jpg")
+            File.WriteAllText(exported, "x")
+            File.WriteAllText(kept, "x")
             run.Start()
             Dim watch As Stopwatch = Stopwatch.StartNew()
             While count(run.Log, "Service started") < 2 AndAlso watch.ElapsedMilliseconds < 30000
@@ -78,6 +83,8 @@ Public Class ServiceStartTests
 
             Assert.Equal("7|20261224|6", run.Sql("server.db", "SELECT id,specialdate,treatasday FROM SPECIALDATES;"))
             Assert.Equal("3|x", run.Sql("control.db", "SELECT id,lockdata FROM protection;"))
+            Assert.False(File.Exists(exported))
+            Assert.True(File.Exists(kept))
             Assert.Equal("1", run.Sql("server.db", "SELECT value FROM SYSTEM WHERE variable='RUNNING';"))
             Assert.False(faultlines.IsMatch(run.Log), run.Log)
         End Using
