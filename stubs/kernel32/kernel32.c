@@ -26,9 +26,12 @@ unsigned int SetErrorMode(unsigned int mode)
 /* SetPriorityClass: the process' scheduling priority. The Windows classes map to nice values
    (REALTIME 0x100 and HIGH 0x80 ask for more than a user may have: setpriority then fails and
    the call answers 0, as Windows does on a refused change). The handle is the caller's own
-   process (the code passes Process.GetCurrentProcess().Handle). */
+   process (the code passes Process.GetCurrentProcess().Handle). Linux keeps a nice value per
+   thread, so every thread of the process takes it (threads made later inherit it from theirs). */
 #include <sys/resource.h>
 #include <stdint.h>
+#include <stdlib.h>
+#include <dirent.h>
 
 int SetPriorityClass(void *process, unsigned int priorityclass)
 {
@@ -43,7 +46,16 @@ int SetPriorityClass(void *process, unsigned int priorityclass)
     case 0x40: nice = 19; break;   /* IDLE_PRIORITY_CLASS */
     default: return 0;
     }
-    return setpriority(PRIO_PROCESS, 0, nice) == 0;
+    DIR *tasks = opendir("/proc/self/task");
+    if (tasks == NULL) return setpriority(PRIO_PROCESS, 0, nice) == 0;
+    int ok = 1;
+    struct dirent *entry;
+    while ((entry = readdir(tasks)) != NULL) {
+        if (entry->d_name[0] == '.') continue;
+        if (setpriority(PRIO_PROCESS, (id_t)atoi(entry->d_name), nice) != 0) ok = 0;
+    }
+    closedir(tasks);
+    return ok;
 }
 
 /* GetVolumeInformationA: name, serial number, longest file name, flags and file system of the
