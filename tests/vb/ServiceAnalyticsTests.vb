@@ -19,7 +19,7 @@ Public Class ServiceAnalyticsFixture
     Public Const SMTPPORT As Integer = 10548
     Public Const TEXTPORT As Integer = 10549
     Public Const CAMERAPORT As Integer = 10550
-    Public Const PASSWORD As String = "Observer7"
+    Public Const PASSWORD As String = "Admin1pass"
 
     ' Event source ids of server 1: (deviceid - 1) * 256 + source (custom 1 = 51, server motion = 40).
     Public Const APIEVENTSOURCE As Integer = 307
@@ -66,13 +66,11 @@ Public Class ServiceAnalyticsFixture
         Service.Sql("server.db", sql.ToString())
         Service.WriteIni("ADMIN=127.0.0.1")
 
-        ' The sample dataset with a password other than the user name (else "passwordexpired"), the
-        ' user's profile on server 1, the custom event code DOOR and the camera type.
+        ' The sample dataset (user "admin", password "Admin1pass", a profile on server 1) with the
+        ' custom event code DOOR and the camera type.
         Dim stubs As String = Path.Combine(ServiceRun.RepoRoot(), "stubs", "administrator")
         Dim dataset As String = File.ReadAllText(Path.Combine(stubs, "dataset.xml"))
-        dataset = dataset.Replace("ISMvKXpXpadDiUoOSoAfww==", Convert.ToBase64String(System.Security.Cryptography.MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(PASSWORD))))
         dataset = dataset.Replace("</MainAdministratorDataSet>",
-            "<USERPROFILES><userid>1</userid><serverid>1</serverid><profile>ADMIN</profile></USERPROFILES>" &
             "<DEVICEEVENTSOURCES><id>1</id><code>DOOR</code></DEVICEEVENTSOURCES>" &
             "<DEVICETYPES><id>1100</id><typename>MJPEG camera</typename><brandid>1</brandid><sharedtypeid>0</sharedtypeid><fakevideo>0</fakevideo></DEVICETYPES>" &
             "<DEVICETYPEMEDIATYPES><devicetypeid>1100</devicetypeid><mediatypeid>1</mediatypeid></DEVICETYPEMEDIATYPES></MainAdministratorDataSet>")
