@@ -195,12 +195,8 @@ Public Class ServiceStartTests
         Using run As ServiceRun = newservice(10030)
             run.Sql("server.db", "INSERT INTO DEVICES(id,name,address,devicetypeid) VALUES(1,'Gate','" & run.Folder & "/replay',202);" &
                     "INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate) VALUES(1,0,1,10);")
-            ' the sample dataset with a password the policy takes, and a profile on server 1
-            Dim dataset As String = File.ReadAllText(Path.Combine(ServiceRun.RepoRoot(), "stubs", "administrator", "dataset.xml"))
-            dataset = dataset.Replace("ISMvKXpXpadDiUoOSoAfww==", HashHelper.MD5Hash("Secret12")).Replace("</USERS>",
-                      "</USERS><USERPROFILES><userid>1</userid><serverid>1</serverid><profile>default</profile></USERPROFILES>")
-            Dim datasetfile As String = Path.Combine(run.Folder, "admin-dataset.xml")
-            File.WriteAllText(datasetfile, dataset)
+            ' the sample dataset: user "admin", password "Admin1pass", a profile on server 1
+            Dim datasetfile As String = Path.Combine(ServiceRun.RepoRoot(), "stubs", "administrator", "dataset.xml")
             Dim identification As String = Path.Combine(ServiceRun.RepoRoot(), "stubs", "administrator", "identification.txt")
 
             Using admin As New StandInRun("stubs/administrator", "administrator.exe", "-port 10030 -identification """ & identification & """ -dataset """ & datasetfile & """")
@@ -211,7 +207,7 @@ Public Class ServiceStartTests
                 Assert.True(admin.WaitText("> user | confirm"), admin.Text)
 
                 Using client As New ClientLink(10031)
-                    Assert.Equal("ok", client.Ask({"user", "login", "admin", "Secret12", "1.0.0", "0"}, "user", "loginresult")(2))
+                    Assert.Equal("ok", client.Ask({"user", "login", "admin", "Admin1pass", "1.0.0", "0"}, "user", "loginresult")(2))
 
                     Dim backup As String = client.Ask({"system", "backup"}, "system", "backupresult")(3)
                     Assert.Contains("<name>Gate</name>", backup)
