@@ -77,13 +77,19 @@ Public Class ServiceAnalyticsFixture
         Dim datasetfile As String = Path.Combine(Service.Folder, "dataset.xml")
         File.WriteAllText(datasetfile, dataset)
 
-        Administrator = New StandInRun("stubs/administrator", "administrator.exe", "-port " & ADMINPORT & " -identification """ & Path.Combine(stubs, "identification.txt") & """ -dataset """ & datasetfile & """")
-        Administrator.WaitText("listening")
-        Service.Start()
-        If Not Service.WaitLog("Devices attached", 60000) Then Throw New Exception("service did not attach its devices: " & Service.Log)
-        Administrator.Send("user|confirm|1|en")
-        Client = New StandInRun("stubs/client", "client.exe", "-port " & SERVERPORT & " -user admin -password " & PASSWORD & " -wait 300")
-        If Not Client.WaitText("<< user loginresult ok") Then Throw New Exception("login failed: " & Client.Text)
+        ' A fixture whose start fails is never disposed: it ends what it started, so no service keeps these ports.
+        Try
+            Administrator = New StandInRun("stubs/administrator", "administrator.exe", "-port " & ADMINPORT & " -identification """ & Path.Combine(stubs, "identification.txt") & """ -dataset """ & datasetfile & """")
+            Administrator.WaitText("listening")
+            Service.Start()
+            If Not Service.WaitLog("Devices attached", 60000) Then Throw New Exception("service did not attach its devices: " & Service.Log)
+            Administrator.Send("user|confirm|1|en")
+            Client = New StandInRun("stubs/client", "client.exe", "-port " & SERVERPORT & " -user admin -password " & PASSWORD & " -wait 300")
+            If Not Client.WaitText("<< user loginresult ok") Then Throw New Exception("login failed: " & Client.Text)
+        Catch
+            Dispose()
+            Throw
+        End Try
     End Sub
 
     Private Sub listen(ByVal port As Integer, ByVal session As Action(Of Socket))
