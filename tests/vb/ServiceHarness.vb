@@ -54,6 +54,8 @@ Public Class ServiceRun
         info.RedirectStandardError = True
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         service = Process.Start(info)
+        ' a fixture whose set-up throws is never disposed: the service ends with the test run
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Dispose()
         service.BeginOutputReadLine()
         service.BeginErrorReadLine()
     End Sub
@@ -140,6 +142,7 @@ Public Class StandInRun
         AddHandler program.OutputDataReceived, AddressOf received
         AddHandler program.ErrorDataReceived, AddressOf received
         program.Start()
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Dispose()
         program.BeginOutputReadLine()
         program.BeginErrorReadLine()
     End Sub
