@@ -1,102 +1,27 @@
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Threading
 Imports System.Xml
 
 ''' <summary>
 ''' Finds ONVIF network video transmitters with WS-Discovery: a Probe for NetworkVideoTransmitter is
 ''' multicast to 239.255.255.250:3702 every minute and each ProbeMatch (endpoint uuid, name scope,
-''' service addresses) is kept as one entry for callers to poll, like DNSSearcher.
+''' service addresses) is kept as one entry.
 ''' </summary>
 Public Class ONVIFSearcher
+    Inherits MulticastSearcher
 
-    Private Const DISCOVERYADDRESS As String = "239.255.255.250"
-    Private Const DISCOVERYPORT As Integer = 3702
-    Private Const PROBEINTERVAL As Integer = 60000
-
-    Private discoveryhandle As New AutoResetEvent(True)
-    Private discoverydictionary As New Dictionary(Of String, CommonSearchEntry)
-    Private discoveryclient As UdpClient
-    Private probetimer As Timer
-
-    Public Sub Attach()
-        Try
-            discoveryclient = New UdpClient(New IPEndPoint(IPAddress.Any, 0))
-            discoveryclient.BeginReceive(AddressOf receivecallback, discoveryclient)
-        Catch e As Exception
-            discoveryclient = Nothing
-            Return
-        End Try
-        probetimer = New Timer(AddressOf probetimercallback, Nothing, 0, PROBEINTERVAL)
+    Public Sub New()
+        MyBase.New(3702)
     End Sub
 
-    Public Sub Detach()
-        probetimer?.Change(Timeout.Infinite, Timeout.Infinite)
-        probetimer?.Dispose()
-        probetimer = Nothing
-        Try
-            discoveryclient?.Close()
-        Catch e As Exception
-        End Try
-        discoveryclient = Nothing
-    End Sub
-
-    ''' <summary>
-    ''' Returns a copy taken under the lock.
-    ''' </summary>
-    Public Function GetSearchDictionary() As Dictionary(Of String, CommonSearchEntry)
-        Dim searchdictionary As New Dictionary(Of String, CommonSearchEntry)
-        discoveryhandle.WaitOne()
-        For Each entry As KeyValuePair(Of String, CommonSearchEntry) In discoverydictionary
-            searchdictionary.Add(entry.Key, New CommonSearchEntry With {.uuid = entry.Key, .name = entry.Value.name, .addresslist = entry.Value.addresslist, .entrytime = entry.Value.entrytime, .entrycounter = entry.Value.entrycounter})
-        Next
-        discoveryhandle.Set()
-        Return searchdictionary
-    End Function
-
-    Private Sub probetimercallback(ByVal state As Object)
+    Protected Overrides Function createrequest() As Byte()
         Dim probe As String = "<?xml version=""1.0"" encoding=""UTF-8""?>" &
             "<e:Envelope xmlns:e=""http://www.w3.org/2003/05/soap-envelope"" xmlns:w=""http://schemas.xmlsoap.org/ws/2004/08/addressing"" xmlns:d=""http://schemas.xmlsoap.org/ws/2005/04/discovery"" xmlns:dn=""http://www.onvif.org/ver10/network/wsdl"">" &
             "<e:Header><w:MessageID>uuid:" & Guid.NewGuid().ToString() & "</w:MessageID><w:To e:mustUnderstand=""true"">urn:schemas-xmlsoap-org:ws:2005:04:discovery</w:To>" &
             "<w:Action e:mustUnderstand=""true"">http://schemas.xmlsoap.org/ws/2005/04/discovery/Probe</w:Action></e:Header>" &
             "<e:Body><d:Probe><d:Types>dn:NetworkVideoTransmitter</d:Types></d:Probe></e:Body></e:Envelope>"
-        Dim data() As Byte = System.Text.Encoding.UTF8.GetBytes(probe)
-        Try
-            discoveryclient?.Send(data, data.Length, New IPEndPoint(IPAddress.Parse(DISCOVERYADDRESS), DISCOVERYPORT))
-        Catch e As Exception
-        End Try
-        ' Entries count the probes they were not seen in; five silent minutes remove them.
-        discoveryhandle.WaitOne()
-        Dim stale As New List(Of String)
-        For Each entry As KeyValuePair(Of String, CommonSearchEntry) In discoverydictionary
-            entry.Value.entrycounter += 1
-            If entry.Value.entrycounter > 5 Then stale.Add(entry.Key)
-        Next
-        For Each key As String In stale
-            discoverydictionary.Remove(key)
-        Next
-        discoveryhandle.Set()
-    End Sub
+        Return System.Text.Encoding.UTF8.GetBytes(probe)
+    End Function
 
-    Private Sub receivecallback(ByVal result As IAsyncResult)
-        Dim client As UdpClient = result.AsyncState
-        Dim remote As New IPEndPoint(IPAddress.Any, 0)
-        Dim data() As Byte
-        Try
-            data = client.EndReceive(result, remote)
-        Catch e As ObjectDisposedException
-            Return
-        Catch e As Exception
-            data = Nothing
-        End Try
-        If data IsNot Nothing Then parseprobematch(data)
-        Try
-            client.BeginReceive(AddressOf receivecallback, client)
-        Catch e As Exception
-        End Try
-    End Sub
-
-    Private Sub parseprobematch(ByVal data() As Byte)
+    Protected Overrides Sub parseanswer(ByVal data() As Byte)
         Dim document As New XmlDocument
         Try
             document.LoadXml(System.Text.Encoding.UTF8.GetString(data))

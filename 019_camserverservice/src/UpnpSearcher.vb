@@ -1,95 +1,25 @@
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Threading
 Imports System.Xml
 
 ''' <summary>
 ''' Finds UPnP devices with SSDP: an M-SEARCH for upnp:rootdevice is multicast to
 ''' 239.255.255.250:1900 every minute; each answer's USN gives the uuid and its LOCATION the address.
-''' The friendly name is read from the device description at LOCATION. Entries are kept for callers
-''' to poll, like DNSSearcher.
+''' The friendly name is read from the device description at LOCATION.
 ''' </summary>
 Public Class UpnpSearcher
+    Inherits MulticastSearcher
 
-    Private Const DISCOVERYADDRESS As String = "239.255.255.250"
-    Private Const DISCOVERYPORT As Integer = 1900
-    Private Const SEARCHINTERVAL As Integer = 60000
-
-    Private discoveryhandle As New AutoResetEvent(True)
-    Private discoverydictionary As New Dictionary(Of String, CommonSearchEntry)
-    Private discoveryclient As UdpClient
-    Private searchtimer As Timer
-
-    Public Sub Attach()
-        Try
-            discoveryclient = New UdpClient(New IPEndPoint(IPAddress.Any, 0))
-            discoveryclient.BeginReceive(AddressOf receivecallback, discoveryclient)
-        Catch e As Exception
-            discoveryclient = Nothing
-            Return
-        End Try
-        searchtimer = New Timer(AddressOf searchtimercallback, Nothing, 0, SEARCHINTERVAL)
+    Public Sub New()
+        MyBase.New(1900)
     End Sub
 
-    Public Sub Detach()
-        searchtimer?.Change(Timeout.Infinite, Timeout.Infinite)
-        searchtimer?.Dispose()
-        searchtimer = Nothing
-        Try
-            discoveryclient?.Close()
-        Catch e As Exception
-        End Try
-        discoveryclient = Nothing
-    End Sub
-
-    Public Function GetSearchDictionary() As Dictionary(Of String, CommonSearchEntry)
-        Dim searchdictionary As New Dictionary(Of String, CommonSearchEntry)
-        discoveryhandle.WaitOne()
-        For Each entry As KeyValuePair(Of String, CommonSearchEntry) In discoverydictionary
-            searchdictionary.Add(entry.Key, New CommonSearchEntry With {.uuid = entry.Key, .name = entry.Value.name, .addresslist = entry.Value.addresslist, .entrytime = entry.Value.entrytime, .entrycounter = entry.Value.entrycounter})
-        Next
-        discoveryhandle.Set()
-        Return searchdictionary
+    Protected Overrides Function createrequest() As Byte()
+        Return System.Text.Encoding.ASCII.GetBytes("M-SEARCH * HTTP/1.1" & vbCrLf & "HOST: 239.255.255.250:1900" & vbCrLf & "MAN: ""ssdp:discover""" & vbCrLf & "MX: 3" & vbCrLf & "ST: upnp:rootdevice" & vbCrLf & vbCrLf)
     End Function
 
-    Private Sub searchtimercallback(ByVal state As Object)
-        Dim search As String = "M-SEARCH * HTTP/1.1" & vbCrLf & "HOST: 239.255.255.250:1900" & vbCrLf & "MAN: ""ssdp:discover""" & vbCrLf & "MX: 3" & vbCrLf & "ST: upnp:rootdevice" & vbCrLf & vbCrLf
-        Dim data() As Byte = System.Text.Encoding.ASCII.GetBytes(search)
-        Try
-            discoveryclient?.Send(data, data.Length, New IPEndPoint(IPAddress.Parse(DISCOVERYADDRESS), DISCOVERYPORT))
-        Catch e As Exception
-        End Try
-        discoveryhandle.WaitOne()
-        Dim stale As New List(Of String)
-        For Each entry As KeyValuePair(Of String, CommonSearchEntry) In discoverydictionary
-            entry.Value.entrycounter += 1
-            If entry.Value.entrycounter > 5 Then stale.Add(entry.Key)
-        Next
-        For Each key As String In stale
-            discoverydictionary.Remove(key)
-        Next
-        discoveryhandle.Set()
-    End Sub
-
-    Private Sub receivecallback(ByVal result As IAsyncResult)
-        Dim client As UdpClient = result.AsyncState
-        Dim remote As New IPEndPoint(IPAddress.Any, 0)
-        Dim data() As Byte
-        Try
-            data = client.EndReceive(result, remote)
-        Catch e As ObjectDisposedException
-            Return
-        Catch e As Exception
-            data = Nothing
-        End Try
-        If data IsNot Nothing Then parseresponse(System.Text.Encoding.ASCII.GetString(data))
-        Try
-            client.BeginReceive(AddressOf receivecallback, client)
-        Catch e As Exception
-        End Try
-    End Sub
-
-    Private Sub parseresponse(ByVal response As String)
+    Protected Overrides Sub parseanswer(ByVal data() As Byte)
+        Dim response As String = System.Text.Encoding.ASCII.GetString(data)
         Dim usn As String = ""
         Dim location As String = ""
         For Each line As String In response.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
