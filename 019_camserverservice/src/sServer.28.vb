@@ -381,6 +381,7 @@ Partial Public Class sServer
             Case 0
                 Dim storage As New ONVIFEdgeStorage(edgepath, serverrealid, deviceid, devicerow.address, devicerow.username, devicerow.password, devicerow.usessl, AddressOf devicecertificatevalidationcallback, deviceports, allowaudio, devicetype.authtype, store)
                 storage.globaltimer = globaltimer
+                storage.spacechecker = spacechecker
                 If dynamicaddressrow IsNot Nothing Then storage.SetServices(dynamicaddressrow.deviceservice, dynamicaddressrow.deviceservice, dynamicaddressrow.deviceservice)
                 AddHandler storage.UploadMedia, AddressOf edgeuploadmediahandler
                 baseonvifedgestorage(deviceid - 1) = storage
