@@ -13,6 +13,8 @@ Imports solrenor
 ''' - a function request (kind 3) carries one command line (BaseCommander.EncodeCommand with the
 '''   key and IV given here) holding session id, function code and parameters; it is raised as
 '''   FunctionExecute and the socket is closed;
+''' - a media request (kind 0, value 0: the 16 zero bytes of a media receiver) is followed by
+'''   its connection group byte; it is raised as MediaConnection and the socket kept;
 ''' anything else, or no frame within ten seconds, closes the socket.
 ''' CloudConnect dials a relay instead, sends it a command-link frame carrying the relay id and
 ''' then verifies the socket like an accepted one.
@@ -21,6 +23,7 @@ Public Class cMasterListener
 
     Public Event VerifiedConnection(ByVal sender As cMasterListener, ByVal socket As Socket)
     Public Event FunctionExecute(ByVal sender As Object, ByVal e As FunctionEventArgs)
+    Public Event MediaConnection(ByVal sender As cMasterListener, ByVal socket As Socket, ByVal group As Integer)
 
     Private Const VERIFYTIMEOUT As Integer = 10000
     Private Const READSIZE As Integer = 4096
@@ -155,7 +158,7 @@ Public Class cMasterListener
             If state.framecount < BaseCommander.OPENINGFRAMESIZE Then
                 state.socket.BeginReceive(state.frame, state.framecount, BaseCommander.OPENINGFRAMESIZE - state.framecount, SocketFlags.None, AddressOf receivecallback, state)
             Else
-                state.socket.BeginReceive(state.readdata, 0, READSIZE, SocketFlags.None, AddressOf receivecallback, state)
+                state.socket.BeginReceive(state.readdata, 0, If(state.kind = 0, 1, READSIZE), SocketFlags.None, AddressOf receivecallback, state)
             End If
         Catch ex As Exception
             finish(state, False)
@@ -190,11 +193,18 @@ Public Class cMasterListener
                 finish(state, False)
             ElseIf state.kind = BaseCommander.LINKCOMMAND AndAlso value = linkprotocol Then
                 finish(state, True)
-            ElseIf state.kind = BaseCommander.LINKFUNCTION Then
+            ElseIf state.kind = BaseCommander.LINKFUNCTION OrElse (state.kind = 0 AndAlso value = 0) Then
                 receivenext(state)
             Else
                 finish(state, False)
             End If
+            Return
+        End If
+
+        If state.kind = 0 Then
+            If Interlocked.Exchange(state.finished, 1) <> 0 Then Return
+            state.timeout.Dispose()
+            RaiseEvent MediaConnection(Me, state.socket, state.readdata(0))
             Return
         End If
 

@@ -6,6 +6,7 @@ Imports System.DirectoryServices.Protocols
 
 Imports solrenor
 Imports belnotec
+Imports pelbera
 
 Partial Public Class sServer
     Inherits ServiceBase
@@ -62,6 +63,7 @@ Partial Public Class sServer
         connectionprovider = New cMasterListener(CLIENTLINKPROTOCOL, connectionaeskey, connectionaesiv)
         connectionprovider1 = connectionprovider
         AddHandler connectionprovider.VerifiedConnection, AddressOf connectionhandler
+        AddHandler connectionprovider.MediaConnection, AddressOf mediaconnectionhandler
 
         If Not connectionprovider.Open(atssystem.serverport) Then
             writeloginfo("Client port " & Converter.ToString(atssystem.serverport) & " cannot be opened.", EventLogEntryType.Error)
@@ -80,6 +82,40 @@ Partial Public Class sServer
             Return
         End If
         commander.Attach(socket)
+
+    End Sub
+
+    ''' <summary>
+    ''' A media connection of a desktop client (any group) gets the 40-byte reply its receiver
+    ''' reads, its connection id in the last 8 bytes; "media open" with that id replays to it.
+    ''' </summary>
+    Private Sub mediaconnectionhandler(ByVal sender As cMasterListener, ByVal socket As Socket, ByVal group As Integer)
+
+        Dim id As Long = Interlocked.Increment(clientmediaconnectionid)
+        Dim reply(39) As Byte
+        Buffer.BlockCopy(BitConverter.GetBytes(id), 0, reply, 32, 8)
+        Dim mediasender As cMediaSender = If(netmanager Is Nothing, Nothing, netmanager.CreateTCPSender(socket, False, id, AddressOf clientmediadisconnected))
+        Try
+            If mediasender Is Nothing Then Throw New ObjectDisposedException("netmanager")
+            socket.Send(reply)
+        Catch ex As Exception
+            socket.Close()
+            Return
+        End Try
+        clientmediahandle.WaitOne()
+        clientmediasenders(id) = mediasender
+        clientmediahandle.Set()
+
+    End Sub
+
+    Private Sub clientmediadisconnected(ByVal sender As cMediaSender, ByVal id As Long)
+
+        clientmediahandle.WaitOne()
+        clientmediasenders.Remove(id)
+        clientmediahandle.Set()
+        SyncLock clientreplaycontexts
+            clientreplaycontexts.Remove(id)
+        End SyncLock
 
     End Sub
 

@@ -21,6 +21,10 @@ Partial Public Class sServer
     ''' </summary>
 
     Private clientreplaycontexts As New Dictionary(Of Long, MediaReplayContext)
+    ''' <summary>
+    ''' The media connections of desktop clients by connection id (mediaconnectionhandler).
+    ''' </summary>
+    Private clientmediasenders As New Dictionary(Of Long, cMediaSender)
 
     Private Const RECORDERQUERYSTOREINSERT As Integer = 2900
     Private Const RECORDERQUERYSTOREUPDATE As Integer = 2901
@@ -137,9 +141,9 @@ Partial Public Class sServer
         Dim result As String = "error"
 
         If deviceid >= 1 AndAlso deviceid <= 999 AndAlso connectionid > 0 AndAlso context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) Then
-            Dim receiver As cTCPServerReceiver = Nothing
+            Dim receiver As cMediaSender = Nothing
             clientmediahandle.WaitOne()
-            clientmediareceivers.TryGetValue(connectionid, receiver)
+            clientmediasenders.TryGetValue(connectionid, receiver)
             clientmediahandle.Set()
             If receiver IsNot Nothing Then
                 Dim replaycontext As New MediaReplayContext(receiver)
