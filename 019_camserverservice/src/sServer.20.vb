@@ -97,6 +97,7 @@ Partial Public Class sServer
         Dim mediasender As cMediaSender = If(netmanager Is Nothing, Nothing, netmanager.CreateTCPSender(socket, False, id, AddressOf clientmediadisconnected))
         Try
             If mediasender Is Nothing Then Throw New ObjectDisposedException("netmanager")
+            mediasender.SetBufferLevel(8, 0)
             socket.Send(reply)
         Catch ex As Exception
             socket.Close()
