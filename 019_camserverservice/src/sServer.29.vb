@@ -141,12 +141,12 @@ Partial Public Class sServer
         Dim result As String = "error"
 
         If deviceid >= 1 AndAlso deviceid <= 999 AndAlso connectionid > 0 AndAlso context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) Then
-            Dim receiver As cMediaSender = Nothing
+            Dim mediasender As cMediaSender = Nothing
             clientmediahandle.WaitOne()
-            clientmediasenders.TryGetValue(connectionid, receiver)
+            clientmediasenders.TryGetValue(connectionid, mediasender)
             clientmediahandle.Set()
-            If receiver IsNot Nothing Then
-                Dim replaycontext As New MediaReplayContext(receiver)
+            If mediasender IsNot Nothing Then
+                Dim replaycontext As New MediaReplayContext(mediasender)
                 replaycontext.replaysession = session
                 replaycontext.replaydirection = direction
                 replaycontext.syncid = recorderid
