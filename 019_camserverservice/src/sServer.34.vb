@@ -7,6 +7,8 @@ Imports pelverex
 
 Partial Public Class sServer
 
+    Private Const RECORDERQUERYSTOREFIRST As Integer = 2934
+
     ''' <summary>
     ''' The media matrix that every device's parsers feed; it needs the GPU manager of the start
     ''' chain and the keys of the administrator's identification, so start2 creates it.
@@ -25,7 +27,7 @@ Partial Public Class sServer
     Private Sub attachrecorders()
         For n As Integer = 0 To 4
             Dim storepath As String = String.Empty
-            Dim rows As SQLiteResultSet = serverdata.RunResult("SELECT path FROM MEDIASTORES WHERE recorderid=" & Converter.ToString(n) & " ORDER BY id")
+            Dim rows As SQLiteResultSet = runrecorderresult(serverdata, RECORDERQUERYSTOREFIRST, "SELECT path FROM MEDIASTORES WHERE recorderid=? ORDER BY id", n)
             If rows IsNot Nothing AndAlso rows.Read() Then storepath = rows.Item(0)
             recorders(n) = New MediaRecorder(storepath)
             If storepath = String.Empty Then recorders(n).RemoveMediaStore(storepath)
