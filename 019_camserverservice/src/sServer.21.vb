@@ -139,21 +139,6 @@ Partial Public Class sServer
     Private Const QUERYTIMESOURCEUPDATE As Integer = 9205
     Private Const QUERYTIMESOURCEDELETE As Integer = 9206
 
-    Private ReadOnly preparedserverqueries As New HashSet(Of Integer)
-
-    ''' <summary>
-    ''' Runs a parameterised statement on serverdata, preparing it on first use.
-    ''' </summary>
-    Private Function runserverquery(ByVal key As Integer, ByVal query As String, ByVal ParamArray params() As Object) As Boolean
-
-        If Not preparedserverqueries.Contains(key) Then
-            If Not serverdata.PrepareQuery(key, query) Then Return False
-            preparedserverqueries.Add(key)
-        End If
-        Return serverdata.RunOnce(key, params)
-
-    End Function
-
     ''' <summary>
     ''' Creates (id 0) or changes an administrator e-mail account of this server. data is the
     ''' level-1 list server|addressfrom|addressto|username|password|tls|smtp; notifications
@@ -177,9 +162,9 @@ Partial Public Class sServer
         Dim done As Boolean
         If id <= 0 OrElse serverdataset.ADMINEMAIL.FindByid(id) Is Nothing Then
             If id <= 0 Then id = getnewmaxid("ADMINEMAIL", "id", "")
-            done = runserverquery(QUERYADMINEMAILINSERT, "INSERT INTO ADMINEMAIL(id,server,addressfrom,addressto,username,password,notifications,tls,smtp) VALUES(?,?,?,?,?,?,?,?,?)", id, fields(0), fields(1), fields(2), fields(3), fields(4), notifications, tls, smtp)
+            done = runpreparedquery(serverdata, QUERYADMINEMAILINSERT, "INSERT INTO ADMINEMAIL(id,server,addressfrom,addressto,username,password,notifications,tls,smtp) VALUES(?,?,?,?,?,?,?,?,?)", id, fields(0), fields(1), fields(2), fields(3), fields(4), notifications, tls, smtp)
         Else
-            done = runserverquery(QUERYADMINEMAILUPDATE, "UPDATE ADMINEMAIL SET server=?,addressfrom=?,addressto=?,username=?,password=?,notifications=?,tls=?,smtp=? WHERE id=?", fields(0), fields(1), fields(2), fields(3), fields(4), notifications, tls, smtp, id)
+            done = runpreparedquery(serverdata, QUERYADMINEMAILUPDATE, "UPDATE ADMINEMAIL SET server=?,addressfrom=?,addressto=?,username=?,password=?,notifications=?,tls=?,smtp=? WHERE id=?", fields(0), fields(1), fields(2), fields(3), fields(4), notifications, tls, smtp, id)
         End If
         refreshserverdataset("ADMINEMAIL", "id", "")
 
@@ -190,7 +175,7 @@ Partial Public Class sServer
 
     Private Sub handleadminemailremove(ByVal clientcontext As Short, ByVal id As Integer)
 
-        Dim done As Boolean = runserverquery(QUERYADMINEMAILDELETE, "DELETE FROM ADMINEMAIL WHERE id=?", id)
+        Dim done As Boolean = runpreparedquery(serverdata, QUERYADMINEMAILDELETE, "DELETE FROM ADMINEMAIL WHERE id=?", id)
         refreshserverdataset("ADMINEMAIL", "id", "")
 
         If done Then clientcommander.SendCommandToAll(New String() {"adminemail", "remove", Converter.ToString(id)}, Nothing)
@@ -392,7 +377,7 @@ Partial Public Class sServer
     Private Sub handletimesourceadd(ByVal clientcontext As Short, ByVal name As String, ByVal starttime As Date, ByVal duration As Integer, ByVal interval As Integer, ByVal repetitions As Integer, ByVal weekdays As Integer, ByVal options As Integer)
 
         Dim id As Integer = getnewmaxid("TIMESOURCE", "id", "")
-        Dim done As Boolean = runserverquery(QUERYTIMESOURCEINSERT, "INSERT INTO TIMESOURCE(id,name,starttime,duration,interval,repetitions,weekdays,options) VALUES(?,?,?,?,?,?,?,?)", id, name, Converter.ToString(starttime), duration, interval, repetitions, weekdays, options)
+        Dim done As Boolean = runpreparedquery(serverdata, QUERYTIMESOURCEINSERT, "INSERT INTO TIMESOURCE(id,name,starttime,duration,interval,repetitions,weekdays,options) VALUES(?,?,?,?,?,?,?,?)", id, name, Converter.ToString(starttime), duration, interval, repetitions, weekdays, options)
         refreshserverdataset("TIMESOURCE", "id", "")
 
         If done Then clientcommander.SendCommandToAll(New String() {"timesource", "add", Converter.ToString(id), name, Converter.ToString(starttime), Converter.ToString(duration), Converter.ToString(interval), Converter.ToString(repetitions), Converter.ToString(weekdays), Converter.ToString(options)}, Nothing)
@@ -403,7 +388,7 @@ Partial Public Class sServer
     Private Sub handletimesourceupdate(ByVal clientcontext As Short, ByVal id As Integer, ByVal name As String, ByVal starttime As Date, ByVal duration As Integer, ByVal interval As Integer, ByVal repetitions As Integer, ByVal weekdays As Integer, ByVal options As Integer)
 
         Dim done As Boolean = serverdataset.TIMESOURCE.Select("id=" + Converter.ToString(id)).Length > 0 AndAlso
-            runserverquery(QUERYTIMESOURCEUPDATE, "UPDATE TIMESOURCE SET name=?,starttime=?,duration=?,interval=?,repetitions=?,weekdays=?,options=? WHERE id=?", name, Converter.ToString(starttime), duration, interval, repetitions, weekdays, options, id)
+            runpreparedquery(serverdata, QUERYTIMESOURCEUPDATE, "UPDATE TIMESOURCE SET name=?,starttime=?,duration=?,interval=?,repetitions=?,weekdays=?,options=? WHERE id=?", name, Converter.ToString(starttime), duration, interval, repetitions, weekdays, options, id)
         refreshserverdataset("TIMESOURCE", "id", "")
 
         If done Then clientcommander.SendCommandToAll(New String() {"timesource", "update", Converter.ToString(id), name, Converter.ToString(starttime), Converter.ToString(duration), Converter.ToString(interval), Converter.ToString(repetitions), Converter.ToString(weekdays), Converter.ToString(options)}, Nothing)
@@ -417,7 +402,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub handleservertimesourceremove(ByVal clientcontext As Short, ByVal id As Integer)
 
-        Dim done As Boolean = runserverquery(QUERYTIMESOURCEDELETE, "DELETE FROM TIMESOURCE WHERE id=?", id)
+        Dim done As Boolean = runpreparedquery(serverdata, QUERYTIMESOURCEDELETE, "DELETE FROM TIMESOURCE WHERE id=?", id)
         refreshserverdataset("TIMESOURCE", "id", "")
         handleadmintimesourceremove(servermainid, id)
 

@@ -221,7 +221,7 @@ Partial Public Class sServer
     ''' Replaces the actions of a tour in the data set and the database.
     ''' </summary>
     Private Sub writetouractions(ByVal tourid As Integer, ByVal deviceid As Short, ByVal actions As List(Of Integer()))
-        rundevicequery(QUERYDEVICETOURACTIONSDELETE, "DELETE FROM TOURACTIONS WHERE tourid=?", tourid)
+        runpreparedquery(serverdata, QUERYDEVICETOURACTIONSDELETE, "DELETE FROM TOURACTIONS WHERE tourid=?", tourid)
         Dim saved As New MainServerDataSet
         For index As Integer = 0 To actions.Count - 1
             Dim actionrow As MainServerDataSet.TOURACTIONSRow = saved.TOURACTIONS.NewTOURACTIONSRow()
@@ -290,8 +290,8 @@ Partial Public Class sServer
             Exit Sub
         End If
 
-        rundevicequery(QUERYDEVICETOURDELETE, "DELETE FROM TOURS WHERE id=?", tourid)
-        rundevicequery(QUERYDEVICETOURACTIONSDELETE, "DELETE FROM TOURACTIONS WHERE tourid=?", tourid)
+        runpreparedquery(serverdata, QUERYDEVICETOURDELETE, "DELETE FROM TOURS WHERE id=?", tourid)
+        runpreparedquery(serverdata, QUERYDEVICETOURACTIONSDELETE, "DELETE FROM TOURACTIONS WHERE tourid=?", tourid)
         ' A device that ran this tour runs none now.
         Dim devicerows() As MainServerDataSet.DEVICESRow = serverdataset.DEVICES.Select("tourid=" & Converter.ToString(tourid))
         For Each devicerow As MainServerDataSet.DEVICESRow In devicerows

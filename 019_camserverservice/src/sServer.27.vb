@@ -24,20 +24,7 @@ Partial Public Class sServer
     Private Const QUERYDEVICESECONDSTREAMDELETE As Integer = 9408
     Private Const QUERYDEVICEDYNAMICPROFILEDELETE As Integer = 9409
 
-    Private ReadOnly prepareddevicequeries As New HashSet(Of Integer)
-
 #Region " helpers "
-
-    ''' <summary>
-    ''' Runs a parameterised statement on serverdata, preparing it on first use.
-    ''' </summary>
-    Private Function rundevicequery(ByVal key As Integer, ByVal query As String, ByVal ParamArray params() As Object) As Boolean
-        If Not prepareddevicequeries.Contains(key) Then
-            If Not serverdata.PrepareQuery(key, query) Then Return False
-            prepareddevicequeries.Add(key)
-        End If
-        Return serverdata.RunOnce(key, params)
-    End Function
 
     ''' <summary>
     ''' Writes the given rows of the server data set to the database (insert or replace).
@@ -338,7 +325,7 @@ Partial Public Class sServer
         If getdevicerow(deviceid) Is Nothing Then senddeviceupdate(clientcontext, "symbolicnames", deviceid, False) : Exit Sub
         Dim namelist() As String = StringHelper.SafeSplit(1, If(names, ""))
         Dim grouplist() As String = StringHelper.SafeSplit(1, If(groups, ""))
-        rundevicequery(QUERYDEVICESYMBOLICDELETE, "DELETE FROM SYMBOLICNAMES WHERE deviceid=?", CInt(deviceid))
+        runpreparedquery(serverdata, QUERYDEVICESYMBOLICDELETE, "DELETE FROM SYMBOLICNAMES WHERE deviceid=?", CInt(deviceid))
         Dim nextid As Integer = getnewmaxid("SYMBOLICNAMES", "id", "")
         Dim saved As New MainServerDataSet
         For index As Integer = 0 To namelist.Length - 1
@@ -407,7 +394,7 @@ Partial Public Class sServer
     Private Sub handledeviceupdatesecondstream(ByVal clientcontext As Short, ByVal deviceid As Integer, ByVal enabled As String, ByVal mediatypeid As Integer, ByVal resolutionid As Integer, ByVal framerate As Integer, ByVal primaryframerate As Integer, ByVal secondaryframerate As Integer, ByVal compression As Integer, ByVal bitrate As Integer, ByVal maxbitrate As Integer, ByVal bitratepriority As Integer, ByVal rotation As Integer, ByVal token As String, ByVal buffer As Integer, ByVal noaspect As Integer, ByVal ignoregpu As Integer)
         If getdevicerow(deviceid) Is Nothing Then senddeviceupdate(clientcontext, "secondstream", deviceid, False) : Exit Sub
         If enabled = "0" Then
-            rundevicequery(QUERYDEVICESECONDSTREAMDELETE, "DELETE FROM SECONDSTREAM WHERE deviceid=?", deviceid)
+            runpreparedquery(serverdata, QUERYDEVICESECONDSTREAMDELETE, "DELETE FROM SECONDSTREAM WHERE deviceid=?", deviceid)
         Else
             Dim rows() As MainServerDataSet.SECONDSTREAMRow = serverdataset.SECONDSTREAM.Select("deviceid=" & Converter.ToString(deviceid))
             Dim row As MainServerDataSet.SECONDSTREAMRow
@@ -516,7 +503,7 @@ Partial Public Class sServer
             saveserverrows(addressrow)
 
             If params.outdynamicprofiles IsNot Nothing Then
-                rundevicequery(QUERYDEVICEDYNAMICPROFILEDELETE, "DELETE FROM DYNAMICPROFILE WHERE deviceid=?", deviceid)
+                runpreparedquery(serverdata, QUERYDEVICEDYNAMICPROFILEDELETE, "DELETE FROM DYNAMICPROFILE WHERE deviceid=?", deviceid)
                 Dim saved As New MainServerDataSet
                 For Each profile As AsyncDynamicProfile In params.outdynamicprofiles
                     If profile Is Nothing Then Continue For
@@ -747,7 +734,7 @@ Partial Public Class sServer
             row.streamtype = streamtype
             saved.OBJECTDATA.AddOBJECTDATARow(row)
         Next
-        rundevicequery(QUERYDEVICEOBJECTDATADELETE, "DELETE FROM OBJECTDATA WHERE deviceid=?", CInt(deviceid))
+        runpreparedquery(serverdata, QUERYDEVICEOBJECTDATADELETE, "DELETE FROM OBJECTDATA WHERE deviceid=?", CInt(deviceid))
         savedataset(saved)
         refreshserverdataset("OBJECTDATA", "deviceid,streamid", "")
         reattachdevice(deviceid)
@@ -763,9 +750,9 @@ Partial Public Class sServer
         Dim stored As String = If(Not String.IsNullOrEmpty(certificatedata), certificatedata, If(thumbprint, ""))
         Dim ok As Boolean
         If stored = "" Then
-            ok = rundevicequery(QUERYDEVICECERTDELETE, "DELETE FROM DEVICECERT WHERE id=?", CInt(deviceid))
+            ok = runpreparedquery(serverdata, QUERYDEVICECERTDELETE, "DELETE FROM DEVICECERT WHERE id=?", CInt(deviceid))
         Else
-            ok = rundevicequery(QUERYDEVICECERTSET, "INSERT OR REPLACE INTO DEVICECERT(id,certificate) VALUES(?,?)", CInt(deviceid), stored)
+            ok = runpreparedquery(serverdata, QUERYDEVICECERTSET, "INSERT OR REPLACE INTO DEVICECERT(id,certificate) VALUES(?,?)", CInt(deviceid), stored)
         End If
         refreshserverdataset("DEVICECERT", "id", "")
         refreshservercertstore()
@@ -892,7 +879,7 @@ Partial Public Class sServer
         If lastsourceid < sourceid Then lastsourceid = sourceid
         Dim removed As New List(Of String)
         For Each row As MainServerDataSet.DYNAMICEVENTRow In serverdataset.DYNAMICEVENT.Select("deviceid=" & Converter.ToString(deviceid) & " AND sourceid>=" & Converter.ToString(sourceid) & " AND sourceid<=" & Converter.ToString(lastsourceid))
-            rundevicequery(QUERYDEVICEDYNAMICEVENTDELETE, "DELETE FROM DYNAMICEVENT WHERE deviceid=? AND sourceid=?", CInt(deviceid), row.sourceid)
+            runpreparedquery(serverdata, QUERYDEVICEDYNAMICEVENTDELETE, "DELETE FROM DYNAMICEVENT WHERE deviceid=? AND sourceid=?", CInt(deviceid), row.sourceid)
             removed.Add(Converter.ToString(row.sourceid))
         Next
         If removed.Count > 0 Then

@@ -409,7 +409,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub runbackuptasks()
         If Not startupcompleted Then Exit Sub
-        Dim rows As SQLiteResultSet = runrecorderresult(serverdata, RECORDERQUERYBACKUPSELECT, "SELECT id,target,password,firstdate,firsttime,lastdate,lasttime,retention,options,devices FROM BACKUPTASK")
+        Dim rows As SQLiteResultSet = runpreparedresult(serverdata, RECORDERQUERYBACKUPSELECT, "SELECT id,target,password,firstdate,firsttime,lastdate,lasttime,retention,options,devices FROM BACKUPTASK")
         While rows.Read()
             Dim id As Integer = Converter.ToInteger(rows.Item(0), True)
             Dim first As Date = New Date(Converter.ToLong(rows.Item(3), True)).AddSeconds(Converter.ToInteger(rows.Item(4), True))

@@ -47,22 +47,6 @@ Partial Public Class sServer
 #Region "helpers"
 
     ''' <summary>
-    ''' Prepares the statement under its key on first use (a key already prepared keeps it) and
-    ''' runs it with the values bound.
-    ''' </summary>
-    Private Function runrecorderquery(ByVal data As SQLiteData, ByVal key As Integer, ByVal query As String, ByVal ParamArray params() As Object) As Boolean
-        If data Is Nothing Then Return False
-        data.PrepareQuery(key, query)
-        Return data.RunOnce(key, params)
-    End Function
-
-    Private Function runrecorderresult(ByVal data As SQLiteData, ByVal key As Integer, ByVal query As String, ByVal ParamArray params() As Object) As SQLiteResultSet
-        If data Is Nothing Then Return SQLiteResultSet.Error()
-        data.PrepareQuery(key, query)
-        Return data.RunResult(Nothing, key, Nothing, params)
-    End Function
-
-    ''' <summary>
     ''' The comma-separated device ids of a list, each 1 to 999.
     ''' </summary>
     Private Function parsedevicelist(ByVal devicelist As String) As List(Of Short)
@@ -276,7 +260,7 @@ Partial Public Class sServer
         For context As Integer = 0 To 4
             If isrecordercontext(recorderid) AndAlso context <> recorderid Then Continue For
             Dim count As Integer
-            Dim rows As SQLiteResultSet = runrecorderresult(recorddata(context), RECORDERQUERYEVENTSELECT, "SELECT deviceid,timestamp,eventid,type,data FROM events WHERE deviceid=? AND timestamp>=? AND timestamp<=? ORDER BY timestamp", CInt(deviceid), starttime, stoptime)
+            Dim rows As SQLiteResultSet = runpreparedresult(recorddata(context), RECORDERQUERYEVENTSELECT, "SELECT deviceid,timestamp,eventid,type,data FROM events WHERE deviceid=? AND timestamp>=? AND timestamp<=? ORDER BY timestamp", CInt(deviceid), starttime, stoptime)
             While rows.Read() AndAlso count < limit
                 If types.Count > 0 AndAlso Not types.Contains(rows.Item(3)) Then Continue While
                 result.AddRecord(New String() {rows.Item(0), rows.Item(1), rows.Item(2), rows.Item(3), rows.Item(4)})
@@ -297,7 +281,7 @@ Partial Public Class sServer
         For Each deviceid As Short In parsedevicelist(devicelist)
             If context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Continue For
             Dim minimum As Long = getrecordminimum(deviceid, context.GetCameraRecordLimit(deviceid))
-            Dim rows As SQLiteResultSet = runrecorderresult(controldata, RECORDERQUERYBOOKMARKSELECT, "SELECT id,deviceid,starttime,stoptime,name,description,type FROM bookmarks WHERE deviceid=? AND stoptime>=? AND starttime<=? ORDER BY starttime", CInt(deviceid), Math.Max(starttime, minimum), stoptime)
+            Dim rows As SQLiteResultSet = runpreparedresult(controldata, RECORDERQUERYBOOKMARKSELECT, "SELECT id,deviceid,starttime,stoptime,name,description,type FROM bookmarks WHERE deviceid=? AND stoptime>=? AND starttime<=? ORDER BY starttime", CInt(deviceid), Math.Max(starttime, minimum), stoptime)
             Dim count As Integer
             While rows.Read() AndAlso count < limit
                 If Not String.IsNullOrEmpty(filter) AndAlso rows.Item(4).IndexOf(filter, StringComparison.OrdinalIgnoreCase) < 0 Then Continue While
@@ -417,9 +401,9 @@ Partial Public Class sServer
             If isrecordercontext(recorderid) AndAlso ctx <> recorderid Then Continue For
             Dim rows As SQLiteResultSet
             If forward Then
-                rows = runrecorderresult(recorddata(ctx), RECORDERQUERYEVENTNEXT, "SELECT MIN(timestamp) FROM events WHERE deviceid=? AND timestamp>? AND (?=0 OR type=?)", CInt(deviceid), timestamp, eventtype, eventtype)
+                rows = runpreparedresult(recorddata(ctx), RECORDERQUERYEVENTNEXT, "SELECT MIN(timestamp) FROM events WHERE deviceid=? AND timestamp>? AND (?=0 OR type=?)", CInt(deviceid), timestamp, eventtype, eventtype)
             Else
-                rows = runrecorderresult(recorddata(ctx), RECORDERQUERYEVENTPREVIOUS, "SELECT MAX(timestamp) FROM events WHERE deviceid=? AND timestamp<? AND (?=0 OR type=?)", CInt(deviceid), timestamp, eventtype, eventtype)
+                rows = runpreparedresult(recorddata(ctx), RECORDERQUERYEVENTPREVIOUS, "SELECT MAX(timestamp) FROM events WHERE deviceid=? AND timestamp<? AND (?=0 OR type=?)", CInt(deviceid), timestamp, eventtype, eventtype)
             End If
             If rows.Read() AndAlso rows.Item(0) <> "" Then
                 Dim value As Long = Converter.ToLong(rows.Item(0), True)
@@ -433,9 +417,9 @@ Partial Public Class sServer
         If deviceid < 1 OrElse deviceid > 999 OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
         Dim rows As SQLiteResultSet
         If forward Then
-            rows = runrecorderresult(controldata, RECORDERQUERYBOOKMARKNEXT, "SELECT MIN(starttime) FROM bookmarks WHERE deviceid=? AND starttime>?", CInt(deviceid), timestamp)
+            rows = runpreparedresult(controldata, RECORDERQUERYBOOKMARKNEXT, "SELECT MIN(starttime) FROM bookmarks WHERE deviceid=? AND starttime>?", CInt(deviceid), timestamp)
         Else
-            rows = runrecorderresult(controldata, RECORDERQUERYBOOKMARKPREVIOUS, "SELECT MAX(starttime) FROM bookmarks WHERE deviceid=? AND starttime<?", CInt(deviceid), timestamp)
+            rows = runpreparedresult(controldata, RECORDERQUERYBOOKMARKPREVIOUS, "SELECT MAX(starttime) FROM bookmarks WHERE deviceid=? AND starttime<?", CInt(deviceid), timestamp)
         End If
         Dim found As Long = -1
         If rows.Read() AndAlso rows.Item(0) <> "" Then found = Converter.ToLong(rows.Item(0), True)
@@ -481,7 +465,7 @@ Partial Public Class sServer
         End If
 
         Dim id As Integer = getnewmaxid("MEDIASTORES", "id", "")
-        runrecorderquery(serverdata, RECORDERQUERYSTOREINSERT, "INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(?,?,?,?,?)", id, recorderid, path, size, options)
+        runpreparedquery(serverdata, RECORDERQUERYSTOREINSERT, "INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(?,?,?,?,?)", id, recorderid, path, size, options)
         refreshserverdataset("MEDIASTORES", "id", "")
 
         If broadcast Then clientcommander.SendCommandToAll(New String() {"mediastore", "create", Converter.ToString(id), path, Converter.ToString(size), Converter.ToString(recorderid), Converter.ToString(options)})
@@ -492,7 +476,7 @@ Partial Public Class sServer
 
     Private Sub handlemediastoreupdate(ByVal context As BaseClientContext, ByVal id As Integer, ByVal size As Long, ByVal recorderid As Integer, ByVal options As Integer)
 
-        Dim rows As SQLiteResultSet = runrecorderresult(serverdata, RECORDERQUERYSTORESELECT, "SELECT recorderid,path FROM MEDIASTORES WHERE id=?", id)
+        Dim rows As SQLiteResultSet = runpreparedresult(serverdata, RECORDERQUERYSTORESELECT, "SELECT recorderid,path FROM MEDIASTORES WHERE id=?", id)
         If Not rows.Read() OrElse Not isrecordercontext(recorderid) OrElse size <= 0 Then
             clientcommander.SendCommand(New String() {"mediastore", "updateresult", Converter.ToString(id), "error"}, context.clientcontext)
             Return
@@ -500,7 +484,7 @@ Partial Public Class sServer
         Dim oldrecorderid As Integer = Converter.ToInteger(rows.Item(0), True)
         Dim path As String = rows.Item(1)
 
-        runrecorderquery(serverdata, RECORDERQUERYSTOREUPDATE, "UPDATE MEDIASTORES SET size=?,recorderid=?,options=? WHERE id=?", size, recorderid, options, id)
+        runpreparedquery(serverdata, RECORDERQUERYSTOREUPDATE, "UPDATE MEDIASTORES SET size=?,recorderid=?,options=? WHERE id=?", size, recorderid, options, id)
         refreshserverdataset("MEDIASTORES", "id", "")
 
         ' A store moved to another recorder leaves the old one and records for the new one.
@@ -520,7 +504,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub handlemediastoreremove(ByVal context As BaseClientContext, ByVal id As Integer)
 
-        Dim rows As SQLiteResultSet = runrecorderresult(serverdata, RECORDERQUERYSTORESELECT, "SELECT recorderid,path FROM MEDIASTORES WHERE id=?", id)
+        Dim rows As SQLiteResultSet = runpreparedresult(serverdata, RECORDERQUERYSTORESELECT, "SELECT recorderid,path FROM MEDIASTORES WHERE id=?", id)
         If mediastorelock OrElse Not rows.Read() Then
             clientcommander.SendCommand(New String() {"mediastore", "removeresult", Converter.ToString(id), If(mediastorelock, "busy", "error")}, context.clientcontext)
             Return
@@ -533,7 +517,7 @@ Partial Public Class sServer
             If Not recorders(recorderid).DeleteMediaStore(path) Then mediastorelock = False
         End If
 
-        runrecorderquery(serverdata, RECORDERQUERYSTOREDELETE, "DELETE FROM MEDIASTORES WHERE id=?", id)
+        runpreparedquery(serverdata, RECORDERQUERYSTOREDELETE, "DELETE FROM MEDIASTORES WHERE id=?", id)
         refreshserverdataset("MEDIASTORES", "id", "")
 
         clientcommander.SendCommandToAll(New String() {"mediastore", "remove", Converter.ToString(id)})
@@ -550,7 +534,7 @@ Partial Public Class sServer
         Dim id As String = "-1"
         Dim recorderid As String = "-1"
         Dim size As String = "0"
-        Dim rows As SQLiteResultSet = runrecorderresult(serverdata, RECORDERQUERYSTOREPATH, "SELECT id,recorderid,size FROM MEDIASTORES WHERE path=?", path)
+        Dim rows As SQLiteResultSet = runpreparedresult(serverdata, RECORDERQUERYSTOREPATH, "SELECT id,recorderid,size FROM MEDIASTORES WHERE path=?", path)
         If rows.Read() Then
             id = rows.Item(0)
             recorderid = rows.Item(1)
@@ -609,14 +593,14 @@ Partial Public Class sServer
         Dim id As Long
         SyncLock clientreplaycontexts
             If bookmarkid = 0 Then
-                Dim rows As SQLiteResultSet = runrecorderresult(controldata, RECORDERQUERYBOOKMARKMAX, "SELECT MAX(id) FROM bookmarks")
+                Dim rows As SQLiteResultSet = runpreparedresult(controldata, RECORDERQUERYBOOKMARKMAX, "SELECT MAX(id) FROM bookmarks")
                 If rows.Read() Then bookmarkid = Converter.ToLong(rows.Item(0), True)
             End If
             bookmarkid += 1
             id = bookmarkid
         End SyncLock
 
-        If Not runrecorderquery(controldata, RECORDERQUERYBOOKMARKINSERT, "INSERT INTO bookmarks(id,deviceid,starttime,stoptime,name,description,type) VALUES(?,?,?,?,?,?,?)", id, CInt(deviceid), starttime, stoptime, name, description, bookmarktype) Then
+        If Not runpreparedquery(controldata, RECORDERQUERYBOOKMARKINSERT, "INSERT INTO bookmarks(id,deviceid,starttime,stoptime,name,description,type) VALUES(?,?,?,?,?,?,?)", id, CInt(deviceid), starttime, stoptime, name, description, bookmarktype) Then
             clientcommander.SendCommand(New String() {"bookmark", "createresult", "error"}, clientcontext)
             Return
         End If
@@ -635,7 +619,7 @@ Partial Public Class sServer
             Return
         End If
 
-        runrecorderquery(controldata, RECORDERQUERYBOOKMARKDELETE, "DELETE FROM bookmarks WHERE id=? AND deviceid=?", id, CInt(deviceid))
+        runpreparedquery(controldata, RECORDERQUERYBOOKMARKDELETE, "DELETE FROM bookmarks WHERE id=? AND deviceid=?", id, CInt(deviceid))
 
         clientcommander.SendCommandToAll(New String() {"bookmark", "delete", Converter.ToString(id), Converter.ToString(deviceid), Converter.ToString(timestamp)})
         clientcommander.SendCommand(New String() {"bookmark", "deleteresult", "ok"}, clientcontext)
@@ -650,7 +634,7 @@ Partial Public Class sServer
     Private Sub handlebackuptaskcreate(ByVal clientcontext As Short, ByVal name As String, ByVal target As String, ByVal username As String, ByVal password As String, ByVal schedule As Integer, ByVal firstdate As Date, ByVal firsttime As Integer, ByVal lastdate As Date, ByVal lasttime As Integer, ByVal period As Integer, ByVal retention As Integer, ByVal options As Integer, ByVal devices As String)
 
         Dim id As Integer = getnewmaxid("BACKUPTASK", "id", "")
-        If Not runrecorderquery(serverdata, RECORDERQUERYBACKUPINSERT, "INSERT INTO BACKUPTASK(id,name,target,username,password,schedule,firstdate,firsttime,lastdate,lasttime,period,retention,options,devices) VALUES(?,?,?,?,?,?,?,?,?,?,?,?,?,?)", id, name, target, username, password, schedule, firstdate.Ticks, firsttime, lastdate.Ticks, lasttime, period, retention, options, devices) Then
+        If Not runpreparedquery(serverdata, RECORDERQUERYBACKUPINSERT, "INSERT INTO BACKUPTASK(id,name,target,username,password,schedule,firstdate,firsttime,lastdate,lasttime,period,retention,options,devices) VALUES(?,?,?,?,?,?,?,?,?,?,?,?,?,?)", id, name, target, username, password, schedule, firstdate.Ticks, firsttime, lastdate.Ticks, lasttime, period, retention, options, devices) Then
             clientcommander.SendCommand(New String() {"backuptask", "createresult", name, "error"}, clientcontext)
             Return
         End If
@@ -666,7 +650,7 @@ Partial Public Class sServer
     Private Sub handlebackuptaskupdate(ByVal clientcontext As Short, ByVal id As Integer, ByVal name As String, ByVal target As String, ByVal username As String, ByVal password As String, ByVal schedule As Integer, ByVal firstdate As Date, ByVal firsttime As Integer, ByVal lastdate As Date, ByVal lasttime As Integer, ByVal period As Integer, ByVal retention As Integer, ByVal options As Integer, ByVal devices As String)
 
         If serverdataset.BACKUPTASK.Select("id=" & Converter.ToString(id)).Length = 0 OrElse
-           Not runrecorderquery(serverdata, RECORDERQUERYBACKUPUPDATE, "UPDATE BACKUPTASK SET name=?,target=?,username=?,password=?,schedule=?,firstdate=?,firsttime=?,lastdate=?,lasttime=?,period=?,retention=?,options=?,devices=? WHERE id=?", name, target, username, password, schedule, firstdate.Ticks, firsttime, lastdate.Ticks, lasttime, period, retention, options, devices, id) Then
+           Not runpreparedquery(serverdata, RECORDERQUERYBACKUPUPDATE, "UPDATE BACKUPTASK SET name=?,target=?,username=?,password=?,schedule=?,firstdate=?,firsttime=?,lastdate=?,lasttime=?,period=?,retention=?,options=?,devices=? WHERE id=?", name, target, username, password, schedule, firstdate.Ticks, firsttime, lastdate.Ticks, lasttime, period, retention, options, devices, id) Then
             clientcommander.SendCommand(New String() {"backuptask", "updateresult", Converter.ToString(id), "error"}, clientcontext)
             Return
         End If
@@ -684,7 +668,7 @@ Partial Public Class sServer
 
     Private Sub handlebackuptaskremove(ByVal clientcontext As Short, ByVal id As Integer)
 
-        runrecorderquery(serverdata, RECORDERQUERYBACKUPDELETE, "DELETE FROM BACKUPTASK WHERE id=?", id)
+        runpreparedquery(serverdata, RECORDERQUERYBACKUPDELETE, "DELETE FROM BACKUPTASK WHERE id=?", id)
         refreshserverdataset("BACKUPTASK", "id", "")
 
         clientcommander.SendCommandToAll(New String() {"backuptask", "remove", Converter.ToString(id)})

@@ -27,7 +27,7 @@ Partial Public Class sServer
     Private Sub attachrecorders()
         For n As Integer = 0 To 4
             Dim storepath As String = String.Empty
-            Dim rows As SQLiteResultSet = runrecorderresult(serverdata, RECORDERQUERYSTOREFIRST, "SELECT path FROM MEDIASTORES WHERE recorderid=? ORDER BY id", n)
+            Dim rows As SQLiteResultSet = runpreparedresult(serverdata, RECORDERQUERYSTOREFIRST, "SELECT path FROM MEDIASTORES WHERE recorderid=? ORDER BY id", n)
             If rows IsNot Nothing AndAlso rows.Read() Then storepath = rows.Item(0)
             recorders(n) = New MediaRecorder(storepath)
             If storepath = String.Empty Then recorders(n).RemoveMediaStore(storepath)
