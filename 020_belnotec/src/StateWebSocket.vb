@@ -20,8 +20,8 @@ Public Enum WEBSOCKETSERVICE
 End Enum
 
 ''' <summary>
-''' State of one WebSocket connection. ParseMessage keeps its decoding state between reads, so a
-''' frame may arrive split across any number of reads.
+''' One WebSocket connection. ParseMessage keeps its decoding state between reads, so a frame
+''' may arrive split across any number of reads.
 ''' </summary>
 Public Class StateWebSocket
 
@@ -33,18 +33,17 @@ Public Class StateWebSocket
     ''' Upper bound of 52,428,800 bytes, both for one frame's 8-byte length and for the total of
     ''' all fragments of one message.
     ''' </summary>
-    Private Const MAXPAYLOADSIZE As Integer = 1024 * 1024 * 50 '50 MB
+    Public Const MAXPAYLOADSIZE As Integer = 1024 * 1024 * 50 '50 MB
 
-    Private Const DEFAULTTEXTMESSAGELIMIT As Integer = 1024
-    Private Const DEFAULTBINARYMESSAGELIMIT As Integer = 8
+    Public Const DEFAULTTEXTMESSAGELIMIT As Integer = 1024
+    Public Const DEFAULTBINARYMESSAGELIMIT As Integer = 8
 
     Public service As WEBSOCKETSERVICE
     Public isencrypted As Boolean
 
     Public socket As Net.Sockets.Socket
-    Public socketstream As solrenor.BaseSocketStream
-    Public sslstream As Net.Security.SslStream
     Public receivedata As Byte() = New Byte(MAXRECEIVE - 1) {}
+    Public receivestring As String
 
     Public responsedata As Byte()
     Public responsedatasent As Integer
@@ -69,7 +68,11 @@ Public Class StateWebSocket
     Public userinternalid As Long
     Public userdatastatus As Boolean
     Public expectedcommand As String
+    Public refusecommand As Boolean
     Public userobject As Object
+
+    Public socketstream As solrenor.BaseSocketStream
+    Public sslstream As Net.Security.SslStream
 
     Private socketsender As solrenor.BaseSocketSender
     Private streamsender As solrenor.BaseStreamSender
@@ -80,7 +83,7 @@ Public Class StateWebSocket
     ''' Starts at 2 bytes, the size needed to read the first frame header.
     ''' </summary>
     Private receivemessagedata As Byte() = New Byte(1) {}
-    Private receivemessageheader As WebSocketHeader
+    Private receivemessageheader As cWebSocketHeader
     Private receivemessagepayloadsize As Integer
     Private receivemessagepayloadextended As Integer
     Private receivemessagemask As Byte()
@@ -96,11 +99,42 @@ Public Class StateWebSocket
     Private textmessagelimit As Integer = DEFAULTTEXTMESSAGELIMIT
     Private binarymessagelimit As Integer = DEFAULTBINARYMESSAGELIMIT
 
+
     Public Event TextMessage(websocket As StateWebSocket, message As String)
     Public Event BinaryMessage(websocket As StateWebSocket, message As Byte())
     Public Event ControlMessage(websocket As StateWebSocket, opcode As WEBSOCKETOPCODE)
 
-    Public Function QueueTextMessage(message As String) As Boolean
+    ''' <summary>
+    ''' Returns "" when there is no socket or its remote endpoint cannot be read.
+    ''' </summary>
+    Public Function GetRemoteAddress() As String
+
+        If ((socket Is Nothing)) Then
+            Return ""
+        End If
+
+        'Returns the "Remote" ip number
+        Dim endpoint As Net.IPEndPoint
+        Dim a As String
+
+        Try
+            endpoint = socket.RemoteEndPoint
+        Catch ex As Exception
+            Return ""
+            'something is wrong with the socket
+        End Try
+
+        a = endpoint.Address.ToString
+
+        If (a.StartsWith("::ffff:", StringComparison.OrdinalIgnoreCase)) Then
+            a = a.Substring(7)
+        End If
+
+        Return a
+
+    End Function
+
+    Public Overloads Function QueueTextMessage(message As String) As Boolean
 
         Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(message)
         Dim data As Byte() = preparemessage(WEBSOCKETOPCODE.TEXT, New WebDataChunk(bytes, bytes.Length, 0))
@@ -111,6 +145,18 @@ Public Class StateWebSocket
             Return socketsender.SendAsync(data, data.Length, textmessagelimit, 0, -1)
         Else
             Return streamsender.SendAsync(data, data.Length, textmessagelimit)
+        End If
+
+    End Function
+
+    Public Overloads Function QueueBinaryMessage(data As Byte()) As Boolean
+
+        Dim newdata As Byte() = preparemessage(WEBSOCKETOPCODE.BINARY, New WebDataChunk(data, data.Length, 0))
+
+        If (Not Me.isencrypted) Then
+            Return socketsender.SendAsync(newdata, newdata.Length, binarymessagelimit, 0, -1)
+        Else
+            Return streamsender.SendAsync(newdata, newdata.Length, binarymessagelimit)
         End If
 
     End Function
@@ -127,9 +173,6 @@ Public Class StateWebSocket
 
     End Function
 
-    ''' <summary>
-    ''' Sends the chunks, concatenated in order, as one binary message.
-    ''' </summary>
     Public Overloads Function QueueBinaryMessage(ParamArray datachunks As WebDataChunk()) As Boolean
 
         Dim data As Byte() = preparemessage(WEBSOCKETOPCODE.BINARY, datachunks)
@@ -199,6 +242,7 @@ Public Class StateWebSocket
     Public Function ParseMessage(bytesread As Integer) As Integer
 
         Dim a, b, c As Integer
+        Dim messagebuffer As Byte()
         Dim offset As Integer
 
         Do
@@ -220,7 +264,7 @@ Public Class StateWebSocket
 
                     If (Me.receivemessageaccumulated = 2) Then
 
-                        Me.receivemessageheader = WebSocketHeader.FromBytes(Me.receivemessagedata)
+                        Me.receivemessageheader = cWebSocketHeader.FromBytes(Me.receivemessagedata)
 
                         If ((Me.receivemessageheader Is Nothing)) Then
                             Return -1
@@ -327,7 +371,9 @@ Public Class StateWebSocket
 
 PayloadRead:
 
+
                     'Reading the payload
+
                     a = Me.receivemessagepayloadsize - Me.receivemessageaccumulated
                     b = bytesread - offset
 
@@ -368,7 +414,7 @@ PayloadRead:
                                         Dim j As Integer
 
                                         For j = 0 To Me.receivemessageaccdata.Count - 1
-                                            s &= System.Text.Encoding.UTF8.GetString(Me.receivemessageaccdata(j))
+                                            s &= Text.Encoding.UTF8.GetString(Me.receivemessageaccdata(j))
                                         Next
 
                                         RaiseEvent TextMessage(Me, s)
@@ -386,6 +432,7 @@ PayloadRead:
                                         Next
 
                                         RaiseEvent BinaryMessage(Me, v)
+
 
                                 End Select
 
@@ -413,6 +460,7 @@ PayloadRead:
 
             End Select
 
+
         Loop Until offset = bytesread
 
         Return 0
@@ -429,7 +477,7 @@ PayloadRead:
         Dim bessb As UShort
         Dim newdata As Byte()
 
-        firstbyte = 128 'Only server FIN
+        firstbyte = 128 'Only servidor FIN
         firstbyte = firstbyte Or opcode
 
         'Calculating the total size
@@ -489,5 +537,16 @@ PayloadRead:
         Return newdata
 
     End Function
+
+    Private Sub writecallback(ar As IAsyncResult)
+
+        Try
+            sslstream.EndWrite(ar)
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
 
 End Class
