@@ -12,7 +12,7 @@ Public Class cSmartSearchTask
 		Public firststamp As Long
 		Public laststamp As Long
 		Public recordlimit As Integer
-		Public area As sRectangle
+		Public area As IntRectangle
 		Public minsize As Integer
 		Public maxsize As Integer
 End Class
