@@ -185,6 +185,9 @@ Public Class MainCrypt
 			Return ""
 		Catch ex As CryptographicException
 			Return ""
+		Catch ex As ArgumentException
+			' Mono's answer to Base64 that is no whole number of blocks.
+			Return ""
 		End Try
 
 	End Function
