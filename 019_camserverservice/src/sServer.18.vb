@@ -104,6 +104,7 @@ Partial Public Class sServer
             If Not createdatabase(datapath & "server.db", "server.sql") Then Return False
             If Not createdatabase(datapath & "control.db", "control.sql") Then Return False
             If Not createdatabase(datapath & "metadata.db", "metadata.sql") Then Return False
+            If Not createdatabase(datapath & "webclient.db", "webclient.sql") Then Return False
             For n As Integer = 0 To 4
                 If Not createdatabase(datapath & "recordindex" & Converter.ToString(n) & ".db", "recordindex.sql") Then Return False
             Next
@@ -163,7 +164,7 @@ Partial Public Class sServer
             keylanguagecodes = codes.ToArray()
             Directory.CreateDirectory(mailpath & "en\")
             For Each schemaname As String In New String() {"server.sql", "control.sql", "metadata.sql", "recordindex.sql", "scene.sql",
-                                                           "face.sql", "person.sql", "vehicle.sql", "transact.sql"}
+                                                           "face.sql", "person.sql", "vehicle.sql", "transact.sql", "webclient.sql"}
                 If Not File.Exists(exepath & SCHEMAFOLDER & schemaname) Then
                     writeloginfo("Missing schema file " & schemaname & ".", EventLogEntryType.Error)
                     Return False

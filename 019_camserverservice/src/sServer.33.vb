@@ -47,6 +47,12 @@ Partial Public Class sServer
             streaminghttpserver = New ATEASHTTPServer(.httpport, .httpsport, .rootpath, .certificate, .sslpath, False, tlsprotocols)
         End With
         streaminghttpserver.AttachWebSocketServer(websocketserver)
+        ' .ahtm pages take their gettext texts from the TEXTS table of data\webclient.db.
+        Dim webclientdata As New pelverex.cASQLData
+        webclientdata.Open((datapath & "webclient.db").Replace("\"c, Path.DirectorySeparatorChar), False)
+        Dim preprocessor As New HyperTextPreprocessor
+        preprocessor.AttachData(webclientdata)
+        streaminghttpserver.AttachPreprocessor(preprocessor)
         streaminghttpserver.Listen()
 
         attachswiftserver()
