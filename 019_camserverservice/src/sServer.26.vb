@@ -367,7 +367,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub handlediscoverygetall(ByVal clientcontext As Short)
         Dim entries As New Dictionary(Of String, CommonSearchEntry)
-        For Each found As Dictionary(Of String, CommonSearchEntry) In {If(searcher1 IsNot Nothing, searcher1.GetSearchDictionary(), Nothing), If(searcher2 IsNot Nothing, searcher2.GetSearchDictionary(), Nothing)}
+        For Each found As Dictionary(Of String, CommonSearchEntry) In {If(searcher1 IsNot Nothing, searcher1.GetSearchDictionary(), Nothing), If(searcher2 IsNot Nothing, searcher2.GetSearchDictionary(), Nothing), If(searcher3 IsNot Nothing, searcher3.GetSearchDictionary(), Nothing)}
             If found Is Nothing Then Continue For
             For Each pair As KeyValuePair(Of String, CommonSearchEntry) In found
                 If Not entries.ContainsKey(pair.Key) Then entries.Add(pair.Key, pair.Value)

@@ -196,6 +196,45 @@ Public Class ServiceDeviceTests
         Assert.Contains("urn:" & uuid & "~Camera\ stand-in\ " & ServiceDeviceFixture.CAMERAPORT & "\ ONVIF~127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT, run.Client.Text)
     End Sub
 
+    ' A web service "Webcam" advertised over multicast DNS (a responder on UDP 5353 that announces
+    ' it on every interface and answers the queries for it) is found by the DNS-SD searcher. The
+    ' searcher browses on interfaces that are up: a network namespace with only lo has none.
+    <Fact>
+    Public Sub DiscoveryListsAServiceAdvertisedOverMulticastDns()
+        Dim responder As Process = Process.Start(New ProcessStartInfo("python3", "-") With {.UseShellExecute = False, .RedirectStandardInput = True})
+        responder.StandardInput.Write("import socket, struct
+def name(n): return b''.join(bytes([len(p)]) + p.encode() for p in n.split('.')) + b'\0'
+def rr(n, t, d): return name(n) + struct.pack('>HHIH', t, 1, 120, len(d)) + d
+inst = 'Webcam._http._tcp.local'
+answer = struct.pack('>6H', 0, 0x8400, 0, 4, 0, 0) + rr('_http._tcp.local', 12, name(inst)) + rr(inst, 33, struct.pack('>HHH', 0, 0, 10399) + name('webcam.local')) + rr(inst, 16, b'\0') + rr('webcam.local', 1, socket.inet_aton('127.0.0.1'))
+s = socket.socket(socket.AF_INET, socket.SOCK_DGRAM)
+s.setsockopt(socket.SOL_SOCKET, socket.SO_REUSEADDR, 1)
+s.bind(('', 5353))
+nics = [struct.pack('4s4si', bytes(4), bytes(4), i) for i, _ in socket.if_nameindex()]
+def send(option, value, target):
+    try:
+        s.setsockopt(socket.IPPROTO_IP, option, value)
+        if target: s.sendto(answer, target)
+    except OSError: pass
+for nic in nics: send(socket.IP_ADD_MEMBERSHIP, socket.inet_aton('224.0.0.251') + nic[4:], None)
+while True:
+    for nic in nics: send(socket.IP_MULTICAST_IF, nic, ('224.0.0.251', 5353))
+    query = s.recv(9000)
+    while query[2] & 0x80 or not (b'\x05_http' in query or b'\x06webcam' in query): query = s.recv(9000)
+")
+        responder.StandardInput.Close()
+        Try
+            Dim watch As Stopwatch = Stopwatch.StartNew()
+            Do
+                run.Client.Send("discovery getall")
+                Threading.Thread.Sleep(1000)
+            Loop Until run.Client.Text.Contains("webcam.local:10399~Webcam~127.0.0.1:10399") OrElse watch.ElapsedMilliseconds > 20000
+            Assert.Contains("webcam.local:10399~Webcam~127.0.0.1:10399", run.Client.Text)
+        Finally
+            responder.Kill()
+        End Try
+    End Sub
+
 End Class
 
 ' The stop with a device attached: the service process ends (the file parser's thread kept it).
