@@ -296,8 +296,8 @@ Partial Public Class sServer
     ''' Runs the administrator's actions for one event of any server (own events come from
     ''' eventstartcore/eventstopcore, others through the administrator). Significancy 0 ends the
     ''' event; 2 (alarm) starts the actions of the rows of this server: record on EVENTDEVICES rows
-    ''' with recordview, PTZ presets (regular tours paused), outputs, URL calls and resets of
-    ''' other sources. The handling timer ends them after the duration (or reset time).
+    ''' with recordview, PTZ presets (regular tours paused), outputs, URL calls, FTP uploads, mails
+    ''' and resets of other sources. The handling timer ends them after the duration (or reset time).
     ''' </summary>
     Private Sub handleevent(ByVal eventsourceid As Integer, ByVal eventtime As DateTime, ByVal significancy As Integer, ByVal usermessage As String, ByVal duration As Integer, ByVal resettime As Integer, ByVal servername As String, ByVal sourcename As String, ByVal devicename As String, ByVal data As String, ByVal timereventid As String, ByVal extendedhandling As Integer, ByVal timerimageid As String, ByVal streamid As Integer, ByVal hidden As Boolean, ByVal test As Boolean)
         If significancy = 0 Then
@@ -380,6 +380,13 @@ Partial Public Class sServer
                                                  Next
                                              End Sub)
             End If
+            Dim ftpurls() As String = Array.FindAll(New String() {row.ftpurl0, row.ftpurl1, row.ftpurl2, row.ftpurl3}, Function(url) Not String.IsNullOrEmpty(url))
+            If ftpurls.Length > 0 AndAlso row.ftpnumber > 0 Then openeventpictures(CShort(row.deviceid), row.ftpname, row.ftpnumber, row.ftpdelay, Sub(folder) uploadeventpictures(folder, ftpurls))
+        Next
+
+        'mails (those with sendonstop at the stop)
+        For Each row As MainAdministratorDataSet.EVENTMAILRow In handletimer.eventmailrows
+            If row.sendonstop = 0 Then sendeventmail(row, handletimer)
         Next
 
         'resets of other sources of this server
@@ -397,8 +404,8 @@ Partial Public Class sServer
 
     ''' <summary>
     ''' Ends the actions of one event: recording released, paused tours resumed (or the presets
-    ''' left before the event restored), held outputs released. With testtimer set a timer that was
-    ''' disabled meanwhile is left alone.
+    ''' left before the event restored), held outputs released, sendonstop mails sent. With
+    ''' testtimer set a timer that was disabled meanwhile is left alone.
     ''' </summary>
     Private Sub handleeventstop(ByVal eventsourceid As Integer, ByVal testtimer As Boolean, ByVal stoptime As DateTime)
         Dim handletimer As EventMainTimer = Nothing
@@ -434,10 +441,81 @@ Partial Public Class sServer
             Next
         End If
 
+        If handletimer.eventmailrows IsNot Nothing Then
+            For Each row As MainAdministratorDataSet.EVENTMAILRow In handletimer.eventmailrows
+                If row.RowState = DataRowState.Detached OrElse row.RowState = DataRowState.Deleted Then Continue For
+                If row.sendonstop <> 0 Then sendeventmail(row, handletimer)
+            Next
+        End If
+
         If recordchanged Then
             managerecordstreams(globaltimer.GetDayIndex(), globaltimer.GetQuarterIndex())
             sendrecorderstates(-1)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' The mail of one EVENTMAIL row, through the administrator's SMTP account of the row (smtp):
+    ''' the event's names as subject, its message as text, snapshotnumber pictures of the row's
+    ''' device attached.
+    ''' </summary>
+    Private Sub sendeventmail(ByVal row As MainAdministratorDataSet.EVENTMAILRow, ByVal handletimer As EventMainTimer)
+        Dim accounts() As MainAdministratorDataSet.SMTPRow = administratordataset.SMTP.Select("id=" & Converter.ToString(row.smtp))
+        If accounts.Length = 0 OrElse String.IsNullOrEmpty(row.addressto) Then Exit Sub
+        Dim mail() As String = {row.addressto, String.Join(" - ", handletimer.eventnames), EscapeHTML(If(handletimer.eventmessage, "")),
+                                accounts(0).host & If(accounts(0).port > 0, ":" & Converter.ToString(accounts(0).port), ""), accounts(0).address, accounts(0).username, accounts(0).password}
+        Dim send As Action(Of String) = Sub(folder) mailsender.QueueMessage(mail(0), mail(1), mail(2), mail(3), mail(4), mail(5), mail(6), folder, True, 0)
+        If row.snapshotnumber > 0 Then
+            openeventpictures(CShort(row.deviceid), handletimer.timerimageid, row.snapshotnumber, row.snapshotdelay, send)
+        Else
+            send("")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' number pictures of the device (the matrix's file stream of its primary stream: live JPEG
+    ''' samples, decoded pictures otherwise) as name-server-device-n.jpg in a folder of their own,
+    ''' the first delay ms from now, the others delay ms apart. done gets the folder
+    ''' (matrixfiledatahandler), or "" when the device has no channel.
+    ''' </summary>
+    Private Sub openeventpictures(ByVal deviceid As Short, ByVal name As String, ByVal number As Integer, ByVal delay As Integer, ByVal done As Action(Of String))
+        Dim opentimer As Timer = Nothing
+        opentimer = New Timer(Sub(state As Object)
+                                  Dim opened As Boolean = False
+                                  Try
+                                      opened = basedevicedescriptors(deviceid - 1) IsNot Nothing AndAlso basematrix.OpenFileStream(CShort(serverrealid), deviceid, 0, name, number, delay, done)
+                                  Catch ex As Exception
+                                  End Try
+                                  If Not opened Then done("")
+                                  opentimer.Dispose()
+                              End Sub, Nothing, Math.Max(delay, 1), Timeout.Infinite)
+    End Sub
+
+    Private Sub matrixfiledatahandler(ByVal path As String, ByVal userdata As Object)
+        DirectCast(userdata, Action(Of String))(path.Replace("\"c, IO.Path.DirectorySeparatorChar))
+    End Sub
+
+    ''' <summary>
+    ''' The pictures of folder go through ftpuploader, each under its own name, to every FTP URL
+    ''' (a folder: ftp://[user:password@]host[:port]/path/); the folder is then removed.
+    ''' </summary>
+    Private Sub uploadeventpictures(ByVal folder As String, ByVal ftpurls() As String)
+        If folder = "" Then Exit Sub
+        Try
+            Dim files() As String = Directory.GetFiles(folder, "*.jpg")
+            Array.Sort(files)
+            For Each picture As String In files
+                Dim data() As Byte = File.ReadAllBytes(picture)
+                For Each url As String In ftpurls
+                    Dim target As New Uri(url.TrimEnd("/"c) & "/" & Path.GetFileName(picture))
+                    Dim login() As String = (Uri.UnescapeDataString(target.UserInfo) & ":").Split(":"c)
+                    ftpuploader.QueueUpload(target.AbsoluteUri, login(0), login(1), data)
+                Next
+            Next
+            Directory.Delete(folder, True)
+        Catch ex As Exception
+            writeloginfo("Event FTP upload failed - " & ex.Message, EventLogEntryType.Warning)
+        End Try
     End Sub
 
     ''' <summary>

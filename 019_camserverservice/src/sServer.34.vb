@@ -17,6 +17,7 @@ Partial Public Class sServer
         basematrix = New cMatrix(globaltimer, gpumanager, atssystem.multicastmediaport, rootpath, serveraeskey128, serveraeskey192, serveraeskey256)
         basematrix.recorders = recorders
         If websocketserver IsNot Nothing Then basematrix.websocketserver = websocketserver
+        AddHandler basematrix.FileData, AddressOf matrixfiledatahandler
     End Sub
 
     ''' <summary>

@@ -7,9 +7,10 @@ Imports System.Text
 Imports System.Threading
 
 ' Service 6/7 from the service's start: server motion, counters, transactions, the external event
-' API, notification mail and the plate engine. One service (ports 10540-10559) with the
-' administrator and client stand-ins runs for the whole class; the programs it talks to here are
-' small listeners of this file: an SMTP server, a TCP text source (transactions) and an MJPEG camera.
+' API, notification mail, event mails and FTP uploads, and the plate engine. One service (ports
+' 10540-10559) with the administrator and client stand-ins runs for the whole class; the programs it
+' talks to here are small listeners of this file (an SMTP server, a TCP text source for transactions
+' and an MJPEG camera) and Debian's pyftpdlib as the FTP server.
 Public Class ServiceAnalyticsFixture
     Implements IDisposable
 
@@ -19,6 +20,7 @@ Public Class ServiceAnalyticsFixture
     Public Const SMTPPORT As Integer = 10548
     Public Const TEXTPORT As Integer = 10549
     Public Const CAMERAPORT As Integer = 10550
+    Public Const FTPPORT As Integer = 10551
     Public Const PASSWORD As String = "Admin1pass"
 
     ' Event source ids of server 1: (deviceid - 1) * 256 + source (custom 1 = 51, server motion = 40).
@@ -31,6 +33,8 @@ Public Class ServiceAnalyticsFixture
     Public ReadOnly Mail As New StringBuilder
     Public TextSource As Socket
     Public CameraRequest As String = ""
+    Public ReadOnly FtpFolder As String
+    Private ReadOnly ftp As Process
 
     Private ReadOnly listeners As New List(Of TcpListener)
     Private ReadOnly frames As New List(Of Byte())
@@ -44,6 +48,10 @@ Public Class ServiceAnalyticsFixture
         listen(CAMERAPORT, AddressOf camerasession)
 
         Service = New ServiceRun()
+        FtpFolder = Path.Combine(Service.Folder, "ftp")
+        Directory.CreateDirectory(FtpFolder)
+        ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & FTPPORT & " -w -d """ & FtpFolder & """") With {.UseShellExecute = False, .RedirectStandardError = True})
+        ftp.BeginErrorReadLine()
         Directory.CreateDirectory(Path.Combine(Service.Folder, "data"))
         Service.Sql("server.db", File.ReadAllText(Path.Combine(Service.Folder, "schema", "server.sql")))
         Dim schedule As String = New String("2"c, 96)
@@ -186,6 +194,7 @@ Public Class ServiceAnalyticsFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         closing = True
+        ftp?.Kill()
         Client?.Dispose()
         Service.Stop()
         Administrator?.Dispose()
@@ -272,6 +281,55 @@ Public Class ServiceAnalyticsTests
         Dim mail As String = run.MailText()
         Assert.Contains("RCPT TO:<admin@localhost>", mail)
         Assert.Contains("Subject: Local administrator - 2001", mail)
+    End Sub
+
+    ' The mail to address, from its RCPT TO to the end of its data; Nothing after 30 s.
+    Private Function WaitMail(ByVal address As String) As String
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While watch.ElapsedMilliseconds < 30000
+            Dim mail As String = run.MailText()
+            Dim first As Integer = mail.IndexOf("RCPT TO:<" & address & ">")
+            Dim last As Integer = If(first < 0, -1, mail.IndexOf(Environment.NewLine & "." & Environment.NewLine, first))
+            If last > 0 Then Return mail.Substring(first, last - first)
+            Thread.Sleep(100)
+        End While
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub EventMailsItsTextAndPicturesAtStartOrOnStop()
+        ' Rules of server 2's source 255746 through SMTP account 7: with sendonstop a mail without
+        ' pictures (were it sent at the start, it would come first), else two pictures of camera 3.
+        run.Administrator.Send("smtp|add|7|127.0.0.1|Mail|||events@localhost|" & ServiceAnalyticsFixture.SMTPPORT)
+        run.Administrator.Send("eventdevice|mail|255746|1|3|stop@localhost|0|0||||||1|0|7")
+        run.Administrator.Send("eventdevice|mail|255746|1|3|start@localhost|2|0||||||0|0|7")
+        run.Administrator.Send("event|255746|" & Stamp(TimeSpan.Zero) & "|2|Front door open|0|0|Server 2|Door|||0|Input 1|")
+        Dim mail As String = WaitMail("start@localhost")
+        Assert.True(mail IsNot Nothing, run.MailText() & run.Service.Log)
+        Assert.Contains("Subject: Server 2 - Door - Input 1", mail)
+        ' the text (base64 after a UTF-8 byte order mark) and two pictures
+        Assert.Contains(Convert.ToBase64String(Encoding.UTF8.GetBytes("Front door open")), mail)
+        Assert.Equal(2, RegularExpressions.Regex.Matches(mail, "image/jpeg; name=").Count)
+        Assert.DoesNotContain("stop@localhost", run.MailText())
+        run.Administrator.Send("event|255746|" & Stamp(TimeSpan.Zero) & "|0||0|0|||||0||")
+        Assert.True(WaitMail("stop@localhost") IsNot Nothing, run.MailText())
+    End Sub
+
+    <Fact>
+    Public Sub EventUploadsPicturesToEveryFtpUrlPastOneThatRefuses()
+        ' ftpurl0 names a folder the FTP server does not have (550), ftpurl1 its root: two
+        ' pictures of camera 3, named from ftpname.
+        Dim server As String = "ftp://127.0.0.1:" & ServiceAnalyticsFixture.FTPPORT
+        run.Administrator.Send("eventdevice|url|255747|1|3|||||||||||" & server & "/missing/|" & server & "/|||2|0|door|")
+        run.Administrator.Send("event|255747|" & Stamp(TimeSpan.Zero) & "|2|Door|0|0|Server 2|Door|||0|Input 2|")
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While Directory.GetFiles(run.FtpFolder, "door-1-3-*.jpg").Length < 2 AndAlso watch.ElapsedMilliseconds < 30000
+            Thread.Sleep(100)
+        End While
+        Assert.Equal(2, Directory.GetFiles(run.FtpFolder, "door-1-3-*.jpg").Length)
+        run.Client.Send("net ping")
+        Assert.True(run.Client.WaitText("<< net pingresult"), run.Client.Text)
+        Assert.DoesNotContain("UNHANDLEDEX", run.Service.Log)
     End Sub
 
     <Fact>
