@@ -67,10 +67,16 @@ Public Class BaseSocketSender
 	End Function
 
 	''' <summary>
-	''' Sends the first size bytes of data before returning. Returns False when the socket fails.
+	''' Sends the first size bytes of data before returning, after the buffers SendAsync queued
+	''' before it. Returns False when the socket fails.
 	''' </summary>
 	Public Function SendSync(data() As Byte, size As Integer) As Boolean
 
+		SyncLock sendlock
+			While sending
+				Monitor.Wait(sendlock)
+			End While
+		End SyncLock
 		Try
 			Dim sent As Integer = 0
 			While sent < size
@@ -121,6 +127,7 @@ Public Class BaseSocketSender
 		SyncLock sendlock
 			If closed OrElse sendqueue.Count = 0 Then
 				sending = False
+				Monitor.PulseAll(sendlock)
 				Return
 			End If
 			item = sendqueue.Peek
@@ -170,6 +177,7 @@ Public Class BaseSocketSender
 			closed = True
 			sendqueue.Clear()
 			sending = False
+			Monitor.PulseAll(sendlock)
 		End SyncLock
 
 		RaiseEvent AsyncResult(item.userdata)

@@ -42,9 +42,10 @@ Partial Public Class sServer
 
         serverdata.EnsureAtomicStart()
         serverdata.RunOnce(QUERYRESTRICTIONDELETE, userinternalid)
+        Dim stored As New HashSet(Of Integer)
         For i As Integer = 0 To devicelist.Length - 1
             Dim deviceid As Integer = Converter.ToInteger(devicelist(i), True)
-            If deviceid < 1 OrElse deviceid > MAXDEVICES Then Continue For
+            If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse Not stored.Add(deviceid) Then Continue For
             serverdata.RunOnce(QUERYRESTRICTIONINSERT, userinternalid, userid, deviceid, listitem(rightlist, i),
                                Converter.ToInteger(listitem(ptzlist, i), True), Converter.ToInteger(listitem(limitlist, i), True),
                                Converter.ToInteger(listitem(talklist, i), True), Converter.ToInteger(listitem(protectlist, i), True))

@@ -121,7 +121,7 @@ Partial Public Class sServer
     End Sub
 
     ''' <summary>
-    ''' A desktop client is gone: its login and its subscriptions end.
+    ''' A desktop client is gone: its login, its subscriptions and its camera bindings end.
     ''' </summary>
     Private Sub clientcommander_Disconnected(ByVal sender As BaseCommander, ByVal state As BaseCommanderState, ByVal servercontext As Short) Handles clientcommander.Disconnected
 
@@ -141,6 +141,11 @@ Partial Public Class sServer
                 For Each subscribers As HashSet(Of ConnectContext) In countersubscribers.Values
                     subscribers.RemoveWhere(Function(c) c.context = servercontext)
                 Next
+                SyncLock mobilecameramap
+                    For Each binding As KeyValuePair(Of Short, Short) In New List(Of KeyValuePair(Of Short, Short))(mobilecameramap)
+                        If binding.Value = servercontext Then mobilecameramap.Remove(binding.Key)
+                    Next
+                End SyncLock
                 manageguards()
             End If
             centralunlock()

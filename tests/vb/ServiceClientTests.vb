@@ -273,4 +273,15 @@ Public Class ServiceClientTests
         Assert.DoesNotContain("disconnected context", fixture.Administrator.Text)
     End Sub
 
+    <Fact>
+    Public Sub RestrictionListingADeviceTwiceStoresItOnce()
+        Dim exitcode As Integer
+        Dim rights As String = "1100000100000000000"
+        Dim text As String = fixture.RunClient(exitcode, "admin", ServiceClientFixture.PASSWORD, "system restrict 2 1002 3,3 " & rights & "," & rights & " 0,0 0,0 0,0 0,0")
+        Assert.Contains("<< system restrictresult ok 1002", text)
+        ' The user's restrictions are read at each login: one row per device.
+        text = fixture.RunClient(exitcode, "viewer", ServiceClientFixture.PASSWORD, "net ping")
+        Assert.True(exitcode = 0, text)
+    End Sub
+
 End Class
