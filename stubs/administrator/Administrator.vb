@@ -10,7 +10,8 @@
 '   so a wrong schema or namespace shows here;
 ' - prints every command the service sends up;
 ' - sends every line typed on standard input as one command: fields separated by "|", optionally
-'   led by "@context " to pick a connection (default: the newest). "quit" ends the program.
+'   led by "@context " to pick a connection (default: the newest); a typed "system|identification"
+'   or "system|license" is refused (printed, not sent). "quit" ends the program.
 ' Usage: administrator.exe -port 9000 [-listen 127.0.0.1] [-identification identification.txt]
 '        [-dataset dataset.xml]
 Imports System.IO
@@ -78,6 +79,10 @@ Public Class AdministratorStandIn
                 line = line.Substring(space + 1).Trim()
             End If
             Dim fields() As String = line.Split("|"c)
+            If fields.Length >= 2 AndAlso fields(0) = "system" AndAlso (fields(1) = "identification" OrElse fields(1) = "license") Then
+                print("not sent: this stand-in grants no licence, so it sends no typed system " & fields(1))
+                Continue Do
+            End If
             Dim sent As Boolean = commander.SendCommand(fields, context, 0, False, 0, Nothing)
             print(context.ToString() & " > " & String.Join(" | ", fields) & If(sent, "", "   (not sent: no such connection)"))
         Loop
