@@ -9,7 +9,7 @@ Partial Public Class sServer
     Inherits System.ServiceProcess.ServiceBase
 
     ' Stored metadata (plates, wagon numbers) and the searches over stored object data; counters;
-    ' mail notifications; the external event API and the port forwarder.
+    ' mail notifications; the external event API.
 
     Private Const QUERYMETADATAINSERT As Integer = 9521
     Private Const QUERYMETADATASTOP As Integer = 9522
@@ -423,7 +423,7 @@ Partial Public Class sServer
 
 #End Region
 
-#Region " external event API and port forwarder "
+#Region " external event API "
 
     ''' <summary>
     ''' The external event API listens on EVENTPORT (text in the EVENTENCODING code page).
@@ -461,23 +461,6 @@ Partial Public Class sServer
         Finally
             centralunlock()
         End Try
-    End Sub
-
-    ''' <summary>
-    ''' Forwards VIRTUALPORT to the HTTP port of one device (one device at a time).
-    ''' </summary>
-    Private Sub attachvirtualserver(ByVal deviceid As Short)
-        detachvirtualserver()
-        virtualserver = Nothing
-        If atssystem.virtualport <= 0 Then Return
-        Dim devicerows() As MainServerDataSet.DEVICESRow = serverdataset.DEVICES.Select("id=" & Converter.ToString(deviceid))
-        If devicerows.Length = 0 Then Return
-        Dim host As String = devicerows(0).address
-        Dim port As Integer = If(devicerows(0).usessl = 1, HTTPSPORT, HTTPPORT)
-        Dim index As Integer = host.LastIndexOf(":"c)
-        If index > 0 AndAlso Integer.TryParse(host.Substring(index + 1), port) Then host = host.Substring(0, index)
-        virtualserver = New cTCPPortForwarder()
-        virtualserver.Forward(atssystem.virtualport, host, port)
     End Sub
 
 #End Region

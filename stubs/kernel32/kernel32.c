@@ -1,7 +1,7 @@
 /* Stand-in for the Windows system library kernel32.dll, which Linux does not have.
    Only the functions the code calls: GetTickCount64 (milliseconds of CLOCK_MONOTONIC,
-   which like the Windows count starts near boot and never goes back); SetErrorMode,
-   SetPriorityClass and GetVolumeInformationA (the service at start), described below. */
+   which like the Windows count starts near boot and never goes back); SetErrorMode and
+   SetPriorityClass (the service at start), described below. */
 #include <stdint.h>
 #include <time.h>
 
@@ -56,53 +56,4 @@ int SetPriorityClass(void *process, unsigned int priorityclass)
     }
     closedir(tasks);
     return ok;
-}
-
-/* GetVolumeInformationA: name, serial number, longest file name, flags and file system of the
-   volume holding root (a Windows path: backslashes, maybe "X:"), from statvfs. The volume has no
-   label here (empty name); the serial number is the file system id. */
-#include <string.h>
-#include <sys/statvfs.h>
-#include <sys/vfs.h>
-
-static void copyname(char *target, uint32_t size, const char *name)
-{
-    if (target == NULL || size == 0) return;
-    strncpy(target, name, size - 1);
-    target[size - 1] = 0;
-}
-
-int GetVolumeInformationA(const char *root, char *volumename, uint32_t volumenamesize,
-                          uint32_t *serialnumber, uint32_t *maxlength, uint32_t *flags,
-                          char *filesystemname, uint32_t filesystemnamesize)
-{
-    char path[4096];
-    struct statvfs info;
-    struct statfs fsinfo;
-    const char *fsname = "ext";
-    size_t i;
-    if (root == NULL || root[0] == 0) root = "/";
-    if (((root[0] | 32) >= 'a' && (root[0] | 32) <= 'z') && root[1] == ':') root += 2;
-    strncpy(path, root[0] ? root : "/", sizeof path - 1);
-    path[sizeof path - 1] = 0;
-    for (i = 0; path[i]; i++) if (path[i] == '\\') path[i] = '/';
-    if (statvfs(path, &info) != 0) return 0;
-    if (statfs(path, &fsinfo) == 0) {
-        switch ((unsigned long)fsinfo.f_type) {
-        case 0xEF53UL: fsname = "ext4"; break;
-        case 0x9123683EUL: fsname = "btrfs"; break;
-        case 0x58465342UL: fsname = "xfs"; break;
-        case 0x01021994UL: fsname = "tmpfs"; break;
-        case 0x794C7630UL: fsname = "overlay"; break;
-        case 0x4D44UL: fsname = "FAT"; break;
-        case 0x5346544EUL: fsname = "NTFS"; break;
-        default: fsname = "unknown"; break;
-        }
-    }
-    copyname(volumename, volumenamesize, "");
-    if (serialnumber) *serialnumber = (uint32_t)info.f_fsid;
-    if (maxlength) *maxlength = (uint32_t)info.f_namemax;
-    if (flags) *flags = 0x3; /* case-sensitive and case-preserved names */
-    copyname(filesystemname, filesystemnamesize, fsname);
-    return 1;
 }
