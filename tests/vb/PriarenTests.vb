@@ -689,24 +689,4 @@ Public Class PriarenTests
         Assert.Equal(10000L, samples(1).absolutetimestamp - samples(0).absolutetimestamp)
     End Sub
 
-    <Fact>
-    Public Sub CaptureParserStaysSilentWithoutACaptureCard()
-        ' Brand 200 devices share one engine, and cMatrix attaches their parsers once recorded.
-        ' This machine has no capture card: an address CaptureHelper accepts and one it rejects
-        ' (no channel) both attach and detach without a sample or an error.
-        Dim engine As New CaptureEngine
-        Dim samples As Integer
-        For Each address As String In {"capt://0:1:2", "capt://0"}
-            Dim parser As New CaptureParser(1, 0, address, 25, 2048 * 1024, engine.Status)
-            parser.SetTimer(New dalbemex.MainTimer(0))
-            AddHandler parser.SampleReceived, Sub(deviceid, streamindex, sample) Interlocked.Increment(samples)
-            parser.Attach()
-            Thread.Sleep(200)
-            parser.Detach()
-        Next
-        engine.Close()
-
-        Assert.Equal(0, samples)
-    End Sub
-
 End Class

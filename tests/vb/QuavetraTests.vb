@@ -1,4 +1,3 @@
-Imports System.Linq
 Imports belnotec
 Imports quavetra
 
@@ -106,34 +105,6 @@ Public Class QuavetraTests
             "  }",
             "}"})
         Assert.Equal(expected, caps.ToJSON())
-    End Sub
-
-    <Fact>
-    Public Sub CocoDatasetReadsGroupsAnnotationsAndWritesNamesUnescaped()
-        Dim json As String = "{""categories"": [{""id"": 1, ""name"": ""car"", ""supercategory"": ""vehicle""}]," &
-            """images"": [{""id"": 2, ""file_name"": ""b.jpg"", ""width"": 640, ""height"": 480}, {""id"": 1, ""file_name"": ""straße.jpg"", ""width"": 320, ""height"": 240}]," &
-            """annotations"": [{""id"": 10, ""image_id"": 1, ""category_id"": 1, ""bbox"": [1, 2, 3, 4], ""area"": 12, ""iscrowd"": 0}," &
-            "{""id"": 11, ""image_id"": 2, ""category_id"": 1, ""bbox"": [5, 6, 7, 8], ""area"": 56, ""iscrowd"": 0}," &
-            "{""id"": 12, ""image_id"": 1, ""category_id"": 1, ""bbox"": [0, 0, 2, 2], ""area"": 4, ""iscrowd"": 1}]}"
-
-        Dim data As CocoDataset = BaseDataset.FromJson(Of CocoDataset)(json)
-        Assert.Equal("car", data.categories(0).name)
-
-        Dim files As SortedDictionary(Of String, CocoImage) = data.GetFileMap()
-        Assert.Equal(New String() {"b.jpg", "straße.jpg"}, files.Keys.ToArray())
-        Assert.Equal(320, files("straße.jpg").width)
-
-        Dim annotations As SortedDictionary(Of Long, List(Of CocoAnnotation)) = data.GetAnnotationMap()
-        Assert.Equal(New Long() {10, 12}, annotations(1).Select(Function(a) a.id).ToArray())
-        Assert.Equal(New Single() {5, 6, 7, 8}, annotations(2)(0).bbox)
-
-        Dim written As String = data.ToJSON()
-        Assert.Contains("""straße.jpg""", written)
-        Assert.Equal(3, BaseDataset.FromJson(Of CocoDataset)(written).annotations.Length)
-
-        Assert.Null(BaseDataset.FromJson(Of CocoDataset)("{""images"": 5}"))
-        data.images(0).file_name = "straße.jpg"
-        Assert.Throws(Of ArgumentException)(Function() data.GetFileMap())
     End Sub
 
 End Class

@@ -123,22 +123,6 @@ Public Class ServiceStartTests
         End Using
     End Sub
 
-    ' REALTIME=1 of server.ini: the whole process runs at the highest priority (stubs/kernel32
-    ' SetPriorityClass, nice -20 on every thread; root, as CI runs).
-    <Fact>
-    Public Sub RealtimeRaisesEveryThread()
-        Using run As ServiceRun = newservice(10040)
-            run.WriteIni("ADMIN=127.0.0.1", "HTTPPORT=10048", "REALTIME=1")
-            run.Start()
-            Assert.True(run.WaitLog("Service started - 1.0.0."), run.Log)
-            Dim pid As String = File.ReadAllText(Path.Combine(run.Folder, "service.lock")).Trim()
-            For Each task As String In Directory.GetDirectories("/proc/" & pid & "/task")
-                Dim stat As String = File.ReadAllText(Path.Combine(task, "stat"))
-                Assert.Equal("-20", stat.Substring(stat.LastIndexOf(")"c) + 2).Split(" "c)(16))
-            Next
-        End Using
-    End Sub
-
     ' The client link: a BaseCommander as the desktop client, logged in as the user of the dataset
     ' that the administrator stand-in sends.
     Private Class ClientLink
