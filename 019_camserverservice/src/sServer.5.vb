@@ -155,6 +155,7 @@ Partial Public Class sServer
         refreshserverdataset("LPROPTION", "id", "")
         refreshserverdataset("DEVICECERT", "id", "")
         refreshserverdataset("UICOPTION", "id", "")
+        refreshserverdataset("DEVICEGEO", "id", "")
 
         ' Counters are restored only after all tables are loaded, and the DEVICES watch starts
         ' after that.

@@ -2570,6 +2570,14 @@ Partial Public Class MainServerDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columnrecorderid As System.Data.DataColumn
+
+		Private columnpath As System.Data.DataColumn
+
+		Private columnsize As System.Data.DataColumn
+
+		Private columnoptions As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("MEDIASTORES")
 			Me.InitClass
@@ -2609,6 +2617,30 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property recorderidColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnrecorderid
+			End Get
+		End Property
+
+		Friend ReadOnly Property pathColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnpath
+			End Get
+		End Property
+
+		Friend ReadOnly Property sizeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnsize
+			End Get
+		End Property
+
+		Friend ReadOnly Property optionsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnoptions
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As MEDIASTORESRow
 			Get
 				Return CType(Me.Rows(index),MEDIASTORESRow)
@@ -2635,11 +2667,23 @@ Partial Public Class MainServerDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnrecorderid = Me.Columns("recorderid")
+			Me.columnpath = Me.Columns("path")
+			Me.columnsize = Me.Columns("size")
+			Me.columnoptions = Me.Columns("options")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnrecorderid = New System.Data.DataColumn("recorderid", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnrecorderid)
+			Me.columnpath = New System.Data.DataColumn("path", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnpath)
+			Me.columnsize = New System.Data.DataColumn("size", GetType(Long), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnsize)
+			Me.columnoptions = New System.Data.DataColumn("options", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnoptions)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -2681,6 +2725,59 @@ Partial Public Class MainServerDataSet
 				Me(Me.tableMEDIASTORES.idColumn) = value
 			End Set
 		End Property
+
+		Public Property recorderid() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableMEDIASTORES.recorderidColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMEDIASTORES.recorderidColumn) = value
+			End Set
+		End Property
+
+		Public Property path() As String
+			Get
+				Try
+					Return CType(Me(Me.tableMEDIASTORES.pathColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMEDIASTORES.pathColumn) = value
+			End Set
+		End Property
+
+		Public Property size() As Long
+			Get
+				Try
+					Return CType(Me(Me.tableMEDIASTORES.sizeColumn),Long)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMEDIASTORES.sizeColumn) = value
+			End Set
+		End Property
+
+		Public Property options() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableMEDIASTORES.optionsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMEDIASTORES.optionsColumn) = value
+			End Set
+		End Property
+
 	End Class
 
 	<System.Serializable(),  _
@@ -5365,6 +5462,10 @@ Partial Public Class MainServerDataSet
 
 		Private columnmode As System.Data.DataColumn
 
+		Private columnadaptation As System.Data.DataColumn
+
+		Private columnframerate As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("MOTIONCONFIGURATION")
 			Me.InitClass
@@ -5446,6 +5547,18 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property adaptationColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnadaptation
+			End Get
+		End Property
+
+		Friend ReadOnly Property framerateColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnframerate
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As MOTIONCONFIGURATIONRow
 			Get
 				Return CType(Me.Rows(index),MOTIONCONFIGURATIONRow)
@@ -5479,6 +5592,8 @@ Partial Public Class MainServerDataSet
 			Me.columnzones = Me.Columns("zones")
 			Me.columninterval = Me.Columns("interval")
 			Me.columnmode = Me.Columns("mode")
+			Me.columnadaptation = Me.Columns("adaptation")
+			Me.columnframerate = Me.Columns("framerate")
 		End Sub
 
 		Private Sub InitClass()
@@ -5498,6 +5613,10 @@ Partial Public Class MainServerDataSet
 			Me.Columns.Add(Me.columninterval)
 			Me.columnmode = New System.Data.DataColumn("mode", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnmode)
+			Me.columnadaptation = New System.Data.DataColumn("adaptation", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnadaptation)
+			Me.columnframerate = New System.Data.DataColumn("framerate", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnframerate)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -5631,6 +5750,32 @@ Partial Public Class MainServerDataSet
 			End Set
 		End Property
 
+		Public Property adaptation() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableMOTIONCONFIGURATION.adaptationColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMOTIONCONFIGURATION.adaptationColumn) = value
+			End Set
+		End Property
+
+		Public Property framerate() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableMOTIONCONFIGURATION.framerateColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableMOTIONCONFIGURATION.framerateColumn) = value
+			End Set
+		End Property
+
 	End Class
 
 	<System.Serializable(),  _
@@ -5639,6 +5784,44 @@ Partial Public Class MainServerDataSet
 		Inherits AutoDataTable(Of DYNAMICTYPESRow)
 
 		Private columnid As System.Data.DataColumn
+
+		Private columntypename As System.Data.DataColumn
+
+		Private columnbrandid As System.Data.DataColumn
+
+		Private columnsharedtypeid As System.Data.DataColumn
+
+		Private columnautptz As System.Data.DataColumn
+
+		Private columnports As System.Data.DataColumn
+
+		Private columninputs As System.Data.DataColumn
+
+		Private columnoutputs As System.Data.DataColumn
+
+		Private columnaudiomode As System.Data.DataColumn
+
+		Private columncustomstreams As System.Data.DataColumn
+
+		Private columnautotracking As System.Data.DataColumn
+
+		Private columnpatrolling As System.Data.DataColumn
+
+		Private columnrelativezoom As System.Data.DataColumn
+
+		Private columnfakevideo As System.Data.DataColumn
+
+		Private columnvirtualports As System.Data.DataColumn
+
+		Private columnauthtype As System.Data.DataColumn
+
+		Private columnoptions As System.Data.DataColumn
+
+		Private columnmediaservice As System.Data.DataColumn
+
+		Private columnhybridbrandid As System.Data.DataColumn
+
+		Private columnfriendname As System.Data.DataColumn
 
 		Public Sub New()
 			MyBase.New("DYNAMICTYPES")
@@ -5679,6 +5862,120 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property typenameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columntypename
+			End Get
+		End Property
+
+		Friend ReadOnly Property brandidColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnbrandid
+			End Get
+		End Property
+
+		Friend ReadOnly Property sharedtypeidColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnsharedtypeid
+			End Get
+		End Property
+
+		Friend ReadOnly Property autptzColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnautptz
+			End Get
+		End Property
+
+		Friend ReadOnly Property portsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnports
+			End Get
+		End Property
+
+		Friend ReadOnly Property inputsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columninputs
+			End Get
+		End Property
+
+		Friend ReadOnly Property outputsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnoutputs
+			End Get
+		End Property
+
+		Friend ReadOnly Property audiomodeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnaudiomode
+			End Get
+		End Property
+
+		Friend ReadOnly Property customstreamsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columncustomstreams
+			End Get
+		End Property
+
+		Friend ReadOnly Property autotrackingColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnautotracking
+			End Get
+		End Property
+
+		Friend ReadOnly Property patrollingColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnpatrolling
+			End Get
+		End Property
+
+		Friend ReadOnly Property relativezoomColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnrelativezoom
+			End Get
+		End Property
+
+		Friend ReadOnly Property fakevideoColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnfakevideo
+			End Get
+		End Property
+
+		Friend ReadOnly Property virtualportsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnvirtualports
+			End Get
+		End Property
+
+		Friend ReadOnly Property authtypeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnauthtype
+			End Get
+		End Property
+
+		Friend ReadOnly Property optionsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnoptions
+			End Get
+		End Property
+
+		Friend ReadOnly Property mediaserviceColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnmediaservice
+			End Get
+		End Property
+
+		Friend ReadOnly Property hybridbrandidColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnhybridbrandid
+			End Get
+		End Property
+
+		Friend ReadOnly Property friendnameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnfriendname
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As DYNAMICTYPESRow
 			Get
 				Return CType(Me.Rows(index),DYNAMICTYPESRow)
@@ -5705,11 +6002,68 @@ Partial Public Class MainServerDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columntypename = Me.Columns("typename")
+			Me.columnbrandid = Me.Columns("brandid")
+			Me.columnsharedtypeid = Me.Columns("sharedtypeid")
+			Me.columnautptz = Me.Columns("autptz")
+			Me.columnports = Me.Columns("ports")
+			Me.columninputs = Me.Columns("inputs")
+			Me.columnoutputs = Me.Columns("outputs")
+			Me.columnaudiomode = Me.Columns("audiomode")
+			Me.columncustomstreams = Me.Columns("customstreams")
+			Me.columnautotracking = Me.Columns("autotracking")
+			Me.columnpatrolling = Me.Columns("patrolling")
+			Me.columnrelativezoom = Me.Columns("relativezoom")
+			Me.columnfakevideo = Me.Columns("fakevideo")
+			Me.columnvirtualports = Me.Columns("virtualports")
+			Me.columnauthtype = Me.Columns("authtype")
+			Me.columnoptions = Me.Columns("options")
+			Me.columnmediaservice = Me.Columns("mediaservice")
+			Me.columnhybridbrandid = Me.Columns("hybridbrandid")
+			Me.columnfriendname = Me.Columns("friendname")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columntypename = New System.Data.DataColumn("typename", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columntypename)
+			Me.columnbrandid = New System.Data.DataColumn("brandid", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnbrandid)
+			Me.columnsharedtypeid = New System.Data.DataColumn("sharedtypeid", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnsharedtypeid)
+			Me.columnautptz = New System.Data.DataColumn("autptz", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnautptz)
+			Me.columnports = New System.Data.DataColumn("ports", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnports)
+			Me.columninputs = New System.Data.DataColumn("inputs", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columninputs)
+			Me.columnoutputs = New System.Data.DataColumn("outputs", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnoutputs)
+			Me.columnaudiomode = New System.Data.DataColumn("audiomode", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnaudiomode)
+			Me.columncustomstreams = New System.Data.DataColumn("customstreams", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columncustomstreams)
+			Me.columnautotracking = New System.Data.DataColumn("autotracking", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnautotracking)
+			Me.columnpatrolling = New System.Data.DataColumn("patrolling", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnpatrolling)
+			Me.columnrelativezoom = New System.Data.DataColumn("relativezoom", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnrelativezoom)
+			Me.columnfakevideo = New System.Data.DataColumn("fakevideo", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnfakevideo)
+			Me.columnvirtualports = New System.Data.DataColumn("virtualports", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnvirtualports)
+			Me.columnauthtype = New System.Data.DataColumn("authtype", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnauthtype)
+			Me.columnoptions = New System.Data.DataColumn("options", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnoptions)
+			Me.columnmediaservice = New System.Data.DataColumn("mediaservice", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnmediaservice)
+			Me.columnhybridbrandid = New System.Data.DataColumn("hybridbrandid", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnhybridbrandid)
+			Me.columnfriendname = New System.Data.DataColumn("friendname", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnfriendname)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -5751,6 +6105,254 @@ Partial Public Class MainServerDataSet
 				Me(Me.tableDYNAMICTYPES.idColumn) = value
 			End Set
 		End Property
+
+		Public Property typename() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.typenameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.typenameColumn) = value
+			End Set
+		End Property
+
+		Public Property brandid() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.brandidColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.brandidColumn) = value
+			End Set
+		End Property
+
+		Public Property sharedtypeid() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.sharedtypeidColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.sharedtypeidColumn) = value
+			End Set
+		End Property
+
+		Public Property autptz() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.autptzColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.autptzColumn) = value
+			End Set
+		End Property
+
+		Public Property ports() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.portsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.portsColumn) = value
+			End Set
+		End Property
+
+		Public Property inputs() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.inputsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.inputsColumn) = value
+			End Set
+		End Property
+
+		Public Property outputs() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.outputsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.outputsColumn) = value
+			End Set
+		End Property
+
+		Public Property audiomode() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.audiomodeColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.audiomodeColumn) = value
+			End Set
+		End Property
+
+		Public Property customstreams() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.customstreamsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.customstreamsColumn) = value
+			End Set
+		End Property
+
+		Public Property autotracking() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.autotrackingColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.autotrackingColumn) = value
+			End Set
+		End Property
+
+		Public Property patrolling() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.patrollingColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.patrollingColumn) = value
+			End Set
+		End Property
+
+		Public Property relativezoom() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.relativezoomColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.relativezoomColumn) = value
+			End Set
+		End Property
+
+		Public Property fakevideo() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.fakevideoColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.fakevideoColumn) = value
+			End Set
+		End Property
+
+		Public Property virtualports() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.virtualportsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.virtualportsColumn) = value
+			End Set
+		End Property
+
+		Public Property authtype() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.authtypeColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.authtypeColumn) = value
+			End Set
+		End Property
+
+		Public Property options() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.optionsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.optionsColumn) = value
+			End Set
+		End Property
+
+		Public Property mediaservice() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.mediaserviceColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.mediaserviceColumn) = value
+			End Set
+		End Property
+
+		Public Property hybridbrandid() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.hybridbrandidColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.hybridbrandidColumn) = value
+			End Set
+		End Property
+
+		Public Property friendname() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDYNAMICTYPES.friendnameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDYNAMICTYPES.friendnameColumn) = value
+			End Set
+		End Property
+
 	End Class
 
 	<System.Serializable(),  _
@@ -6619,6 +7221,32 @@ Partial Public Class MainServerDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columnname As System.Data.DataColumn
+
+		Private columntarget As System.Data.DataColumn
+
+		Private columnusername As System.Data.DataColumn
+
+		Private columnpassword As System.Data.DataColumn
+
+		Private columnschedule As System.Data.DataColumn
+
+		Private columnfirstdate As System.Data.DataColumn
+
+		Private columnfirsttime As System.Data.DataColumn
+
+		Private columnlastdate As System.Data.DataColumn
+
+		Private columnlasttime As System.Data.DataColumn
+
+		Private columnperiod As System.Data.DataColumn
+
+		Private columnretention As System.Data.DataColumn
+
+		Private columnoptions As System.Data.DataColumn
+
+		Private columndevices As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("BACKUPTASK")
 			Me.InitClass
@@ -6658,6 +7286,84 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property nameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnname
+			End Get
+		End Property
+
+		Friend ReadOnly Property targetColumn() As System.Data.DataColumn
+			Get
+				Return Me.columntarget
+			End Get
+		End Property
+
+		Friend ReadOnly Property usernameColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnusername
+			End Get
+		End Property
+
+		Friend ReadOnly Property passwordColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnpassword
+			End Get
+		End Property
+
+		Friend ReadOnly Property scheduleColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnschedule
+			End Get
+		End Property
+
+		Friend ReadOnly Property firstdateColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnfirstdate
+			End Get
+		End Property
+
+		Friend ReadOnly Property firsttimeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnfirsttime
+			End Get
+		End Property
+
+		Friend ReadOnly Property lastdateColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnlastdate
+			End Get
+		End Property
+
+		Friend ReadOnly Property lasttimeColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnlasttime
+			End Get
+		End Property
+
+		Friend ReadOnly Property periodColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnperiod
+			End Get
+		End Property
+
+		Friend ReadOnly Property retentionColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnretention
+			End Get
+		End Property
+
+		Friend ReadOnly Property optionsColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnoptions
+			End Get
+		End Property
+
+		Friend ReadOnly Property devicesColumn() As System.Data.DataColumn
+			Get
+				Return Me.columndevices
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As BACKUPTASKRow
 			Get
 				Return CType(Me.Rows(index),BACKUPTASKRow)
@@ -6684,11 +7390,50 @@ Partial Public Class MainServerDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnname = Me.Columns("name")
+			Me.columntarget = Me.Columns("target")
+			Me.columnusername = Me.Columns("username")
+			Me.columnpassword = Me.Columns("password")
+			Me.columnschedule = Me.Columns("schedule")
+			Me.columnfirstdate = Me.Columns("firstdate")
+			Me.columnfirsttime = Me.Columns("firsttime")
+			Me.columnlastdate = Me.Columns("lastdate")
+			Me.columnlasttime = Me.Columns("lasttime")
+			Me.columnperiod = Me.Columns("period")
+			Me.columnretention = Me.Columns("retention")
+			Me.columnoptions = Me.Columns("options")
+			Me.columndevices = Me.Columns("devices")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnname = New System.Data.DataColumn("name", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnname)
+			Me.columntarget = New System.Data.DataColumn("target", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columntarget)
+			Me.columnusername = New System.Data.DataColumn("username", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnusername)
+			Me.columnpassword = New System.Data.DataColumn("password", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnpassword)
+			Me.columnschedule = New System.Data.DataColumn("schedule", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnschedule)
+			Me.columnfirstdate = New System.Data.DataColumn("firstdate", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnfirstdate)
+			Me.columnfirsttime = New System.Data.DataColumn("firsttime", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnfirsttime)
+			Me.columnlastdate = New System.Data.DataColumn("lastdate", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnlastdate)
+			Me.columnlasttime = New System.Data.DataColumn("lasttime", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnlasttime)
+			Me.columnperiod = New System.Data.DataColumn("period", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnperiod)
+			Me.columnretention = New System.Data.DataColumn("retention", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnretention)
+			Me.columnoptions = New System.Data.DataColumn("options", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnoptions)
+			Me.columndevices = New System.Data.DataColumn("devices", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columndevices)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -6730,6 +7475,176 @@ Partial Public Class MainServerDataSet
 				Me(Me.tableBACKUPTASK.idColumn) = value
 			End Set
 		End Property
+
+		Public Property name() As String
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.nameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.nameColumn) = value
+			End Set
+		End Property
+
+		Public Property target() As String
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.targetColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.targetColumn) = value
+			End Set
+		End Property
+
+		Public Property username() As String
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.usernameColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.usernameColumn) = value
+			End Set
+		End Property
+
+		Public Property password() As String
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.passwordColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.passwordColumn) = value
+			End Set
+		End Property
+
+		Public Property schedule() As String
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.scheduleColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.scheduleColumn) = value
+			End Set
+		End Property
+
+		Public Property firstdate() As String
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.firstdateColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.firstdateColumn) = value
+			End Set
+		End Property
+
+		Public Property firsttime() As String
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.firsttimeColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.firsttimeColumn) = value
+			End Set
+		End Property
+
+		Public Property lastdate() As String
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.lastdateColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.lastdateColumn) = value
+			End Set
+		End Property
+
+		Public Property lasttime() As String
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.lasttimeColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.lasttimeColumn) = value
+			End Set
+		End Property
+
+		Public Property period() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.periodColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.periodColumn) = value
+			End Set
+		End Property
+
+		Public Property retention() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.retentionColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.retentionColumn) = value
+			End Set
+		End Property
+
+		Public Property options() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.optionsColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.optionsColumn) = value
+			End Set
+		End Property
+
+		Public Property devices() As String
+			Get
+				Try
+					Return CType(Me(Me.tableBACKUPTASK.devicesColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableBACKUPTASK.devicesColumn) = value
+			End Set
+		End Property
+
 	End Class
 
 	<System.Serializable(),  _
@@ -7743,6 +8658,8 @@ Partial Public Class MainServerDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columnmask As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("LPRMASK")
 			Me.InitClass
@@ -7782,6 +8699,12 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property maskColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnmask
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As LPRMASKRow
 			Get
 				Return CType(Me.Rows(index),LPRMASKRow)
@@ -7808,11 +8731,14 @@ Partial Public Class MainServerDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnmask = Me.Columns("mask")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnmask = New System.Data.DataColumn("mask", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnmask)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -7854,6 +8780,20 @@ Partial Public Class MainServerDataSet
 				Me(Me.tableLPRMASK.idColumn) = value
 			End Set
 		End Property
+
+		Public Property mask() As String
+			Get
+				Try
+					Return CType(Me(Me.tableLPRMASK.maskColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableLPRMASK.maskColumn) = value
+			End Set
+		End Property
+
 	End Class
 
 	<System.Serializable(),  _
@@ -9203,6 +10143,20 @@ Partial Public Class MainServerDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columnthreshold As System.Data.DataColumn
+
+		Private columnminwidth As System.Data.DataColumn
+
+		Private columnmaxwidth As System.Data.DataColumn
+
+		Private columnangle As System.Data.DataColumn
+
+		Private columnvalidate As System.Data.DataColumn
+
+		Private columndelta As System.Data.DataColumn
+
+		Private columnframerate As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("LPROPTION")
 			Me.InitClass
@@ -9242,6 +10196,48 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property thresholdColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnthreshold
+			End Get
+		End Property
+
+		Friend ReadOnly Property minwidthColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnminwidth
+			End Get
+		End Property
+
+		Friend ReadOnly Property maxwidthColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnmaxwidth
+			End Get
+		End Property
+
+		Friend ReadOnly Property angleColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnangle
+			End Get
+		End Property
+
+		Friend ReadOnly Property validateColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnvalidate
+			End Get
+		End Property
+
+		Friend ReadOnly Property deltaColumn() As System.Data.DataColumn
+			Get
+				Return Me.columndelta
+			End Get
+		End Property
+
+		Friend ReadOnly Property framerateColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnframerate
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As LPROPTIONRow
 			Get
 				Return CType(Me.Rows(index),LPROPTIONRow)
@@ -9268,11 +10264,32 @@ Partial Public Class MainServerDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnthreshold = Me.Columns("threshold")
+			Me.columnminwidth = Me.Columns("minwidth")
+			Me.columnmaxwidth = Me.Columns("maxwidth")
+			Me.columnangle = Me.Columns("angle")
+			Me.columnvalidate = Me.Columns("validate")
+			Me.columndelta = Me.Columns("delta")
+			Me.columnframerate = Me.Columns("framerate")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnthreshold = New System.Data.DataColumn("threshold", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnthreshold)
+			Me.columnminwidth = New System.Data.DataColumn("minwidth", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnminwidth)
+			Me.columnmaxwidth = New System.Data.DataColumn("maxwidth", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnmaxwidth)
+			Me.columnangle = New System.Data.DataColumn("angle", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnangle)
+			Me.columnvalidate = New System.Data.DataColumn("validate", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnvalidate)
+			Me.columndelta = New System.Data.DataColumn("delta", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columndelta)
+			Me.columnframerate = New System.Data.DataColumn("framerate", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnframerate)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -9314,6 +10331,98 @@ Partial Public Class MainServerDataSet
 				Me(Me.tableLPROPTION.idColumn) = value
 			End Set
 		End Property
+
+		Public Property threshold() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableLPROPTION.thresholdColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableLPROPTION.thresholdColumn) = value
+			End Set
+		End Property
+
+		Public Property minwidth() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableLPROPTION.minwidthColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableLPROPTION.minwidthColumn) = value
+			End Set
+		End Property
+
+		Public Property maxwidth() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableLPROPTION.maxwidthColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableLPROPTION.maxwidthColumn) = value
+			End Set
+		End Property
+
+		Public Property angle() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableLPROPTION.angleColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableLPROPTION.angleColumn) = value
+			End Set
+		End Property
+
+		Public Property validate() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableLPROPTION.validateColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableLPROPTION.validateColumn) = value
+			End Set
+		End Property
+
+		Public Property delta() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableLPROPTION.deltaColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableLPROPTION.deltaColumn) = value
+			End Set
+		End Property
+
+		Public Property framerate() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableLPROPTION.framerateColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableLPROPTION.framerateColumn) = value
+			End Set
+		End Property
+
 	End Class
 
 	<System.Serializable(),  _
@@ -9560,6 +10669,8 @@ Partial Public Class MainServerDataSet
 
 		Private columnid As System.Data.DataColumn
 
+		Private columncertificate As System.Data.DataColumn
+
 		Public Sub New()
 			MyBase.New("DEVICECERT")
 			Me.InitClass
@@ -9599,6 +10710,12 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property certificateColumn() As System.Data.DataColumn
+			Get
+				Return Me.columncertificate
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As DEVICECERTRow
 			Get
 				Return CType(Me.Rows(index),DEVICECERTRow)
@@ -9625,11 +10742,14 @@ Partial Public Class MainServerDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columncertificate = Me.Columns("certificate")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columncertificate = New System.Data.DataColumn("certificate", GetType(String), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columncertificate)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -9671,6 +10791,20 @@ Partial Public Class MainServerDataSet
 				Me(Me.tableDEVICECERT.idColumn) = value
 			End Set
 		End Property
+
+		Public Property certificate() As String
+			Get
+				Try
+					Return CType(Me(Me.tableDEVICECERT.certificateColumn),String)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableDEVICECERT.certificateColumn) = value
+			End Set
+		End Property
+
 	End Class
 
 	<System.Serializable(),  _
@@ -9679,6 +10813,20 @@ Partial Public Class MainServerDataSet
 		Inherits AutoDataTable(Of UICOPTIONRow)
 
 		Private columnid As System.Data.DataColumn
+
+		Private columnthreshold As System.Data.DataColumn
+
+		Private columnminwidth As System.Data.DataColumn
+
+		Private columnmaxwidth As System.Data.DataColumn
+
+		Private columnangle As System.Data.DataColumn
+
+		Private columnvalidate As System.Data.DataColumn
+
+		Private columndelta As System.Data.DataColumn
+
+		Private columnframerate As System.Data.DataColumn
 
 		Public Sub New()
 			MyBase.New("UICOPTION")
@@ -9719,6 +10867,48 @@ Partial Public Class MainServerDataSet
 			End Get
 		End Property
 
+		Friend ReadOnly Property thresholdColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnthreshold
+			End Get
+		End Property
+
+		Friend ReadOnly Property minwidthColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnminwidth
+			End Get
+		End Property
+
+		Friend ReadOnly Property maxwidthColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnmaxwidth
+			End Get
+		End Property
+
+		Friend ReadOnly Property angleColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnangle
+			End Get
+		End Property
+
+		Friend ReadOnly Property validateColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnvalidate
+			End Get
+		End Property
+
+		Friend ReadOnly Property deltaColumn() As System.Data.DataColumn
+			Get
+				Return Me.columndelta
+			End Get
+		End Property
+
+		Friend ReadOnly Property framerateColumn() As System.Data.DataColumn
+			Get
+				Return Me.columnframerate
+			End Get
+		End Property
+
 		Public Default ReadOnly Property Item(ByVal index As Integer) As UICOPTIONRow
 			Get
 				Return CType(Me.Rows(index),UICOPTIONRow)
@@ -9745,11 +10935,32 @@ Partial Public Class MainServerDataSet
 
 		Friend Sub InitVars()
 			Me.columnid = Me.Columns("id")
+			Me.columnthreshold = Me.Columns("threshold")
+			Me.columnminwidth = Me.Columns("minwidth")
+			Me.columnmaxwidth = Me.Columns("maxwidth")
+			Me.columnangle = Me.Columns("angle")
+			Me.columnvalidate = Me.Columns("validate")
+			Me.columndelta = Me.Columns("delta")
+			Me.columnframerate = Me.Columns("framerate")
 		End Sub
 
 		Private Sub InitClass()
 			Me.columnid = New System.Data.DataColumn("id", GetType(Integer), Nothing, System.Data.MappingType.Element)
 			Me.Columns.Add(Me.columnid)
+			Me.columnthreshold = New System.Data.DataColumn("threshold", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnthreshold)
+			Me.columnminwidth = New System.Data.DataColumn("minwidth", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnminwidth)
+			Me.columnmaxwidth = New System.Data.DataColumn("maxwidth", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnmaxwidth)
+			Me.columnangle = New System.Data.DataColumn("angle", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnangle)
+			Me.columnvalidate = New System.Data.DataColumn("validate", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnvalidate)
+			Me.columndelta = New System.Data.DataColumn("delta", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columndelta)
+			Me.columnframerate = New System.Data.DataColumn("framerate", GetType(Integer), Nothing, System.Data.MappingType.Element)
+			Me.Columns.Add(Me.columnframerate)
 			Me.Constraints.Add(New System.Data.UniqueConstraint("Constraint1", New System.Data.DataColumn() {Me.columnid}, true))
 			Me.columnid.AllowDBNull = false
 			Me.columnid.Unique = true
@@ -9791,6 +11002,98 @@ Partial Public Class MainServerDataSet
 				Me(Me.tableUICOPTION.idColumn) = value
 			End Set
 		End Property
+
+		Public Property threshold() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableUICOPTION.thresholdColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableUICOPTION.thresholdColumn) = value
+			End Set
+		End Property
+
+		Public Property minwidth() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableUICOPTION.minwidthColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableUICOPTION.minwidthColumn) = value
+			End Set
+		End Property
+
+		Public Property maxwidth() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableUICOPTION.maxwidthColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableUICOPTION.maxwidthColumn) = value
+			End Set
+		End Property
+
+		Public Property angle() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableUICOPTION.angleColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableUICOPTION.angleColumn) = value
+			End Set
+		End Property
+
+		Public Property validate() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableUICOPTION.validateColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableUICOPTION.validateColumn) = value
+			End Set
+		End Property
+
+		Public Property delta() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableUICOPTION.deltaColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableUICOPTION.deltaColumn) = value
+			End Set
+		End Property
+
+		Public Property framerate() As Integer
+			Get
+				Try
+					Return CType(Me(Me.tableUICOPTION.framerateColumn),Integer)
+				Catch e As System.InvalidCastException
+					Throw New System.Data.StrongTypingException("StrongTyping_CananotAccessDBNull", e)
+				End Try
+			End Get
+			Set
+				Me(Me.tableUICOPTION.framerateColumn) = value
+			End Set
+		End Property
+
 	End Class
 
 	<System.Serializable(),  _

@@ -194,7 +194,8 @@ Public Class ServiceStartTests
     Public Sub BackupAndRestoreRoundTrip()
         Using run As ServiceRun = newservice(10030)
             run.Sql("server.db", "INSERT INTO DEVICES(id,name,address,devicetypeid) VALUES(1,'Gate','" & run.Folder & "/replay',202);" &
-                    "INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate) VALUES(1,0,1,10);")
+                    "INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate) VALUES(1,0,1,10);" &
+                    "INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(1,0,'" & run.Folder & "/store',1000,0);")
             ' the sample dataset: user "admin", password "Admin1pass", a profile on server 1
             Dim datasetfile As String = Path.Combine(ServiceRun.RepoRoot(), "stubs", "administrator", "dataset.xml")
             Dim identification As String = Path.Combine(ServiceRun.RepoRoot(), "stubs", "administrator", "identification.txt")
@@ -219,6 +220,7 @@ Public Class ServiceStartTests
                     Assert.Equal("ok", client.Ask({"system", "restore", backup.Replace("<name>Gate</name>", "<name>Yard</name>").Replace("</MainServerDataSet>", dates), ""}, "system", "restoreresult")(2))
                     Assert.Equal("1|Yard|202", run.Sql("server.db", "SELECT id,name,devicetypeid FROM DEVICES;"))
                     Assert.Equal("1|0|1|10", run.Sql("server.db", "SELECT deviceid,streamid,mediatypeid,framerate FROM STREAMS;"))
+                    Assert.Equal("1|0|" & run.Folder & "/store|1000|0", run.Sql("server.db", "SELECT * FROM MEDIASTORES;"))
                     Assert.Equal("5|0" & vbLf & "6|1", run.Sql("server.db", "SELECT id,removed FROM SPECIALDATES ORDER BY id;"))
                     Dim restored As String = client.Ask({"system", "backup"}, "system", "backupresult")(3)
                     Assert.Contains("<name>Yard</name>", restored)
