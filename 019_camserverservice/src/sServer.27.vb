@@ -21,7 +21,6 @@ Partial Public Class sServer
     Private Const QUERYDEVICECERTSET As Integer = 9405
     Private Const QUERYDEVICECERTDELETE As Integer = 9406
     Private Const QUERYDEVICEDYNAMICEVENTDELETE As Integer = 9407
-    Private Const QUERYDEVICESECONDSTREAMDELETE As Integer = 9408
     Private Const QUERYDEVICEDYNAMICPROFILEDELETE As Integer = 9409
 
 #Region " helpers "
@@ -182,6 +181,13 @@ Partial Public Class sServer
         streamrow.primaryframerate = atssystem.primaryframerate
         streamrow.secondaryframerate = atssystem.secondaryframerate
 
+        ' Every device holds one SECONDSTREAM row; STREAMS.secondstream (0) switches it off.
+        Dim secondstreamrow As MainServerDataSet.SECONDSTREAMRow = saved.SECONDSTREAM.NewSECONDSTREAMRow()
+        For Each column As DataColumn In saved.SECONDSTREAM.Columns
+            secondstreamrow(column) = If(column.DataType Is GetType(String), CObj(""), Convert.ChangeType(0, column.DataType))
+        Next
+        secondstreamrow.deviceid = deviceid
+
         If params IsNot Nothing Then
             If params.basicisonvif AndAlso devicetypeid <= 0 Then devicerow.devicetypeid = 999999
             If params.propautptz > 0 Then devicerow.ptz = 1
@@ -196,9 +202,14 @@ Partial Public Class sServer
             addressrow.ptzservice = params.outdynamicptzaddress
             saved.DYNAMICADDRESS.AddDYNAMICADDRESSRow(addressrow)
 
-            If devicerow.devicetypeid = 999999 Then
+            ' The type the ONVIF detection read from the device, under the device id.
+            If devicerow.devicetypeid = 999999 AndAlso params.outdynamictype IsNot Nothing Then
                 Dim typerow As MainServerDataSet.DYNAMICTYPESRow = saved.DYNAMICTYPES.NewDYNAMICTYPESRow()
                 typerow.id = deviceid
+                For Each field As Reflection.FieldInfo In GetType(MainDeviceType).GetFields(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
+                    If saved.DYNAMICTYPES.Columns.Contains(field.Name) Then typerow(field.Name) = If(field.GetValue(params.outdynamictype), DBNull.Value)
+                Next
+                If params.outdynamictype.autptz > 0 Then devicerow.ptz = 1
                 saved.DYNAMICTYPES.AddDYNAMICTYPESRow(typerow)
             End If
 
@@ -224,10 +235,12 @@ Partial Public Class sServer
 
         saved.DEVICES.AddDEVICESRow(devicerow)
         saved.STREAMS.AddSTREAMSRow(streamrow)
+        saved.SECONDSTREAM.AddSECONDSTREAMRow(secondstreamrow)
         savedataset(saved)
 
         refreshserverdataset("DEVICES", "id", "")
         refreshserverdataset("STREAMS", "deviceid,streamid", "")
+        refreshserverdataset("SECONDSTREAM", "deviceid", "")
         refreshserverdataset("DYNAMICADDRESS", "id", "")
         refreshserverdataset("DYNAMICTYPES", "id", "")
         refreshserverdataset("DYNAMICPROFILE", "deviceid,profileid", "")
@@ -296,10 +309,15 @@ Partial Public Class sServer
             saved.DYNAMICTYPES.ImportRow(typerow)
             saved.DYNAMICTYPES(saved.DYNAMICTYPES.Count - 1).id = newid
         Next
+        For Each secondrow As MainServerDataSet.SECONDSTREAMRow In serverdataset.SECONDSTREAM.Select("deviceid=" & Converter.ToString(deviceid))
+            saved.SECONDSTREAM.ImportRow(secondrow)
+            saved.SECONDSTREAM(saved.SECONDSTREAM.Count - 1).deviceid = newid
+        Next
         savedataset(saved)
 
         refreshserverdataset("DEVICES", "id", "")
         refreshserverdataset("STREAMS", "deviceid,streamid", "")
+        refreshserverdataset("SECONDSTREAM", "deviceid", "")
         refreshserverdataset("DYNAMICADDRESS", "id", "")
         refreshserverdataset("DYNAMICTYPES", "id", "")
         attachbasedevices(True)
@@ -389,12 +407,15 @@ Partial Public Class sServer
     End Sub
 
     ''' <summary>
-    ''' The second stream of the device; enabled "0" removes it. Custom and stream index are kept.
+    ''' The second stream of the device; enabled "0" switches it off (STREAMS.secondstream), "1"
+    ''' on. The SECONDSTREAM row stays; custom and stream index are kept.
     ''' </summary>
     Private Sub handledeviceupdatesecondstream(ByVal clientcontext As Short, ByVal deviceid As Integer, ByVal enabled As String, ByVal mediatypeid As Integer, ByVal resolutionid As Integer, ByVal framerate As Integer, ByVal primaryframerate As Integer, ByVal secondaryframerate As Integer, ByVal compression As Integer, ByVal bitrate As Integer, ByVal maxbitrate As Integer, ByVal bitratepriority As Integer, ByVal rotation As Integer, ByVal token As String, ByVal buffer As Integer, ByVal noaspect As Integer, ByVal ignoregpu As Integer)
-        If getdevicerow(deviceid) Is Nothing Then senddeviceupdate(clientcontext, "secondstream", deviceid, False) : Exit Sub
+        Dim streamrows() As MainServerDataSet.STREAMSRow = serverdataset.STREAMS.Select("deviceid=" & Converter.ToString(deviceid), "streamid")
+        If getdevicerow(deviceid) Is Nothing OrElse streamrows.Length = 0 Then senddeviceupdate(clientcontext, "secondstream", deviceid, False) : Exit Sub
+        streamrows(0).secondstream = If(enabled = "0", 0, 1)
         If enabled = "0" Then
-            runpreparedquery(serverdata, QUERYDEVICESECONDSTREAMDELETE, "DELETE FROM SECONDSTREAM WHERE deviceid=?", deviceid)
+            saveserverrows(streamrows(0))
         Else
             Dim rows() As MainServerDataSet.SECONDSTREAMRow = serverdataset.SECONDSTREAM.Select("deviceid=" & Converter.ToString(deviceid))
             Dim row As MainServerDataSet.SECONDSTREAMRow
@@ -421,8 +442,9 @@ Partial Public Class sServer
             row.noaspect = noaspect
             row.ignoregpu = ignoregpu
             If rows.Length = 0 Then serverdataset.SECONDSTREAM.AddSECONDSTREAMRow(row)
-            saveserverrows(row)
+            saveserverrows(row, streamrows(0))
         End If
+        refreshserverdataset("STREAMS", "deviceid,streamid", "")
         refreshserverdataset("SECONDSTREAM", "deviceid", "")
         reattachdevice(CShort(deviceid))
         senddeviceupdate(clientcontext, "secondstream", deviceid, True, enabled)
