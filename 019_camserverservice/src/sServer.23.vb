@@ -39,6 +39,9 @@ Partial Public Class sServer
 
 #Region "Cluster"
 
+    ' The devices the failover attached here (ids this server did not hold itself).
+    Private ReadOnly clusterdeviceids As New List(Of Short)
+
     ''' <summary>
     ''' This server takes over the devices of the failed cluster member serverid: the member's
     ''' configuration (its server dataset XML, kept by the administrator) is read into
@@ -60,16 +63,16 @@ Partial Public Class sServer
     End Sub
 
     ''' <summary>
-    ''' The failed member is back: its devices leave this server again.
+    ''' The failed member is back: the devices its failover attached leave this server again.
     ''' </summary>
     Private Sub handleclusterresume(ByVal serverid As Short)
         If serverid <> clusterserverid Then Exit Sub
-        For Each devicerow As MainServerDataSet.DEVICESRow In clusterdataset.DEVICES.Select()
-            Dim deviceid As Short = CShort(devicerow.id)
+        For Each deviceid As Short In clusterdeviceids
             If serverdataset.DEVICES.Select("id=" & Converter.ToString(deviceid)).Length = 0 Then Continue For
             detachdeviceparsers(deviceid)
             removedevicedata(deviceid)
         Next
+        clusterdeviceids.Clear()
         refreshdevicetables()
         clusterserverid = 0
         clusterdataset = Nothing
@@ -93,6 +96,7 @@ Partial Public Class sServer
                 Try
                     target.ImportRow(row)
                     merged.Tables(table.TableName).ImportRow(row)
+                    If table.TableName = "DEVICES" Then clusterdeviceids.Add(CShort(row("id")))
                 Catch ex As ConstraintException
                     ' a row that this server holds already stays as it is
                 End Try

@@ -193,7 +193,10 @@ Public Class ServiceAdministratorTests
                 administrator.Send("eventlist|1")
                 administrator.Send("face|detect|1|1|50||jpg|1")
                 administrator.Send("metadata|export|1|x.csv|||0|0|0|0|1")
-                administrator.Send("cluster|failover|5|<MainServerDataSet xmlns=""http://surveillance.example/schema/mainserver.xsd"" />")
+                ' the member's device 9 attaches here; its device 2 collides with this server's own
+                administrator.Send("cluster|failover|5|<MainServerDataSet xmlns=""http://surveillance.example/schema/mainserver.xsd"">" &
+                                   "<DEVICES><id>2</id><name>Member 2</name><address>127.0.0.1</address><port>0</port><usessl>0</usessl><devicetypeid>9001</devicetypeid></DEVICES>" &
+                                   "<DEVICES><id>9</id><name>Member 9</name><address>127.0.0.2</address><port>0</port><usessl>0</usessl><devicetypeid>9001</devicetypeid></DEVICES></MainServerDataSet>")
                 administrator.Send("cluster|resume|5")
                 administrator.Send("dataset|get|administrator|" & File.ReadAllText(Path.Combine(sampledir(), "dataset.xml")).Replace(vbCr, "").Replace(vbLf, " ").Replace("<?xml version=""1.0"" standalone=""yes""?>", "") & "|0")
 
@@ -211,6 +214,8 @@ Public Class ServiceAdministratorTests
                 Assert.DoesNotContain("UNHANDLEDEX", service.Log)
                 Assert.True(service.Stop())
             End Using
+            ' the resume took the member's device 9 away again; this server's device 2 stays
+            Assert.Equal("1|File replay" & vbLf & "2|Fake MJPEG", service.Sql("server.db", "SELECT id,name FROM DEVICES ORDER BY id;"))
         End Using
     End Sub
 
