@@ -859,6 +859,7 @@ Partial Public Class sServer
             For Each split As SQLiteSplitData In New SQLiteSplitData() {facesplitdata, personsplitdata, vehiclesplitdata, transactsplitdata}
                 If split IsNot Nothing Then split.Close()
             Next
+            counterengine.Close()
             detachtimers()
             If serverdata IsNot Nothing Then leaverunningstate()
             detachdbdata()

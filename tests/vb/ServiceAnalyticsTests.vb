@@ -27,7 +27,7 @@ Public Class ServiceAnalyticsFixture
 
     Public ReadOnly Service As ServiceRun
     Public ReadOnly Administrator As StandInRun
-    Public ReadOnly Client As StandInRun
+    Public Client As StandInRun
     Public ReadOnly Mail As New StringBuilder
     Public TextSource As Socket
     Public CameraRequest As String = ""
@@ -226,6 +226,25 @@ Public Class ServiceAnalyticsTests
         Dim last As String = Stamp(TimeSpan.FromHours(1))
         run.Client.Send("counter load 2 1 " & first & " " & last)
         Assert.True(run.Client.WaitText("<< counter loadresult 2 1 " & first & "  " & last & " 7"), run.Client.Text)
+    End Sub
+
+    <Fact>
+    Public Sub ACounterValueSurvivesAStop()
+        run.Client.Send("counter reset 2 1 9")
+        Assert.True(run.Client.WaitText("<< counter resetresult 2 1 ok"), run.Client.Text)
+        Assert.True(run.Service.Stop())
+        run.Client.Dispose()
+        Dim mark As Integer = run.Administrator.Text.Length
+        run.Service.Start()
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While Not run.Administrator.Text.Substring(mark).Contains("> dataset | get | administrator") AndAlso watch.ElapsedMilliseconds < 60000
+            Thread.Sleep(100)
+        End While
+        run.Administrator.Send("user|confirm|1|en")
+        run.Client = New StandInRun("stubs/client", "client.exe", "-port " & ServiceAnalyticsFixture.SERVERPORT & " -user admin -password " & ServiceAnalyticsFixture.PASSWORD & " -wait 300")
+        Assert.True(run.Client.WaitText("<< user loginresult ok"), run.Client.Text)
+        run.Client.Send("counter open 0 11 2 1 " & Stamp(TimeSpan.Zero) & " 0")
+        Assert.True(run.Client.WaitText("<< counter live 11 2 1 9"), run.Client.Text)
     End Sub
 
     <Fact>
