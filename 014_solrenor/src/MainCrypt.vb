@@ -117,9 +117,10 @@ Public Class MainCrypt
 			plain = transform.TransformFinalBlock(data, HEADERSIZE + ivsize, plainsize)
 		End Using
 
-		'the check bytes must repeat the header, except the status byte
+		'the check bytes must repeat the header, except the status byte and the device id (bytes 4
+		'and 5), which a replaying device sets to its own
 		For i As Integer = 0 To CHECKSIZE - 1
-			If i <> 1 AndAlso plain(i) <> data(i) Then Return Nothing
+			If i <> 1 AndAlso i <> 4 AndAlso i <> 5 AndAlso plain(i) <> data(i) Then Return Nothing
 		Next
 
 		Dim result(datasize - 1) As Byte

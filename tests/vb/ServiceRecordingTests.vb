@@ -22,6 +22,7 @@ Public Class ServiceRecordingFixture
     Public ReadOnly Work As String
     Public ReadOnly Store As String
     Public ReadOnly Unwritable As String
+    Public ReadOnly BackupReplay As String
 
     Public Sub New()
         Work = Path.Combine(Path.GetTempPath(), "recording-" & Guid.NewGuid().ToString("N"))
@@ -31,6 +32,8 @@ Public Class ServiceRecordingFixture
         ' A store below a plain file can never be created.
         File.WriteAllText(Path.Combine(Work, "plainfile"), "")
         Unwritable = Path.Combine(Work, "plainfile", "store2")
+        BackupReplay = Path.Combine(Work, "backupreplay")
+        Directory.CreateDirectory(BackupReplay)
         writerecording(Path.Combine(replay, "a.ats"))
 
         Service = New ServiceRun()
@@ -53,6 +56,9 @@ Public Class ServiceRecordingFixture
         sql.AppendLine("INSERT INTO RECORDINGRULES(id,name,low,average,high,speedup,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(2,'never',9999,9999,9999,0,'" & never & "','" & never & "','" & never & "','" & never & "','" & never & "','" & never & "','" & never & "');")
         sql.AppendLine("INSERT INTO DEVICES(id,name,address,devicetypeid,recordingruleid) VALUES(2,'File replay 2','file://" & replay & "',202,2);")
         sql.AppendLine("INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate,compression) VALUES(2,1,1,10,10,5,50);")
+        ' Device 3 replays, with the password "secret", the folder that a test puts a backup in.
+        sql.AppendLine("INSERT INTO DEVICES(id,name,address,password,devicetypeid,recordingruleid) VALUES(3,'Backup replay','file://" & BackupReplay & "','secret',202,1);")
+        sql.AppendLine("INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate,compression) VALUES(3,1,1,10,10,5,50);")
         sql.AppendLine("INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(1,0,'" & Store & "',1000000000,0);")
         sql.AppendLine("INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(2,1,'" & Unwritable & "',1000000000,0);")
         ' Recorder context 1 (the client's recorder 2) records the device under rule 1 as well.
@@ -100,8 +106,8 @@ Public Class ServiceRecordingFixture
     ''' <summary>
     ''' Waits until the device has recorded at least count pictures into the store.
     ''' </summary>
-    Public Function WaitRecorded(ByVal count As Integer) As Boolean
-        Dim index As String = Path.Combine(Store, "1", "index.dat")
+    Public Function WaitRecorded(ByVal count As Integer, Optional ByVal deviceid As Integer = 1) As Boolean
+        Dim index As String = Path.Combine(Store, deviceid.ToString(), "index.dat")
         Dim watch As Stopwatch = Stopwatch.StartNew()
         While watch.ElapsedMilliseconds < 30000
             If File.Exists(index) AndAlso New FileInfo(index).Length >= count * MediaIndex.SIZE Then Return True
@@ -166,7 +172,7 @@ Public Class ServiceRecordingTests
         Assert.True(fixture.WaitRecorded(2 * ServiceRecordingFixture.PICTURES), fixture.Service.Log)
         Assert.True(New FileInfo(Path.Combine(fixture.Store, "1", "media.dat")).Length > 0)
         ' device 2 sends the same pictures, but its rule records in no quarter
-        Assert.True(fixture.Service.WaitLog("Devices attached - 2"))
+        Assert.True(fixture.Service.WaitLog("Devices attached - 3"))
         Assert.False(File.Exists(Path.Combine(fixture.Store, "2", "index.dat")))
     End Sub
 
@@ -341,6 +347,40 @@ Public Class ServiceRecordingTests
             End While
         Next
         Assert.True(marks.Count >= ServiceRecordingFixture.PICTURES)
+        assertinorder(marks)
+    End Sub
+
+    <Fact>
+    Public Sub AnEncryptedBackupIsReplayedByADeviceOfAnotherId()
+        Assert.True(fixture.WaitRecorded(2 * ServiceRecordingFixture.PICTURES))
+        Dim target As String = Path.Combine(fixture.Work, "backup2")
+        Dim last As Date = DateTime.Now.AddSeconds(-1)
+        Dim first As Date = last.AddSeconds(-30)
+        ' the password as the client sends it
+        Dim password As String = solrenor.MainCrypt.EncryptStringToString("secret")
+        Using client As StandInRun = fixture.NewClient()
+            client.Send("backuptask create secured " & target & " user " & password & " 0 " & first.Date.ToBinary() & " " & CInt(first.TimeOfDay.TotalSeconds) & " " & last.Date.ToBinary() & " " & CInt(last.TimeOfDay.TotalSeconds) & " 0 7 0 1")
+            Dim created() As String = ServiceRecordingFixture.Reply(client, "backuptask createresult")
+            Assert.True(fixture.Service.WaitLog("Backup task " & created(4) & " wrote device 1 to " & target), fixture.Service.Log)
+        End Using
+        ' device 3 replays the backup files and records what it decrypts
+        Dim files() As String = Directory.GetFiles(target, "*.galvefen", SearchOption.AllDirectories)
+        Array.Sort(files)
+        For n As Integer = 0 To files.Length - 1
+            File.Copy(files(n), Path.Combine(fixture.BackupReplay, n & ".ats"))
+        Next
+        Assert.True(fixture.WaitRecorded(ServiceRecordingFixture.PICTURES, 3), fixture.Service.Log)
+        Dim marks As New List(Of Integer)
+        Using stream As New FileStream(Path.Combine(fixture.Store, "3", "media.dat"), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            Dim header(MediaSample.HEADERSIZE - 1) As Byte
+            While stream.Read(header, 0, header.Length) = header.Length
+                Dim sample As MediaSample = MediaSample.FromHeader(header, SAMPLEMEDIATYPE.ANY)
+                stream.Read(sample.samplebuffer, MediaSample.HEADERSIZE, sample.encryptsize - MediaSample.HEADERSIZE)
+                marks.Add(sample.samplebuffer(40))
+            End While
+        End Using
+        Assert.True(marks.Count >= ServiceRecordingFixture.PICTURES)
+        Assert.DoesNotContain(0, marks)
         assertinorder(marks)
     End Sub
 
