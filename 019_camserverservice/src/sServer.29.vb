@@ -353,7 +353,7 @@ Partial Public Class sServer
                     record(2 + hour) = BitConverter.ToString(day.Value, hour * 30, 30).Replace("-", "")
                 Else
                     ' 32 slots of 112.5 s: a slot is set when any of its 15 s bits is.
-                    Dim number As UInteger
+                    Dim number As UInteger = 0
                     For bit As Integer = 0 To 239
                         If (day.Value(hour * 30 + bit \ 8) And (&H80 >> (bit Mod 8))) <> 0 Then number = number Or (1UI << (bit * 32 \ 240))
                     Next

@@ -202,6 +202,26 @@ Public Class ServiceRecordingTests
     End Sub
 
     <Fact>
+    Public Sub DecimalRecordStatesShowOnlyTheRecordedHour()
+        ' three pictures of device 9 in hour 1 of a past day, recorded from the import folder
+        Dim hour1 As Long = New DateTime(2020, 1, 2, 1, 0, 0, DateTimeKind.Utc).ToFileTimeUtc()
+        Using stream As New FileStream(Path.Combine(fixture.Service.Folder, "import", "hour1.dat"), FileMode.Create)
+            For i As Integer = 0 To 2
+                Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, SAMPLEVIDEOSUBTYPE.MJPEG, 9, 64, hour1 + i * 150000000L, 0)
+                stream.Write(sample.samplebuffer, 0, sample.datasize)
+            Next
+        End Using
+        Using client As StandInRun = fixture.NewClient()
+            client.Send("media upload hour1.dat 5 0")
+            Assert.Equal("3", ServiceRecordingFixture.Reply(client, "media uploadresult")(4))
+            client.Send("media loadstatsm 9 0 0 0")
+            Dim states As String = String.Join(" ", ServiceRecordingFixture.Reply(client, "media loadstatsm")).Replace("\", "")
+            ' day, device, hours 0 to 23: the 15 s slots 0 to 2 of hour 1 fall into its first 112.5 s bit
+            Assert.Contains((hour1 \ TimeSpan.TicksPerDay) & " 9 0 1" & Space(22).Replace(" ", " 0"), states)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ABookmarkIsSetAndFound()
         Dim start As Long = now() - 20000000L
         Using client As StandInRun = fixture.NewClient()
