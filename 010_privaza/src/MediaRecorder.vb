@@ -16,6 +16,7 @@ Partial Public Class MediaRecorder
 
     ''' <summary>
     ''' syncmediaposition is the device's last keyframe written; Reset until there is one.
+    ''' eventstarts holds the record events of its last picture with the time of their first.
     ''' </summary>
     Private Class RecordDevice
         Public mediastream As FileStream
@@ -23,14 +24,20 @@ Partial Public Class MediaRecorder
         Public lasttimestamp As Long
         Public synctimestamp As Long
         Public syncmediaposition As MediaPosition
+        Public eventstarts As New Dictionary(Of Integer, Long)
     End Class
 
     Private recorderrootpath As String
     Private recorderdevices As New Dictionary(Of Short, RecordDevice)
     Private recorderclosed As Boolean
+    Private recorderindex As Integer
 
-    Public Sub New(ByVal rootpath As String)
+    ''' <summary>
+    ''' index is the recorder's entry in the record event lists of the samples (eventdynamiclists).
+    ''' </summary>
+    Public Sub New(ByVal rootpath As String, Optional ByVal index As Integer = 0)
         recorderrootpath = rootpath
+        recorderindex = index
     End Sub
 
     ''' <summary>
@@ -66,6 +73,7 @@ Partial Public Class MediaRecorder
                     Dim offset As Integer = findentry(device.indexstream, count, sample.absolutetimestamp)
                     Dim entry As New MediaIndex(offset, sample.deviceid, sample.absolutetimestamp, position, device.synctimestamp, device.syncmediaposition)
                     writeentry(device.indexstream, count, entry)
+                    recordevents(device, sample)
                 End If
             Catch ex As Exception
                 device.syncmediaposition.Reset()
@@ -194,6 +202,25 @@ Partial Public Class MediaRecorder
         End SyncLock
         Return device
     End Function
+
+    ''' <summary>
+    ''' RecordEvent tells a record event of the picture's list when the device's first picture under
+    ''' it is written (stop -1), and its stop, the time of the last sample written before, when the
+    ''' first picture without it is.
+    ''' </summary>
+    Private Sub recordevents(ByVal device As RecordDevice, ByVal sample As MediaSample)
+        Dim current As List(Of Integer) = If(sample.eventdynamiclists(recorderindex), New List(Of Integer))
+        For Each eventid As Integer In New List(Of Integer)(device.eventstarts.Keys)
+            If current.Contains(eventid) Then Continue For
+            RaiseEvent RecordEvent(Me, sample.deviceid, eventid, device.eventstarts(eventid), device.lasttimestamp)
+            device.eventstarts.Remove(eventid)
+        Next
+        For Each eventid As Integer In current
+            If device.eventstarts.ContainsKey(eventid) Then Continue For
+            device.eventstarts.Add(eventid, sample.absolutetimestamp)
+            RaiseEvent RecordEvent(Me, sample.deviceid, eventid, sample.absolutetimestamp, -1)
+        Next
+    End Sub
 
     ''' <summary>
     ''' Returns how many of the count entries have a timestamp at or before timestamp.

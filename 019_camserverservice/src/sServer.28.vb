@@ -45,6 +45,11 @@ Partial Public Class sServer
                 Dim streamrow As MainServerDataSet.STREAMSRow = If(streamrows.Length > 0, streamrows(0), Nothing)
                 Dim hasrules As Boolean = serverdataset.DEVICERECORDINGRULE.Select("deviceid=" & Converter.ToString(deviceid)).Length > 0
                 Dim eventisactive As Boolean = basedevicedescriptors(deviceid - 1).recordeventcounterlist.Count > 0
+                ' The record events (event sources) that the recorded pictures carry to the recorders.
+                Dim eventlist As New SortedList(Of Integer, Integer)
+                For Each eventsourceid As Integer In basedevicedescriptors(deviceid - 1).recordeventcounterlist
+                    If eventsourceid > 0 Then eventlist(eventsourceid) = 0
+                Next
 
                 Dim status As DeviceRecordingStatus = Nothing
                 If Not recorderstates.TryGetValue(deviceid, status) Then
@@ -76,7 +81,7 @@ Partial Public Class sServer
                         preduration = status.preduration(context)
                     End If
 
-                    basematrix.UpdateRecordStreams(context, deviceid, framerates, ishighs, preframerates, preishighs, preduration, recordaudio, flushstream, Nothing)
+                    basematrix.UpdateRecordStreams(context, deviceid, framerates, ishighs, preframerates, preishighs, preduration, recordaudio, flushstream, eventlist)
                     status.Update(context, framerate, ishigh, preframerate, If(eventisactive, 0, preduration), recordaudio)
 
                 Next
@@ -282,6 +287,23 @@ Partial Public Class sServer
             recordertimestampticks(deviceid) = ticks
         End SyncLock
         writeloginfo("Device " & Converter.ToString(deviceid) & " sent a sample " & Converter.ToString((lasttimestamp - timestamp) \ 10000) & " ms older than its last recorded one; it was not recorded", EventLogEntryType.Warning)
+    End Sub
+
+    ''' <summary>
+    ''' A record event in the recorder's index database: a row at its start (the event source as
+    ''' eventid, its DEVICESOURCE as type), whose data takes the stop time at its stop.
+    ''' </summary>
+    Private Sub recorderrecordeventhandler(ByVal sender As MediaRecorder, ByVal deviceid As Short, ByVal eventid As Integer, ByVal starttimestamp As Long, ByVal stoptimestamp As Long)
+        Dim index As Integer = getrecorderindex(sender)
+        If index < 0 Then Exit Sub
+        If stoptimestamp = -1 Then
+            Dim serverid, sourcedeviceid As Short
+            Dim source As DEVICESOURCE
+            CommonShared.ParseDeviceEventSource(eventid, serverid, sourcedeviceid, source)
+            runpreparedquery(recorddata(index), RECORDERQUERYEVENTINSERT, "INSERT INTO events(deviceid,timestamp,eventid,type,data) VALUES(?,?,?,?,?)", CInt(deviceid), starttimestamp, eventid, CInt(source), "")
+        Else
+            runpreparedquery(recorddata(index), RECORDERQUERYEVENTSTOP, "UPDATE events SET data=? WHERE deviceid=? AND timestamp=? AND eventid=?", Converter.ToString(stoptimestamp), CInt(deviceid), starttimestamp, eventid)
+        End If
     End Sub
 
     Private Sub recordermediastoreattachinghandler(ByVal sender As MediaRecorder, ByVal path As String)

@@ -40,6 +40,8 @@ Partial Public Class sServer
     Private Const RECORDERQUERYEVENTSELECT As Integer = 2920
     Private Const RECORDERQUERYEVENTNEXT As Integer = 2921
     Private Const RECORDERQUERYEVENTPREVIOUS As Integer = 2922
+    Private Const RECORDERQUERYEVENTINSERT As Integer = 2923
+    Private Const RECORDERQUERYEVENTSTOP As Integer = 2924
     Private Const RECORDERQUERYBACKUPINSERT As Integer = 2930
     Private Const RECORDERQUERYBACKUPUPDATE As Integer = 2931
     Private Const RECORDERQUERYBACKUPDELETE As Integer = 2932

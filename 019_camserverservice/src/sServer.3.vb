@@ -102,6 +102,7 @@ Partial Public Class sServer
 
                 RemoveHandler Me.recorders(n).DiskStatus, AddressOf recorderdiskstatushandler
                 RemoveHandler Me.recorders(n).VerifyTimestamp, AddressOf recorderverifytimestamphandler
+                RemoveHandler Me.recorders(n).RecordEvent, AddressOf recorderrecordeventhandler
                 RemoveHandler Me.recorders(n).MediaStoreAttaching, AddressOf recordermediastoreattachinghandler
                 RemoveHandler Me.recorders(n).MediaStoreRemoving, AddressOf recordermediastoreremovinghandler
                 RemoveHandler Me.recorders(n).MediaStoreCreated, AddressOf recordermediastorecreatedhandler

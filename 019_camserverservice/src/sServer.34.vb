@@ -29,11 +29,12 @@ Partial Public Class sServer
             Dim storepath As String = String.Empty
             Dim rows As SQLiteResultSet = runpreparedresult(serverdata, RECORDERQUERYSTOREFIRST, "SELECT path FROM MEDIASTORES WHERE recorderid=? ORDER BY id", n)
             If rows IsNot Nothing AndAlso rows.Read() Then storepath = rows.Item(0)
-            recorders(n) = New MediaRecorder(storepath)
+            recorders(n) = New MediaRecorder(storepath, n)
             If storepath = String.Empty Then recorders(n).RemoveMediaStore(storepath)
 
             AddHandler recorders(n).DiskStatus, AddressOf recorderdiskstatushandler
             AddHandler recorders(n).VerifyTimestamp, AddressOf recorderverifytimestamphandler
+            AddHandler recorders(n).RecordEvent, AddressOf recorderrecordeventhandler
             AddHandler recorders(n).MediaStoreAttaching, AddressOf recordermediastoreattachinghandler
             AddHandler recorders(n).MediaStoreRemoving, AddressOf recordermediastoreremovinghandler
             AddHandler recorders(n).MediaStoreCreated, AddressOf recordermediastorecreatedhandler

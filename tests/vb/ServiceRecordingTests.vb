@@ -202,6 +202,21 @@ Public Class ServiceRecordingTests
     End Sub
 
     <Fact>
+    Public Sub ARecordEventIsFoundByLoadEvents()
+        Assert.True(fixture.WaitRecorded(2))
+        Dim start As Long = now()
+        ' source 255745 (server 2, device 1, motion) records device 1 here
+        fixture.Administrator.Send("eventdevice|add|255745|1|1|1|1||0")
+        fixture.Administrator.Send("event|255745|" & start & "|2|msg|10|0|srv|src|dev|p1|p2|0|d2|")
+        Thread.Sleep(3000)
+        Using client As StandInRun = fixture.NewClient()
+            client.Send("media loadevents 1 " & (start - 100000000L) & " " & now() & " 0  -1 0")
+            Dim events As String = String.Join(" ", ServiceRecordingFixture.Reply(client, "media loadevents"))
+            Assert.Contains("255745", events)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DecimalRecordStatesShowOnlyTheRecordedHour()
         ' three pictures of device 9 in hour 1 of a past day, recorded from the import folder
         Dim hour1 As Long = New DateTime(2020, 1, 2, 1, 0, 0, DateTimeKind.Utc).ToFileTimeUtc()
