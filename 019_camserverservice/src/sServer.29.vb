@@ -40,6 +40,8 @@ Partial Public Class sServer
     Private Const RECORDERQUERYEVENTSELECT As Integer = 2920
     Private Const RECORDERQUERYEVENTNEXT As Integer = 2921
     Private Const RECORDERQUERYEVENTPREVIOUS As Integer = 2922
+    Private Const RECORDERQUERYEVENTINSERT As Integer = 2923
+    Private Const RECORDERQUERYEVENTSTOP As Integer = 2924
     Private Const RECORDERQUERYBACKUPINSERT As Integer = 2930
     Private Const RECORDERQUERYBACKUPUPDATE As Integer = 2931
     Private Const RECORDERQUERYBACKUPDELETE As Integer = 2932
@@ -353,7 +355,7 @@ Partial Public Class sServer
                     record(2 + hour) = BitConverter.ToString(day.Value, hour * 30, 30).Replace("-", "")
                 Else
                     ' 32 slots of 112.5 s: a slot is set when any of its 15 s bits is.
-                    Dim number As UInteger
+                    Dim number As UInteger = 0
                     For bit As Integer = 0 To 239
                         If (day.Value(hour * 30 + bit \ 8) And (&H80 >> (bit Mod 8))) <> 0 Then number = number Or (1UI << (bit * 32 \ 240))
                     Next
