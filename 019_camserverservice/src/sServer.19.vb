@@ -210,6 +210,7 @@ Partial Public Class sServer
         Catch e As Exception
             writeloginfo("Software update: " & e.Message, EventLogEntryType.Error)
             serverupdater = Nothing
+            administratorwatchdog.Change(30000, -1)
         End Try
     End Sub
 
@@ -219,14 +220,17 @@ Partial Public Class sServer
             writeloginfo("Software update: download failed (" & Converter.ToString(result) & ").", EventLogEntryType.Error)
         Else
             Try
-                Dim code As Integer = updater.InstallProduct(updatepath & UPDATEPACKAGENAME, "")
-                writeloginfo("Software update: install result " & Converter.ToString(code) & ".", If(code = 0, EventLogEntryType.Information, EventLogEntryType.Error))
+                result = updater.InstallProduct(updatepath & UPDATEPACKAGENAME, "")
+                writeloginfo("Software update: install result " & Converter.ToString(result) & ".", If(result = 0, EventLogEntryType.Information, EventLogEntryType.Error))
             Catch e As Exception
                 writeloginfo("Software update: " & e.Message, EventLogEntryType.Error)
+                result = -1
             End Try
         End If
         RemoveHandler updater.Downloaded, AddressOf serverupdaterdownloaded
         serverupdater = Nothing
+        ' a failed download or install dials the administrator again, as a refusal without an update does
+        If result <> 0 Then administratorwatchdog.Change(30000, -1)
     End Sub
 #End Region
 

@@ -64,6 +64,29 @@ Public Class ServiceAdministratorTests
         Return False
     End Function
 
+    ''' <summary>
+    ''' The administrator's web port as the update download asks it: the package at
+    ''' /update/camserver_service_setup_64.msi, with its length, to every request.
+    ''' </summary>
+    Private Shared Function servepackage(ByVal port As Integer, ByVal package() As Byte) As Net.HttpListener
+        Dim listener As New Net.HttpListener()
+        listener.Prefixes.Add("http://127.0.0.1:" & port.ToString() & "/update/")
+        listener.Start()
+        Dim serve As AsyncCallback = Nothing
+        serve = Sub(pending As IAsyncResult)
+                    Try
+                        Dim context As Net.HttpListenerContext = listener.EndGetContext(pending)
+                        listener.BeginGetContext(serve, Nothing)
+                        context.Response.ContentLength64 = package.Length
+                        context.Response.OutputStream.Write(package, 0, package.Length)
+                        context.Response.Close()
+                    Catch ex As Exception
+                    End Try
+                End Sub
+        listener.BeginGetContext(serve, Nothing)
+        Return listener
+    End Function
+
     <Fact>
     Public Sub IdentificationAcceptedLoadsDatasetAndReportsStatus()
         Using service As ServiceRun = newservice(10210, "")
@@ -209,6 +232,33 @@ Public Class ServiceAdministratorTests
                 administrator.Send("system|close|1")
                 Assert.True(waitafter(administrator, mark, "disconnected context 1"), administrator.Text)
                 Assert.DoesNotContain("UNHANDLEDEX", service.Log)
+                Assert.True(service.Stop())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OfferedUpdateWithAPackageLogsItsInstallResult()
+        ' a compound document, as a Windows Installer package starts
+        Dim package() As Byte = {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1, 0, 0, 0, 0}
+        Using service As ServiceRun = newservice(10250, ""), web As Net.HttpListener = servepackage(10259, package)
+            Using administrator As StandInRun = newadministrator(service, 10250)
+                service.Start()
+                Assert.True(administrator.WaitText("1 < dataset | status | 1"), administrator.Text)
+                administrator.Send("server|update|1|linux|9.0.0.0|127.0.0.1|10259|0|0|10251|0|0|0|0")
+                Assert.True(service.WaitLog("Software update: install result 0."), service.Log)
+                Assert.True(service.Stop())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RefusedServerWithABrokenUpdateDialsAgain()
+        Using service As ServiceRun = newservice(10260, ""), web As Net.HttpListener = servepackage(10269, Text.Encoding.ASCII.GetBytes("no package"))
+            Using administrator As StandInRun = newadministrator(service, 10260, "id=0", "updatecode=2", "httpport=10269")
+                service.Start()
+                Assert.True(service.WaitLog("Software update: install result 1620."), service.Log)
+                Assert.True(administrator.WaitText("2 < system | identification", 45000), administrator.Text)
                 Assert.True(service.Stop())
             End Using
         End Using
