@@ -150,8 +150,9 @@ Public Class ServiceDeviceTests
         Assert.True(run.Camera.WaitText("ptz gotoserverpresetno=2&speed=50", 10000), run.Camera.Text)
         run.Client.Send("ptz pantilt 3 10 5 1 1001 100")
         Assert.True(run.Camera.WaitText("ptz continuouspantiltmove=10,5", 10000), run.Camera.Text)
-        ' the ONVIF driver moves once it read the profile's PTZ configuration and its options
-        Assert.True(run.Camera.WaitText("onvif GetConfigurationOptions", 10000), run.Camera.Text)
+        ' the ONVIF driver moves once it read the profile's PTZ configuration and its options;
+        ' it asks for the focus move options right after it took them
+        Assert.True(run.Camera.WaitText("onvif GetMoveOptions", 10000), run.Camera.Text)
         run.Client.Send("ptz pantilt 5 10 5 1 1001 100")
         Assert.True(run.Camera.WaitText("onvif ContinuousMove x=0.1 y=0.05", 10000), run.Camera.Text)
     End Sub
@@ -304,8 +305,9 @@ Public Class ServiceDeviceAddTests
                     Assert.True(client.WaitText("<< device addresult ok 6", 10000), client.Text)
                     Assert.Equal("1", service.Sql("server.db", "SELECT count(*) FROM SECONDSTREAM WHERE deviceid=6;"))
                     Assert.Equal("999999|1|M5525|1|2", service.Sql("server.db", "SELECT d.devicetypeid, d.ptz, t.typename, t.autptz, t.outputs FROM DEVICES d JOIN DYNAMICTYPES t ON t.id=d.id;"))
-                    ' the ONVIF driver moves once it read the profile's PTZ configuration and its options
-                    Assert.True(camera.WaitText("onvif GetConfigurationOptions", 10000), camera.Text)
+                    ' the ONVIF driver moves once it read the profile's PTZ configuration and its options;
+                    ' it asks for the focus move options right after it took them
+                    Assert.True(camera.WaitText("onvif GetMoveOptions", 10000), camera.Text)
                     client.Send("ptz pantilt 6 10 5 1 1001 100")
                     Assert.True(camera.WaitText("onvif ContinuousMove x=0.1 y=0.05", 10000), camera.Text)
                 End Using
