@@ -164,14 +164,7 @@ Partial Public Class MediaRecorder
     Public Sub Close()
         SyncLock recorderdevices
             recorderclosed = True
-            For Each device As RecordDevice In recorderdevices.Values
-                SyncLock device
-                    safeclose(device.mediastream)
-                    safeclose(device.indexstream)
-                    device.mediastream = Nothing
-                End SyncLock
-            Next
-            recorderdevices.Clear()
+            closedevices()
         End SyncLock
     End Sub
 

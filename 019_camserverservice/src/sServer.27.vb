@@ -238,13 +238,7 @@ Partial Public Class sServer
         saved.SECONDSTREAM.AddSECONDSTREAMRow(secondstreamrow)
         savedataset(saved)
 
-        refreshserverdataset("DEVICES", "id", "")
-        refreshserverdataset("STREAMS", "deviceid,streamid", "")
-        refreshserverdataset("SECONDSTREAM", "deviceid", "")
-        refreshserverdataset("DYNAMICADDRESS", "id", "")
-        refreshserverdataset("DYNAMICTYPES", "id", "")
-        refreshserverdataset("DYNAMICPROFILE", "deviceid,profileid", "")
-        refreshserverdataset("DEVICEPROP", "id", "")
+        refreshdevicetables()
 
         attachbasedevices(True)
         updateusercontextsecurity(0L)
@@ -315,11 +309,7 @@ Partial Public Class sServer
         Next
         savedataset(saved)
 
-        refreshserverdataset("DEVICES", "id", "")
-        refreshserverdataset("STREAMS", "deviceid,streamid", "")
-        refreshserverdataset("SECONDSTREAM", "deviceid", "")
-        refreshserverdataset("DYNAMICADDRESS", "id", "")
-        refreshserverdataset("DYNAMICTYPES", "id", "")
+        refreshdevicetables()
         attachbasedevices(True)
         updateusercontextsecurity(0L)
         sendrecorderstates(-1)
