@@ -37,7 +37,7 @@ unsigned int MsiInstallProductA(const char *packagepath, const char *commandline
     size_t got;
     (void)commandline;
     if (packagepath == NULL || packagepath[0] == 0) return ERROR_INVALID_PARAMETER;
-    /* the code passes Windows paths: '/' separators, no drive letter */
+    /* the code passes Windows paths: backslash separators, maybe a drive letter */
     if (((packagepath[0] | 32) >= 'a' && (packagepath[0] | 32) <= 'z') && packagepath[1] == ':') packagepath += 2;
     path = strdup(packagepath);
     if (path == NULL) return ERROR_INSTALL_PACKAGE_OPEN_FAILED;

@@ -34,7 +34,7 @@ Public Class ServiceRecordingFixture
         Unwritable = Path.Combine(Work, "plainfile", "store2")
         BackupReplay = Path.Combine(Work, "backupreplay")
         Directory.CreateDirectory(BackupReplay)
-        writerecording(Path.Combine(replay, "a.ats"))
+        WriteRecording(Path.Combine(replay, "a.ats"))
 
         Service = New ServiceRun()
         Service.WriteIni("ADMIN=127.0.0.1", "HTTPPORT=10485")
@@ -81,7 +81,7 @@ Public Class ServiceRecordingFixture
     ''' <summary>
     ''' PICTURES MJPEG pictures 100 ms apart, each marked with its number at byte 40.
     ''' </summary>
-    Private Shared Sub writerecording(ByVal file As String)
+    Public Shared Sub WriteRecording(ByVal file As String)
         Using stream As New FileStream(file, FileMode.Create)
             Dim header(15) As Byte
             header(0) = 10 : header(1) = 10 : header(2) = 10 : header(3) = 11

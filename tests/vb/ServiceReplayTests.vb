@@ -14,24 +14,6 @@ Public Class ServiceReplayTests
 
     Private Const ADMINPORT As Integer = 10800
     Private Const SERVERPORT As Integer = 10801
-    Private Const PICTURES As Integer = 20
-
-    ''' <summary>
-    ''' PICTURES MJPEG pictures 100 ms apart, each marked with its number at byte 40.
-    ''' </summary>
-    Private Shared Sub writerecording(ByVal file As String)
-        Using stream As New FileStream(file, FileMode.Create)
-            Dim header(15) As Byte
-            header(0) = 10 : header(1) = 10 : header(2) = 10 : header(3) = 11
-            Buffer.BlockCopy(BitConverter.GetBytes(PICTURES), 0, header, 4, 4)
-            stream.Write(header, 0, 16)
-            For i As Integer = 0 To PICTURES - 1
-                Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, SAMPLEVIDEOSUBTYPE.MJPEG, 1, 64, 1000000L + i * 1000000L, 100L * i)
-                sample.samplebuffer(40) = CByte(i + 1)
-                stream.Write(sample.samplebuffer, 0, sample.datasize)
-            Next
-        End Using
-    End Sub
 
     <Fact>
     Public Sub AReplayOverTheDesktopMediaConnectionGivesTheRecordedPicturesInOrder()
@@ -39,7 +21,7 @@ Public Class ServiceReplayTests
         Dim replay As String = Path.Combine(work, "replay")
         Dim store As String = Path.Combine(work, "store1")
         Directory.CreateDirectory(replay)
-        writerecording(Path.Combine(replay, "a.ats"))
+        ServiceRecordingFixture.WriteRecording(Path.Combine(replay, "a.ats"))
 
         Dim netmanager As New cNetManager
         netmanager.Open(Nothing)
@@ -71,7 +53,7 @@ Public Class ServiceReplayTests
                 ' the recorded times, from the store's index
                 Dim indexfile As String = Path.Combine(store, "1", "index.dat")
                 Dim watch As Stopwatch = Stopwatch.StartNew()
-                While Not (File.Exists(indexfile) AndAlso New FileInfo(indexfile).Length >= (PICTURES + 5) * MediaIndex.SIZE) AndAlso watch.ElapsedMilliseconds < 30000
+                While Not (File.Exists(indexfile) AndAlso New FileInfo(indexfile).Length >= (ServiceRecordingFixture.PICTURES + 5) * MediaIndex.SIZE) AndAlso watch.ElapsedMilliseconds < 30000
                     Thread.Sleep(100)
                 End While
                 Dim index() As Byte
@@ -79,7 +61,7 @@ Public Class ServiceReplayTests
                     ReDim index(CInt(stream.Length) - 1)
                     stream.Read(index, 0, index.Length)
                 End Using
-                Assert.True(index.Length >= (PICTURES + 5) * MediaIndex.SIZE, service.Log)
+                Assert.True(index.Length >= (ServiceRecordingFixture.PICTURES + 5) * MediaIndex.SIZE, service.Log)
                 Dim times As New List(Of Long)
                 For offset As Integer = 0 To index.Length - MediaIndex.SIZE Step MediaIndex.SIZE
                     times.Add(BitConverter.ToInt64(index, offset))
