@@ -606,10 +606,9 @@ Partial Public Class sServer
     End Sub
 
     ''' <summary>
-    ''' The device's map place. The table is read again first: the service start does not load it.
+    ''' The device's map place.
     ''' </summary>
     Private Function getgeorow(ByVal deviceid As Short) As MainServerDataSet.DEVICEGEORow
-        refreshserverdataset("DEVICEGEO", "id", "")
         Dim rows() As MainServerDataSet.DEVICEGEORow = serverdataset.DEVICEGEO.Select("id=" & Converter.ToString(deviceid))
         If rows.Length > 0 Then Return rows(0)
         Dim row As MainServerDataSet.DEVICEGEORow = serverdataset.DEVICEGEO.NewDEVICEGEORow()

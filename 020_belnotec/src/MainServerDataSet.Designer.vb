@@ -189,6 +189,9 @@ Partial Public Class MainServerDataSet
             If (Not (ds.Tables("SECONDSTREAM")) Is Nothing) Then
                 MyBase.Tables.Add(New SECONDSTREAMDataTable(ds.Tables("SECONDSTREAM")))
             End If
+            If (Not (ds.Tables("DEVICEGEO")) Is Nothing) Then
+                MyBase.Tables.Add(New DEVICEGEODataTable(ds.Tables("DEVICEGEO")))
+            End If
             Me.DataSetName = ds.DataSetName
             Me.Prefix = ds.Prefix
             Me.Namespace = ds.Namespace
@@ -437,6 +440,12 @@ Partial Public Class MainServerDataSet
                 Me.tableSECONDSTREAM.InitVars
             End If
         End If
+        Me.tableDEVICEGEO = CType(MyBase.Tables("DEVICEGEO"),DEVICEGEODataTable)
+        If (initTable = true) Then
+            If (Not (Me.tableDEVICEGEO) Is Nothing) Then
+                Me.tableDEVICEGEO.InitVars
+            End If
+        End If
     End Sub
     
     <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
@@ -519,6 +528,8 @@ Partial Public Class MainServerDataSet
         MyBase.Tables.Add(Me.tableUICOPTION)
         Me.tableSECONDSTREAM = New SECONDSTREAMDataTable()
         MyBase.Tables.Add(Me.tableSECONDSTREAM)
+        Me.tableDEVICEGEO = New DEVICEGEODataTable()
+        MyBase.Tables.Add(Me.tableDEVICEGEO)
     End Sub
     
     <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _

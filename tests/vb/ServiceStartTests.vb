@@ -194,8 +194,12 @@ Public Class ServiceStartTests
                 Using client As New ClientLink(10031)
                     Assert.Equal("ok", client.Ask({"user", "login", "admin", "Admin1pass", "1.0.0", "0"}, "user", "loginresult")(2))
 
+                    ' the device's map place (DEVICEGEO) is stored and carried by the backup
+                    Assert.Equal("ok", client.Ask({"device", "update", "geolocation", "1", "2", "48.5", "9.25"}, "device", "updateresult")(4))
+                    Assert.Equal("1|2|48.5|9.25|", run.Sql("server.db", "SELECT * FROM DEVICEGEO;"))
                     Dim backup As String = client.Ask({"system", "backup"}, "system", "backupresult")(3)
                     Assert.Contains("<name>Gate</name>", backup)
+                    Assert.Contains("<DEVICEGEO>", backup)
 
                     ' all tables: the edited backup replaces the rows, in the database and in the service,
                     ' which loads them as at its start (a removed special date stays in the database only)
@@ -206,6 +210,7 @@ Public Class ServiceStartTests
                     Assert.Equal("1|0|1|10", run.Sql("server.db", "SELECT deviceid,streamid,mediatypeid,framerate FROM STREAMS;"))
                     Assert.Equal("1|0|" & run.Folder & "/store|1000|0", run.Sql("server.db", "SELECT * FROM MEDIASTORES;"))
                     Assert.Equal("5|0" & vbLf & "6|1", run.Sql("server.db", "SELECT id,removed FROM SPECIALDATES ORDER BY id;"))
+                    Assert.Equal("1|2|48.5|9.25|", run.Sql("server.db", "SELECT * FROM DEVICEGEO;"))
                     Dim restored As String = client.Ask({"system", "backup"}, "system", "backupresult")(3)
                     Assert.Contains("<name>Yard</name>", restored)
                     Assert.Contains("<id>5</id>", restored)
