@@ -86,6 +86,7 @@ Public Class RecordMatrixStream : Inherits BaseMatrixStream
 
         eventdynamiclist.Clear()
         If eventlist IsNot Nothing Then eventdynamiclist.AddRange(eventlist.Keys)
+        recorder.UpdateEvents(deviceid, eventdynamiclist)
 
         ' -1 skips the flush, and 0 discards the buffer.
         If flushtimestamp > -1 Then flushbufferedsamples(flushtimestamp)

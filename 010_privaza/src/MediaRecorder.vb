@@ -16,7 +16,8 @@ Partial Public Class MediaRecorder
 
     ''' <summary>
     ''' syncmediaposition is the device's last keyframe written; Reset until there is one.
-    ''' eventstarts holds the record events of its last picture with the time of their first.
+    ''' eventstarts holds the record events of its last picture in time order with the time of their
+    ''' first, eventtimestamp the time of that picture.
     ''' </summary>
     Private Class RecordDevice
         Public mediastream As FileStream
@@ -25,6 +26,7 @@ Partial Public Class MediaRecorder
         Public synctimestamp As Long
         Public syncmediaposition As MediaPosition
         Public eventstarts As New Dictionary(Of Integer, Long)
+        Public eventtimestamp As Long
     End Class
 
     Private recorderrootpath As String
@@ -197,21 +199,41 @@ Partial Public Class MediaRecorder
     End Function
 
     ''' <summary>
+    ''' Stops the device's record events that the record stream's event list no longer holds: the
+    ''' list changes when a record event stops, also where the device records no picture after it.
+    ''' </summary>
+    Public Sub UpdateEvents(ByVal deviceid As Short, ByVal eventlist As List(Of Integer))
+        Dim device As RecordDevice = Nothing
+        SyncLock recorderdevices
+            If Not recorderdevices.TryGetValue(deviceid, device) Then Exit Sub
+        End SyncLock
+        SyncLock device
+            stopevents(deviceid, device, eventlist)
+        End SyncLock
+    End Sub
+
+    ''' <summary>
     ''' RecordEvent tells a record event of the picture's list when the device's first picture under
-    ''' it is written (stop -1), and its stop, the time of the last sample written before, when the
-    ''' first picture without it is.
+    ''' it is written (stop -1), and its stop, the time of its last picture, when the event leaves
+    ''' the list. A picture older than the device's last sample (an upload) leaves them alone.
     ''' </summary>
     Private Sub recordevents(ByVal device As RecordDevice, ByVal sample As MediaSample)
+        If sample.absolutetimestamp < device.lasttimestamp Then Exit Sub
         Dim current As List(Of Integer) = If(sample.eventdynamiclists(recorderindex), New List(Of Integer))
-        For Each eventid As Integer In New List(Of Integer)(device.eventstarts.Keys)
-            If current.Contains(eventid) Then Continue For
-            RaiseEvent RecordEvent(Me, sample.deviceid, eventid, device.eventstarts(eventid), device.lasttimestamp)
-            device.eventstarts.Remove(eventid)
-        Next
+        stopevents(sample.deviceid, device, current)
         For Each eventid As Integer In current
             If device.eventstarts.ContainsKey(eventid) Then Continue For
             device.eventstarts.Add(eventid, sample.absolutetimestamp)
             RaiseEvent RecordEvent(Me, sample.deviceid, eventid, sample.absolutetimestamp, -1)
+        Next
+        device.eventtimestamp = sample.absolutetimestamp
+    End Sub
+
+    Private Sub stopevents(ByVal deviceid As Short, ByVal device As RecordDevice, ByVal current As List(Of Integer))
+        For Each eventid As Integer In New List(Of Integer)(device.eventstarts.Keys)
+            If current.Contains(eventid) Then Continue For
+            RaiseEvent RecordEvent(Me, deviceid, eventid, device.eventstarts(eventid), device.eventtimestamp)
+            device.eventstarts.Remove(eventid)
         Next
     End Sub
 

@@ -59,6 +59,11 @@ Public Class ServiceRecordingFixture
         ' Device 3 replays, with the password "secret", the folder that a test puts a backup in.
         sql.AppendLine("INSERT INTO DEVICES(id,name,address,password,devicetypeid,recordingruleid) VALUES(3,'Backup replay','file://" & BackupReplay & "','secret',202,1);")
         sql.AppendLine("INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate,compression) VALUES(3,1,1,10,10,5,50);")
+        ' Device 4 replays the same folder under rule 3, which records only during an event (type 4).
+        Dim onevent As String = New String("4"c, 96)
+        sql.AppendLine("INSERT INTO RECORDINGRULES(id,name,low,average,high,speedup,schedule0,schedule1,schedule2,schedule3,schedule4,schedule5,schedule6) VALUES(3,'event',9999,9999,9999,0,'" & onevent & "','" & onevent & "','" & onevent & "','" & onevent & "','" & onevent & "','" & onevent & "','" & onevent & "');")
+        sql.AppendLine("INSERT INTO DEVICES(id,name,address,devicetypeid,recordingruleid) VALUES(4,'File replay 4','file://" & replay & "',202,3);")
+        sql.AppendLine("INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate,compression) VALUES(4,1,1,10,10,5,50);")
         sql.AppendLine("INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(1,0,'" & Store & "',1000000000,0);")
         sql.AppendLine("INSERT INTO MEDIASTORES(id,recorderid,path,size,options) VALUES(2,1,'" & Unwritable & "',1000000000,0);")
         ' Recorder context 1 (the client's recorder 2) records the device under rule 1 as well.
@@ -172,7 +177,7 @@ Public Class ServiceRecordingTests
         Assert.True(fixture.WaitRecorded(2 * ServiceRecordingFixture.PICTURES), fixture.Service.Log)
         Assert.True(New FileInfo(Path.Combine(fixture.Store, "1", "media.dat")).Length > 0)
         ' device 2 sends the same pictures, but its rule records in no quarter
-        Assert.True(fixture.Service.WaitLog("Devices attached - 3"))
+        Assert.True(fixture.Service.WaitLog("Devices attached - 4"))
         Assert.False(File.Exists(Path.Combine(fixture.Store, "2", "index.dat")))
     End Sub
 
@@ -213,6 +218,32 @@ Public Class ServiceRecordingTests
             client.Send("media loadevents 1 " & (start - 100000000L) & " " & now() & " 0  -1 0")
             Dim events As String = String.Join(" ", ServiceRecordingFixture.Reply(client, "media loadevents"))
             Assert.Contains("255745", events)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EachRecordEventOfAnEventOnlyDeviceGetsItsRowWithItsStop()
+        Dim start As Long = now()
+        ' source 256513 (server 2, device 4, motion) records device 4, which records only in an event
+        fixture.Administrator.Send("eventdevice|add|256513|1|4|1|1||0")
+        Dim index As String = Path.Combine(fixture.Store, "4", "index.dat")
+        For round As Integer = 1 To 2
+            Dim recorded As Integer = If(File.Exists(index), CInt(New FileInfo(index).Length \ MediaIndex.SIZE), 0)
+            fixture.Administrator.Send("event|256513|" & Date.UtcNow.ToBinary() & "|2|msg|60|0|srv|src|dev|p1|p2|0|d2|")
+            Assert.True(fixture.WaitRecorded(recorded + 2, 4), fixture.Service.Log)
+            fixture.Administrator.Send("event|256513|" & Date.UtcNow.ToBinary() & "|0|msg|60|0|srv|src|dev|p1|p2|0|d2|")
+            Thread.Sleep(1000)
+        Next
+        Using client As StandInRun = fixture.NewClient()
+            client.Send("media loadevents 4 " & (start - 100000000L) & " " & now() & " 0  -1 0")
+            ' -1|<device> <time> <source> <type> <stop time>|…
+            Dim rows() As String = String.Join(" ", ServiceRecordingFixture.Reply(client, "media loadevents")).Replace("\", "").Split("|"c)
+            Assert.Equal(3, rows.Length)
+            For Each row As String In {rows(1), rows(2)}
+                Dim fields() As String = row.Split(" "c)
+                Assert.Equal("256513", fields(2))
+                Assert.True(fields(4) <> "" AndAlso CLng(fields(4)) >= CLng(fields(1)), row)
+            Next
         End Using
     End Sub
 
