@@ -497,7 +497,7 @@ Partial Public Class sServer
 
     ''' <summary>
     ''' The pictures of folder go through ftpuploader, each under its own name, to every FTP URL
-    ''' (a folder: ftp://[user:password@]host[:port]/path/); the folder is then removed.
+    ''' (a folder: ftp://[user:password@]host[:port]/path/), each on its own; the folder is then removed.
     ''' </summary>
     Private Sub uploadeventpictures(ByVal folder As String, ByVal ftpurls() As String)
         If folder = "" Then Exit Sub
@@ -507,9 +507,13 @@ Partial Public Class sServer
             For Each picture As String In files
                 Dim data() As Byte = File.ReadAllBytes(picture)
                 For Each url As String In ftpurls
-                    Dim target As New Uri(url.TrimEnd("/"c) & "/" & Path.GetFileName(picture))
-                    Dim login() As String = (Uri.UnescapeDataString(target.UserInfo) & ":").Split(":"c)
-                    ftpuploader.QueueUpload(target.AbsoluteUri, login(0), login(1), data)
+                    Try
+                        Dim target As New Uri(url.TrimEnd("/"c) & "/" & Path.GetFileName(picture))
+                        Dim login() As String = (target.UserInfo & ":").Split(":"c)
+                        ftpuploader.QueueUpload(target.AbsoluteUri, Uri.UnescapeDataString(login(0)), Uri.UnescapeDataString(login(1)), data)
+                    Catch ex As Exception
+                        writeloginfo("Event FTP upload failed - " & ex.Message, EventLogEntryType.Warning)
+                    End Try
                 Next
             Next
             Directory.Delete(folder, True)

@@ -50,7 +50,7 @@ Public Class ServiceAnalyticsFixture
         Service = New ServiceRun()
         FtpFolder = Path.Combine(Service.Folder, "ftp")
         Directory.CreateDirectory(FtpFolder)
-        ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & FTPPORT & " -w -d """ & FtpFolder & """") With {.UseShellExecute = False, .RedirectStandardError = True})
+        ftp = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & FTPPORT & " -u cam -P pa:ss -w -d """ & FtpFolder & """") With {.UseShellExecute = False, .RedirectStandardError = True})
         ftp.BeginErrorReadLine()
         Directory.CreateDirectory(Path.Combine(Service.Folder, "data"))
         Service.Sql("server.db", File.ReadAllText(Path.Combine(Service.Folder, "schema", "server.sql")))
@@ -336,16 +336,17 @@ Public Class ServiceAnalyticsTests
 
     <Fact>
     Public Sub EventUploadsPicturesToEveryFtpUrlPastOneThatRefuses()
-        ' ftpurl0 names a folder the FTP server does not have (550), ftpurl1 its root: two
-        ' pictures of camera 3, named from ftpname.
-        Dim server As String = "ftp://127.0.0.1:" & ServiceAnalyticsFixture.FTPPORT
-        run.Administrator.Send("eventdevice|url|255747|1|3|||||||||||" & server & "/missing/|" & server & "/|||2|0|door|")
-        run.Administrator.Send("event|255747|" & Stamp(TimeSpan.Zero) & "|2|Door|0|0|Server 2|Door|||0|Input 2|")
+        ' ftpurl0 is no URL, ftpurl1 names a folder the FTP server does not have (550), ftpurl2 its
+        ' root (a password with an escaped colon): two pictures of camera 3, named from ftpname.
+        Dim server As String = "ftp://cam:pa%3Ass@127.0.0.1:" & ServiceAnalyticsFixture.FTPPORT
+        run.Administrator.Send("eventdevice|url|255747|1|3|||||||||||nas-share|" & server & "/missing/|" & server & "/||2|0|door|")
+        run.Administrator.Send("event|255747|" & DateTime.UtcNow.ToBinary() & "|2|Door|0|0|Server 2|Door|||0|Input 2|")
         Dim watch As Stopwatch = Stopwatch.StartNew()
         While Directory.GetFiles(run.FtpFolder, "door-1-3-*.jpg").Length < 2 AndAlso watch.ElapsedMilliseconds < 30000
             Thread.Sleep(100)
         End While
         Assert.Equal(2, Directory.GetFiles(run.FtpFolder, "door-1-3-*.jpg").Length)
+        Assert.Empty(Directory.GetDirectories(run.Service.Folder, "temp-*"))
         run.Client.Send("net ping")
         Assert.True(run.Client.WaitText("<< net pingresult"), run.Client.Text)
         Assert.DoesNotContain("UNHANDLEDEX", run.Service.Log)
