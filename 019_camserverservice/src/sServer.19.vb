@@ -211,7 +211,7 @@ Partial Public Class sServer
         Catch e As Exception
             writeloginfo("Software update: " & e.Message, EventLogEntryType.Error)
             serverupdater = Nothing
-            administratorwatchdog.Change(30000, -1)
+            If Not administratorcommander.ServerConnected Then administratorwatchdog.Change(30000, -1)
         End Try
     End Sub
 
@@ -230,8 +230,8 @@ Partial Public Class sServer
         End If
         RemoveHandler updater.Downloaded, AddressOf serverupdaterdownloaded
         serverupdater = Nothing
-        ' a failed download or install dials the administrator again, as a refusal without an update does
-        If result <> 0 Then administratorwatchdog.Change(30000, -1)
+        ' a failed download or install dials the administrator again when the link is down (a refusal closed it)
+        If result <> 0 AndAlso Not administratorcommander.ServerConnected Then administratorwatchdog.Change(30000, -1)
     End Sub
 #End Region
 

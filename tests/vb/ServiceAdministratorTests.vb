@@ -269,4 +269,21 @@ Public Class ServiceAdministratorTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FailedUpdateOnALiveLinkKeepsTheLink()
+        Using service As ServiceRun = newservice(10270, ""), web As Net.HttpListener = servepackage(10279, Text.Encoding.ASCII.GetBytes("no package"))
+            Using administrator As StandInRun = newadministrator(service, 10270)
+                service.Start()
+                Assert.True(administrator.WaitText("1 < dataset | status | 1"), administrator.Text)
+                administrator.Send("server|update|1|linux|9.0.0.0|127.0.0.1|10279|0|0|10271|0|0|0|0")
+                Assert.True(service.WaitLog("Software update: install result 1620."), service.Log)
+                ' past the 30 s redial no second link, and the first one still answers
+                Assert.False(administrator.WaitText("2 < system | identification", 35000), administrator.Text)
+                administrator.Send("eventlist|1")
+                Assert.True(administrator.WaitText("1 < eventlist | 1"), administrator.Text)
+                Assert.True(service.Stop())
+            End Using
+        End Using
+    End Sub
+
 End Class
