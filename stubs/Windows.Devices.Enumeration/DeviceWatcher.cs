@@ -64,6 +64,7 @@ namespace Windows.Devices.Enumeration
 
         private class Instance
         {
+            public string label;
             public string target;
             public ushort port;
             public bool reported;
@@ -160,7 +161,8 @@ namespace Windows.Devices.Enumeration
                     var key = ptr.DomainName.ToString();
                     if (!instances.ContainsKey(key))
                     {
-                        instances[key] = new Instance();
+                        // the instance label as advertised; ToString escapes it (a space becomes \032)
+                        instances[key] = new Instance { label = ptr.DomainName.Labels[0] };
                         asks.Add(ptr.DomainName);
                     }
                 }
@@ -188,12 +190,12 @@ namespace Windows.Devices.Enumeration
                     var instance = pair.Value;
                     HashSet<string> set;
                     if (instance.target == null || !hostaddresses.TryGetValue(instance.target, out set)) continue;
-                    var properties = makeproperties(pair.Key, instance, set);
+                    var properties = makeproperties(instance, set);
                     var id = pair.Key;
                     if (!instance.reported)
                     {
                         instance.reported = true;
-                        var info = new DeviceInformation { Id = id, Name = instancelabel(id), Kind = watcherkind, Properties = properties };
+                        var info = new DeviceInformation { Id = id, Name = instance.label, Kind = watcherkind, Properties = properties };
                         events.Add(() => Added?.Invoke(this, info));
                     }
                     else if (changedhosts.Contains(instance.target))
@@ -230,23 +232,17 @@ namespace Windows.Devices.Enumeration
                 if (!instance.reported) return;
                 HashSet<string> set;
                 hostaddresses.TryGetValue(instance.target, out set);
-                update = new DeviceInformationUpdate { Id = key, Properties = makeproperties(key, instance, set ?? new HashSet<string>()) };
+                update = new DeviceInformationUpdate { Id = key, Properties = makeproperties(instance, set ?? new HashSet<string>()) };
             }
             Removed?.Invoke(this, update);
         }
 
-        private string instancelabel(string instancename)
-        {
-            var suffix = "." + servicename.ToString();
-            return instancename.EndsWith(suffix, StringComparison.OrdinalIgnoreCase) ? instancename.Substring(0, instancename.Length - suffix.Length) : instancename;
-        }
-
-        private IReadOnlyDictionary<string, object> makeproperties(string instancename, Instance instance, HashSet<string> addresses)
+        private IReadOnlyDictionary<string, object> makeproperties(Instance instance, HashSet<string> addresses)
         {
             return new Dictionary<string, object>
             {
                 { "System.Devices.Dnssd.HostName", instance.target.TrimEnd('.') },
-                { "System.Devices.Dnssd.InstanceName", instancelabel(instancename) },
+                { "System.Devices.Dnssd.InstanceName", instance.label },
                 { "System.Devices.Dnssd.PortNumber", instance.port },
                 { "System.Devices.IpAddress", addresses.ToArray() },
             };

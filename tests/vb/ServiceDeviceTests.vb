@@ -205,7 +205,7 @@ Public Class ServiceDeviceTests
         Assert.Contains("urn:" & uuid & "~Camera\ stand-in\ " & ServiceDeviceFixture.CAMERAPORT & "\ ONVIF~127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT, run.Client.Text)
     End Sub
 
-    ' A web service "Webcam" advertised over multicast DNS (a responder on UDP 5353 that announces
+    ' A web service "Front Door" advertised over multicast DNS (a responder on UDP 5353 that announces
     ' it on every interface and answers the queries for it) is found by the DNS-SD searcher. The
     ' searcher browses on interfaces that are up: a network namespace with only lo has none.
     <Fact>
@@ -214,7 +214,7 @@ Public Class ServiceDeviceTests
         responder.StandardInput.Write("import socket, struct
 def name(n): return b''.join(bytes([len(p)]) + p.encode() for p in n.split('.')) + b'\0'
 def rr(n, t, d): return name(n) + struct.pack('>HHIH', t, 1, 120, len(d)) + d
-inst = 'Webcam._http._tcp.local'
+inst = 'Front Door._http._tcp.local'
 answer = struct.pack('>6H', 0, 0x8400, 0, 4, 0, 0) + rr('_http._tcp.local', 12, name(inst)) + rr(inst, 33, struct.pack('>HHH', 0, 0, 10399) + name('webcam.local')) + rr(inst, 16, b'\0') + rr('webcam.local', 1, socket.inet_aton('127.0.0.1'))
 s = socket.socket(socket.AF_INET, socket.SOCK_DGRAM)
 s.setsockopt(socket.SOL_SOCKET, socket.SO_REUSEADDR, 1)
@@ -237,8 +237,8 @@ while True:
             Do
                 run.Client.Send("discovery getall")
                 Threading.Thread.Sleep(1000)
-            Loop Until run.Client.Text.Contains("webcam.local:10399~Webcam~127.0.0.1:10399") OrElse watch.ElapsedMilliseconds > 20000
-            Assert.Contains("webcam.local:10399~Webcam~127.0.0.1:10399", run.Client.Text)
+            Loop Until run.Client.Text.Contains("webcam.local:10399~Front\ Door~127.0.0.1:10399") OrElse watch.ElapsedMilliseconds > 20000
+            Assert.Contains("webcam.local:10399~Front\ Door~127.0.0.1:10399", run.Client.Text)
         Finally
             responder.Kill()
         End Try
