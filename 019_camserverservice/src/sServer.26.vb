@@ -361,7 +361,7 @@ Partial Public Class sServer
     End Sub
 
     ''' <summary>
-    ''' Sends the devices the ONVIF and UPnP searchers have found: uuid, name and addresses of each,
+    ''' Sends the devices the ONVIF, UPnP and DNS-SD searchers have found: uuid, name and addresses of each,
     ''' a level 1 list of level 2 items
     ''' (addresses joined by commas).
     ''' </summary>

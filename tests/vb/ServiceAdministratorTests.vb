@@ -206,10 +206,9 @@ Public Class ServiceAdministratorTests
 
                 ' an event rule for a source of server 2 that records device 2 here, then that event:
                 ' device 2 takes the record request and the recorder states go up again
-                Dim now As Long = DateTime.UtcNow.ToFileTimeUtc()
                 mark = administrator.Text.Length
                 administrator.Send("eventdevice|add|255745|1|2|1|1||0")
-                administrator.Send("event|255745|" & now.ToString() & "|2|msg|10|0|srv|src|dev|p1|p2|0|d2|")
+                administrator.Send("event|255745|" & DateTime.UtcNow.ToBinary() & "|2|msg|10|0|srv|src|dev|p1|p2|0|d2|")
                 Assert.True(waitafter(administrator, mark, "1 < recorder | states | 1 | 1:-1:0,2:-1:0"), administrator.Text)
 
                 administrator.Send("heartbeat|start|1")

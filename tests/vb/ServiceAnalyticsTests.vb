@@ -322,7 +322,7 @@ Public Class ServiceAnalyticsTests
         run.Administrator.Send("smtp|add|7|127.0.0.1|Mail|||events@localhost|" & ServiceAnalyticsFixture.SMTPPORT)
         run.Administrator.Send("eventdevice|mail|255746|1|3|stop@localhost|0|0||||||1|0|7")
         run.Administrator.Send("eventdevice|mail|255746|1|3|start@localhost|2|0||||||0|0|7")
-        run.Administrator.Send("event|255746|" & Stamp(TimeSpan.Zero) & "|2|Front door open|0|0|Server 2|Door|||0|Input 1|")
+        run.Administrator.Send("event|255746|" & DateTime.UtcNow.ToBinary() & "|2|Front door open|0|0|Server 2|Door|||0|Input 1|")
         Dim mail As String = WaitMail("start@localhost")
         Assert.True(mail IsNot Nothing, run.MailText() & run.Service.Log)
         Assert.Contains("Subject: Server 2 - Door - Input 1", mail)
@@ -330,7 +330,7 @@ Public Class ServiceAnalyticsTests
         Assert.Contains(Convert.ToBase64String(Encoding.UTF8.GetBytes("Front door open")), mail)
         Assert.Equal(2, RegularExpressions.Regex.Matches(mail, "image/jpeg; name=").Count)
         Assert.DoesNotContain("stop@localhost", run.MailText())
-        run.Administrator.Send("event|255746|" & Stamp(TimeSpan.Zero) & "|0||0|0|||||0||")
+        run.Administrator.Send("event|255746|" & DateTime.UtcNow.ToBinary() & "|0||0|0|||||0||")
         Assert.True(WaitMail("stop@localhost") IsNot Nothing, run.MailText())
     End Sub
 

@@ -207,7 +207,7 @@ Public Class ServiceRecordingTests
         Dim start As Long = now()
         ' source 255745 (server 2, device 1, motion) records device 1 here
         fixture.Administrator.Send("eventdevice|add|255745|1|1|1|1||0")
-        fixture.Administrator.Send("event|255745|" & start & "|2|msg|10|0|srv|src|dev|p1|p2|0|d2|")
+        fixture.Administrator.Send("event|255745|" & DateTime.UtcNow.ToBinary() & "|2|msg|10|0|srv|src|dev|p1|p2|0|d2|")
         Thread.Sleep(3000)
         Using client As StandInRun = fixture.NewClient()
             client.Send("media loadevents 1 " & (start - 100000000L) & " " & now() & " 0  -1 0")
