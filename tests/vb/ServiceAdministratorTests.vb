@@ -206,10 +206,9 @@ Public Class ServiceAdministratorTests
 
                 ' an event rule for a source of server 2 that records device 2 here, then that event:
                 ' device 2 takes the record request and the recorder states go up again
-                Dim now As Long = DateTime.UtcNow.ToFileTimeUtc()
                 mark = administrator.Text.Length
                 administrator.Send("eventdevice|add|255745|1|2|1|1||0")
-                administrator.Send("event|255745|" & now.ToString() & "|2|msg|10|0|srv|src|dev|p1|p2|0|d2|")
+                administrator.Send("event|255745|" & DateTime.UtcNow.ToBinary() & "|2|msg|10|0|srv|src|dev|p1|p2|0|d2|")
                 Assert.True(waitafter(administrator, mark, "1 < recorder | states | 1 | 1:-1:0,2:-1:0"), administrator.Text)
 
                 administrator.Send("heartbeat|start|1")
@@ -264,6 +263,23 @@ Public Class ServiceAdministratorTests
                 service.Start()
                 Assert.True(service.WaitLog("Software update: install result 1620."), service.Log)
                 Assert.True(administrator.WaitText("2 < system | identification", 45000), administrator.Text)
+                Assert.True(service.Stop())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FailedUpdateOnALiveLinkKeepsTheLink()
+        Using service As ServiceRun = newservice(10270, ""), web As Net.HttpListener = servepackage(10279, Text.Encoding.ASCII.GetBytes("no package"))
+            Using administrator As StandInRun = newadministrator(service, 10270)
+                service.Start()
+                Assert.True(administrator.WaitText("1 < dataset | status | 1"), administrator.Text)
+                administrator.Send("server|update|1|linux|9.0.0.0|127.0.0.1|10279|0|0|10271|0|0|0|0")
+                Assert.True(service.WaitLog("Software update: install result 1620."), service.Log)
+                ' past the 30 s redial no second link, and the first one still answers
+                Assert.False(administrator.WaitText("2 < system | identification", 35000), administrator.Text)
+                administrator.Send("eventlist|1")
+                Assert.True(administrator.WaitText("1 < eventlist | 1"), administrator.Text)
                 Assert.True(service.Stop())
             End Using
         End Using
