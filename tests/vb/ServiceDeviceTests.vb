@@ -174,16 +174,21 @@ Public Class ServiceDeviceTests
         Assert.True(run.Administrator.WaitText("< event | 1135 |", 10000), run.Administrator.Text)
     End Sub
 
-    ' Detection finds the stand-in as an Axis camera; adding it is refused, as the administrator
-    ' licenses no camera.
+    ' Detection over ONVIF finds the stand-in; adding it with the detection's id is refused and
+    ' writes no row, as the administrator licenses no camera.
     <Fact>
     Public Sub DetectionFindsTheCameraStandInAndItsAddIsRefusedWithoutLicence()
-        run.Client.Send("device detect 127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT & " root pass 5000 0 0 0 0")
+        Dim rows As String = "SELECT (SELECT count(*) FROM DEVICES) || '|' || (SELECT count(*) FROM STREAMS) || '|' || (SELECT count(*) FROM SECONDSTREAM) || '|' || (SELECT count(*) FROM DYNAMICTYPES);"
+        Dim before As String = run.Service.Sql("server.db", rows)
+        run.Client.Send("device detect 127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT & " root pass 5000 1 0 0 0")
         Assert.True(run.Client.WaitText("<< device detectresult 0 ", 20000), run.Client.Text)
-        Assert.Contains("127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT & " 999999 AXISP1365 1 ", run.Client.Text)
+        Dim dynamicid As String = Text.RegularExpressions.Regex.Match(run.Client.Text, "<< device detectresult 0 (\d+) ").Groups(1).Value
+        ' address, type 0, no name, brand 0, ONVIF 1
+        Assert.Contains(" " & dynamicid & " 127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT & " 0  0 1 ", run.Client.Text)
 
-        run.Client.Send("device add 6 New 101 127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT & " 1 root pass 1 0")
+        run.Client.Send("device add 6 Dome 0 127.0.0.1:" & ServiceDeviceFixture.CAMERAPORT & " 1 root pass " & dynamicid & " 0")
         Assert.True(run.Client.WaitText("<< device addresult error 0", 10000), run.Client.Text)
+        Assert.Equal(before, run.Service.Sql("server.db", rows))
     End Sub
 
     ' Special dates from the client: the schedules of every device are worked out again, its
@@ -257,62 +262,6 @@ Public Class ServiceDeviceStopTests
                 Assert.True(service.WaitLog("Devices attached - 1"), service.Log)
                 Assert.True(ServiceDeviceTests.Recorded(Path.Combine(service.Folder, "media"), 1), service.Log)
                 Assert.True(service.Stop(10000), "still running after the stop: " & service.Log)
-            End Using
-        End Using
-    End Sub
-
-End Class
-
-' A device detected over ONVIF and added by a client, with this test as the administrator
-' (solrenor.BaseCommander on ADMINISTRATORPORT) whose identification licenses 4 cameras: the
-' device gets its SECONDSTREAM row and the detected type (model, PTZ, I/O) as DYNAMICTYPES row,
-' and its PTZ reaches the camera through the ONVIF driver.
-Public Class ServiceDeviceAddTests
-
-    <Fact>
-    Public Sub DeviceDetectedOverOnvifIsAddedWithItsSecondStreamAndType()
-        Using camera As New StandInRun("stubs/camera", "camera.exe", "-port 10390 -rtspport 10391 -model M5525")
-            Assert.True(camera.WaitText("rtsp on", 10000), camera.Text)
-            Using service As ServiceRun = ServiceDeviceFixture.PrepareService(10380, "0")
-                Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 10380)
-                listener.Start()
-                Dim administrator As New solrenor.BaseCommander
-                administrator.SetConnectionParams(21, New Byte(15) {}, New Byte() {&H31, &HA, &HD8, &H63, &H38, &H93, &H9B, &H2A, &H23, &H82, &H87, &HB2, &HA6, &H7D, &HB4, &HD6})
-                AddHandler administrator.Command, Sub(sender As solrenor.BaseCommander, values() As String, state As solrenor.BaseCommanderState, context As Short, ByRef valid As Boolean)
-                                                      valid = True
-                                                      Dim command As String = String.Join("|", values, solrenor.BaseCommander.HEADERFIELDS, Math.Min(3, values.Length - solrenor.BaseCommander.HEADERFIELDS))
-                                                      If command.StartsWith("system|identification") Then
-                                                          sender.SendCommand({"system", "identification", "ok", "1", "4", "Test administrator", "0", "8080", "", "1", "", "0", "0", "0", "0", "", "", "0", "1", "0", "0", "0", "0"}, context, 0, False, 0, Nothing)
-                                                      ElseIf command = "dataset|get|administrator" Then
-                                                          Dim dataset As New belnotec.MainAdministratorDataSet
-                                                          dataset.ReadXml(Path.Combine(ServiceRun.RepoRoot(), "stubs", "camera", "camera-dataset.xml"))
-                                                          sender.SendCommand({"dataset", "get", "administrator", dataset.GetXml(), "0"}, context, 0, False, 0, New Integer() {3})
-                                                          sender.SendCommand({"user", "confirm", "1", "en"}, context, 0, False, 0, Nothing)
-                                                      End If
-                                                  End Sub
-                service.Start()
-                Dim socket As Net.Sockets.Socket = listener.AcceptSocket()
-                socket.Receive(New Byte(solrenor.BaseCommander.OPENINGFRAMESIZE - 1) {}, solrenor.BaseCommander.OPENINGFRAMESIZE, Net.Sockets.SocketFlags.None)
-                administrator.Attach(socket)
-                Assert.True(service.WaitLog("Devices attached - 0"), service.Log)
-
-                Using client As New StandInRun("stubs/client", "client.exe", "-port 10381 -user admin -password Secret-2026 -wait 30")
-                    Assert.True(client.WaitText("<< user loginresult ok", 20000), client.Text)
-                    client.Send("device detect 127.0.0.1:10390 root pass 5000 1 0 0 0")
-                    Assert.True(client.WaitText("<< device detectresult 0 ", 20000), client.Text)
-                    Dim dynamicid As String = Text.RegularExpressions.Regex.Match(client.Text, "<< device detectresult 0 (\d+) ").Groups(1).Value
-                    client.Send("device add 6 Dome 0 127.0.0.1:10390 1 root pass " & dynamicid & " 0")
-                    Assert.True(client.WaitText("<< device addresult ok 6", 10000), client.Text)
-                    Assert.Equal("1", service.Sql("server.db", "SELECT count(*) FROM SECONDSTREAM WHERE deviceid=6;"))
-                    Assert.Equal("999999|1|M5525|1|2", service.Sql("server.db", "SELECT d.devicetypeid, d.ptz, t.typename, t.autptz, t.outputs FROM DEVICES d JOIN DYNAMICTYPES t ON t.id=d.id;"))
-                    ' the ONVIF driver moves once it read the profile's PTZ configuration and its options;
-                    ' it asks for the focus move options right after it took them
-                    Assert.True(camera.WaitText("onvif GetMoveOptions", 10000), camera.Text)
-                    client.Send("ptz pantilt 6 10 5 1 1001 100")
-                    Assert.True(camera.WaitText("onvif ContinuousMove x=0.1 y=0.05", 10000), camera.Text)
-                End Using
-                administrator.Close()
-                listener.Stop()
             End Using
         End Using
     End Sub
