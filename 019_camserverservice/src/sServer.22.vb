@@ -120,6 +120,8 @@ Partial Public Class sServer
                 attachdevice(devicerow, streamrows(0), secondstreamrow, audiodevicerow, audiodevicetype, dynamicaddressrow, transactrow, objectdatarows, Nothing)
             Catch ex As Exception
                 writeloginfo("Device " & Converter.ToString(deviceid) & " not attached - " & ex.Message, EventLogEntryType.Warning)
+                ' What started stops and the device holds no descriptor: the matrix may have no channel for it.
+                detachdeviceparsers(deviceid)
             End Try
         Next
     End Sub

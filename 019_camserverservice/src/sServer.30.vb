@@ -428,12 +428,9 @@ Partial Public Class sServer
     End Sub
 
     Private Sub updateanalyticdecode(ByVal deviceid As Short, ByVal reason As Integer, ByVal decodefps() As Double, ByVal usegpu() As Integer, ByVal type As DECODETYPE, ByVal cudaindex As Integer, ByVal decodeindex As Integer)
-        If basematrix Is Nothing Then Return
-        Try
-            basematrix.UpdateDecodeStreams(deviceid, reason, decodefps, CType(decodefps.Clone(), Double()), New Integer() {0, 0}, usegpu, type, cudaindex, decodeindex)
-        Catch ex As Exception
-            ' A device without an open matrix channel has nothing to decode.
-        End Try
+        ' A device without a descriptor (not attached) has no matrix channel to decode.
+        If basematrix Is Nothing OrElse basedevicedescriptors(deviceid - 1) Is Nothing Then Return
+        basematrix.UpdateDecodeStreams(deviceid, reason, decodefps, CType(decodefps.Clone(), Double()), New Integer() {0, 0}, usegpu, type, cudaindex, decodeindex)
     End Sub
 
     Private Function getanalyticsignificancy(ByVal eventsourceid As Integer, ByVal day As Integer, ByVal quarter As Integer) As Integer

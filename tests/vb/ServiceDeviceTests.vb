@@ -251,7 +251,8 @@ while True:
 
 End Class
 
-' The stop with a device attached: the service process ends (the file parser's thread kept it).
+' The stop with a device attached (the file parser's thread kept the process) and with one that
+' does not attach: the service process ends.
 Public Class ServiceDeviceStopTests
 
     <Fact>
@@ -261,6 +262,31 @@ Public Class ServiceDeviceStopTests
                 service.Start()
                 Assert.True(service.WaitLog("Devices attached - 1"), service.Log)
                 Assert.True(ServiceDeviceTests.Recorded(Path.Combine(service.Folder, "media"), 1), service.Log)
+                Assert.True(service.Stop(10000), "still running after the stop: " & service.Log)
+            End Using
+        End Using
+    End Sub
+
+    ' A device of type 0 without a DYNAMICADDRESS row (as device add writes it for a detection id
+    ' that does not match) does not attach; the service records the others, answers the client
+    ' and ends at the stop.
+    <Fact>
+    Public Sub ServiceWithADeviceThatDoesNotAttachAnswersAndEndsAtStop()
+        Using administrator As StandInRun = ServiceDeviceFixture.StartAdministrator(10380)
+            Using service As ServiceRun = ServiceDeviceFixture.PrepareService(10380, "1")
+                service.Sql("server.db", "INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(6,'Dome','127.0.0.1:10389',1,0,0,1);" &
+                            "INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(6,1,0,5,300,300);" &
+                            "INSERT INTO SECONDSTREAM(deviceid) VALUES(6);")
+                service.Start()
+                Assert.True(service.WaitLog("Devices attached - 2"), service.Log)
+                Assert.Contains("Device 6 not attached - ", service.Log)
+                Assert.True(ServiceDeviceTests.Recorded(Path.Combine(service.Folder, "media"), 1), service.Log)
+                administrator.Send("user|confirm|1|en")
+                Using client As New StandInRun("stubs/client", "client.exe", "-port 10381 -user admin -password Secret-2026 -wait 30")
+                    Assert.True(client.WaitText("<< user loginresult ok", 20000), client.Text)
+                    client.Send("recordingrule exceptions 2026,12,24,0 0")
+                    Assert.True(client.WaitText("<< recordingrule exceptionsresult ok", 10000), client.Text & service.Log)
+                End Using
                 Assert.True(service.Stop(10000), "still running after the stop: " & service.Log)
             End Using
         End Using
