@@ -229,9 +229,9 @@ Public Class ServiceRecordingTests
         Dim index As String = Path.Combine(fixture.Store, "4", "index.dat")
         For round As Integer = 1 To 2
             Dim recorded As Integer = If(File.Exists(index), CInt(New FileInfo(index).Length \ MediaIndex.SIZE), 0)
-            fixture.Administrator.Send("event|256513|" & Date.UtcNow.ToBinary() & "|2|msg|60|0|srv|src|dev|p1|p2|0|d2|")
+            fixture.Administrator.Send("event|256513|" & DateTime.UtcNow.ToBinary() & "|2|msg|60|0|srv|src|dev|p1|p2|0|d2|")
             Assert.True(fixture.WaitRecorded(recorded + 2, 4), fixture.Service.Log)
-            fixture.Administrator.Send("event|256513|" & Date.UtcNow.ToBinary() & "|0|msg|60|0|srv|src|dev|p1|p2|0|d2|")
+            fixture.Administrator.Send("event|256513|" & DateTime.UtcNow.ToBinary() & "|0|msg|60|0|srv|src|dev|p1|p2|0|d2|")
             Thread.Sleep(1000)
         Next
         Using client As StandInRun = fixture.NewClient()
