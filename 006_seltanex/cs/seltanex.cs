@@ -33,6 +33,7 @@ namespace seltanex
 
         short maindeviceid;
         TransactionSettings mainsettings;
+        Decoder transactdecoder;
 
         string transactiontext;
         bool transactionstatus;
@@ -50,7 +51,12 @@ namespace seltanex
         {
             int start, offset = 0, linecount;
 
-            string msg = mainsettings.transactencoding.GetString(data, 0, count);
+            if (transactdecoder == null)
+            {
+                transactdecoder = mainsettings.transactencoding.GetDecoder();
+            }
+            char[] chars = new char[transactdecoder.GetCharCount(data, 0, count)];
+            string msg = new string(chars, 0, transactdecoder.GetChars(data, 0, count, chars, 0));
             transactiontext += msg;
 
             int transactiontextlength = transactiontext.Length;
