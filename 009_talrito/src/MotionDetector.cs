@@ -142,54 +142,58 @@ namespace talrito
       }
       
       this.updatehandle.WaitOne();
-
-      // checks if detector background object needs initialization or reset
-      if (width != this.actualvideowidth || height != this.actualvideoheight || orientation != this.actualorientation)
+      try
       {
-        resetdetector(width, height);
-        parameterreset = true;
-      }
+        // checks if detector background object needs initialization or reset
+        if (width != this.actualvideowidth || height != this.actualvideoheight || orientation != this.actualorientation)
+        {
+          resetdetector(width, height);
+          parameterreset = true;
+        }
 
-      this.actualorientation = orientation;
+        this.actualorientation = orientation;
       
-      // initializes grayscale image with video frame size dimensions
-      applygrayscalefilter(bitmapdata, videograyscalebuffer, offset, width, height);
+        // initializes grayscale image with video frame size dimensions
+        applygrayscalefilter(bitmapdata, videograyscalebuffer, offset, width, height);
       
-      // initializes first block-based image object
-      applypixellatefilter(videograyscalebuffer, blockgrayscalebuffer, width, height, this.actualblockwidth, this.actualblockheight);
+        // initializes first block-based image object
+        applypixellatefilter(videograyscalebuffer, blockgrayscalebuffer, width, height, this.actualblockwidth, this.actualblockheight);
       
-      // copies background model
-      if (parameterreset)
-      {  
-        Buffer.BlockCopy(blockgrayscalebuffer, 0, blockbackgroundbuffer, 0, blockbuffersize);
-      }
+        // copies background model
+        if (parameterreset)
+        {  
+          Buffer.BlockCopy(blockgrayscalebuffer, 0, blockbackgroundbuffer, 0, blockbuffersize);
+        }
 
-      // checks pixel adaptation
-      if (this.lasttimestamp == 0)
-      {
+        // checks pixel adaptation
+        if (this.lasttimestamp == 0)
+        {
+          this.lasttimestamp = relativetimestamp;
+        }
+      
+        this.motionpixeladaptation = relativetimestamp - this.lasttimestamp;
+        this.motionpixeladaptation /= this.motionadaptation * 4 * 100;
+
         this.lasttimestamp = relativetimestamp;
+      
+        if (this.motionpixeladaptation > 600 * 100)
+        {
+          this.motionpixeladaptation = 600 * 100;
+        }
+        else if (this.motionpixeladaptation == 0)
+        {
+          this.motionpixeladaptation = 1;
+        }
+      
+        // apply all detection filters
+        applycorefilters(blockbackgroundbuffer, blockgrayscalebuffer, this.actualblockwidth, this.actualblockheight, (int)motionpixeladaptation, orientation);
+      
+        this.resultmotionvalid = this.motiongeneratemetadata;
       }
-      
-      this.motionpixeladaptation = relativetimestamp - this.lasttimestamp;
-      this.motionpixeladaptation /= this.motionadaptation * 4 * 100;
-
-      this.lasttimestamp = relativetimestamp;
-      
-      if (this.motionpixeladaptation > 600 * 100)
+      finally
       {
-        this.motionpixeladaptation = 600 * 100;
+        this.updatehandle.Set();
       }
-      else if (this.motionpixeladaptation == 0)
-      {
-        this.motionpixeladaptation = 1;
-      }
-      
-      // apply all detection filters
-      applycorefilters(blockbackgroundbuffer, blockgrayscalebuffer, this.actualblockwidth, this.actualblockheight, (int)motionpixeladaptation, orientation);
-      
-      this.resultmotionvalid = this.motiongeneratemetadata;
-      
-      this.updatehandle.Set();
     }
     
     public List<Rectangle> ExtractBlobs(int limit = 0)
@@ -199,9 +203,18 @@ namespace talrito
         return null;
       }
       
-      // NOTE: blob filter does not require the update handle because it uses another state buffer
+      // NOTE: blob filter holds the update handle because frame processing writes the same state buffer
 
-      List<Rectangle> rectlist = extractmotionblobs(this.blockstatebuffer, this.actualblockwidth, this.actualblockheight);
+      List<Rectangle> rectlist;
+      this.updatehandle.WaitOne();
+      try
+      {
+        rectlist = extractmotionblobs(this.blockstatebuffer, this.actualblockwidth, this.actualblockheight);
+      }
+      finally
+      {
+        this.updatehandle.Set();
+      }
       
       // checks if there are more blobs than defined by the limit and, if so, reduces list to target
       if (limit > 0 && rectlist.Count > limit)
@@ -215,65 +228,73 @@ namespace talrito
     
     public unsafe Bitmap GetMotionBitmap(int colors)
     {
-      int offset = VABitmap.BITMAPHEADERSIZE;
-      int bitmapfilesize = offset + (this.actualblockwidth * 3 + padcount(this.actualblockwidth, 3)) * this.actualblockheight;
-      byte[] bitmapdatabuffer = new byte[bitmapfilesize];
-
-      // builds file and image headers (information)
-      bitmapdatabuffer[0] = (byte)'B';
-      bitmapdatabuffer[1] = (byte)'M';
-      
-      // 02-05: file size as 32-bit DWord
-      Buffer.BlockCopy(BitConverter.GetBytes(bitmapfilesize), 0, bitmapdatabuffer, 2, sizeof(Int32));
-      
-      // 10-14: offset as Int32
-      Buffer.BlockCopy(BitConverter.GetBytes(offset), 0, bitmapdatabuffer, 10, sizeof(Int32));
-
-      // 14-54 image header
-      Buffer.BlockCopy(BitConverter.GetBytes(VABitmap.BITMAPINFOHEADERSIZE), 0, bitmapdatabuffer, 14, sizeof(Int32));
-      Buffer.BlockCopy(BitConverter.GetBytes(this.actualblockwidth), 0, bitmapdatabuffer, 18, sizeof(Int32));
-      Buffer.BlockCopy(BitConverter.GetBytes(this.actualorientation * this.actualblockheight), 0, bitmapdatabuffer, 22, sizeof(Int32));
-      Buffer.BlockCopy(BitConverter.GetBytes((short)1), 0, bitmapdatabuffer, 26, sizeof(Int16));
-      Buffer.BlockCopy(BitConverter.GetBytes((short)24), 0, bitmapdatabuffer, 28, sizeof(Int16));
-      
-      int k = 0;
-      int i = offset;
-      
-      byte r;
-      byte g;
-      byte b;
-      byte v;
-      
-      fixed (byte* residualbufferptr = this.resultmotionbuffer, outputbufferptr = bitmapdatabuffer)
+      this.updatehandle.WaitOne();
+      try
       {
-        for (int y = 0; y < this.actualblockheight; y++) // rows
+        int offset = VABitmap.BITMAPHEADERSIZE;
+        int bitmapfilesize = offset + (this.actualblockwidth * 3 + padcount(this.actualblockwidth, 3)) * this.actualblockheight;
+        byte[] bitmapdatabuffer = new byte[bitmapfilesize];
+
+        // builds file and image headers (information)
+        bitmapdatabuffer[0] = (byte)'B';
+        bitmapdatabuffer[1] = (byte)'M';
+      
+        // 02-05: file size as 32-bit DWord
+        Buffer.BlockCopy(BitConverter.GetBytes(bitmapfilesize), 0, bitmapdatabuffer, 2, sizeof(Int32));
+      
+        // 10-14: offset as Int32
+        Buffer.BlockCopy(BitConverter.GetBytes(offset), 0, bitmapdatabuffer, 10, sizeof(Int32));
+
+        // 14-54 image header
+        Buffer.BlockCopy(BitConverter.GetBytes(VABitmap.BITMAPINFOHEADERSIZE), 0, bitmapdatabuffer, 14, sizeof(Int32));
+        Buffer.BlockCopy(BitConverter.GetBytes(this.actualblockwidth), 0, bitmapdatabuffer, 18, sizeof(Int32));
+        Buffer.BlockCopy(BitConverter.GetBytes(this.actualorientation * this.actualblockheight), 0, bitmapdatabuffer, 22, sizeof(Int32));
+        Buffer.BlockCopy(BitConverter.GetBytes((short)1), 0, bitmapdatabuffer, 26, sizeof(Int16));
+        Buffer.BlockCopy(BitConverter.GetBytes((short)24), 0, bitmapdatabuffer, 28, sizeof(Int16));
+      
+        int k = 0;
+        int i = offset;
+      
+        byte r;
+        byte g;
+        byte b;
+        byte v;
+      
+        fixed (byte* residualbufferptr = this.resultmotionbuffer, outputbufferptr = bitmapdatabuffer)
         {
-          for (int x = 0; x < this.actualblockwidth; x++) // columns
+          for (int y = 0; y < this.actualblockheight; y++) // rows
           {
-            v = residualbufferptr[k];
-            r = 0;
-            g = 0;
-            b = 0;
+            for (int x = 0; x < this.actualblockwidth; x++) // columns
+            {
+              v = residualbufferptr[k];
+              r = 0;
+              g = 0;
+              b = 0;
             
-            convertvalue(v, colors, ref r, ref g, ref b);
-            outputbufferptr[i] = b;
-            (outputbufferptr + i)[1] = g;
-            (outputbufferptr + i)[2] = r;
+              convertvalue(v, colors, ref r, ref g, ref b);
+              outputbufferptr[i] = b;
+              (outputbufferptr + i)[1] = g;
+              (outputbufferptr + i)[2] = r;
             
-            k++;
-            i += 3;
-          }
+              k++;
+              i += 3;
+            }
           
-          // padding
-          k += padcount(this.actualblockwidth, 1);
-          i += padcount(this.actualblockwidth, 3);
+            // padding
+            k += padcount(this.actualblockwidth, 1);
+            i += padcount(this.actualblockwidth, 3);
+          }
         }
+
+        // creates a new bitmap based on a memory stream
+        Bitmap bitmap = new Bitmap(new MemoryStream(bitmapdatabuffer));
+
+        return bitmap;
       }
-
-      // creates a new bitmap based on a memory stream
-      Bitmap bitmap = new Bitmap(new MemoryStream(bitmapdatabuffer));
-
-      return bitmap;
+      finally
+      {
+        this.updatehandle.Set();
+      }
     }
     
     public bool GetMotionResults(ref int threshold, ref int value)
