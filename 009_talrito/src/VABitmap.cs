@@ -20,12 +20,13 @@ namespace talrito
       
       int actualheight = Math.Abs(height);
       int channels = bitcount >> 3;
+      int pixeloffset = Math.Max(BitConverter.ToInt32(bitmapdata, 10), BITMAPHEADERSIZE);
 
       // pixel data described by the header must be present in the buffer
       if (width > 0 && actualheight > 0)
       {
         long rowsize = (long)width * channels + padcount(width, channels);
-        long required = BITMAPHEADERSIZE + rowsize * (actualheight - 1) + (long)(width - 1) * channels + 3;
+        long required = pixeloffset + rowsize * (actualheight - 1) + (long)(width - 1) * channels + 3;
         if (bitmapdata.Length < required)
         {
           return null;
@@ -35,8 +36,8 @@ namespace talrito
       stride = width + padcount(width, 1);
       byte[] result = new byte[stride * actualheight];
       
-      // actual bitmap data source pointer is right after data header
-      int bitmapoffset = BITMAPHEADERSIZE;
+      // actual bitmap data source pointer is given by the file header
+      int bitmapoffset = pixeloffset;
       int resultoffset = 0;
       
       fixed (byte* bitmapdataptr = bitmapdata, resultdataptr = result)
@@ -92,7 +93,7 @@ namespace talrito
       }
 
       // internal color representation is associated to a bit depth
-      if (!(bitcount == 8 || bitcount == 12 || bitcount == 24 || bitcount == 32))
+      if (!(bitcount == 24 || bitcount == 32))
       {
         return false;
       }
