@@ -21,9 +21,9 @@ namespace drasario
             }
             public void EvaluateLPR(int delta)
             {
-                this.platedirection = 0;
                 if (this.directionlist.Count < 2)
                     return;
+                this.platedirection = 0;
                 if (delta < 1000)
                 {
                     long firstarea = this.directionlist.Values[0].GetArea();
@@ -457,7 +457,7 @@ namespace drasario
                             else
                                 platestate.EvaluateUIC(state.statedelta);
                         }
-                        textitem.textdirection = platestate.platedirection;
+                        textitem.textdirection = Math.Max(platestate.platedirection, 0);
                     }
                     this.devicehandle.Set();
                     if (success)
