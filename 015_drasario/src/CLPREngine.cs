@@ -393,6 +393,7 @@ namespace drasario
         {
             for (int t = 0; t < lprthreads; t++)
             {
+                if (lprstates[t] == null) continue; // no worker was created for this slot
                 lprstates[t].closehandle.Set();
                 lprstates[t].lprthread.Join();
             }
