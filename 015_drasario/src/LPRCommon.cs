@@ -14,7 +14,7 @@ public static class LPRCommon
   {
     if (!File.Exists(basepath + QUERCUSLIBPATH)) return 1;
     if (!File.Exists(basepath + QEURCUSLICENSEPATH)) return 1;
-    if (File.Exists(basepath + QUERCUSVERSIONPATH)) return 1;
+    if (!File.Exists(basepath + QUERCUSVERSIONPATH)) return 1;
     FileVersionInfo version;
     try { version = FileVersionInfo.GetVersionInfo(basepath + QUERCUSLIBPATH); }
     catch (Exception) { return 1; }
