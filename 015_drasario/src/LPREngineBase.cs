@@ -187,7 +187,10 @@ namespace drasario
                 {
                     return;
                 }
-                delta -= 1000;
+                if (delta >= 1000)
+                {
+                    delta -= 1000;
+                }
                 IntRectangle firstrect = directionlist.Values[0];
                 IntRectangle lastrect = directionlist.Values[directionlist.Count - 1];
                 int firstdiff = lastrect.left - firstrect.left;
