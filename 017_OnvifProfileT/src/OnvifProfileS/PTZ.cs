@@ -204,7 +204,7 @@ namespace OnvifProfileS {
         }
         
         [System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://www.onvif.org/ver10/ptz/wsdl/GetConfigurations", RequestNamespace="http://www.onvif.org/ver10/ptz/wsdl", ResponseNamespace="http://www.onvif.org/ver10/ptz/wsdl", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)]
-        [return: System.Xml.Serialization.XmlElementAttribute("PTZConfigurations")]
+        [return: System.Xml.Serialization.XmlElementAttribute("PTZConfiguration")]
         public PTZConfiguration[] GetConfigurations() {
             object[] results = this.Invoke("GetConfigurations", new object[0]);
             return ((PTZConfiguration[])(results[0]));
