@@ -207,11 +207,29 @@ namespace syvaro {
         }
         
         /// <summary>
-        /// Runs the finalizer directly, then calls SuppressFinalize so the garbage collector does
-        /// not run it a second time.
+        /// Unadvises every registered helper and releases the connection point, then calls
+        /// SuppressFinalize so the garbage collector does not run the finalizer as well.
         /// </summary>
         public void Dispose() {
-            this.Finalize();
+            bool lockTaken = false;
+            try {
+                System.Threading.Monitor.Enter(this, ref lockTaken);
+                if ((this.m_ConnectionPoint != null)) {
+                    int count = this.m_aEventSinkHelpers.Count;
+                    for (int index = 0; (index < count); index = (index + 1)) {
+                        _ImpegviewerEvents_SinkHelper sinkHelper = ((_ImpegviewerEvents_SinkHelper)(this.m_aEventSinkHelpers[index]));
+                        this.m_ConnectionPoint.Unadvise(sinkHelper.m_dwCookie);
+                    }
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(this.m_ConnectionPoint);
+                    this.m_ConnectionPoint = null;
+                    this.m_aEventSinkHelpers = null;
+                }
+            }
+            finally {
+                if (lockTaken) {
+                    System.Threading.Monitor.Exit(this);
+                }
+            }
             System.GC.SuppressFinalize(this);
         }
     }
