@@ -123,7 +123,7 @@ namespace talrito
       }
       
       // executes frame analysis
-      this.ProcessFrame(bitmapdata, VABitmap.BITMAPHEADERSIZE, videowidth, videoheight, orientation, relativetimestamp);
+      this.ProcessFrame(bitmapdata, Math.Max(BitConverter.ToInt32(bitmapdata, 10), VABitmap.BITMAPHEADERSIZE), videowidth, videoheight, orientation, relativetimestamp);
     }
 
     public void ProcessFrame(byte[] bitmapdata, int offset, int width, int height, int orientation, long relativetimestamp)
