@@ -53,10 +53,11 @@ namespace drasario
             }
             public void EvaluateUIC(int delta)
             {
-                this.platedirection = 0;
                 if (this.directionlist.Count < 2)
                     return;
-                delta -= 1000;
+                this.platedirection = 0;
+                if (delta >= 1000)
+                    delta -= 1000;
                 IntRectangle firstrect = this.directionlist.Values[0];
                 IntRectangle lastrect = this.directionlist.Values[this.directionlist.Count - 1];
                 int ldifference = lastrect.left - firstrect.left;
