@@ -139,11 +139,11 @@ namespace drasario
 
             public void EvaluateLPR(int delta)
             {
-                direction = 0;
                 if (directionlist.Count < 2)
                 {
                     return;
                 }
+                direction = 0;
                 if (delta < 1000)
                 {
                     long firstarea = directionlist.Values[0].Area;
@@ -182,11 +182,11 @@ namespace drasario
 
             public void EvaluateUIC(int delta)
             {
-                direction = 0;
                 if (directionlist.Count < 2)
                 {
                     return;
                 }
+                direction = 0;
                 if (delta >= 1000)
                 {
                     delta -= 1000;
@@ -566,7 +566,7 @@ namespace drasario
                                     context.EvaluateUIC(devicestate.lpdelta);
                                 }
                             }
-                            item.textdirection = context.direction;
+                            item.textdirection = Math.Max(context.direction, 0);
                             devicestate.lpcounter = 0;
                         }
 
