@@ -509,6 +509,7 @@ namespace drasario
       // Free thread:
       for (int index = 0; index < this.lprthreads; index++)
       {
+        if (this.lprstates[index] == null) continue;
         this.lprstates[index].closehandle.Set();
         this.lprstates[index].lprthread.Join();
       }
