@@ -33,6 +33,7 @@ Public MustInherit Class cDataConnector
 
     Private maindeviceid As System.Int16
     Private mainsettings As cTransactionSettings
+    Private transactdecoder As System.Text.Decoder
 
     Private transactiontext As System.String = ""
     Private transactionstatus As Boolean
@@ -49,7 +50,9 @@ Public MustInherit Class cDataConnector
     '*** THIS SUBROUTINE HANDLES EXTRACTION OF TRANSACTIONS ETC.
 
     Protected Sub handleincomingdata(data As Byte(), count As Integer)
-        Dim tempdata As System.String = mainsettings.transactencoding.GetString(data, 0, count)
+        If transactdecoder Is Nothing Then transactdecoder = mainsettings.transactencoding.GetDecoder()
+        Dim tempchars(transactdecoder.GetCharCount(data, 0, count) - 1) As Char
+        Dim tempdata As System.String = New System.String(tempchars, 0, transactdecoder.GetChars(data, 0, count, tempchars, 0))
         Dim tempcount As Integer
 
         '*** ADD INCOMING DATA TO BUFFER
