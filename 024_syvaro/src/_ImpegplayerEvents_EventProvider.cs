@@ -33,10 +33,29 @@ namespace syvaro {
         }
         
         /// <summary>
-        /// Runs the finalizer directly, then suppresses the collector's own call to it.
+        /// Unadvises every registered helper and releases the connection point, then suppresses
+        /// the collector's call to the finalizer.
         /// </summary>
         public void Dispose() {
-            this.Finalize();
+            bool lockTaken = false;
+            try {
+                System.Threading.Monitor.Enter(this, ref lockTaken);
+                if ((this.m_ConnectionPoint != null)) {
+                    int count = this.m_aEventSinkHelpers.Count;
+                    for (int index = 0; (index < count); index = (index + 1)) {
+                        _ImpegplayerEvents_SinkHelper sinkHelper = ((_ImpegplayerEvents_SinkHelper)(this.m_aEventSinkHelpers[index]));
+                        this.m_ConnectionPoint.Unadvise(sinkHelper.m_dwCookie);
+                    }
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(this.m_ConnectionPoint);
+                    this.m_ConnectionPoint = null;
+                    this.m_aEventSinkHelpers = null;
+                }
+            }
+            finally {
+                if (lockTaken) {
+                    System.Threading.Monitor.Exit(this);
+                }
+            }
             System.GC.SuppressFinalize(this);
         }
     }
