@@ -206,12 +206,33 @@ namespace atsview2
         }
 
         /// <summary>
-        /// Runs the finalization logic now, then tells the runtime not to run the finalizer again
-        /// later for this object.
+        /// Unadvises every sink and releases the connection point now, then tells the runtime not
+        /// to run the finalizer later for this object.
         /// </summary>
         public void Dispose()
         {
-            this.Finalize();
+            bool lockTaken = false;
+            try
+            {
+                System.Threading.Monitor.Enter(this, ref lockTaken);
+                if (this.m_ConnectionPoint != null)
+                {
+                    foreach (_IviewerEvents_SinkHelper helper in this.m_aEventSinkHelpers)
+                    {
+                        this.m_ConnectionPoint.Unadvise(helper.m_dwCookie);
+                    }
+                    Marshal.ReleaseComObject(this.m_ConnectionPoint);
+                    this.m_ConnectionPoint = null;
+                    this.m_aEventSinkHelpers = null;
+                }
+            }
+            finally
+            {
+                if (lockTaken)
+                {
+                    System.Threading.Monitor.Exit(this);
+                }
+            }
             GC.SuppressFinalize(this);
         }
     }
