@@ -180,6 +180,23 @@ public class DrasarioTests
     }
 
     [Fact]
+    public void DirectionAtAThresholdOfOneIsTakenFromTheSecondSighting()
+    {
+        using var engine = Engine();
+        engine.SetAllDevice(1, 1, 100, 400, 0, 0, 150, null);
+        engine.Attach();
+        var wagon = MetaItem.FromWagonData(MetaTypes.MetaUIC, "31 80 4721 123-4", 12, 0.9, 300, 50, 500, 80, 5, true);
+        Pass(engine, 1, 1000, Plate("NEAR1", "", 10, 10, 100, 20), wagon);
+        Pass(engine, 1, 2000, Plate("NEAR1", "", 10, 10, 150, 30), wagon);
+        var directions = new List<string>();
+        foreach (var hit in delivered)
+            foreach (TextItem item in hit.Item3)
+                directions.Add(item.textstring + " " + item.textdirection);
+        // a wagon that stands still keeps 0 at a delta below 1000
+        Assert.Equal(new[] { "NEAR1 0", "31 80 4721 123-4 0", "NEAR1 1", "31 80 4721 123-4 0" }, directions);
+    }
+
+    [Fact]
     public void FramesAreRefusedBeyondTheLicensedDevicesUnknownDevicesOrWhenDetached()
     {
         using var engine = Engine();

@@ -60,6 +60,32 @@ public class SeltanexTests
     }
 
     [Fact]
+    public void TcpConnectorKeepsACharacterSplitBetweenReads()
+    {
+        var listener = new TcpListener(IPAddress.Loopback, 0);
+        listener.Start();
+        var settings = Settings();
+        settings.transactencoding = Encoding.UTF8;
+        var connector = new TCPDataConnector(7, settings);
+        var events = Record(connector);
+        connector.Open("127.0.0.1", ((IPEndPoint)listener.LocalEndpoint).Port);
+        Socket server = listener.AcceptSocket();
+        listener.Stop();
+
+        // the two bytes of "é" arrive in two reads
+        byte[] data = Encoding.UTF8.GetBytes("START\ncafé\nEND");
+        int split = Array.IndexOf(data, (byte)0xc3) + 1;
+        server.Send(data, split, SocketFlags.None);
+        Thread.Sleep(200);
+        server.Send(data, split, data.Length - split, SocketFlags.None);
+        WaitFor(events, 3);
+
+        Assert.Equal(new[] { "start 7", "line 7 1 café", "stop 7" }, events.ToArray());
+        connector.Close();
+        server.Close();
+    }
+
+    [Fact]
     public void UdpConnectorForcesSplitAfterThousandLines()
     {
         int port;

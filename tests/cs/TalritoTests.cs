@@ -30,4 +30,15 @@ public class TalritoTests
         Assert.True(moving.GetMotionResults(ref threshold, ref value));
         Assert.True(value > 0);
     }
+
+    [Fact]
+    public void FrameThatFailsLeavesTheDetectorUsable()
+    {
+        var detector = new MotionDetector();
+        // an adaptation of 0 makes the frame's adaptation step divide by zero
+        detector.SetupMotion(60, 20, 0, false);
+        Assert.Throws<System.DivideByZeroException>(() => detector.ProcessFrame(Frame(16, 16, 20), 0));
+        Assert.True(System.Threading.Tasks.Task.Run(() => detector.SetupMotion(60, 20, 30, false)).Wait(5000));
+        detector.ProcessFrame(Frame(16, 16, 20), 400_0000L);
+    }
 }
