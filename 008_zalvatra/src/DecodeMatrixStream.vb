@@ -150,7 +150,7 @@ Public Class DecodeMatrixStream
                     buffer = mjpegdecoder.DecodeSampleBitmap(sample, width, height)
                 End If
             Else
-                jpeghelper.SetData(sample.samplebuffer, 28, sample.mediasize - 28)
+                jpeghelper.SetData(sample.samplebuffer, MediaSample.HEADERSIZE, sample.mediasize - MediaSample.HEADERSIZE)
                 Dim size As IntSize = jpeghelper.ReadImageSize
                 If size.width > 0 AndAlso size.height > 0 Then
                     width = size.width

@@ -88,7 +88,7 @@ Public Class DecoderRun
             Else
                 Dim samplevalue As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.video, 1, 1, filesize, decodetimer.GetAbsoluteTimeStamp(), decodetimer.GetRelativeTimeStamp())
 
-                If FileHelper.FileRead(testfilestream, -1, filesize, samplevalue.samplebuffer, 28) = False Then
+                If FileHelper.FileRead(testfilestream, -1, filesize, samplevalue.samplebuffer, MediaSample.HEADERSIZE) = False Then
                     result = False
                 Else
                     decodesamplelist.Add(samplevalue)
@@ -102,7 +102,7 @@ Public Class DecoderRun
             Dim samplevalue As MediaSample
             Do
                 '' first core header
-                If FileHelper.FileRead(testfilestream, readstart, 28, headerbuffer, 0) = False Then
+                If FileHelper.FileRead(testfilestream, readstart, MediaSample.HEADERSIZE, headerbuffer, 0) = False Then
                     result = False
                     Exit Do
                 End If
@@ -115,7 +115,7 @@ Public Class DecoderRun
                 End If
 
                 '' read sample buffer 
-                If FileHelper.FileRead(testfilestream, -1, samplevalue.datasize - 28, samplevalue.samplebuffer, 28) = False Then
+                If FileHelper.FileRead(testfilestream, -1, samplevalue.datasize - MediaSample.HEADERSIZE, samplevalue.samplebuffer, MediaSample.HEADERSIZE) = False Then
                     result = False
                     Exit Do
                 End If

@@ -73,7 +73,7 @@ Public Class DecoderTask
         ' begins after the 28 byte header area. CPU decoders get 0.
         If decodeindex > -1 AndAlso decodetype = SAMPLEVIDEOTYPE.mjpeg Then
             Dim samplevalue As MediaSample = decodesamplelist(0)
-            jpegreader.SetData(samplevalue.samplebuffer, 28, samplevalue.mediasize - 28)
+            jpegreader.SetData(samplevalue.samplebuffer, MediaSample.HEADERSIZE, samplevalue.mediasize - MediaSample.HEADERSIZE)
 
             Dim imagesize As IntSize = jpegreader.ReadImageSize()
             decodewidth = imagesize.width

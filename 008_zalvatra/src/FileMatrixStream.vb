@@ -273,7 +273,7 @@ Public Class FileMatrixStream : Inherits BaseMatrixStream
         Try
             fs = New IO.FileStream(path, IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.None)
             ' The first 28 bytes of the buffer are skipped, and the rest is written unchanged.
-            fs.Write(sample.samplebuffer, 28, sample.datasize - 28)
+            fs.Write(sample.samplebuffer, MediaSample.HEADERSIZE, sample.datasize - MediaSample.HEADERSIZE)
         Catch ex As Exception
         End Try
 

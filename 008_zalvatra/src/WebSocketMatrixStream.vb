@@ -54,7 +54,7 @@ Public Class WebSocketMatrixStream : Inherits BaseMatrixStream
         ' keyframesubtype holds the start subtype that auditvideosample last accepted.
         If keyframesubtype = 1 Then
 
-            enqueueflag = connectedsocket.QueueBinaryMessage(videosample.samplebuffer, videosample.datasize - 28, 28)
+            enqueueflag = connectedsocket.QueueBinaryMessage(videosample.samplebuffer, videosample.datasize - MediaSample.HEADERSIZE, MediaSample.HEADERSIZE)
 
         ElseIf keyframesubtype = 21 OrElse keyframesubtype = 30 OrElse keyframesubtype = 40 Then
 
