@@ -5,7 +5,7 @@ Public Class BaseMatrixChannel
     Public open As Boolean '' channel has been attached to mediarecord/playbacksession 
     Public encryptionstatus As Integer ''media server playback related, record if content is encrypted, see enum ENCRYPTIONSTATUS.xx
     Public parsertype As Integer = -1 '' mediasitem.xx
-    Public specialindices(19) As Integer ''play related, store special stream index
+    Public specialindices(RESERVEDSTREAM.MAXVALUE) As Integer ''play related, store special stream index
 
     '' bit/s
     Public mediarecordframerates() As Double

@@ -762,7 +762,7 @@ Public Class cMatrix
         Me.matrixstreams(context) = stream
 
         ' The slot is stored at specialindices(5 + streamfps) so CloseMulticastStream can find it.
-        Me.matrixchannels(deviceid - 1, streamindex).specialindices(5 + streamfps) = context
+        Me.matrixchannels(deviceid - 1, streamindex).specialindices(RESERVEDSTREAM.MEDIAPRIMARYMULTICAST + streamfps) = context
         Me.matrixchannels(deviceid - 1, streamindex).mediastreamcount += 1
         Me.managedeviceconnection(Me.matrixchannels(deviceid - 1, streamindex))
 
@@ -810,7 +810,7 @@ Public Class cMatrix
 
         Me.matrixhandle.WaitOne()
 
-        Dim context As Integer = Me.matrixchannels(deviceid - 1, streamindex).specialindices(5 + streamfps)
+        Dim context As Integer = Me.matrixchannels(deviceid - 1, streamindex).specialindices(RESERVEDSTREAM.MEDIAPRIMARYMULTICAST + streamfps)
         If context = -1 Then
             Me.matrixhandle.Set()
             Return
@@ -847,10 +847,10 @@ Public Class cMatrix
         Me.matrixhandle.WaitOne()
 
         For i As Integer = 0 To 1
-            If Me.matrixchannels(deviceid - 1, i).specialindices(0 + context) = -1 Then
+            If Me.matrixchannels(deviceid - 1, i).specialindices(RESERVEDSTREAM.MEDIARECORDFIRST + context) = -1 Then
                 Me.openrecordstreamcore(context, deviceid, i)
             End If
-            If Me.matrixchannels(deviceid - 1, i).specialindices(15 + context) = -1 Then
+            If Me.matrixchannels(deviceid - 1, i).specialindices(RESERVEDSTREAM.MEDIABUFFERFIRST + context) = -1 Then
                 Me.openbufferstreamcore(context, deviceid, i)
             End If
             Me.matrixchannels(deviceid - 1, i).mediarecordframerates(context) = framerate(i)
@@ -861,8 +861,8 @@ Public Class cMatrix
         Me.matrixchannelwaitboth(deviceid - 1)
 
         For i As Integer = 0 To 1
-            Dim contextrecord As Integer = Me.matrixchannels(deviceid - 1, i).specialindices(0 + context)
-            Dim contextbuffer As Integer = Me.matrixchannels(deviceid - 1, i).specialindices(15 + context)
+            Dim contextrecord As Integer = Me.matrixchannels(deviceid - 1, i).specialindices(RESERVEDSTREAM.MEDIARECORDFIRST + context)
+            Dim contextbuffer As Integer = Me.matrixchannels(deviceid - 1, i).specialindices(RESERVEDSTREAM.MEDIABUFFERFIRST + context)
             Dim recordstream As RecordMatrixStream = DirectCast(Me.matrixstreams(contextrecord), RecordMatrixStream)
             Dim bufferstream As RecordMatrixStream = DirectCast(Me.matrixstreams(contextbuffer), RecordMatrixStream)
             Dim forceedit As Long = -1
@@ -908,7 +908,7 @@ Public Class cMatrix
     ''' </summary>
     Public Sub UpdateDecodeStreams(deviceid As Short, decodereason As Integer, decodeframerate() As Double, bitmapframerate() As Double, ishigh() As Integer, usegpu() As Integer, type As DECODETYPE, cudaindex As Integer, decodeindex As Integer)
 
-        Dim setposition As Integer = 10 + decodeindex
+        Dim setposition As Integer = RESERVEDSTREAM.VIDEODECODE1 + decodeindex
 
         If decodeframerate(0) = 10000 Then
             decodeframerate(0) = 0
@@ -1232,7 +1232,7 @@ Public Class cMatrix
             .recorder = Me.recorders(context)
            }
         Me.matrixstreams(freecontext) = stream
-        Me.matrixchannels(deviceid - 1, streamindex).specialindices(0 + context) = freecontext
+        Me.matrixchannels(deviceid - 1, streamindex).specialindices(RESERVEDSTREAM.MEDIARECORDFIRST + context) = freecontext
         Me.addstreamtochannel(deviceid, streamindex, Me.matrixstreams(freecontext))
 
         Return freecontext
@@ -1248,7 +1248,7 @@ Public Class cMatrix
             .recorder = Me.recorders(context)
         }
         Me.matrixstreams(freecontext) = stream
-        Me.matrixchannels(deviceid - 1, streamindex).specialindices(15 + context) = freecontext
+        Me.matrixchannels(deviceid - 1, streamindex).specialindices(RESERVEDSTREAM.MEDIABUFFERFIRST + context) = freecontext
         Me.addstreamtochannel(deviceid, streamindex, Me.matrixstreams(freecontext))
 
         Return freecontext
@@ -1267,7 +1267,7 @@ Public Class cMatrix
             created = True
         End If
 
-        Dim setposition As Integer = 10 + decodeindex
+        Dim setposition As Integer = RESERVEDSTREAM.VIDEODECODE1 + decodeindex
 
         If index = -1 Then
             index = Me.getstreamcontext(True)
