@@ -129,8 +129,6 @@ namespace seltanex
 
         private int parsetransactionlines(string text, bool includelast)
         {
-            int offset;
-
             var csafereplace = StringHelper.SafeReplace(text, "\r", "\n", false, false);
 
             int end;
@@ -139,8 +137,7 @@ namespace seltanex
                 end = csafereplace.LastIndexOf("\n");
                 if (end == -1)
                 {
-                    offset = 0;
-                    return offset;
+                    return 0;
                 }
             }
             else
@@ -175,8 +172,7 @@ namespace seltanex
                 }
             }
 
-            offset = end + 1;
-            return offset;
+            return end + 1;
         }
 
     };
