@@ -21,9 +21,8 @@ Private basepath As String
 Public Sub Main()
     Dim entry As String = Command()
 
-    Dim temp As String = entry
     Dim parts() As String
-    parts = temp.Split("|"c)
+    parts = entry.Split("|"c)
 
     'get DLL-Path:
     exepath = System.Reflection.Assembly.GetExecutingAssembly().Location
