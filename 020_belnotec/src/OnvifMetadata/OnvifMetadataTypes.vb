@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 
 ' ONVIF metadata stream types (tt: metadatastream.xsd and common.xsd 25.12, wsnt: b-2, wstop: t-1,
-' wsrf-bf: bf-2, wsa: ws-addressing) that OnvifMetadata.vb, OnvifMetadata.2.vb and the metadata parser
+' wsrf-bf: bf-2, wsa: ws-addressing) that OnvifMetadata.vb, OnvifMetadata.Stream.vb and the metadata parser
 ' reach, generated with Mono's xsd (/classes /language:VB /namespace:OnvifMetadata) and trimmed to
 ' those types. Names follow the two files beside this one: the tt:VideoAnalyticsStream type is
 ' VideoAnalyticsStream1, the wstop:QueryExpressionType type is QueryExpressionType1, and the
