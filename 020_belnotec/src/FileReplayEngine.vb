@@ -434,20 +434,20 @@ Public Class FileReplayEngine
         For c1 = 0 To mediafileheader.samplecount - 1
 
             ' read the full header
-            If (Not FileHelper.FileRead(mediastream, -1, 28, fullheader, 0)) Then
+            If (Not FileHelper.FileRead(mediastream, -1, MediaSample.HEADERSIZE, fullheader, 0)) Then
                 result = -1
                 Exit For
             End If
 
             ' get the sample from the header
             Dim sample As MediaSample = MediaSample.FromHeader(fullheader, SAMPLEMEDIATYPE.ANY, True, True)
-            If (sample Is Nothing) OrElse (sample.encryptsize < 28) Then
+            If (sample Is Nothing) OrElse (sample.encryptsize < MediaSample.HEADERSIZE) Then
                 result = -1
                 Exit For
             End If
 
             ' get the encrypted data
-            If (Not FileHelper.FileRead(mediastream, -1, (sample.encryptsize - 28), sample.samplebuffer, 28)) Then
+            If (Not FileHelper.FileRead(mediastream, -1, (sample.encryptsize - MediaSample.HEADERSIZE), sample.samplebuffer, MediaSample.HEADERSIZE)) Then
                 result = -1
                 Exit For
             End If
@@ -501,7 +501,7 @@ Public Class FileReplayEngine
         End If
 
         ' SHA1 the entire file (without the signature)
-        Dim fileoffset As Integer = 16
+        Dim fileoffset As Integer = ATSHEADERSIZE
         Dim filesize As Long = header.filesize - fileoffset
         Dim confirmstream As Stream = Nothing
         Dim hasher As New Security.Cryptography.SHA1CryptoServiceProvider
@@ -951,7 +951,7 @@ Public Class FileReplayEngine
         End If
 
         Dim samplecount As Integer = mediafileheader.samplecount
-        Dim maxsamplecount As Long = (filelength - fileheader.mediaoffset) \ 28
+        Dim maxsamplecount As Long = (filelength - fileheader.mediaoffset) \ MediaSample.HEADERSIZE
         If (samplecount > maxsamplecount) Then samplecount = CInt(maxsamplecount)
 
         enginedevicecontentstore.Clear()
@@ -1005,12 +1005,12 @@ Public Class FileReplayEngine
             End Try
 
             ' Get the the full binary header
-            If (Not FileHelper.FileRead(mediastream, -1, 28, subheader, 0)) Then Exit Do
+            If (Not FileHelper.FileRead(mediastream, -1, MediaSample.HEADERSIZE, subheader, 0)) Then Exit Do
 
             ' Extract the sample
             Dim sample As MediaSample = MediaSample.FromHeader(subheader, SAMPLEMEDIATYPE.NO, True, True)
             If (sample Is Nothing) Then Exit Do
-            If (sample.encryptsize < 28) OrElse (sample.encryptsize > filelength - currentoffset) Then Exit Do
+            If (sample.encryptsize < MediaSample.HEADERSIZE) OrElse (sample.encryptsize > filelength - currentoffset) Then Exit Do
 
             ' Try to decrypt the header
             If (Not headerdecrypted) Then
@@ -1018,7 +1018,7 @@ Public Class FileReplayEngine
                 If (keys(0).Length > 0) Then
                     ' Read in the full header
                     sample = MediaSample.FromHeader(subheader, SAMPLEMEDIATYPE.ANY, True, True)
-                    If (Not FileHelper.FileRead(mediastream, -1, sample.encryptsize - 28, sample.samplebuffer, 28)) Then
+                    If (Not FileHelper.FileRead(mediastream, -1, sample.encryptsize - MediaSample.HEADERSIZE, sample.samplebuffer, MediaSample.HEADERSIZE)) Then
                         safestreamclose(mediastream)
                         Return -1
                     End If
@@ -1633,7 +1633,7 @@ Public Class FileReplayEngine
         End If
 
         ' translate the items
-        Dim subparts() As String = Text.Encoding.UTF8.GetString(sample.samplebuffer, 28, sample.datasize - 28).Split(New Char() {"|"c}, 2)
+        Dim subparts() As String = Text.Encoding.UTF8.GetString(sample.samplebuffer, MediaSample.HEADERSIZE, sample.datasize - MediaSample.HEADERSIZE).Split(New Char() {"|"c}, 2)
         If (subparts.Length < 2) Then Exit Sub
 
         Dim id As Long
@@ -1829,7 +1829,7 @@ Public Class FileReplayEngine
         End Try
 
         ' SHA1 the entire file
-        Dim fileoffset As Integer = 16
+        Dim fileoffset As Integer = ATSHEADERSIZE
         Dim filesize As Long = fileheader.signatureoffset - fileoffset
         Dim confirmstream As Stream = Nothing
         Dim hasher As New Security.Cryptography.SHA1CryptoServiceProvider
