@@ -380,7 +380,7 @@ accept:
         Dim failed As Boolean
 
         Try
-            socket.BeginReceive(request.receivedata, 0, 4096, SocketFlags.None, AddressOf receivecallback, request)
+            socket.BeginReceive(request.receivedata, 0, HTTPState.RECEIVEDATASIZE, SocketFlags.None, AddressOf receivecallback, request)
         Catch ex As Exception
             closecore(request)
             failed = True
@@ -480,7 +480,7 @@ accept:
         End Try
 
         Try
-            request.sslstream.BeginRead(request.receivedata, 0, 4096, AddressOf readcallback, request)
+            request.sslstream.BeginRead(request.receivedata, 0, HTTPState.RECEIVEDATASIZE, AddressOf readcallback, request)
         Catch ex As Exception
             closecore(request)
         End Try
@@ -522,7 +522,7 @@ accept:
         If request.iswebsocket OrElse request.isdlnastreamsocket Then Return
 
         Try
-            request.socket.BeginReceive(request.receivedata, 0, 4096, SocketFlags.None, AddressOf receivecallback, request)
+            request.socket.BeginReceive(request.receivedata, 0, HTTPState.RECEIVEDATASIZE, SocketFlags.None, AddressOf receivecallback, request)
         Catch ex As Exception
             closecore(request)
         End Try
@@ -555,7 +555,7 @@ accept:
         If request.iswebsocket Then Return
 
         Try
-            request.sslstream.BeginRead(request.receivedata, 0, 4096, AddressOf readcallback, request)
+            request.sslstream.BeginRead(request.receivedata, 0, HTTPState.RECEIVEDATASIZE, AddressOf readcallback, request)
         Catch ex As Exception
             closecore(request)
         End Try
@@ -1391,10 +1391,10 @@ accept:
                 ' The buffer is sized from the first chunk, min(filesize, 102400), and reused for
                 ' every later chunk, which is never larger. A 250000-byte file goes out as 102400,
                 ' 102400 and 45200 bytes.
-                If left <= 102400 Then
+                If left <= HTTPState.FILEBUFFERSIZE Then
                     request.filedatasize = CType(left, Integer)
                 Else
-                    request.filedatasize = 102400
+                    request.filedatasize = HTTPState.FILEBUFFERSIZE
                 End If
                 request.filedata = New Byte(request.filedatasize - 1) {}
                 Try
@@ -1553,10 +1553,10 @@ accept:
 
                 Dim left As Long = request.filesize - request.fileoffset
 
-                If left <= 102400 Then
+                If left <= HTTPState.FILEBUFFERSIZE Then
                     request.filedatasize = CType(left, Integer)
                 Else
-                    request.filedatasize = 102400
+                    request.filedatasize = HTTPState.FILEBUFFERSIZE
                 End If
                 Try
                     request.filestream.Read(request.filedata, 0, request.filedatasize)

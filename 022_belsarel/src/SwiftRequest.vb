@@ -10,7 +10,7 @@ Public Class SwiftRequest
     ''' <summary>
     ''' size of one socket receive
     ''' </summary>
-    Private Const RECEIVEDATASIZE As Integer = 204800
+    Public Const RECEIVEDATASIZE As Integer = 204800
     ''' <summary>
     ''' the header is read at most 4 bytes at a time, so no read goes past its closing CRLFCRLF
     ''' </summary>

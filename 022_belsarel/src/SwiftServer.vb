@@ -182,7 +182,7 @@ Public Class SwiftServer
         Try
             ' Assumes receivedata holds at least 204800 bytes. Only one receive is outstanding per
             ' request, so incomingdatahandler never runs twice at once for the same request.
-            socket.BeginReceive(request.receivedata, 0, 204800, SocketFlags.None, AddressOf receivecallback, request)
+            socket.BeginReceive(request.receivedata, 0, SwiftRequest.RECEIVEDATASIZE, SocketFlags.None, AddressOf receivecallback, request)
         Catch ex As Exception
             closecore(request)
             Return
@@ -228,7 +228,7 @@ Public Class SwiftServer
             Return
         End If
         Try
-            request.socket.BeginReceive(request.receivedata, 0, 204800, SocketFlags.None, AddressOf receivecallback, request)
+            request.socket.BeginReceive(request.receivedata, 0, SwiftRequest.RECEIVEDATASIZE, SocketFlags.None, AddressOf receivecallback, request)
         Catch ex As Exception
             closecore(request)
         End Try
