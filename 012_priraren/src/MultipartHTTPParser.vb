@@ -36,17 +36,17 @@ Public MustInherit Class MultipartHTTPParser
         Do
             Select Case readtype
                 Case 0
-                    Dim blah As Byte
+                    Dim code As Byte
 
                     Do
-                        blah = data(tempposition)
+                        code = data(tempposition)
                         tempposition += 1
                         ' CR bytes are dropped, so the header end shows up as two LFs for both
                         ' CRLF and LF line endings.
-                        If blah = 13 Then
+                        If code = 13 Then
                             If tempposition = datasize Then Exit Do
                         Else
-                            readheaders.Append(Chr(blah))
+                            readheaders.Append(Chr(code))
                             readoffset += 1
                             ' Headers are capped at HEADERLIMIT characters.
                             If readoffset > HEADERLIMIT Then

@@ -381,7 +381,7 @@ Public Class ONVIFEventParser
     Private Sub createpullpointsubscriptioncompletedhandler(ByVal sender As System.Object, ByVal e As OnvifEvent.CreatePullPointSubscriptionCompletedEventArgs)
         Dim binding As OnvifEvent.EventBinding
         Dim address As String
-        Dim logrino As System.Xml.XmlElement()
+        Dim any As System.Xml.XmlElement()
 
         binding = DirectCast(sender, OnvifEvent.EventBinding)
         RemoveHandler binding.CreatePullPointSubscriptionCompleted, AddressOf createpullpointsubscriptioncompletedhandler
@@ -413,10 +413,10 @@ Public Class ONVIFEventParser
             End If
         End If
 
-        logrino = Nothing
+        any = Nothing
         If (e.Result.ReferenceParameters IsNot Nothing AndAlso e.Result.ReferenceParameters.Any IsNot Nothing) Then
             If (e.Result.ReferenceParameters.Any.Length > 0) Then
-                logrino = e.Result.ReferenceParameters.Any
+                any = e.Result.ReferenceParameters.Any
             End If
         End If
 
@@ -434,7 +434,7 @@ Public Class ONVIFEventParser
         ' pullmessage and unsubscribe read these fields. Each new subscription overwrites
         ' them.
         eventendpoint = address
-        eventany = logrino
+        eventany = any
         unsubscribeflag = True
         pullmessage()
     End Sub

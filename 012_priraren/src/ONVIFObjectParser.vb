@@ -106,13 +106,13 @@ Public Class ONVIFObjectParser
         End If
 
         For i As Integer = 0 To data.Items.Length - 1
-            Dim uncertain As VideoAnalyticsStream1 = TryCast(data.Items(i), VideoAnalyticsStream1)
-            If uncertain Is Nothing Then
+            Dim vastream As VideoAnalyticsStream1 = TryCast(data.Items(i), VideoAnalyticsStream1)
+            If vastream Is Nothing Then
                 Continue For
             End If
 
-            For j As Integer = 0 To uncertain.Items.Length - 1
-                Dim vaframe As Frame = TryCast(uncertain.Items(j), Frame)
+            For j As Integer = 0 To vastream.Items.Length - 1
+                Dim vaframe As Frame = TryCast(vastream.Items(j), Frame)
                 If vaframe Is Nothing Then
                     Continue For
                 End If
@@ -175,10 +175,10 @@ Public Class ONVIFObjectParser
         Dim deletelist As List(Of TrackState) = Nothing
         For Each entry In neuralobjecttracker
             Dim removecount As Integer = 0
-            Dim thinglist As List(Of TimePoint) = entry.Value.path
+            Dim path As List(Of TimePoint) = entry.Value.path
             ' The path is time-ordered, so counting stops at the first point inside the horizon.
-            For i As Integer = 0 To thinglist.Count - 1 ' epiklh tzambo h auto prin ki oti apo ghnio kalytera
-                If thinglist(i).pointtimestamp >= pathhorizon Then
+            For i As Integer = 0 To path.Count - 1 ' epiklh tzambo h auto prin ki oti apo ghnio kalytera
+                If path(i).pointtimestamp >= pathhorizon Then
                     Exit For
                 End If
 
@@ -186,16 +186,16 @@ Public Class ONVIFObjectParser
             Next i
 
             If removecount > 0 Then
-                thinglist.RemoveRange(0, removecount)
+                path.RemoveRange(0, removecount)
             End If
 
-            If thinglist.Count >= TRACKTRIMMING Then
-                thinglist.RemoveAt(0)
+            If path.Count >= TRACKTRIMMING Then
+                path.RemoveAt(0)
             End If
 
             ' An empty path means the object was not seen within TRACKLENGTH. Deletion is deferred
             ' to after the loop because a Dictionary cannot change while it is enumerated.
-            If thinglist.Count = 0 Then
+            If path.Count = 0 Then
                 If deletelist Is Nothing Then
                     deletelist = New List(Of TrackState)
                 End If
@@ -213,70 +213,70 @@ Public Class ONVIFObjectParser
 
         Dim track As TrackState = Nothing
         For i As Integer = 0 To objects.Length - 1
-            Dim uncertain As belnotec.OnvifMetadata.[Object] = objects(i)
+            Dim obj As belnotec.OnvifMetadata.[Object] = objects(i)
             ' Objects lacking an id, shape or class are skipped and do not extend their track.
-            If uncertain Is Nothing OrElse uncertain.ObjectId1 = "" OrElse uncertain.Appearance Is Nothing OrElse uncertain.Appearance.Shape Is Nothing OrElse uncertain.Appearance.[Class] Is Nothing Then
+            If obj Is Nothing OrElse obj.ObjectId1 = "" OrElse obj.Appearance Is Nothing OrElse obj.Appearance.Shape Is Nothing OrElse obj.Appearance.[Class] Is Nothing Then
                 Continue For
             End If
 
             Dim box As IntRectangle
-            If Not extractboundingbox(uncertain.Appearance.Shape, translate, scale, box) Then
+            If Not extractboundingbox(obj.Appearance.Shape, translate, scale, box) Then
                 Continue For
             End If
 
 
             Dim vclass As Integer
             Dim confidence As Single
-            If Not extractclass(uncertain.Appearance.[Class], vclass, confidence) Then
+            If Not extractclass(obj.Appearance.[Class], vclass, confidence) Then
                 Continue For
             End If
 
             ' Overrides the class only for a recognised vehicle type. Its likelihood replaces the
             ' confidence only when specified, and it is taken as given with no percent rescaling.
-            If uncertain.Appearance.VehicleInfo IsNot Nothing AndAlso uncertain.Appearance.VehicleInfo.Length > 0 Then
-                extractvehicletype(uncertain.Appearance.VehicleInfo(0), vclass, confidence)
+            If obj.Appearance.VehicleInfo IsNot Nothing AndAlso obj.Appearance.VehicleInfo.Length > 0 Then
+                extractvehicletype(obj.Appearance.VehicleInfo(0), vclass, confidence)
             End If
 
             ' Stays 0 when there is no colour information.
             Dim colors As Integer
-            If uncertain.Appearance.Color IsNot Nothing Then
-                extractcolor(uncertain.Appearance.Color, colors)
+            If obj.Appearance.Color IsNot Nothing Then
+                extractcolor(obj.Appearance.Color, colors)
             End If
 
-            Dim thatthing As New TrackedObject()
-            Dim thingid As Integer
-            If Not neuralobjecttranslator.TryGetValue(uncertain.ObjectId1, thingid) Then
-                thingid = getnewobjectid()
+            Dim tracked As New TrackedObject()
+            Dim trackobjectid As Integer
+            If Not neuralobjecttranslator.TryGetValue(obj.ObjectId1, trackobjectid) Then
+                trackobjectid = getnewobjectid()
                 ' The id pool is exhausted, so the remaining objects in this frame are not
                 ' reported.
-                If thingid = 0 Then
+                If trackobjectid = 0 Then
                     Exit For
                 End If
 
-                neuralobjecttranslator.Add(uncertain.ObjectId1, thingid)
+                neuralobjecttranslator.Add(obj.ObjectId1, trackobjectid)
             End If
 
-            If Not neuralobjecttracker.TryGetValue(thingid, track) Then
-                track = New TrackState With {.objectid = thingid, .objectidexternal = uncertain.ObjectId1}
-                neuralobjecttracker.Add(thingid, track)
+            If Not neuralobjecttracker.TryGetValue(trackobjectid, track) Then
+                track = New TrackState With {.objectid = trackobjectid, .objectidexternal = obj.ObjectId1}
+                neuralobjecttracker.Add(trackobjectid, track)
             End If
 
-            thatthing.id = thingid
-            thatthing.classid = vclass
-            thatthing.confidencefloat = confidence
+            tracked.id = trackobjectid
+            tracked.classid = vclass
+            tracked.confidencefloat = confidence
 
-            thatthing.boundingbox = box
-            thatthing.colors = colors
+            tracked.boundingbox = box
+            tracked.colors = colors
             ' Base point is the horizontal centre, 90% of the way down the box. Example: left
             ' 1000, width 2000, top 0, height 10000 gives (2000, 9000).
-            thatthing.basepoint.x = CInt(box.left + box.width / 2)
-            thatthing.basepoint.y = CInt(box.top + 9 * box.height / 10)
+            tracked.basepoint.x = CInt(box.left + box.width / 2)
+            tracked.basepoint.y = CInt(box.top + 9 * box.height / 10)
 
-            track.path.Add(New TimePoint(data.absolutetimestamp, thatthing.basepoint))
+            track.path.Add(New TimePoint(data.absolutetimestamp, tracked.basepoint))
             ' The copy includes the point just added.
-            thatthing.pathlist.AddRange(track.path)
+            tracked.pathlist.AddRange(track.path)
 
-            data.trackedobjects.Add(thatthing)
+            data.trackedobjects.Add(tracked)
         Next i
     End Sub
 
