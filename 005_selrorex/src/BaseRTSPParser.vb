@@ -2707,9 +2707,9 @@ Public Class BaseRTSPParser
 		Dim lineparts As String() = sdpline.Split(SPACER, StringSplitOptions.RemoveEmptyEntries)
 		If UBound(lineparts) < 3 Then Return False
 		If Not lineparts(2).ToUpperInvariant() = "RTP/AVP" Then Return False
-		Dim payloadate As Integer
-		If Not CommonShared.ParseValue(lineparts(3), payloadate) Then Return False
-		payload = payloadate
+		Dim payloadnumber As Integer
+		If Not CommonShared.ParseValue(lineparts(3), payloadnumber) Then Return False
+		payload = payloadnumber
 		Return True
 	End Function
 
@@ -2717,9 +2717,9 @@ Public Class BaseRTSPParser
 		Dim lineparts As String() = sdpline.Split(SPACER, StringSplitOptions.RemoveEmptyEntries)
 		If UBound(lineparts) < 3 Then Return False
 		If Not lineparts(2).ToUpperInvariant() = "RTP/AVP" Then Return False
-		Dim payloadate As Integer
-		If Not CommonShared.ParseValue(lineparts(3), payloadate) Then Return False
-		payload = payloadate
+		Dim payloadnumber As Integer
+		If Not CommonShared.ParseValue(lineparts(3), payloadnumber) Then Return False
+		payload = payloadnumber
 		Return True
 	End Function
 
@@ -2727,9 +2727,9 @@ Public Class BaseRTSPParser
 		Dim lineparts As String() = sdpline.Split(SPACER, StringSplitOptions.RemoveEmptyEntries)
 		If UBound(lineparts) < 3 Then Return False
 		If Not lineparts(2).ToUpperInvariant() = "RTP/AVP" Then Return False
-		Dim payloadate As Integer
-		If Not CommonShared.ParseValue(lineparts(3), payloadate) Then Return False
-		payload = payloadate
+		Dim payloadnumber As Integer
+		If Not CommonShared.ParseValue(lineparts(3), payloadnumber) Then Return False
+		payload = payloadnumber
 		Return True
 	End Function
 

@@ -226,14 +226,14 @@ Public Class VideoH265Receiver
                     Me.commitconfigurationdata()
                 End If
                 If (Me.h265configurationsize = -1) Then Exit Sub
-                Dim neeventseqsplitter As Byte() = New Byte(4 + nalsize) {}
-                neeventseqsplitter(2) = 1
-                BitHelper.ConvertBack2(neeventseqsplitter, 3, nalheader)
-                Buffer.BlockCopy(data, startindex, neeventseqsplitter, 5, nalsize)
+                Dim datapacket As Byte() = New Byte(4 + nalsize) {}
+                datapacket(2) = 1
+                BitHelper.ConvertBack2(datapacket, 3, nalheader)
+                Buffer.BlockCopy(data, startindex, datapacket, 5, nalsize)
                 If (Me.accnalulist.Count < VideoH265Receiver.MAXNALUNITS) Then
                     'add to the next frame together with other nal units
-                    Me.accnalulist.Add(neeventseqsplitter)
-                    Me.accnalusize += neeventseqsplitter.Length
+                    Me.accnalulist.Add(datapacket)
+                    Me.accnalusize += datapacket.Length
                 End If
             End If
         Else
