@@ -57,7 +57,7 @@ Public Class VideoH265Receiver
     Private sampledatasize As Integer
 
     Public Sub New(ByVal timer As MainTimer, ByVal state As MainRTSPState, ByVal ssrc As String, ByVal transport As RTPTransport, ByVal udpport As Integer, ByVal dynamicpayload As Integer, ByVal vpslist As List(Of Byte()), ByVal spslist As List(Of Byte()), ByVal ppslist As List(Of Byte()), ByVal width As Integer, ByVal height As Integer, ByVal initialclocktimestamp As Long)
-        MyBase.New(timer, state, ssrc, dynamicpayload, transport, udpport, 20, 90000, initialclocktimestamp)
+        MyBase.New(timer, state, ssrc, dynamicpayload, transport, udpport, 20, PAYLOADDEFAULTRTPFREQUENCY, initialclocktimestamp)
         ' Without a positive width the passed parameter sets are ignored and configuration comes
         ' from in-band units.
         If (width > 0) Then

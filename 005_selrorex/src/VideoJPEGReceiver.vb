@@ -607,7 +607,7 @@ Public Class VideoJPEGReceiver
             '' Create the sample and generate the resulting jpegbuffer
             '' --------------------------------------------------------
 
-            Dim jpegheadersize As Integer = Me.jpegheadersize + If(actualjpegrestartinterval > 0, 6, 0)
+            Dim jpegheadersize As Integer = Me.jpegheadersize + If(actualjpegrestartinterval > 0, JPEGDRIHEADER, 0)
 
             Dim endmarker As Boolean
 
