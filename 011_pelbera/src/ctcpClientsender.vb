@@ -109,7 +109,7 @@ Public Class cTCPClientSender
         If remotecloudserverid > 0 Then
             controlsenddata = New Byte(32) {}
             fillclientclouddata(controlsenddata, 0, remotecloudserverid)
-            offset = 16
+            offset = RANDOMSIZE
         End If
         controlsenddata(offset + 16) = connectiongroup
         controlsendsize = controlsenddata.Length
