@@ -199,7 +199,7 @@ Public Class VTrackObjectParser
 	
 	Private Function makerelative( ByVal value As Integer, ByVal absoluterange As Integer ) As Integer
 		Return _
-			CType( ( 100000 * ( CType( value, Double ) / CType( absoluterange, Double ) ) ), Integer )
+			CType( ( COORBASE * ( CType( value, Double ) / CType( absoluterange, Double ) ) ), Integer )
 	End Function
 	
 	Private Function iscoorrange( ByVal value As Integer ) As Boolean
