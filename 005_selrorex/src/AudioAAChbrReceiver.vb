@@ -158,7 +158,7 @@ Public Class AudioAAChbrReceiver
 #Region "Private Methods"
 
     Private Function createsample(framesize As Integer, ts As Long, td As Long) As MediaSample
-        Dim result As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, mediasubtype, CShort(0), 3 + framesize, ts, td)
+        Dim result As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, mediasubtype, 0, 3 + framesize, ts, td)
         result.samplebuffer(28) = 2
         Buffer.BlockCopy(configurationdata, 0, result.samplebuffer, 29, 2)
         Return result

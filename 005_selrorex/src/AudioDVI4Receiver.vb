@@ -37,7 +37,7 @@ Public Class AudioDVI4Receiver
         If packet.payloadsize > PAYLOADMAXSIZE Then Return
         Dim ts As Long, td As Long
         getrealtimestamps(packet.rtptimestamp, ts, td)
-        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, CShort(40), CShort(0), packet.payloadsize, ts, td)
+        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, 40, 0, packet.payloadsize, ts, td)
         Buffer.BlockCopy(packet.packetdata, packet.payloadoffset, sample.samplebuffer, 28, packet.payloadsize)
         firemediasample(sample)
     End Sub

@@ -42,7 +42,7 @@ Public Class AudioG726Receiver
         If packet.payloadsize > PAYLOADMAXSIZE Then Return
         Dim ts As Long, td As Long
         getrealtimestamps(packet.rtptimestamp, ts, td)
-        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, mediasubtype, CShort(0), packet.payloadsize, ts, td)
+        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, mediasubtype, 0, packet.payloadsize, ts, td)
         Buffer.BlockCopy(packet.packetdata, packet.payloadoffset, sample.samplebuffer, 28, packet.payloadsize)
         firemediasample(sample)
     End Sub

@@ -35,7 +35,7 @@ Public Class AudioPCMUReceiver
         If packet.payloadsize > PAYLOADMAXSIZE Then Return
         Dim ts As Long, td As Long
         getrealtimestamps(packet.rtptimestamp, ts, td)
-        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, CShort(10), CShort(0), packet.payloadsize, ts, td)
+        Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, 10, 0, packet.payloadsize, ts, td)
         Buffer.BlockCopy(packet.packetdata, packet.payloadoffset, sample.samplebuffer, 28, packet.payloadsize)
         firemediasample(sample)
     End Sub

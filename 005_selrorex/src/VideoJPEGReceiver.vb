@@ -480,7 +480,7 @@ Public Class VideoJPEGReceiver
 
             ' Each precision bit selects a 16-bit table of 128 bytes instead of 64. Both 8-bit
             ' gives 128 bytes in total; both 16-bit gives 256.
-            tblsize = CType(If(qMDT1, 128, 64) + If(qMDT2, 128, 64), Integer)
+            tblsize = If(qMDT1, 128, 64) + If(qMDT2, 128, 64)
 
             If (packet.payloadsize < readoffset - packet.payloadoffset + tblsize) Then
                 '' reset current offset
