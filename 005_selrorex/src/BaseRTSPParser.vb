@@ -2306,54 +2306,54 @@ Public Class BaseRTSPParser
 	''' set, and sendcontrolcommand uses Digest first.
 	''' </summary>
 	Private Function parseauthenticationheaders(rtspstate As MainRTSPState, response As String) As Boolean
-		Dim returner As Boolean
+		Dim result As Boolean
 		Dim located As Integer = response.IndexOf("WWW-Authenticate:", StringComparison.OrdinalIgnoreCase)
 		While located > -1
 			Dim delimited As Integer = response.IndexOfAny(DELIMITERS, located)
-			If delimited = -1 Then Return returner
+			If delimited = -1 Then Return result
 			Dim headerline As String = response.Substring(located, delimited - located)
 			Dim headerparts As String() = headerline.Split(SPACER, StringSplitOptions.RemoveEmptyEntries)
-			If UBound(headerparts) < 1 Then Return returner
+			If UBound(headerparts) < 1 Then Return result
 			Select Case headerparts(1).ToUpperInvariant()
 				Case "BASIC"
-					If UBound(headerparts) < 2 Then Return returner
+					If UBound(headerparts) < 2 Then Return result
 					' Basic requires realm= as the third token.
-					If Not headerparts(2).StartsWith("realm=", StringComparison.OrdinalIgnoreCase) Then Return returner
+					If Not headerparts(2).StartsWith("realm=", StringComparison.OrdinalIgnoreCase) Then Return result
 					rtspstate.basicauth = True
-					returner = True
+					result = True
 				Case "DIGEST"
-					Dim firstdigit As Integer = 0
-					Dim lastdigit As Integer = 0
-					firstdigit = headerline.IndexOf("nonce=" + ChrW(34), StringComparison.OrdinalIgnoreCase)
-					If firstdigit = -1 Then Return returner
+					Dim keyindex As Integer = 0
+					Dim quoteindex As Integer = 0
+					keyindex = headerline.IndexOf("nonce=" + ChrW(34), StringComparison.OrdinalIgnoreCase)
+					If keyindex = -1 Then Return result
 					' 7 is the length of nonce=" and also of realm="; the 8 below is the length of
 					' opaque=".
-					lastdigit = headerline.IndexOf(ChrW(34), firstdigit + 7)
-					If lastdigit = -1 Then Return returner
-					rtspstate.digestnonce = headerline.Substring(firstdigit + 7, lastdigit - firstdigit - 7)
-					firstdigit = headerline.IndexOf("realm=" + ChrW(34), StringComparison.OrdinalIgnoreCase)
-					If firstdigit = -1 Then Return returner
-					lastdigit = headerline.IndexOf(ChrW(34), firstdigit + 7)
-					If lastdigit = -1 Then Return returner
-					rtspstate.digestrealm = headerline.Substring(firstdigit + 7, lastdigit - firstdigit - 7)
+					quoteindex = headerline.IndexOf(ChrW(34), keyindex + 7)
+					If quoteindex = -1 Then Return result
+					rtspstate.digestnonce = headerline.Substring(keyindex + 7, quoteindex - keyindex - 7)
+					keyindex = headerline.IndexOf("realm=" + ChrW(34), StringComparison.OrdinalIgnoreCase)
+					If keyindex = -1 Then Return result
+					quoteindex = headerline.IndexOf(ChrW(34), keyindex + 7)
+					If quoteindex = -1 Then Return result
+					rtspstate.digestrealm = headerline.Substring(keyindex + 7, quoteindex - keyindex - 7)
 					rtspstate.digestauth = True
 					' These are the digest uris for RTSP requests and for tunnel GET and POST
 					' requests; sendcontrolcommand picks one per command.
 					rtspstate.digestrtspuri = RTSPPROTOCOL + rtsphost + rtspstate.rtsppath
 					rtspstate.digesthttpuri = HTTPPROTOCOL + rtsphost + rtspstate.rtsppath
-					returner = True
-					firstdigit = headerline.IndexOf("opaque=" + ChrW(34), StringComparison.OrdinalIgnoreCase)
-					If firstdigit > -1 Then
-						lastdigit = headerline.IndexOf(ChrW(34), firstdigit + 8)
-						If lastdigit > -1 Then
-							rtspstate.digestopaque = headerline.Substring(firstdigit + 8, lastdigit - firstdigit - 8)
+					result = True
+					keyindex = headerline.IndexOf("opaque=" + ChrW(34), StringComparison.OrdinalIgnoreCase)
+					If keyindex > -1 Then
+						quoteindex = headerline.IndexOf(ChrW(34), keyindex + 8)
+						If quoteindex > -1 Then
+							rtspstate.digestopaque = headerline.Substring(keyindex + 8, quoteindex - keyindex - 8)
 						End If
 					End If
 			End Select
 			located = response.IndexOf("WWW-Authenticate:", delimited, StringComparison.OrdinalIgnoreCase)
 		End While
 
-		Return returner
+		Return result
 	End Function
 
 	Private Function parsestatusline(response As String, protocol As String, ByRef responsecode As Integer) As Boolean
@@ -2385,11 +2385,11 @@ Public Class BaseRTSPParser
 	End Function
 
 	Private Function tohexstring(data As Byte()) As String
-		Dim returner As String = ""
+		Dim result As String = ""
 		For k As Integer = 0 To data.Length - 1
-			returner += data(k).ToString("x2")
+			result += data(k).ToString("x2")
 		Next
-		Return returner
+		Return result
 	End Function
 
 	''' <summary>
@@ -2806,7 +2806,7 @@ Public Class BaseRTSPParser
 	''' numbering.
 	''' </summary>
 	Private Function composetransportline(rtspstate As MainRTSPState) As String
-		Dim returner As String = "Transport: "
+		Dim result As String = "Transport: "
 
 		If (rtsptransport And RTPTransport.RTPOVERUDP) = RTPTransport.RTPOVERUDP Then
 			Dim commstring As String
@@ -2844,7 +2844,7 @@ Public Class BaseRTSPParser
 			End If
 			commstring = "RTP/AVP;unicast;client_port=" + Converter.ToString(rtsprtpports(rtpindex)) + "-" + Converter.ToString(rtsprtpports(rtpindex + 1))
 
-			returner += commstring
+			result += commstring
 		Else
 			' Interleaved back channel audio gets channels 0-1, because the back channel never
 			' sets up video.
@@ -2864,10 +2864,10 @@ Public Class BaseRTSPParser
 				End Select
 			End If
 
-			returner += "RTP/AVP/TCP;unicast;interleaved=" + commstring
+			result += "RTP/AVP/TCP;unicast;interleaved=" + commstring
 		End If
 
-		Return returner
+		Return result
 	End Function
 
 	Private Function parsertspsession(response As String, ByRef session As String) As Boolean
@@ -3121,15 +3121,15 @@ Public Class BaseRTSPParser
 		If located = -1 Then Return False
 		Dim delimited As Integer = source.IndexOf(";"c, located)
 
-		Dim termedvalue As String
+		Dim parametervalue As String
 		If delimited = -1 Then
-			termedvalue = source.Substring(located + parameter.Length + 1).Trim()
+			parametervalue = source.Substring(located + parameter.Length + 1).Trim()
 		Else
-			termedvalue = source.Substring(located + parameter.Length + 1, delimited - located - parameter.Length - 1).Trim()
+			parametervalue = source.Substring(located + parameter.Length + 1, delimited - located - parameter.Length - 1).Trim()
 		End If
 
-		If termedvalue = "" Then Return False
-		value = termedvalue
+		If parametervalue = "" Then Return False
+		value = parametervalue
 		Return True
 	End Function
 
@@ -3249,10 +3249,10 @@ Public Class BaseRTSPParser
 			Next
 		End If
 
-		Dim taginquiries As String = ""
+		Dim parametervalue As String = ""
 
-		parseparameter(rtspstate.videofmtp, "tx-mode", taginquiries)
-		Select Case taginquiries
+		parseparameter(rtspstate.videofmtp, "tx-mode", parametervalue)
+		Select Case parametervalue
 			Case "SRST"
 				rtspstate.videoh265transmissionmode = 0
 			Case "MRST"
@@ -3266,13 +3266,13 @@ Public Class BaseRTSPParser
 		' sprop-max-don-diff also fails below.
 		If rtspstate.videoh265transmissionmode > 0 Then Return False
 
-		Dim givenquantity As Integer
-		parseparameter(rtspstate.videofmtp, "sprop-max-don-diff", taginquiries)
+		Dim maxdondiff As Integer
+		parseparameter(rtspstate.videofmtp, "sprop-max-don-diff", parametervalue)
 		rtspstate.videoh265maxdondiff = 0
-		If taginquiries <> "" Then
-			If CommonShared.ParseValue(taginquiries, givenquantity) Then
-				If givenquantity <= 32767 Then
-					rtspstate.videoh265maxdondiff = givenquantity
+		If parametervalue <> "" Then
+			If CommonShared.ParseValue(parametervalue, maxdondiff) Then
+				If maxdondiff <= 32767 Then
+					rtspstate.videoh265maxdondiff = maxdondiff
 				End If
 			End If
 		End If

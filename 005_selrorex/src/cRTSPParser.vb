@@ -313,7 +313,7 @@ Public Class cRTSPParser
 #Region "Core routines"
     Private Sub parseaddress1(ByVal address As String)
         Dim proxyname As String = ""
-        Dim porter As Integer
+        Dim netport As Integer
         Dim index1 As Integer = address.IndexOf("/"c, RTSPPROTOCOL.Length)
         If index1 = -1 Then
             rtsphost = address.Substring(RTSPPROTOCOL.Length)
@@ -322,12 +322,12 @@ Public Class cRTSPParser
             rtsphost = address.Substring(RTSPPROTOCOL.Length, index1 - RTSPPROTOCOL.Length)
             rtsppath1 = address.Substring(index1)
         End If
-        porter = cCommon.GetNetworkPort(rtsphost, proxyname)
-        If porter > 0 Then
+        netport = cCommon.GetNetworkPort(rtsphost, proxyname)
+        If netport > 0 Then
             rtsphost = proxyname
             If rtspaddress1.StartsWith(HTTPPROTOCOL, StringComparison.OrdinalIgnoreCase) Then
             Else
-                rtspport = porter
+                rtspport = netport
             End If
         End If
         ' '[proxy]' is 7 characters long, and the sessions then use mProxy.proxy.
