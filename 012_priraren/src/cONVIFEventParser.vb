@@ -179,7 +179,7 @@ Public Class cONVIFEventParser
         Dim attributeindex As Integer
         Dim updatedpath As String
         Dim workvalue As String
-        Dim mediaquality As Integer
+        Dim itemtype As Integer
 
         If worknode Is Nothing Then Exit Sub
 
@@ -216,16 +216,16 @@ Public Class cONVIFEventParser
             worknode = worknode.ChildNodes(0)
             If worknode.HasChildNodes = True Then
                 For parameterindex = 0 To worknode.ChildNodes.Count - 1
-                    mediaquality = 0
+                    itemtype = 0
                     If worknode.ChildNodes(parameterindex).LocalName = "Source" Then
-                        mediaquality = 1
+                        itemtype = 1
                     End If
 
                     If worknode.ChildNodes(parameterindex).LocalName = "Data" Then
-                        mediaquality = 2
+                        itemtype = 2
                     End If
 
-                    If mediaquality > 0 AndAlso worknode.ChildNodes(parameterindex).HasChildNodes = True Then
+                    If itemtype > 0 AndAlso worknode.ChildNodes(parameterindex).HasChildNodes = True Then
                         For childindex = 0 To worknode.ChildNodes(parameterindex).ChildNodes.Count - 1
                             targetnode = worknode.ChildNodes(parameterindex).ChildNodes(childindex)
                             If targetnode.LocalName = "SimpleItemDescription" Then
@@ -239,7 +239,7 @@ Public Class cONVIFEventParser
                                             Continue For
                                         End If
 
-                                        If mediaquality = 1 Then 'check appropriate source
+                                        If itemtype = 1 Then 'check appropriate source
                                             If newentry.sourceparameters.Count < MAXPARAMETERS Then
                                                 If newentry.sourceparameters.ContainsKey(namevalue) = False Then
                                                     newentry.sourceparameters.Add(namevalue, belnotec.DynamicEventItem.FromNames(namevalue, namevalue))
