@@ -57,7 +57,7 @@ Public Class VideoH265Receiver
     Private sampledatasize As Integer
 
     Public Sub New(ByVal timer As MainTimer, ByVal state As MainRTSPState, ByVal ssrc As String, ByVal transport As RTPTransport, ByVal udpport As Integer, ByVal dynamicpayload As Integer, ByVal vpslist As List(Of Byte()), ByVal spslist As List(Of Byte()), ByVal ppslist As List(Of Byte()), ByVal width As Integer, ByVal height As Integer, ByVal initialclocktimestamp As Long)
-        MyBase.New(timer, state, ssrc, dynamicpayload, transport, udpport, 20, 90000, initialclocktimestamp)
+        MyBase.New(timer, state, ssrc, dynamicpayload, transport, udpport, 20, PAYLOADDEFAULTRTPFREQUENCY, initialclocktimestamp)
         ' Without a positive width the passed parameter sets are ignored and configuration comes
         ' from in-band units.
         If (width > 0) Then
@@ -226,14 +226,14 @@ Public Class VideoH265Receiver
                     Me.commitconfigurationdata()
                 End If
                 If (Me.h265configurationsize = -1) Then Exit Sub
-                Dim neeventseqsplitter As Byte() = New Byte(4 + nalsize) {}
-                neeventseqsplitter(2) = 1
-                BitHelper.ConvertBack2(neeventseqsplitter, 3, nalheader)
-                Buffer.BlockCopy(data, startindex, neeventseqsplitter, 5, nalsize)
+                Dim datapacket As Byte() = New Byte(4 + nalsize) {}
+                datapacket(2) = 1
+                BitHelper.ConvertBack2(datapacket, 3, nalheader)
+                Buffer.BlockCopy(data, startindex, datapacket, 5, nalsize)
                 If (Me.accnalulist.Count < VideoH265Receiver.MAXNALUNITS) Then
                     'add to the next frame together with other nal units
-                    Me.accnalulist.Add(neeventseqsplitter)
-                    Me.accnalusize += neeventseqsplitter.Length
+                    Me.accnalulist.Add(datapacket)
+                    Me.accnalusize += datapacket.Length
                 End If
             End If
         Else

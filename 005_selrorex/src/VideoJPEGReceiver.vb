@@ -480,7 +480,7 @@ Public Class VideoJPEGReceiver
 
             ' Each precision bit selects a 16-bit table of 128 bytes instead of 64. Both 8-bit
             ' gives 128 bytes in total; both 16-bit gives 256.
-            tblsize = CType(If(qMDT1, 128, 64) + If(qMDT2, 128, 64), Integer)
+            tblsize = If(qMDT1, 128, 64) + If(qMDT2, 128, 64)
 
             If (packet.payloadsize < readoffset - packet.payloadoffset + tblsize) Then
                 '' reset current offset
@@ -607,7 +607,7 @@ Public Class VideoJPEGReceiver
             '' Create the sample and generate the resulting jpegbuffer
             '' --------------------------------------------------------
 
-            Dim jpegheadersize As Integer = Me.jpegheadersize + If(actualjpegrestartinterval > 0, 6, 0)
+            Dim jpegheadersize As Integer = Me.jpegheadersize + If(actualjpegrestartinterval > 0, JPEGDRIHEADER, 0)
 
             Dim endmarker As Boolean
 
