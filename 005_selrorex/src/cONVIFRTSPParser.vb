@@ -140,7 +140,7 @@ Public Class cONVIFRTSPParser
         GetNetworkPort(onvifaddress, httpsaddress)
 
         'namespace OnvifProfileS of OnvifProfileT
-        Dim profile As soldeRex
+        Dim profile As cOnvifClientProtocol
         If onvifmediaservice = 0 Then
             onvifmedia1 = New OnvifProfileS.MediaBinding
             AddHandler onvifmedia1.GetStreamUriCompleted, AddressOf onvifmediagetstreamuricallback

@@ -7,7 +7,7 @@ namespace OnvifProfileS
     using System.Xml.Serialization;
     
     
-    public partial class DeviceBinding : soldeRex {
+    public partial class DeviceBinding : cOnvifClientProtocol {
         
         public event GetUsersCompletedEventHandler GetUsersCompleted {
             add { ey += value; }

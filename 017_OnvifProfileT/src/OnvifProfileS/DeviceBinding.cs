@@ -10,7 +10,7 @@ namespace OnvifProfileS {
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     [System.Web.Services.WebServiceBindingAttribute(Name="DeviceBinding", Namespace="http://www.onvif.org/ver10/device/wsdl")]
     [System.Xml.Serialization.XmlIncludeAttribute(typeof(DeviceEntity))]
-    public partial class DeviceBinding : soldeRex {
+    public partial class DeviceBinding : cOnvifClientProtocol {
         
         private System.Threading.SendOrPostCallback GetDeviceInformationOperationCompleted;
         

@@ -6,7 +6,7 @@ namespace OnvifProfileS {
     using Microsoft.Web.Services3.Messaging;
     using System.Web.Services;
 
-    public partial class MediaBinding : soldeRex {
+    public partial class MediaBinding : cOnvifClientProtocol {
 
         public event RemoveMetadataConfigurationCompletedEventHandler RemoveMetadataConfigurationCompleted {
             add { hv += value; }

@@ -12,7 +12,7 @@ namespace OnvifProfileS {
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     [System.Web.Services.WebServiceBindingAttribute(Name="MediaBinding", Namespace="http://www.onvif.org/ver10/media/wsdl")]
     [System.Xml.Serialization.XmlIncludeAttribute(typeof(ConfigurationEntity))]
-    public partial class MediaBinding : soldeRex {
+    public partial class MediaBinding : cOnvifClientProtocol {
         
         private System.Threading.SendOrPostCallback GetVideoSourcesOperationCompleted;
         

@@ -10,7 +10,7 @@ namespace OnvifProfileS {
     [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42")]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     [System.Web.Services.WebServiceBindingAttribute(Name="PTZBinding", Namespace="http://www.onvif.org/ver10/ptz/wsdl")]
-    public class PTZ : soldeRex {
+    public class PTZ : cOnvifClientProtocol {
         
         private System.Threading.SendOrPostCallback GetNodesOperationCompleted;
         

@@ -1,5 +1,5 @@
 namespace OnvifProfileT {
-    public partial class DeviceBinding : soldeRex{
+    public partial class DeviceBinding : cOnvifClientProtocol{
         
         public event SetNetworkDefaultGatewayCompletedEventHandler SetNetworkDefaultGatewayCompleted;
 

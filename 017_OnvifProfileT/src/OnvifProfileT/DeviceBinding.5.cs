@@ -7,7 +7,7 @@ using System.CodeDom.Compiler;
 
 namespace OnvifProfileT {
 
-    public partial class DeviceBinding : soldeRex {
+    public partial class DeviceBinding : cOnvifClientProtocol {
         [SoapDocumentMethodAttribute("http://www.onvif.org/ver10/device/wsdl/UpgradeSystemFirmware", RequestNamespace="http://www.onvif.org/ver10/device/wsdl", ResponseNamespace="http://www.onvif.org/ver10/device/wsdl", Use=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle=SoapParameterStyle.Wrapped)] 
         [return: XmlElementAttribute("Message")]
         public string UpgradeSystemFirmware(AttachmentData Firmware) {

@@ -11,7 +11,7 @@ namespace OnvifProfileT {
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     [System.Web.Services.WebServiceBindingAttribute(Name="DeviceBinding", Namespace="http://www.onvif.org/ver10/device/wsdl")]
     [System.Xml.Serialization.XmlIncludeAttribute(typeof(DeviceEntity))]
-    public partial class DeviceBinding : soldeRex {
+    public partial class DeviceBinding : cOnvifClientProtocol {
 
         private System.Threading.SendOrPostCallback GetServicesOperationCompleted;
 

@@ -10,7 +10,7 @@ namespace OnvifProfileT {
     [System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.3038")]
     [System.ComponentModel.DesignerCategoryAttribute("code")]
     [System.Web.Services.WebServiceBindingAttribute(Name="Media2Binding", Namespace="http://www.onvif.org/ver20/media/wsdl")]
-    public class Media2Binding : soldeRex {
+    public class Media2Binding : cOnvifClientProtocol {
         
         private System.Threading.SendOrPostCallback GetServiceCapabilitiesOperationCompleted;
         

@@ -4,7 +4,7 @@ using System.Net.Security;
 using Microsoft.Web.Services3;
 using System.Threading;
 
-public class soldeRex : WebServicesClientProtocol
+public class cOnvifClientProtocol : WebServicesClientProtocol
 {
     const int MAXDURATIONINTERVAL = 60000;
 
