@@ -83,9 +83,9 @@ namespace talrito
         return false;
       }
 
-      width = (int)BitConverter.ToInt32(bitmapdata, 18);
-      height = (int)BitConverter.ToInt32(bitmapdata, 22);
-      bitcount = (int)BitConverter.ToInt16(bitmapdata, 28);
+      width = BitConverter.ToInt32(bitmapdata, 18);
+      height = BitConverter.ToInt32(bitmapdata, 22);
+      bitcount = BitConverter.ToInt16(bitmapdata, 28);
       
       if (width < 0 || height == int.MinValue)
       {
