@@ -246,7 +246,7 @@ namespace talrito
         Buffer.BlockCopy(BitConverter.GetBytes(offset), 0, bitmapdatabuffer, 10, sizeof(Int32));
 
         // 14-54 image header
-        Buffer.BlockCopy(BitConverter.GetBytes(VABitmap.BITMAPINFOHEADERSIZE), 0, bitmapdatabuffer, 14, sizeof(Int32));
+        Buffer.BlockCopy(BitConverter.GetBytes(VABitmap.BITMAPINFOHEADERSIZE), 0, bitmapdatabuffer, VABitmap.BITMAPFILEHEADERSIZE, sizeof(Int32));
         Buffer.BlockCopy(BitConverter.GetBytes(this.actualblockwidth), 0, bitmapdatabuffer, 18, sizeof(Int32));
         Buffer.BlockCopy(BitConverter.GetBytes(this.actualorientation * this.actualblockheight), 0, bitmapdatabuffer, 22, sizeof(Int32));
         Buffer.BlockCopy(BitConverter.GetBytes((short)1), 0, bitmapdatabuffer, 26, sizeof(Int16));
