@@ -53,7 +53,7 @@ namespace telnotro
             }
             long samplepointer = 0;
             int sampledatasize = 0;
-            audioplayer.RenderMPEGAudioSampleDec(sample.samplebuffer, sample.datasize - 28, 28, sample.absolutetimestamp, ref samplepointer, ref sampledatasize);
+            audioplayer.RenderMPEGAudioSampleDec(sample.samplebuffer, sample.datasize - MediaSample.HEADERSIZE, MediaSample.HEADERSIZE, sample.absolutetimestamp, ref samplepointer, ref sampledatasize);
             if (sampledatasize == 0)
             {
                 return null;
@@ -133,7 +133,7 @@ namespace telnotro
             if (decodermode == ACMWRAPPER_OPEN_MODE.ACM_ANY_AC3)
                 inputdatasize = 0; // actual value ignored
             else
-                inputdatasize = audiosamplesize - 28;
+                inputdatasize = audiosamplesize - MediaSample.HEADERSIZE;
             int retcode = audioplayer.Open(decodermode, audiosubtype, inputdatasize, 1);
             audiostatus = (retcode == (int)ACMWRAPPER_ERRORS.NOERROR);
         }

@@ -82,7 +82,7 @@ namespace telnotro
             // delete old buffers (after 8 seconds of no usage)
             bufferlist.RemoveAll(delegate (BufferState buffer)
             {
-                return (buffer.bufferrefcount == 0 && ((timestamp - buffer.buffertimestamp) / 10000) > RECLAIMINTERVAL);
+                return (buffer.bufferrefcount == 0 && ((timestamp - buffer.buffertimestamp) / System.TimeSpan.TicksPerMillisecond) > RECLAIMINTERVAL);
             });
             bufferhandle.Set(); // unlock
         }

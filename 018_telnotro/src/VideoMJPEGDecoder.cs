@@ -36,7 +36,7 @@ namespace telnotro
             int datasize = 0;
             try
             {
-                videoviewer.RenderMJPEGSampleDec1Flip(sample.samplebuffer, sample.mediasize - 28, 28, 0, ref width, ref height, ref infopointer, ref datapointer, ref datasize, 0);
+                videoviewer.RenderMJPEGSampleDec1Flip(sample.samplebuffer, sample.mediasize - MediaSample.HEADERSIZE, MediaSample.HEADERSIZE, 0, ref width, ref height, ref infopointer, ref datapointer, ref datasize, 0);
             }
             catch
             {
@@ -61,8 +61,8 @@ namespace telnotro
             // 14 bytes of bitmapfileheader +
             // 40 bytes of bitmapinfoheader +
             // actual decoded data size.
-            int fullsize = 14 + 40 + output.datasize; // size of final bmp
-            int bufferdataoffset = 14 + 40;
+            int fullsize = Constants.BITMAPFILEHEADERSIZE + Constants.BITMAPINFOHEADERSIZE + output.datasize; // size of final bmp
+            int bufferdataoffset = Constants.BITMAPFILEHEADERSIZE + Constants.BITMAPINFOHEADERSIZE;
             BufferState buffer = bufferrecycler.GetBuffer(fullsize);
             // bitmapfileheader:
             // WORD: bfType
@@ -77,7 +77,7 @@ namespace telnotro
             // 4 bytes: bfOffBits
             Buffer.BlockCopy(BitConverter.GetBytes(bufferdataoffset), 0, buffer.bufferdata, 10, 4);
             // bitmapinfoheader:
-            Marshal.Copy(output.infopointer, buffer.bufferdata, 14, 40);
+            Marshal.Copy(output.infopointer, buffer.bufferdata, Constants.BITMAPFILEHEADERSIZE, Constants.BITMAPINFOHEADERSIZE);
             // bitmapdata:
             Marshal.Copy(output.datapointer, buffer.bufferdata, bufferdataoffset, output.datasize);
             return buffer;

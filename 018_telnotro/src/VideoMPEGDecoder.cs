@@ -95,7 +95,7 @@ namespace telnotro
         {
             PointerState output = new PointerState();
             // read sample values:
-            int samplesize = 28;
+            int samplesize = MediaSample.HEADERSIZE;
             SAMPLEVIDEOTYPE videotype = MediaSample.GetVideoType(sample.mediasubtype);
             if ((int)videotype != currentmediatype.mediatypeid)
             {
@@ -189,8 +189,8 @@ namespace telnotro
             // 14 bytes of bitmapfileheader +
             // 40 bytes of bitmapinfoheader +
             // actual decoded data size.
-            int fullsize = 14 + 40 + output.datasize; // size of final bmp
-            int bufferdataoffset = 14 + 40;
+            int fullsize = Constants.BITMAPFILEHEADERSIZE + Constants.BITMAPINFOHEADERSIZE + output.datasize; // size of final bmp
+            int bufferdataoffset = Constants.BITMAPFILEHEADERSIZE + Constants.BITMAPINFOHEADERSIZE;
             BufferState buffer = bufferrecycler.GetBuffer(fullsize);
             // bitmapfileheader:
             // WORD: bfType
@@ -205,7 +205,7 @@ namespace telnotro
             // 4 bytes: bfOffBits
             Buffer.BlockCopy(BitConverter.GetBytes(bufferdataoffset), 0, buffer.bufferdata, 10, 4);
             // bitmapinfoheader:
-            Marshal.Copy(output.infopointer, buffer.bufferdata, 14, 40);
+            Marshal.Copy(output.infopointer, buffer.bufferdata, Constants.BITMAPFILEHEADERSIZE, Constants.BITMAPINFOHEADERSIZE);
             // bitmapdata:
             Marshal.Copy(output.datapointer, buffer.bufferdata, bufferdataoffset, output.datasize);
             return buffer;

@@ -169,7 +169,7 @@ public BufferState DecodeSampleBitmap(int headeroffset, short samplesubtype, sho
 	this.decodedbitmap.bufferdata[9] = (byte)0;
 	Buffer.BlockCopy(BitConverter.GetBytes(recomputedsize), 0, this.decodedbitmap.bufferdata, 2, 4);
 	Buffer.BlockCopy(BitConverter.GetBytes(datastartindex), 0, this.decodedbitmap.bufferdata, 10, 4);
-	Marshal.Copy(donepointerstate.infopointer, this.decodedbitmap.bufferdata, 14, 40);
+	Marshal.Copy(donepointerstate.infopointer, this.decodedbitmap.bufferdata, Constants.BITMAPFILEHEADERSIZE, Constants.BITMAPINFOHEADERSIZE);
 	Marshal.Copy(donepointerstate.datapointer, this.decodedbitmap.bufferdata, datastartindex, donepointerstate.datasize);
 	return this.decodedbitmap;
 	}
