@@ -179,8 +179,8 @@ public BufferState DecodeSampleBitmap(int headeroffset, short samplesubtype, sho
 void opencore() {
 	byte[] mediadata;
 	int mediadatasize;
-	SAMPLEVIDEOTYPE tmp1;
-	int tmp2, tmp3;
+	SAMPLEVIDEOTYPE videotype;
+	int videowidth, videoheight;
 	int bitrate;
 	sSize size;
 	float aspectratio;
@@ -195,31 +195,31 @@ void opencore() {
 			mediadata = cStreamCompress.Decompress(this.actualmediatype.mediatypedata, 0, ref mediadatasize);
 			break;
 		case 100:	/// 복 - 44바이트 이상
-			tmp1 = 0; tmp2 = 0; tmp3 = 0;
+			videotype = 0; videowidth = 0; videoheight = 0;
 			bitrate = 10000000;
-			cCommon.ParseShortMediaTypeData(this.actualmediatype.mediatypedata, ref tmp1, ref tmp2, ref tmp3);
-			switch(tmp1) {
+			cCommon.ParseShortMediaTypeData(this.actualmediatype.mediatypedata, ref videotype, ref videowidth, ref videoheight);
+			switch(videotype) {
 				case SAMPLEVIDEOTYPE.VTH264:
-					this.configureH264(tmp2, tmp3, ref bitrate);
+					this.configureH264(videowidth, videoheight, ref bitrate);
 					break;
 				case SAMPLEVIDEOTYPE.VTH265:
-					this.configureH265(tmp2, tmp3, ref bitrate);
+					this.configureH265(videowidth, videoheight, ref bitrate);
 					break;
 				case SAMPLEVIDEOTYPE.VTMJPG:
-					this.configureMJPG(tmp2, tmp3, ref bitrate, false);
+					this.configureMJPG(videowidth, videoheight, ref bitrate, false);
 					break;
 				}
 			size = this.optiontargetsize;
 			if(size.width > 0 && size.height == 0) {
-				if(tmp3 >= tmp2) {
+				if(videoheight >= videowidth) {
 					size.height = size.width;
 					}
 				else {
-					aspectratio = (float)tmp2 / (float)tmp3;
+					aspectratio = (float)videowidth / (float)videoheight;
 					size.height = (int)Math.Round((double)((float)size.width / aspectratio));
 					}
 				}
-			mediadatasize = cCommon.CreateLongMediaTypeData(ref mediadata, tmp1, tmp2, tmp3, bitrate, size);
+			mediadatasize = cCommon.CreateLongMediaTypeData(ref mediadata, videotype, videowidth, videoheight, bitrate, size);
 			break;
 		}
 	val_opencore = this.coreviewer.Open3(0, this.actualmediatype.mediatypeid, this.colorspace, 0, mediadata, mediadatasize, 0, 0, ref width, ref height);
@@ -247,7 +247,7 @@ void configureH264(int videowidth, int videoheight, ref int bitrate) {
 	int testcodec = 0;
 	int testscale = 1;
 	int index = 0;
-	bool __ignore = false;
+	bool rateoverride = false;
 	this.colorspace = 0;
 	if((this.optionusegpu == 1 && this.optionhighfps == 1) || this.optionusegpu == 2) {
 		if(videowidth >= this.optiongpuwidth || videoheight >= this.optiongpuheight) {
@@ -264,11 +264,11 @@ void configureH264(int videowidth, int videoheight, ref int bitrate) {
 				testcodec = unit.options;
 				if(!this.optiontargetsize.IsEmpty()) testcodec |= 0x8;
 				index = unit.index;
-				__ignore = true;
+				rateoverride = true;
 				}
 			}
 		}
-	if(__ignore) bitrate = this.gpumanager.GetBitrateForDecoder(usegpu, testcodec, testscale, index);
+	if(rateoverride) bitrate = this.gpumanager.GetBitrateForDecoder(usegpu, testcodec, testscale, index);
 	}
 
 
@@ -278,7 +278,7 @@ void configureH265(int videowidth, int videoheight, ref int bitrate) {
 	int testcodec = 0;
 	int testscale = 1;
 	int index = 0;
-	bool __ignore = false;
+	bool rateoverride = false;
 	cGPUUnit unit = this.gpumanager.GetUnitDynamic(SAMPLEVIDEOTYPE.VTH265, false, false);
 	if(unit.code == "I") {
 		this.colorspace = 0;
@@ -289,9 +289,9 @@ void configureH265(int videowidth, int videoheight, ref int bitrate) {
 		usegpu = 2;
 		testcodec = unit.options;
 		index = unit.index;
-		__ignore = true;
+		rateoverride = true;
 		}
-	if(__ignore) bitrate = this.gpumanager.GetBitrateForDecoder(usegpu, testcodec, testscale, index);
+	if(rateoverride) bitrate = this.gpumanager.GetBitrateForDecoder(usegpu, testcodec, testscale, index);
 	}
 
 
@@ -302,7 +302,7 @@ void configureMJPG(int videowidth, int videoheight, ref int bitrate, bool test) 
 	int testcodec = 0;
 	int testscale = 1;
 	int index = 0;
-	bool __ignore = false;
+	bool rateoverride = false;
 	if((this.optionusegpu == 1 && this.optionhighfps == 1) || this.optionusegpu == 2 || test == false) {	/// opencore를 통하지 않을 경우는 무조건 GPU를 검사한다
 		if(videowidth >= this.optiongpuwidth || videoheight >= this.optiongpuheight || test == false) {
 			cGPUUnit unit;
@@ -317,11 +317,11 @@ void configureMJPG(int videowidth, int videoheight, ref int bitrate, bool test) 
 				testcodec |= 0x2;
 				if(!this.optiontargetsize.IsEmpty()) testcodec |= 0x8;
 				index = unit.index;
-				__ignore = true;
+				rateoverride = true;
 				}
 			}
 		}
-	if(__ignore) bitrate = this.gpumanager.GetBitrateForDecoder(usegpu, testcodec, testscale, index);
+	if(rateoverride) bitrate = this.gpumanager.GetBitrateForDecoder(usegpu, testcodec, testscale, index);
 	}
 }
 }
