@@ -387,8 +387,7 @@ namespace drasario
             int validate = 0;
             while (true)
             {
-                System.Threading.WaitHandle[] handles2 = handles;
-                if (System.Threading.WaitHandle.WaitAny(handles2) == 0)
+                if (System.Threading.WaitHandle.WaitAny(handles) == 0)
                     break;
                 threadstate.queuehandle.WaitOne();
                 LPRDataState datastate = threadstate.dataqueue.Dequeue();
