@@ -490,16 +490,16 @@ namespace drasario
         {
             if (mask == null)
                 return null;
-            bool noMask = false;
+            bool hasmask = false;
             for (int a = 0; a < MASKBYTESIZE; a++)
             {
                 if (mask[a] != 0xff)
                 {
-                    noMask = true;
+                    hasmask = true;
                     break;
                 }
             }
-            if (!noMask)
+            if (!hasmask)
                 return null;
             bool[] boolmask = new bool[MASKBOOLSIZE];
             int bitposition = 0;

@@ -243,7 +243,7 @@ namespace drasario
             long ticks = maintimer.GetRelativeTimeStamp();
             IntPtr hresult = imports.NativeWNREngine_ReadFromImageBuffer(threadstate.lprenginehandle, 
                 greybitmap, bitmapwidth, -bitmapheight, bitmapstride, 1);
-            long processmcs = (maintimer.GetRelativeTimeStamp() - ticks) / TimeSpan.TicksPerMillisecond;
+            long milliseconds = (maintimer.GetRelativeTimeStamp() - ticks) / TimeSpan.TicksPerMillisecond;
             GC.KeepAlive(greybitmap);
 
             int count = imports.NativeWNRResult_GetWagonNumbersCount(hresult);
@@ -292,7 +292,7 @@ namespace drasario
                 if (dbconfidence >= lprquality)
                 {
                     WagonItem item = MetaItem.FromWagonData(MetaTypes.MetaUIC, result,
-                        symbolsnumber, dbconfidence, cx, cy, cx + cw, cy + ch, processmcs, checksum);
+                        symbolsnumber, dbconfidence, cx, cy, cx + cw, cy + ch, milliseconds, checksum);
                     item.originalwidth = bitmapwidth;
                     item.originalheight = Math.Abs(bitmapheight);
                     metalist.Add(item);
