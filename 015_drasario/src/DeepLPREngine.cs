@@ -250,7 +250,7 @@ namespace drasario
 			long stamp1 = maintimer.GetRelativeTimeStamp();
 			IntPtr hres = imports.NativeLPREngine_ReadFromImageBuffer(threadstate.lprenginehandle,
 				greybitmap, bitmapwidth, -bitmapheight, bitmapstride, 1);
-			long milliseconds = (maintimer.GetRelativeTimeStamp() - stamp1) / 10000;
+			long milliseconds = (maintimer.GetRelativeTimeStamp() - stamp1) / TimeSpan.TicksPerMillisecond;
 			GC.KeepAlive(greybitmap);
 			int count = imports.NativeLPRResult_GetPlatesCount(hres);
 			if (count == 0) { imports.NativeLPRResult_Destroy(hres); return list; }
