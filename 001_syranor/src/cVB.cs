@@ -20,20 +20,20 @@ namespace syranor
         public unsafe static void FastCopyScale(byte[] source, int sourceindex, byte[] destination, int destinationindex, int size)
         {
 
-            int mutation, z;
+            int value, z;
             fixed (byte* src_p = source, dest_p = destination)
             {
                 for (int i = 0; i < size; i++)
                 {
                     //take the first byte of the next 16-bit value
-                    mutation = *((byte*)((Int16*)(src_p + sourceindex) + i));
+                    value = *((byte*)((Int16*)(src_p + sourceindex) + i));
                     //take the second byte
                     z = *((byte*)((Int16*)(src_p + sourceindex) + i) + 1);
-                    mutation <<= 8;
-                    mutation |= z;
+                    value <<= 8;
+                    value |= z;
                     //scaling
-                    mutation = mutation * 255 / 65535;
-                    dest_p[destinationindex + i] = (byte)mutation;
+                    value = value * 255 / 65535;
+                    dest_p[destinationindex + i] = (byte)value;
                 }
             }
         }
