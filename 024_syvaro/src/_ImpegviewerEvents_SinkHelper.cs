@@ -25,17 +25,17 @@ namespace syvaro {
         /// Reading the field into a local first means a concurrent change between the null check
         /// and the call cannot produce a null call. A callback with no handler is dropped.
         /// </summary>
-        public void OnSnapshot(long first, int second, long third) {
+        public void OnSnapshot(long snapshotdata, int snapshotdatasize, long timestamp) {
             _ImpegviewerEvents_OnSnapshotEventHandler handler = this.m_OnSnapshotDelegate;
             if ((handler != null)) {
-                handler(first, second, third);
+                handler(snapshotdata, snapshotdatasize, timestamp);
             }
         }
         
-        public void OnSnapshot2(long first, long second, int third, long fourth) {
+        public void OnSnapshot2(long snapshotheader, long snapshotdata, int snapshotdatasize, long timestamp) {
             _ImpegviewerEvents_OnSnapshot2EventHandler handler = this.m_OnSnapshot2Delegate;
             if ((handler != null)) {
-                handler(first, second, third, fourth);
+                handler(snapshotheader, snapshotdata, snapshotdatasize, timestamp);
             }
         }
         
