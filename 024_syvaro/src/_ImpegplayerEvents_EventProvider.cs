@@ -21,7 +21,7 @@ namespace syvaro {
             // These 16 raw bytes are the interface ID passed to FindConnectionPoint.
             g = new System.Guid(new byte[] { 241, 96, 206, 160, 10, 111, 85, 77, 189, 88, 26, 26, 20, 255, 5, 255 });
             this.m_ConnectionPointContainer.FindConnectionPoint(ref g, out pConnectionPoint);
-            this.m_ConnectionPoint = ((System.Runtime.InteropServices.ComTypes.IConnectionPoint)(pConnectionPoint));
+            this.m_ConnectionPoint = pConnectionPoint;
             this.m_aEventSinkHelpers = new System.Collections.ArrayList();
         }
         

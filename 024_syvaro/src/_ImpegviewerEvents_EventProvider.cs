@@ -41,7 +41,7 @@ namespace syvaro {
             // If this throws, m_ConnectionPoint stays null and no list is created. The finally
             // block in the caller still releases the lock.
             this.m_ConnectionPointContainer.FindConnectionPoint(ref g, out pConnectionPoint);
-            this.m_ConnectionPoint = ((System.Runtime.InteropServices.ComTypes.IConnectionPoint)(pConnectionPoint));
+            this.m_ConnectionPoint = pConnectionPoint;
             this.m_aEventSinkHelpers = new System.Collections.ArrayList();
         }
         
