@@ -102,7 +102,7 @@ namespace atsview2
         public void add_OnSnapshot(_IviewerEvents_OnSnapshotEventHandler handler)
         {
             _IviewerEvents_SinkHelper helper;
-            int num;
+            int cookie;
             bool lockTaken = false;
             try
             {
@@ -116,11 +116,11 @@ namespace atsview2
                     this.Init();
                 }
                 helper = new _IviewerEvents_SinkHelper();
-                num = 0;
+                cookie = 0;
                 // The component may start calling the sink once Advise returns. If Advise throws,
                 // the sink is never listed and nothing needs undoing.
-                this.m_ConnectionPoint.Advise(helper, out num);
-                helper.m_dwCookie = num;
+                this.m_ConnectionPoint.Advise(helper, out cookie);
+                helper.m_dwCookie = cookie;
                 helper.m_OnSnapshotDelegate = handler;
                 // Listing the sink lets remove_OnSnapshot find it by handler and keeps it
                 // referenced from managed code while advised.
