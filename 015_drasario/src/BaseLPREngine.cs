@@ -387,8 +387,7 @@ namespace drasario
             int validate = 0;
             while (true)
             {
-                System.Threading.WaitHandle[] handles2 = handles;
-                if (System.Threading.WaitHandle.WaitAny(handles2) == 0)
+                if (System.Threading.WaitHandle.WaitAny(handles) == 0)
                     break;
                 threadstate.queuehandle.WaitOne();
                 LPRDataState datastate = threadstate.dataqueue.Dequeue();
@@ -491,16 +490,16 @@ namespace drasario
         {
             if (mask == null)
                 return null;
-            bool noMask = false;
+            bool hasmask = false;
             for (int a = 0; a < MASKBYTESIZE; a++)
             {
                 if (mask[a] != 0xff)
                 {
-                    noMask = true;
+                    hasmask = true;
                     break;
                 }
             }
-            if (!noMask)
+            if (!hasmask)
                 return null;
             bool[] boolmask = new bool[MASKBOOLSIZE];
             int bitposition = 0;
