@@ -2,7 +2,8 @@ Imports System.IO
 Imports System.Threading
 Imports System.Linq
 
-' The service's administrator link (019, sServer.9/.10/.13/.22/.23) run from the program's start:
+' The service's administrator link (019, sServer.AdministratorLink/.AdministratorCommands/
+' .FacesAndIdentification/.StartupAndEvents/.AdministratorDevices) run from the program's start:
 ' the real service under mono-service dials the administrator stand-in (stubs/administrator), is
 ' identified, loads the administrator dataset and attaches the devices of its own database. Each
 ' test gives its service and stand-in their own ports (10200-10299).
