@@ -61,7 +61,7 @@ Partial Public Class sServer
             datasetdueinterval = -1
             ' Queued so the handler does not wait on this work while holding the mutex.
             ThreadPool.QueueUserWorkItem(Sub()
-                                             ca()
+                                             administratordisconnectedcleanup()
 
                                          End Sub)
             sharedmutex.Leave()

@@ -737,7 +737,7 @@ Partial Public Class sServer
     ''' Benchmark worker: the network under test runs its benchmark; machine details are gathered
     ''' meanwhile and the result goes to the client in sendbenchmarkresult.
     ''' </summary>
-    Private Sub cc(ByVal state As Object)
+    Private Sub runneuralbenchmark(ByVal state As Object)
         Try
             benchmarkcpu = Environment.ProcessorCount.ToString() & " x " & If(Environment.Is64BitOperatingSystem, "x64", "x86")
             benchmarkosname = Environment.OSVersion.Platform.ToString()

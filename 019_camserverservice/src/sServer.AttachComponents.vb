@@ -11,7 +11,7 @@ Partial Public Class sServer
 
     ''' <summary>
     ''' The media matrix that every device's parsers feed; it needs the GPU manager of the start
-    ''' chain and the keys of the administrator's identification, so start2 creates it.
+    ''' chain and the keys of the administrator's identification, so completestartup creates it.
     ''' </summary>
     Private Sub attachmatrix()
         basematrix = New cMatrix(globaltimer, gpumanager, atssystem.multicastmediaport, rootpath, serveraeskey128, serveraeskey192, serveraeskey256)

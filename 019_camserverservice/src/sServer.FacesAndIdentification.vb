@@ -451,7 +451,7 @@ Partial Public Class sServer
         administratordataset.ReadXml(New StringReader(administratorxml))
 
         'start server
-        If Not startupcompleted Then start2()
+        If Not startupcompleted Then completestartup()
 
         If serverwebclient Then
             If streaminghttpserver Is Nothing Then

@@ -201,7 +201,7 @@ Partial Public Class sServer
         If benchmarkrunning = True Then
             sendbenchmarkresult(context.clientcontext, "", "", "", "", "", "", neuralid, New zalvatra.NeuralBenchmark(-2), -1, Nothing, Nothing)
         Else
-            ' All benchmark state is reset before the first part handler call and before cc is
+            ' All benchmark state is reset before the first part handler call and before runneuralbenchmark is
             ' queued on the thread pool.
             benchmarkrunning = True
             benchmarkcontext = context.clientcontext
@@ -218,7 +218,7 @@ Partial Public Class sServer
             benchmarkcpumatrix = ""
             benchmarkgpumatrix = ""
             neuralbenchmarkparthandler(0, "", "")
-            System.Threading.ThreadPool.QueueUserWorkItem(AddressOf cc)
+            System.Threading.ThreadPool.QueueUserWorkItem(AddressOf runneuralbenchmark)
         End If
     End Sub
 

@@ -40,7 +40,7 @@ Partial Public Class sServer
     ''' closed so no command reaches this server through it any more, and the drop is logged. The
     ''' administrator dataset stays, so logins and event rules keep working until it reconnects.
     ''' </summary>
-    Private Sub ca()
+    Private Sub administratordisconnectedcleanup()
         If centrallock() Then
             closeadministratorcommander()
             centralunlock()
@@ -56,7 +56,7 @@ Partial Public Class sServer
     ''' Second start step, run once when the first administrator dataset arrived: the devices are
     ''' attached, the record streams computed and the clients told the states.
     ''' </summary>
-    Private Sub start2()
+    Private Sub completestartup()
         attachrecorders()
         attachmatrix()
         attachnetmanager()

@@ -1,6 +1,6 @@
 -- Sample devices for the service's own server database (the devices are not part of the administrator
 -- dataset). Run with sqlite3 on the server database while the service is stopped; the service attaches
--- them after the administrator stand-in has identified it and sent dataset.xml (start2 -> attachbasedevices).
+-- them after the administrator stand-in has identified it and sent dataset.xml (completestartup -> attachbasedevices).
 -- Device 1: "file" device (type 202, brand 202) replaying the recordings in a folder (address = file:// and the folder's full path; it replays the .mp4 and .ats files in it).
 -- Device 2: fake MJPEG camera (type 9001, fakevideo), its pictures come from the service's fake folder.
 -- Stream 1 is a device's primary stream (live view and recording read it).

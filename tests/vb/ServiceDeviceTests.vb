@@ -4,7 +4,7 @@ Imports System.IO
 ' (stubs/camera), the administrator stand-in (stubs/administrator, with the camera's dataset) and
 ' one logged-in client (stubs/client). The devices of stubs/camera/camera-devices.sql (file
 ' replay, fake MJPEG, Axis MJPEG, plain RTSP and ONVIF at the camera stand-in) are written into
-' data/server.db before the start; start2 attaches them once the administrator sent its dataset.
+' data/server.db before the start; completestartup attaches them once the administrator sent its dataset.
 Public Class ServiceDeviceFixture
     Implements IDisposable
 
@@ -199,7 +199,7 @@ Public Class ServiceDeviceTests
         Assert.True(run.Client.WaitText("<< recordingrule exceptionsresult ok", 10000), run.Client.Text)
     End Sub
 
-    ' The searchers ran at start2; the camera stand-in answered the UPnP (SSDP) search and the
+    ' The searchers ran at completestartup; the camera stand-in answered the UPnP (SSDP) search and the
     ' ONVIF (WS-Discovery) probe.
     <Fact>
     Public Sub DiscoveryListsTheCameraStandIn()
