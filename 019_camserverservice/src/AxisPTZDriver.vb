@@ -308,7 +308,7 @@ Public Class AxisPTZDriver
     End Sub
 
     Private Sub freeresponsecallback(ar As IAsyncResult)
-        Dim request As HttpWebRequest = DirectCast(DirectCast(ar.AsyncState, BasePTZState).request, HttpWebRequest)
+        Dim request As HttpWebRequest = DirectCast(ar.AsyncState, BasePTZState).request
 
         Dim response As HttpWebResponse = Nothing
 

@@ -643,7 +643,7 @@ Partial Public Class sServer
                                 ' cAxisAudioParser, which is not linked.
                                 If Not (Me.baseaudioparsers(deviceid - 1, 0) Is Nothing) AndAlso TypeOf Me.baseaudioparsers(deviceid - 1, 0) Is cPanasonicAudioParser2 Then
 
-                                    CType(CType(Me.basemjpegparsers(deviceid - 1, 0), cPanasonicMJPEGParser2), cPanasonicMJPEGParser2).SetAudioParser(CType(Me.baseaudioparsers(deviceid - 1, 0), cPanasonicAudioParser2))
+                                    CType(Me.basemjpegparsers(deviceid - 1, 0), cPanasonicMJPEGParser2).SetAudioParser(CType(Me.baseaudioparsers(deviceid - 1, 0), cPanasonicAudioParser2))
 
                                 End If
 
