@@ -170,7 +170,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub addondeviceoptions(ByVal clientcontext As Short, ByVal name As String, ByVal table As String, ByVal deviceid As Short, ByVal options() As Integer)
-        Dim ok As Boolean = deviceid >= 1 AndAlso deviceid <= 999 AndAlso serverdataset.DEVICES.Select("id=" & Converter.ToString(deviceid)).Length > 0
+        Dim ok As Boolean = deviceid >= 1 AndAlso deviceid <= MAXDEVICES AndAlso serverdataset.DEVICES.Select("id=" & Converter.ToString(deviceid)).Length > 0
         If ok Then
             Dim key As Integer = If(table = "UICOPTION", QUERYUICOPTIONSAVE, QUERYLPROPTIONSAVE)
             ok = runpreparedquery(serverdata, key, "INSERT OR REPLACE INTO " & table & "(id,threshold,minwidth,maxwidth,angle,validate,delta,framerate) VALUES(?,?,?,?,?,?,?,?)", CInt(deviceid), options(0), options(1), options(2), options(3), options(4), options(5), options(6))
@@ -195,7 +195,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub handleaddonlprmask(ByVal clientcontext As Short, ByVal deviceid As Short, ByVal maskdata As String)
-        Dim ok As Boolean = deviceid >= 1 AndAlso deviceid <= 999
+        Dim ok As Boolean = deviceid >= 1 AndAlso deviceid <= MAXDEVICES
         If ok Then
             ok = runpreparedquery(serverdata, QUERYLPRMASKSAVE, "INSERT OR REPLACE INTO LPRMASK(id,mask) VALUES(?,?)", CInt(deviceid), If(maskdata, ""))
             refreshserverdataset("LPRMASK", "id", "")
@@ -290,7 +290,7 @@ Partial Public Class sServer
 #Region " object data "
 
     Private Sub handleobjectdataopen(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal streamid As Integer, ByVal connection As Long)
-        Dim ok As Boolean = deviceid >= 1 AndAlso deviceid <= 999 AndAlso context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Neural, Nothing)
+        Dim ok As Boolean = deviceid >= 1 AndAlso deviceid <= MAXDEVICES AndAlso context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Neural, Nothing)
         If ok Then
             SyncLock objectdatasubscribers
                 Dim subscribers As HashSet(Of ConnectContext) = Nothing
@@ -325,7 +325,7 @@ Partial Public Class sServer
     ''' within the throttle interval is ignored.
     ''' </summary>
     Private Sub handletransactopen(ByVal clientcontext As Short, ByVal window As Integer, ByVal connection As Long, ByVal deviceid As Short, ByVal timestamp As Long, ByVal flags As Integer)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         If Not transactthrottle.AcceptRequest(clientcontext, deviceid, window, connection, timestamp) Then Return
         Dim subscribers As HashSet(Of ConnectContext) = Nothing
         If Not transactionsubscribers.TryGetValue(deviceid, subscribers) Then
@@ -372,7 +372,7 @@ Partial Public Class sServer
 #Region " counters "
 
     Private Sub handlecounteropen(ByVal clientcontext As Short, ByVal window As Integer, ByVal connection As Long, ByVal deviceid As Short, ByVal sourceid As Integer, ByVal timestamp As Long, ByVal flags As Integer)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         If Not counterthrottle.AcceptRequest(clientcontext, deviceid, window, connection, timestamp) Then Return
         Dim eventsourceid As Integer = getcountersource(deviceid, sourceid)
         Dim subscribers As HashSet(Of ConnectContext) = Nothing
@@ -406,7 +406,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub handlecounterreset(ByVal clientcontext As Short, ByVal deviceid As Short, ByVal sourceid As Integer, ByVal value As Integer)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         Dim eventsourceid As Integer = getcountersource(deviceid, sourceid)
         setcountervalue(eventsourceid, value)
         clientcommander.SendCommand(New String() {"counter", "resetresult", Converter.ToString(deviceid), Converter.ToString(sourceid), "ok"}, clientcontext)

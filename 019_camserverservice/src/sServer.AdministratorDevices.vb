@@ -120,7 +120,7 @@ Partial Public Class sServer
         For Each item As String In deviceids.Split(","c)
             Dim ok As Boolean = True
             Dim deviceid As Short = Converter.ToShort(item, ok)
-            If Not ok OrElse deviceid < 1 OrElse deviceid > 999 Then Continue For
+            If Not ok OrElse deviceid < 1 OrElse deviceid > MAXDEVICES Then Continue For
             If serverdataset.DEVICES.Select("id=" & Converter.ToString(deviceid)).Length = 0 Then Continue For
             detachdeviceparsers(deviceid)
             removedevicedata(deviceid)
@@ -575,7 +575,7 @@ Partial Public Class sServer
         For Each row As MainServerDataSet.DEVICESRow In serverdataset.DEVICES.Select()
             used.Add(row.id)
         Next
-        For id As Integer = Math.Max(1, CInt(initialid)) To 999
+        For id As Integer = Math.Max(1, CInt(initialid)) To MAXDEVICES
             If Not used.Contains(id) Then Return CShort(id)
         Next
         Return 1000

@@ -524,7 +524,7 @@ Partial Public Class sServer
 	Private Sub sslhandleptzpantilt(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal pan As Integer, ByVal tilt As Integer)
 		Dim available As Boolean
 		Dim ptzpriority As Integer
-		If deviceid >= 1 AndAlso deviceid <= 999 Then
+		If deviceid >= 1 AndAlso deviceid <= MAXDEVICES Then
 			pan -= 1000
 			tilt -= 1000
 			If pan >= -100 AndAlso pan <= PTZMAXTOURS AndAlso tilt >= -100 AndAlso tilt <= PTZMAXTOURS Then

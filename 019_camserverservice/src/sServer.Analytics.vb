@@ -234,7 +234,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub manageneuralsources(ByVal devicerow As MainServerDataSet.DEVICESRow, ByVal streamrow As MainServerDataSet.STREAMSRow, ByVal secondstreamrow As MainServerDataSet.SECONDSTREAMRow, ByVal devicetype As MainDeviceType, ByVal day As Integer, ByVal quarter As Integer)
         Dim deviceid As Short = CShort(devicerow.id)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
 
         ' Sources switched on by their schedule.
         Dim activesources As New Dictionary(Of Integer, Boolean)
@@ -301,7 +301,7 @@ Partial Public Class sServer
             attachmetamatrix()
         End If
 
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         If baseneuralengines(deviceid - 1) Is Nothing Then
             baseneuralengines(deviceid - 1) = New SceneEngine(deviceid, NEURALDATACOUNT, 0)
             baseneuralengines(deviceid - 1).Attach(metascenepath)
@@ -388,7 +388,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub managetextenginesource(ByVal engine As BaseLPREngine, ByVal table As String, ByVal reason As Integer, ByVal devicerow As MainServerDataSet.DEVICESRow, ByVal streamrow As MainServerDataSet.STREAMSRow, ByVal secondstreamrow As MainServerDataSet.SECONDSTREAMRow)
         Dim deviceid As Short = CShort(devicerow.id)
-        If engine Is Nothing OrElse deviceid < 1 OrElse deviceid > 999 Then Return
+        If engine Is Nothing OrElse deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
 
         Dim options() As Integer = readaddonoptions(table, deviceid)
         Dim decodefps() As Double = {-1, -1}
@@ -409,7 +409,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub manageserveranalyticsources(ByVal devicerow As MainServerDataSet.DEVICESRow, ByVal streamrow As MainServerDataSet.STREAMSRow, ByVal secondstreamrow As MainServerDataSet.SECONDSTREAMRow, ByVal devicetype As MainDeviceType, ByVal day As Integer, ByVal quarter As Integer)
         Dim deviceid As Short = CShort(devicerow.id)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
 
         Dim eventsourceid As Integer = CommonShared.GetDeviceEventSource(serverrealid, deviceid, DEVICESOURCE.SERVERMOTION)
         Dim needed As Boolean = devicetype.fakevideo = 0 AndAlso getanalyticsignificancy(eventsourceid, day, quarter) > 0
@@ -477,7 +477,7 @@ Partial Public Class sServer
     'syncronous entry point: events, plate checks, storage and live relay of the items
     Private Sub metadatahandlersync(ByVal context As Short, ByVal deviceid As Short, ByVal itemlist As MetaItemList)
         If itemlist Is Nothing OrElse itemlist.Count = 0 Then Return
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         If Not centrallock() Then Return
         Try
             If basedevicedescriptors Is Nothing OrElse basedevicedescriptors(deviceid - 1) Is Nothing Then Return
@@ -587,7 +587,7 @@ Partial Public Class sServer
     ''' the clients.
     ''' </summary>
     Private Sub metadatalicenseplateitemchecked(ByVal deviceid As Short, ByVal item As LicenseItem, ByVal index As Integer, ByVal external As Boolean, ByVal code As Integer, ByVal listname As String)
-        If item Is Nothing OrElse deviceid < 1 OrElse deviceid > 999 Then Return
+        If item Is Nothing OrElse deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         Dim source As DEVICESOURCE
         Select Case code
             Case 1 : source = DEVICESOURCE.LPRWHITELISTED
@@ -603,7 +603,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub objecteventhandler(ByVal deviceid As Short, ByVal streamid As Integer, ByVal eventnames() As String)
-        If deviceid < 1 OrElse deviceid > 999 OrElse eventnames Is Nothing Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse eventnames Is Nothing Then Return
         ' Each name an object parser reports is a custom event code of the device.
         For Each eventname As String In eventnames
             If eventname Is Nothing OrElse eventname = "" Then Continue For
@@ -620,7 +620,7 @@ Partial Public Class sServer
     ''' targeted data says itself whether it is stored.
     ''' </summary>
     Private Sub objectdatahandlersynccore(ByVal local As Boolean, ByVal deviceid As Short, ByVal streamid As Integer, ByVal data As ObjectData, ByVal forcestore As Boolean, ByVal store As Integer, ByVal external As Boolean)
-        If data Is Nothing OrElse deviceid < 1 OrElse deviceid > 999 Then Return
+        If data Is Nothing OrElse deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         If data.absolutetimestamp = 0 Then data.absolutetimestamp = globaltimer.GetAbsoluteTimeStamp
         Dim streamrows() As MainServerDataSet.STREAMSRow = serverdataset.STREAMS.Select("deviceid=" & Converter.ToString(deviceid))
 

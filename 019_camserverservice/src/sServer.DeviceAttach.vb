@@ -293,7 +293,7 @@ Partial Public Class sServer
                 ' 8, while offset -10 gives -5 and is ignored by the 1 to 999 check. A sum outside
                 ' the Int16 range throws OverflowException before that check is reached.
                 ptzdeviceid = CShort(deviceid + devicerow.detailoffset)
-                If ptzdeviceid >= 1 AndAlso ptzdeviceid <= 999 Then Me.basedevicedescriptors(deviceid - 1).ptzdeviceid = ptzdeviceid
+                If ptzdeviceid >= 1 AndAlso ptzdeviceid <= MAXDEVICES Then Me.basedevicedescriptors(deviceid - 1).ptzdeviceid = ptzdeviceid
 
             End If
 

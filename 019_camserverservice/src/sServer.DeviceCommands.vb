@@ -49,7 +49,7 @@ Partial Public Class sServer
     End Function
 
     Private Function getdevicerow(ByVal deviceid As Integer) As MainServerDataSet.DEVICESRow
-        If deviceid < 1 OrElse deviceid > 999 Then Return Nothing
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return Nothing
         Dim rows() As MainServerDataSet.DEVICESRow = serverdataset.DEVICES.Select("id=" & Converter.ToString(deviceid))
         Return If(rows.Length > 0, rows(0), Nothing)
     End Function
@@ -71,7 +71,7 @@ Partial Public Class sServer
     ''' Stops what runs for the device and attaches it again from the server data set.
     ''' </summary>
     Private Sub reattachdevice(ByVal deviceid As Short)
-        If deviceid < 1 OrElse deviceid > 999 Then Exit Sub
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Exit Sub
         If basedevicedescriptors(deviceid - 1) IsNot Nothing Then detachdeviceparsers(deviceid)
         attachbasedevices(True)
         sendrecorderstates(-1)
@@ -140,7 +140,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub handledeviceadd(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal name As String, ByVal devicetypeid As Integer, ByVal address As String, ByVal port As Integer, ByVal username As String, ByVal password As String, ByVal dynamicid As Long, ByVal usessl As Integer, ByVal params As AsyncDetectorParams)
         If deviceid < 1 OrElse getdevicerow(deviceid) IsNot Nothing Then deviceid = getfreedeviceid(Math.Max(CShort(1), deviceid))
-        If deviceid > 999 OrElse belnotec.CommonShared.GetLicensedNumber(serverdataset, 3, False) >= serverdevices Then
+        If deviceid > MAXDEVICES OrElse belnotec.CommonShared.GetLicensedNumber(serverdataset, 3, False) >= serverdevices Then
             clientcommander.SendCommand(New String() {"device", "addresult", "error", "0"}, context.clientcontext, 0, False, 0, Nothing)
             Exit Sub
         End If
@@ -279,7 +279,7 @@ Partial Public Class sServer
             streamindex += 1
         End While
 
-        If sourcerow Is Nothing OrElse streamrows.Length = 0 OrElse newid > 999 OrElse streamindex >= ports OrElse belnotec.CommonShared.GetLicensedNumber(serverdataset, 3, False) >= serverdevices Then
+        If sourcerow Is Nothing OrElse streamrows.Length = 0 OrElse newid > MAXDEVICES OrElse streamindex >= ports OrElse belnotec.CommonShared.GetLicensedNumber(serverdataset, 3, False) >= serverdevices Then
             clientcommander.SendCommand(New String() {"device", "virtualportresult", Converter.ToString(deviceid), "error", "0"}, clientcontext, 0, False, 0, Nothing)
             Exit Sub
         End If
@@ -927,7 +927,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub handledevicemanualrecordingstart(ByVal clientcontext As Short, ByVal deviceid As Short, ByVal manualid As Integer, ByVal duration As Integer, ByVal userid As Integer, ByVal userinternalid As Long)
         Dim context As BaseClientContext = Nothing
-        Dim ok As Boolean = deviceid >= 1 AndAlso deviceid <= 999 AndAlso duration >= 0 AndAlso clientmainstore.TryGetValue(userinternalid, context) AndAlso
+        Dim ok As Boolean = deviceid >= 1 AndAlso deviceid <= MAXDEVICES AndAlso duration >= 0 AndAlso clientmainstore.TryGetValue(userinternalid, context) AndAlso
                             basedevicedescriptors(deviceid - 1) IsNot Nothing AndAlso context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Action, Nothing)
         If ok Then
             Dim key As Integer = getmanualrecordingkey(manualid)
@@ -961,7 +961,7 @@ Partial Public Class sServer
 
     Private Sub handledevicemanualrecordingstop(ByVal clientcontext As Short, ByVal deviceid As Short, ByVal manualid As Integer, ByVal userid As Integer, ByVal userinternalid As Long)
         Dim context As BaseClientContext = Nothing
-        Dim ok As Boolean = deviceid >= 1 AndAlso deviceid <= 999 AndAlso clientmainstore.TryGetValue(userinternalid, context) AndAlso
+        Dim ok As Boolean = deviceid >= 1 AndAlso deviceid <= MAXDEVICES AndAlso clientmainstore.TryGetValue(userinternalid, context) AndAlso
                             context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Action, Nothing) AndAlso stopmanualrecording(deviceid, manualid)
         If ok Then sendlogitemtoadministrator(userid, userinternalid, "MANUALRECORDING", StringHelper.SafeJoin(0, Converter.ToString(serverrealid), Converter.ToString(deviceid), "0"))
         clientcommander.SendCommand(New String() {"device", "manualrecordingresult", Converter.ToString(deviceid), Converter.ToString(manualid), If(ok, "ok", "error")}, clientcontext, 0, False, 0, Nothing)

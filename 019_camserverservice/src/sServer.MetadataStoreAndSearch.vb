@@ -137,7 +137,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub objectsearchcore(ByVal context As ObjectSearchContext)
         Dim deviceid As Short = context.deviceid
-        If deviceid < 1 OrElse deviceid > 999 Then
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then
             sendobjectsearchstatus(context.clientcontext, context.searchid, 1)
             Return
         End If
@@ -226,7 +226,7 @@ Partial Public Class sServer
 
         Dim status As Integer = 0
         For Each deviceid As Short In New List(Of Short)(fscontext.statedevicestore.Keys)
-            If deviceid < 1 OrElse deviceid > 999 Then Continue For
+            If deviceid < 1 OrElse deviceid > MAXDEVICES Then Continue For
             Dim engine As SceneEngine = baseneuralengines(deviceid - 1)
             If engine Is Nothing Then Continue For
             Dim startstamp As Long = Math.Max(fscontext.firststamp, fscontext.statedevicestore(deviceid))
@@ -444,7 +444,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub apiservereventhandler(ByVal status As Integer, ByVal deviceid As Short, ByVal eventcode As String, ByVal eventdata As String)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         If Not centrallock() Then Return
         Try
             customeventhandlercode(status, deviceid, eventcode, eventdata, True, 0)
@@ -454,7 +454,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub apiservermetahandler(ByVal deviceid As Short, ByVal time As Long, ByVal eventcode As String, ByVal metatext As String)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         If Not centrallock() Then Return
         Try
             writemetadatastart(deviceid, DEVICESOURCE.NONE, If(eventcode, ""), If(metatext, ""), If(time > 0, time, globaltimer.GetAbsoluteTimeStamp))

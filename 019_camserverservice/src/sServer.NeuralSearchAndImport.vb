@@ -12,7 +12,7 @@ Inherits System.ServiceProcess.ServiceBase
 
     Private Sub handleneuraleventsourceupdate(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal sourceid As Integer, ByVal name As String, ByVal zoneid As Integer, ByVal level As Integer, ByVal objectdata As String, ByVal time As Integer, ByVal comparer As Integer, ByVal objectcount As Integer, ByVal window As Integer, ByVal colors As Integer, ByVal similarity As Integer, ByVal facegroup As Integer, ByVal anonymeffect As Integer, ByVal anonymlevel As Integer, ByVal anonymdelay As Integer, ByVal anonyminflate As Integer, ByVal moving As Integer, ByVal stoptime As Integer)
 
-        If deviceid < 1 Or deviceid > 999 Then
+        If deviceid < 1 Or deviceid > MAXDEVICES Then
             Exit Sub
         End If
 
@@ -101,7 +101,7 @@ Inherits System.ServiceProcess.ServiceBase
 
     Private Sub handleneuraleventsourcedelete(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal sourceid As Integer, ByVal eventsourceid As Integer)
 
-        If deviceid < 1 Or deviceid > 999 Then
+        If deviceid < 1 Or deviceid > MAXDEVICES Then
             Exit Sub
         End If
 
@@ -342,7 +342,7 @@ Inherits System.ServiceProcess.ServiceBase
             deviceid = CShort(devicerows(j).id)
             importid = getfreedeviceid(initialid)
 
-            If importid > 999 Then
+            If importid > MAXDEVICES Then
                 '' no more device space, import fails
 
                 Continue For

@@ -45,7 +45,7 @@ Partial Public Class sServer
         Dim protectdescription As String
         ' Requests with a device id outside 1..999, a stamp below 1 or a negative level are
         ' ignored and get no reply. The controller slot is deviceid - 1.
-        If deviceid >= 1 AndAlso deviceid <= 999 Then
+        If deviceid >= 1 AndAlso deviceid <= MAXDEVICES Then
             If firststamp >= 1 AndAlso laststamp >= 1 Then
                 If level >= 0 Then
                     protectold = context.GetCameraProtectLevel(deviceid)
@@ -346,7 +346,7 @@ Partial Public Class sServer
         Dim availabledevice As MainServerDataSet.DEVICESRow()
         Dim strings(5) As String
         Dim neurallogdescription As String
-        If deviceid >= 1 AndAlso deviceid <= 999 Then
+        If deviceid >= 1 AndAlso deviceid <= MAXDEVICES Then
             zonetimerefresh = False
             errorcode = "ok"
             availabledevice = serverdataset.DEVICES.Select("id=" & Converter.ToString(deviceid))
@@ -446,7 +446,7 @@ Partial Public Class sServer
         Dim streams As MainServerDataSet.STREAMSRow()
         Dim neurallogdescription As String
         Dim strings(20) As String
-        If deviceid >= 1 AndAlso deviceid <= 999 Then
+        If deviceid >= 1 AndAlso deviceid <= MAXDEVICES Then
             errorcode = "ok"
             sourceid = 1
             sourcerows = serverdataset.NEURALSOURCE.Select("deviceid=" & Converter.ToString(deviceid), "sourceid")

@@ -19,14 +19,14 @@ Partial Public Class sServer
     ''' driver (a virtual device steers the PTZ driver of the device it names).
     ''' </summary>
     Private Function getptzcontext(ByVal deviceid As Short, ByVal userinternalid As Long, ByRef context As BaseClientContext, ByRef ptzdeviceid As Short) As Boolean
-        If deviceid < 1 OrElse deviceid > 999 Then Return False
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return False
         If Not clientmainstore.TryGetValue(userinternalid, context) Then Return False
         If Not context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.PTZ, Nothing) Then Return False
         ptzdeviceid = deviceid
         If basedevicedescriptors(ptzdeviceid - 1) Is Nothing OrElse baseptzdrivers(ptzdeviceid - 1) Is Nothing Then Return False
         If basedevicedescriptors(ptzdeviceid - 1).ptzdeviceid <> 0 Then
             ptzdeviceid = CShort(basedevicedescriptors(ptzdeviceid - 1).ptzdeviceid)
-            If ptzdeviceid < 1 OrElse ptzdeviceid > 999 Then Return False
+            If ptzdeviceid < 1 OrElse ptzdeviceid > MAXDEVICES Then Return False
             If basedevicedescriptors(ptzdeviceid - 1) Is Nothing OrElse baseptzdrivers(ptzdeviceid - 1) Is Nothing Then Return False
         End If
         Return True
@@ -241,7 +241,7 @@ Partial Public Class sServer
     ''' Opens the regular tour of a device again after its tour rows changed.
     ''' </summary>
     Private Sub reattachtour(ByVal deviceid As Short)
-        If deviceid < 1 OrElse deviceid > 999 Then Exit Sub
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Exit Sub
         If baseregulartours(deviceid - 1) IsNot Nothing Then
             RemoveHandler baseregulartours(deviceid - 1).Action, AddressOf touractionhandler
             baseregulartours(deviceid - 1).Close()
@@ -338,7 +338,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub handleoutputpulse(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal output As Integer, ByVal pulse As Integer)
         Dim result As String = "error"
-        If deviceid >= 1 AndAlso deviceid <= 999 AndAlso output >= 1 AndAlso output <= 8 AndAlso pulse >= -1 AndAlso pulse <= 300 AndAlso
+        If deviceid >= 1 AndAlso deviceid <= MAXDEVICES AndAlso output >= 1 AndAlso output <= 8 AndAlso pulse >= -1 AndAlso pulse <= 300 AndAlso
            context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Output, Nothing) AndAlso
            (basefileparsers(deviceid - 1, 0) IsNot Nothing OrElse baseioparsers(deviceid - 1) IsNot Nothing) Then
 

@@ -39,7 +39,7 @@ Partial Public Class sServer
             For Each devicerow As MainServerDataSet.DEVICESRow In serverdataset.DEVICES.Select("", "id")
 
                 Dim deviceid As Short = CShort(devicerow.id)
-                If deviceid < 1 OrElse deviceid > 999 OrElse basedevicedescriptors(deviceid - 1) Is Nothing Then Continue For
+                If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse basedevicedescriptors(deviceid - 1) Is Nothing Then Continue For
 
                 Dim streamrows() As MainServerDataSet.STREAMSRow = serverdataset.STREAMS.Select("deviceid=" & Converter.ToString(deviceid) & " AND streamid=1")
                 Dim streamrow As MainServerDataSet.STREAMSRow = If(streamrows.Length > 0, streamrows(0), Nothing)

@@ -57,7 +57,7 @@ Partial Public Class sServer
         For Each item As String In devicelist.Split(","c)
             Dim ok As Boolean = True
             Dim deviceid As Short = Converter.ToShort(item, ok)
-            If ok AndAlso deviceid >= 1 AndAlso deviceid <= 999 AndAlso Not devices.Contains(deviceid) Then devices.Add(deviceid)
+            If ok AndAlso deviceid >= 1 AndAlso deviceid <= MAXDEVICES AndAlso Not devices.Contains(deviceid) Then devices.Add(deviceid)
         Next
         Return devices
     End Function
@@ -81,7 +81,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub loadsamplecore(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal timestamp As Long, ByVal connectionid As Long, ByVal loadflags As Integer, ByVal replayparams As Integer, ByVal recorderid As Integer)
 
-        If deviceid < 1 OrElse deviceid > 999 OrElse timestamp < 1 OrElse connectionid < 1 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse timestamp < 1 OrElse connectionid < 1 Then Return
 
         Dim replaycontext As MediaReplayContext = Nothing
         SyncLock clientreplaycontexts
@@ -126,7 +126,7 @@ Partial Public Class sServer
         deviceid = CShort(deviceid - offset)
         Dim result As String = "error"
 
-        If deviceid >= 1 AndAlso deviceid <= 999 AndAlso connectionid > 0 AndAlso context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) Then
+        If deviceid >= 1 AndAlso deviceid <= MAXDEVICES AndAlso connectionid > 0 AndAlso context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) Then
             Dim mediasender As cMediaSender = Nothing
             clientmediahandle.WaitOne()
             clientmediasenders.TryGetValue(connectionid, mediasender)
@@ -244,7 +244,7 @@ Partial Public Class sServer
 
     Private Sub handlemedialoadeventsm(ByVal clientcontext As Short, ByVal deviceid As Short, ByVal starttime As Long, ByVal stoptime As Long, ByVal cameraid As Long)
         Dim context As BaseClientContext = getclientcontext(clientcontext)
-        If context Is Nothing OrElse deviceid < 1 OrElse deviceid > 999 Then Return
+        If context Is Nothing OrElse deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         Dim result As New SQLiteResultSet(5)
         If context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) Then
             loadeventscore(result, deviceid, Math.Max(starttime, getrecordminimum(deviceid, context.GetCameraRecordLimit(deviceid))), stoptime, 0, "", -1)
@@ -317,7 +317,7 @@ Partial Public Class sServer
     ''' "1" selects hex.
     ''' </summary>
     Private Sub handlemedialoadstatsm(ByVal clientcontext As Short, ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal firstday As Integer, ByVal firstdaylong As Long, ByVal format As String)
-        If deviceid < 1 OrElse deviceid > 999 OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
         Dim ishex As Boolean = format = "1"
         Dim result As New SQLiteResultSet(26)
         loadstatscore(result, deviceid, -1, firstdaylong, ishex)
@@ -397,7 +397,7 @@ Partial Public Class sServer
     ''' The time of the next (forward) or previous recorded event of the type (0: any).
     ''' </summary>
     Private Sub handlemediasmartevent(ByVal context As BaseClientContext, ByVal recorderid As Integer, ByVal deviceid As Short, ByVal eventtype As Integer, ByVal forward As Boolean, ByVal timestamp As Long)
-        If deviceid < 1 OrElse deviceid > 999 OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
         Dim found As Long = -1
         For ctx As Integer = 0 To 4
             If isrecordercontext(recorderid) AndAlso ctx <> recorderid Then Continue For
@@ -416,7 +416,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub handlemediasmartbookmark(ByVal context As BaseClientContext, ByVal recorderid As Integer, ByVal deviceid As Short, ByVal forward As Boolean, ByVal timestamp As Long)
-        If deviceid < 1 OrElse deviceid > 999 OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
         Dim rows As SQLiteResultSet
         If forward Then
             rows = runpreparedresult(controldata, RECORDERQUERYBOOKMARKNEXT, "SELECT MIN(starttime) FROM bookmarks WHERE deviceid=? AND starttime>?", CInt(deviceid), timestamp)
@@ -432,7 +432,7 @@ Partial Public Class sServer
     ''' The next or previous recorded picture of the device.
     ''' </summary>
     Private Sub handlemediasmarttimestamp(ByVal context As BaseClientContext, ByVal recorderid As Integer, ByVal deviceid As Short, ByVal forward As Boolean, ByVal timestamp As Long)
-        If deviceid < 1 OrElse deviceid > 999 OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
         Dim found As Long = -1
         For ctx As Integer = 0 To 4
             If recorders(ctx) Is Nothing OrElse (isrecordercontext(recorderid) AndAlso ctx <> recorderid) Then Continue For
@@ -587,7 +587,7 @@ Partial Public Class sServer
     Private Sub handlebookmarkcreate(ByVal clientcontext As Short, ByVal deviceid As Short, ByVal starttime As Long, ByVal stoptime As Long, ByVal name As String, ByVal description As String, ByVal bookmarktype As Integer)
 
         Dim context As BaseClientContext = getclientcontext(clientcontext)
-        If context Is Nothing OrElse deviceid < 1 OrElse deviceid > 999 OrElse starttime < 1 OrElse stoptime < starttime OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then
+        If context Is Nothing OrElse deviceid < 1 OrElse deviceid > MAXDEVICES OrElse starttime < 1 OrElse stoptime < starttime OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then
             clientcommander.SendCommand(New String() {"bookmark", "createresult", "error"}, clientcontext)
             Return
         End If
@@ -616,7 +616,7 @@ Partial Public Class sServer
     Private Sub handlebookmarkdelete(ByVal clientcontext As Short, ByVal id As Long, ByVal deviceid As Short, ByVal timestamp As Long)
 
         Dim context As BaseClientContext = getclientcontext(clientcontext)
-        If context Is Nothing OrElse deviceid < 1 OrElse deviceid > 999 OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then
+        If context Is Nothing OrElse deviceid < 1 OrElse deviceid > MAXDEVICES OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then
             clientcommander.SendCommand(New String() {"bookmark", "deleteresult", "error"}, clientcontext)
             Return
         End If

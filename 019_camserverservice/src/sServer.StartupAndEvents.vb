@@ -85,7 +85,7 @@ Partial Public Class sServer
 
         For Each devicerow As MainServerDataSet.DEVICESRow In devicerows
             Dim deviceid As Short = CShort(devicerow.id)
-            If deviceid < 1 OrElse deviceid > 999 Then Continue For
+            If deviceid < 1 OrElse deviceid > MAXDEVICES Then Continue For
             If onlynew AndAlso basedevicedescriptors(deviceid - 1) IsNot Nothing Then Continue For
 
             Dim idfilter As String = "id=" & Converter.ToString(deviceid)
@@ -162,7 +162,7 @@ Partial Public Class sServer
 
         For Each devicerow As MainServerDataSet.DEVICESRow In serverdataset.DEVICES.Select("", "id")
             Dim deviceid As Short = CShort(devicerow.id)
-            If deviceid < 1 OrElse deviceid > 999 OrElse basedevicedescriptors(deviceid - 1) Is Nothing Then Continue For
+            If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse basedevicedescriptors(deviceid - 1) Is Nothing Then Continue For
             Dim streamrows() As MainServerDataSet.STREAMSRow = serverdataset.STREAMS.Select("deviceid=" & Converter.ToString(deviceid), "streamid")
             Dim framerate, ishigh, preframerate, preishigh, preduration, recordaudio, usesecondary As Integer
             getrecordparameters(0, devicerow, If(streamrows.Length > 0, streamrows(0), Nothing), devicerow.recordingruleid, recordday, quarterindex, framerate, ishigh, preframerate, preishigh, preduration, recordaudio, usesecondary)
@@ -334,7 +334,7 @@ Partial Public Class sServer
         'record
         Dim recordchanged As Boolean = False
         For Each row As MainAdministratorDataSet.EVENTDEVICESRow In handletimer.eventdevicerows
-            If row.recordview = 0 OrElse row.deviceid < 1 OrElse row.deviceid > 999 Then Continue For
+            If row.recordview = 0 OrElse row.deviceid < 1 OrElse row.deviceid > MAXDEVICES Then Continue For
             Dim descriptor As DeviceDescriptor = basedevicedescriptors(row.deviceid - 1)
             If descriptor Is Nothing OrElse descriptor.recordeventcounterlist.Contains(eventsourceid) Then Continue For
             descriptor.recordeventcounterlist.Add(eventsourceid)
@@ -343,7 +343,7 @@ Partial Public Class sServer
 
         'ptz
         For Each row As MainAdministratorDataSet.EVENTPTZRow In administratordataset.EVENTPTZ.Select(sourcefilter)
-            If row.deviceid < 1 OrElse row.deviceid > 999 OrElse baseptzdrivers(row.deviceid - 1) Is Nothing Then Continue For
+            If row.deviceid < 1 OrElse row.deviceid > MAXDEVICES OrElse baseptzdrivers(row.deviceid - 1) Is Nothing Then Continue For
             Dim ptzdeviceid As Short = CShort(row.deviceid)
             If baseregulartours(ptzdeviceid - 1) IsNot Nothing AndAlso baseregulartours(ptzdeviceid - 1).SmartPause() Then
                 handletimer.eventbrokentours.Add(ptzdeviceid)
@@ -355,7 +355,7 @@ Partial Public Class sServer
 
         'outputs: pulse1 is the pulse length in seconds, 0 holds the output until the event ends
         For Each row As MainAdministratorDataSet.EVENTOUTPUTRow In handletimer.eventoutputrows
-            If row.deviceid < 1 OrElse row.deviceid > 999 Then Continue For
+            If row.deviceid < 1 OrElse row.deviceid > MAXDEVICES Then Continue For
             If basefileparsers(row.deviceid - 1, 0) IsNot Nothing Then
                 basefileparsers(row.deviceid - 1, 0).Control(row.output - 1)
             ElseIf baseioparsers(row.deviceid - 1) IsNot Nothing Then
@@ -422,7 +422,7 @@ Partial Public Class sServer
         If handletimer.eventdevicerows IsNot Nothing Then
             For Each row As MainAdministratorDataSet.EVENTDEVICESRow In handletimer.eventdevicerows
                 If row.RowState = DataRowState.Detached OrElse row.RowState = DataRowState.Deleted Then Continue For
-                If row.deviceid < 1 OrElse row.deviceid > 999 Then Continue For
+                If row.deviceid < 1 OrElse row.deviceid > MAXDEVICES Then Continue For
                 Dim descriptor As DeviceDescriptor = basedevicedescriptors(row.deviceid - 1)
                 If descriptor IsNot Nothing AndAlso descriptor.recordeventcounterlist.Remove(eventsourceid) Then recordchanged = True
             Next
@@ -438,7 +438,7 @@ Partial Public Class sServer
         If handletimer.eventoutputrows IsNot Nothing Then
             For Each row As MainAdministratorDataSet.EVENTOUTPUTRow In handletimer.eventoutputrows
                 If row.RowState = DataRowState.Detached OrElse row.RowState = DataRowState.Deleted Then Continue For
-                If row.pulse1 > 0 OrElse row.deviceid < 1 OrElse row.deviceid > 999 Then Continue For
+                If row.pulse1 > 0 OrElse row.deviceid < 1 OrElse row.deviceid > MAXDEVICES Then Continue For
                 If baseioparsers(row.deviceid - 1) IsNot Nothing Then baseioparsers(row.deviceid - 1).Deactivate(row.output, Integer.MaxValue)
             Next
         End If

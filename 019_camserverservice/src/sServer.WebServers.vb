@@ -166,7 +166,7 @@ Partial Public Class sServer
         Dim devicetext As String = getswiftcontainervalue(connectpath & "Users\" & uid & "\", "uid")
         If devicetext = "" Then devicetext = uid
         Dim deviceid As Short
-        If Not CommonShared.ParseValue(devicetext, deviceid) OrElse deviceid < 1 OrElse deviceid > 999 Then Return
+        If Not CommonShared.ParseValue(devicetext, deviceid) OrElse deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         If serverdataset.DEVICES.Select("id=" & Converter.ToString(deviceid)).Length = 0 Then Return
 
         Dim starttext As String = getswiftcontainervalue(subpath, "tid")

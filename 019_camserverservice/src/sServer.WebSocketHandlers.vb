@@ -53,7 +53,7 @@ Partial Public Class sServer
 #End Region
 
     Private Sub sslhandleptzzoom(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal zoom As Integer)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         zoom -= 1000
         If zoom < -PTZMAXTOURS OrElse zoom > PTZMAXTOURS OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.PTZ, Nothing) = False Then Return
         Dim rfcpriority As Integer = context.GetCameraPTZPriority(deviceid)
@@ -73,7 +73,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub sslhandleptzgotopreset(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal presetid As Integer, ByVal speed As Integer)
-        If deviceid < 1 OrElse deviceid > 999 OrElse presetid < 1 OrElse presetid > PTZMAXTOURS OrElse speed < 1 OrElse speed > PTZMAXTOURS OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.PTZ, Nothing) = False Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse presetid < 1 OrElse presetid > PTZMAXTOURS OrElse speed < 1 OrElse speed > PTZMAXTOURS OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.PTZ, Nothing) = False Then Return
         Dim rfcpriority As Integer = context.GetCameraPTZPriority(deviceid)
         Dim snewid As Short = deviceid
         If basedevicedescriptors(snewid - 1) Is Nothing OrElse baseptzdrivers(snewid - 1) Is Nothing Then Return
@@ -204,7 +204,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub sslhandlemedialoadsample(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal timestamp As Long, ByVal connectionid As Long, ByVal replayparams As Integer)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         timestamp = convertjavatimestamp(timestamp)
         If timestamp < 1 OrElse connectionid < 1 Then Return
         Dim context_webapp As MediaReplayContext = recorderinterfaceprovider.ResolveWebSocketConnection(connectionid)
@@ -244,7 +244,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub sslhandlemediaopen(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal connectionid As Long, ByVal streamfps As Short, ByVal streamindex As Integer, ByVal metadata As Integer)
-        If deviceid < 1 OrElse deviceid > 999 OrElse connectionid < 1 OrElse streamfps > 1 OrElse streamindex > 1 OrElse metadata > 1 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse connectionid < 1 OrElse streamfps > 1 OrElse streamindex > 1 OrElse metadata > 1 Then Return
         If context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Live, Nothing) = False Then Return
         If context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Neural, Nothing) = False Then metadata = 0
 
@@ -280,7 +280,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub sslhandlemedialoadstats(ByVal context As BaseClientContext, ByVal deviceid As Short)
-        If deviceid < 1 OrElse deviceid > 999 OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Replay, dualloginmap) = False Then Return
         Dim limit_mthcall As Integer = context.GetCameraRecordLimit(deviceid)
         'Send stats
         Dim rfcrd As SQLiteResultSet = controldata.RunResult("SELECT * FROM statex WHERE deviceid=" + Converter.ToString(deviceid) + " ORDER BY day")
@@ -347,7 +347,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub sslhandleoutputpulse(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal output As Integer, ByVal pulse As Integer)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         pulse = pulse - 1000
         If output < 1 OrElse output > 8 OrElse pulse < -1 OrElse pulse > 300 OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Output, Nothing) = False Then Return
         If basefileparsers(deviceid - 1, 0) Is Nothing AndAlso baseioparsers(deviceid - 1) Is Nothing Then Return
@@ -375,7 +375,7 @@ Partial Public Class sServer
     End Sub
 
     Private Sub sslhandlemediaexport(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal starttime As Long, ByVal stoptime As Long)
-        If deviceid < 1 OrElse deviceid > 999 Then Return
+        If deviceid < 1 OrElse deviceid > MAXDEVICES Then Return
         starttime = convertjavatimestamp(starttime)
         stoptime = convertjavatimestamp(stoptime)
         If starttime < 1 OrElse stoptime < 1 OrElse context.GetCameraPermission(deviceid, SecurityCommon.CameraPermissions.Export, dualloginmap) = False Then Return
