@@ -41,7 +41,7 @@ Partial Public Class sServer
             ' A negative result is a failed connect. Unlock here because the early return skips
             ' the unlock below.
             If result < 0 Then
-                administratorwatchdog.Change(30000, Timeout.Infinite)
+                administratorwatchdog.Change(RECONNECTINTERVAL, Timeout.Infinite)
                 centralunlock()
                 Return
             End If
@@ -55,7 +55,7 @@ Partial Public Class sServer
     Private Sub administratordisconnectedhandler(sender As BaseCommander, state As BaseCommanderState, servercontext As Short)
         ' If the shared mutex is already held, this handler returns at once instead of waiting.
         If sharedmutex.TryEnter Then
-            administratorwatchdog.Change(30000, Timeout.Infinite)
+            administratorwatchdog.Change(RECONNECTINTERVAL, Timeout.Infinite)
             heartbeattimer.Change(Timeout.Infinite, Timeout.Infinite)
             datasettimer.Change(Timeout.Infinite, Timeout.Infinite)
             datasetdueinterval = -1

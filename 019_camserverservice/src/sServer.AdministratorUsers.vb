@@ -435,7 +435,7 @@ Partial Public Class sServer
 	End Sub
 	Private Sub handleheartbeatstart(ByVal serverid As Short)
 		If serverid = servermainid Then
-			heartbeattimer.Change(1000, 1000)
+			heartbeattimer.Change(HEARTBEATINTERVAL, HEARTBEATINTERVAL)
 		End If
 	End Sub
 	Private Sub handleheartbeatstop(ByVal serverid As Short)

@@ -378,7 +378,7 @@ Partial Public Class sServer
                     updateserver(httpport, False)
                 End If
             Else
-                administratorwatchdog.Change(30000, -1)
+                administratorwatchdog.Change(RECONNECTINTERVAL, -1)
             End If
             Exit Sub
         End If
@@ -406,7 +406,7 @@ Partial Public Class sServer
 
         If serverid = servermainid Then
             closeadministratorcommander()
-            administratorwatchdog.Change(30000, -1)
+            administratorwatchdog.Change(RECONNECTINTERVAL, -1)
             heartbeattimer.Change(-1, -1)
             datasettimer.Change(-1, -1)
             datasetdueinterval = -1

@@ -104,7 +104,7 @@ Partial Public Class sServer
         recorders(recorderid).LoadSample(deviceid, timestamp, connectionid, loadflags, 0, 0, False, loadmetadata, replaycontext)
 
         Dim ticks As Long = DateTime.UtcNow.Ticks
-        If ticks > replaycontext.lastmediaticks + 1200000000L Then
+        If ticks > replaycontext.lastmediaticks + REPLAYMINLOGINTERVAL Then
             replaycontext.lastmediaticks = ticks
             Dim rfclog As String = StringHelper.SafeJoin(0, {Converter.ToString(serverrealid), Converter.ToString(deviceid), Converter.ToString(timestamp), Converter.ToString(connectionid)})
             sendlogitemtoadministrator(context.userid, context.userinternalid, "RECREPLAY", rfclog)

@@ -211,7 +211,7 @@ Partial Public Class sServer
         Catch e As Exception
             writeloginfo("Software update: " & e.Message, EventLogEntryType.Error)
             serverupdater = Nothing
-            If Not administratorcommander.ServerConnected Then administratorwatchdog.Change(30000, -1)
+            If Not administratorcommander.ServerConnected Then administratorwatchdog.Change(RECONNECTINTERVAL, -1)
         End Try
     End Sub
 
@@ -231,7 +231,7 @@ Partial Public Class sServer
         RemoveHandler updater.Downloaded, AddressOf serverupdaterdownloaded
         serverupdater = Nothing
         ' a failed download or install dials the administrator again when the link is down (a refusal closed it)
-        If result <> 0 AndAlso Not administratorcommander.ServerConnected Then administratorwatchdog.Change(30000, -1)
+        If result <> 0 AndAlso Not administratorcommander.ServerConnected Then administratorwatchdog.Change(RECONNECTINTERVAL, -1)
     End Sub
 #End Region
 

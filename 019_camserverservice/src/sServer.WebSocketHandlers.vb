@@ -233,7 +233,7 @@ Partial Public Class sServer
 
         Dim extltimeticks As Long = System.DateTime.UtcNow.Ticks
         Dim synclog As Boolean
-        If extltimeticks > context_webapp.lastmediaticks + 1200000000L Then
+        If extltimeticks > context_webapp.lastmediaticks + REPLAYMINLOGINTERVAL Then
             context_webapp.lastmediaticks = extltimeticks
             synclog = True
         End If
