@@ -435,7 +435,7 @@ Partial Public Class sServer
 	End Sub
 	Private Sub handleheartbeatstart(ByVal serverid As Short)
 		If serverid = servermainid Then
-			heartbeattimer.Change(1000, 1000)
+			heartbeattimer.Change(HEARTBEATINTERVAL, HEARTBEATINTERVAL)
 		End If
 	End Sub
 	Private Sub handleheartbeatstop(ByVal serverid As Short)
@@ -524,7 +524,7 @@ Partial Public Class sServer
 	Private Sub sslhandleptzpantilt(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal pan As Integer, ByVal tilt As Integer)
 		Dim available As Boolean
 		Dim ptzpriority As Integer
-		If deviceid >= 1 AndAlso deviceid <= 999 Then
+		If deviceid >= 1 AndAlso deviceid <= MAXDEVICES Then
 			pan -= 1000
 			tilt -= 1000
 			If pan >= -100 AndAlso pan <= PTZMAXTOURS AndAlso tilt >= -100 AndAlso tilt <= PTZMAXTOURS Then
