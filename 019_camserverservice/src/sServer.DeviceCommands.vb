@@ -140,7 +140,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub handledeviceadd(ByVal context As BaseClientContext, ByVal deviceid As Short, ByVal name As String, ByVal devicetypeid As Integer, ByVal address As String, ByVal port As Integer, ByVal username As String, ByVal password As String, ByVal dynamicid As Long, ByVal usessl As Integer, ByVal params As AsyncDetectorParams)
         If deviceid < 1 OrElse getdevicerow(deviceid) IsNot Nothing Then deviceid = getfreedeviceid(Math.Max(CShort(1), deviceid))
-        If deviceid > MAXDEVICES OrElse belnotec.CommonShared.GetLicensedNumber(serverdataset, 3, False) >= serverdevices Then
+        If deviceid > 999 OrElse belnotec.CommonShared.GetLicensedNumber(serverdataset, 3, False) >= serverdevices Then
             clientcommander.SendCommand(New String() {"device", "addresult", "error", "0"}, context.clientcontext, 0, False, 0, Nothing)
             Exit Sub
         End If
@@ -279,7 +279,7 @@ Partial Public Class sServer
             streamindex += 1
         End While
 
-        If sourcerow Is Nothing OrElse streamrows.Length = 0 OrElse newid > MAXDEVICES OrElse streamindex >= ports OrElse belnotec.CommonShared.GetLicensedNumber(serverdataset, 3, False) >= serverdevices Then
+        If sourcerow Is Nothing OrElse streamrows.Length = 0 OrElse newid > 999 OrElse streamindex >= ports OrElse belnotec.CommonShared.GetLicensedNumber(serverdataset, 3, False) >= serverdevices Then
             clientcommander.SendCommand(New String() {"device", "virtualportresult", Converter.ToString(deviceid), "error", "0"}, clientcontext, 0, False, 0, Nothing)
             Exit Sub
         End If
