@@ -159,7 +159,7 @@ Public Class AudioAAChbrReceiver
 
     Private Function createsample(framesize As Integer, ts As Long, td As Long) As MediaSample
         Dim result As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, mediasubtype, 0, 3 + framesize, ts, td)
-        result.samplebuffer(28) = 2
+        result.samplebuffer(MediaSample.HEADERSIZE) = 2
         Buffer.BlockCopy(configurationdata, 0, result.samplebuffer, 29, 2)
         Return result
     End Function

@@ -36,7 +36,7 @@ Public Class AudioPCMUReceiver
         Dim ts As Long, td As Long
         getrealtimestamps(packet.rtptimestamp, ts, td)
         Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, 10, 0, packet.payloadsize, ts, td)
-        Buffer.BlockCopy(packet.packetdata, packet.payloadoffset, sample.samplebuffer, 28, packet.payloadsize)
+        Buffer.BlockCopy(packet.packetdata, packet.payloadoffset, sample.samplebuffer, MediaSample.HEADERSIZE, packet.payloadsize)
         firemediasample(sample)
     End Sub
 

@@ -234,7 +234,7 @@ Public Class VideoAV1Receiver
 
         Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, CShort(samplesubtype), 0, finalsamplesize, samplestarttimestamp, sampleendtimestamp)
 
-        Dim offset As Integer = 28
+        Dim offset As Integer = MediaSample.HEADERSIZE
         If samplesubtype = SAMPLEVIDEOSUBTYPE.AV1KEY Then
 
             sample.InsertSyncHeader(offset, mediasize, mediadata, 0, Nothing)

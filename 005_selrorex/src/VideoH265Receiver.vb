@@ -271,7 +271,7 @@ Public Class VideoH265Receiver
             Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, subtype, 0, samplesize, absolutetimestamp, relativetimestamp)
             sample.mp4offsetlist = New List(Of Integer)
             ' The first 28 bytes of the buffer are left for the sample header.
-            Dim writeposition As Integer = 28
+            Dim writeposition As Integer = MediaSample.HEADERSIZE
             If (subtype = SAMPLEVIDEOSUBTYPE.H265KEY) Then
                 sample.InsertSyncHeader(writeposition, Me.mediasize, Me.mediadata, Me.h265configurationsize, Me.h265configurationdata)
             End If
@@ -359,7 +359,7 @@ Public Class VideoH265Receiver
 
         Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, subtype, 0, samplesize, Me.currentabsolutetimestamp, Me.currentrelativetimestamp)
         sample.mp4offsetlist = New List(Of Integer)
-        Dim writeposition As Integer = 28
+        Dim writeposition As Integer = MediaSample.HEADERSIZE
         If (subtype = SAMPLEVIDEOSUBTYPE.H265KEY) Then
             sample.InsertSyncHeader(writeposition, Me.mediasize, Me.mediadata, Me.h265configurationsize, Me.h265configurationdata)
         End If

@@ -630,11 +630,11 @@ Public Class VideoJPEGReceiver
 
             '' copy the headers to a new jpeg bytebuffer
 
-            Me.makeheaders(sample.samplebuffer, 28)
+            Me.makeheaders(sample.samplebuffer, MediaSample.HEADERSIZE)
 
             '' create the fragments and copy the data after the header data
 
-            readoffset = 28 + jpegheadersize
+            readoffset = MediaSample.HEADERSIZE + jpegheadersize
 
             For jj As Integer = 0 To fragmentlist.Count - 1
                 System.Buffer.BlockCopy(fragmentlist(jj).packetdata, fragmentlist(jj).userdata1, sample.samplebuffer, readoffset, fragmentlist(jj).userdata2)
@@ -721,11 +721,11 @@ Public Class VideoJPEGReceiver
             '' ---------------------------------------------
             sample.videokeyframe = True
 
-            sample.samplebuffer(28) = &HFFS
+            sample.samplebuffer(MediaSample.HEADERSIZE) = &HFFS
             sample.samplebuffer(29) = &HD8S
 
             '' create the fragments and copy the data after the header data
-            Dim readoffset As Integer = 28 + 2
+            Dim readoffset As Integer = MediaSample.HEADERSIZE + 2
 
             For jj As Integer = 0 To fragmentlist.Count - 1
                 System.Buffer.BlockCopy(fragmentlist(jj).packetdata, fragmentlist(jj).userdata1, sample.samplebuffer, readoffset, fragmentlist(jj).userdata2)

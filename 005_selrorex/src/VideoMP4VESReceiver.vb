@@ -242,7 +242,7 @@ Public Class VideoMP4VESReceiver
                                                  currentabsolutetimestamp, currentrelativetimestamp)
             'we will move the buffer pointer
             'start at the end of header of source
-            packetoffset = 28
+            packetoffset = MediaSample.HEADERSIZE
             If mediasubtype = SAMPLEVIDEOSUBTYPE.MPEGKEY Then
                 'in our tests for MP4V the key frames must be sync frames
                 'so this will add sync header (with MP4Full - sync point)

@@ -281,7 +281,7 @@ Public Class VideoH264Receiver
                 getrealtimestamps(rtptimestamp, timestamp, elapsedtimestamp)
                 Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, samplesubtype, 0, samplesize, timestamp, elapsedtimestamp)
                 sample.mp4offsetlist = New List(Of Integer)
-                Dim offset As Integer = 28
+                Dim offset As Integer = MediaSample.HEADERSIZE
                 If samplesubtype = 21 Then
                     sample.InsertSyncHeader(offset, mediasize, mediadata, h264configurationsize, h264configurationdata)
                 End If
@@ -351,7 +351,7 @@ Public Class VideoH264Receiver
         End If
         Dim sample As MediaSample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, samplesubtype, 0, samplesize, currentabsolutetimestamp, currentrelativetimestamp)
         sample.mp4offsetlist = New List(Of Integer)
-        Dim offset As Integer = 28
+        Dim offset As Integer = MediaSample.HEADERSIZE
         If samplesubtype = 21 Then
             sample.InsertSyncHeader(offset, mediasize, mediadata, h264configurationsize, h264configurationdata)
         End If
