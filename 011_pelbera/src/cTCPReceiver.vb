@@ -225,7 +225,7 @@ Friend Class cTCPReceiver
         Do
             Dim datalength As Integer
             If dataisheader Then
-                datalength = 28 - dataoffset
+                datalength = MediaSample.HEADERSIZE - dataoffset
                 If datalength > databuffered Then datalength = databuffered
 
                 ' bytestotal - databuffered is the current read position. With 100 bytes received,
@@ -234,7 +234,7 @@ Friend Class cTCPReceiver
                 databuffered -= datalength
                 dataoffset += datalength
 
-                If dataoffset = 28 Then
+                If dataoffset = MediaSample.HEADERSIZE Then
                     dataisheader = False
 
                     ' Special headers carry no body. The sample is fired at once and the next
