@@ -68,7 +68,7 @@ Public Class FakeMJPEGParser
         ' A tick is skipped while the previous one is still sending.
         If timerhandle.WaitOne(0) Then
             newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, 1, parserdeviceid, jpegdatasize, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
-            Buffer.BlockCopy(jpegdata, 0, newsample.samplebuffer, 28, jpegdatasize)
+            Buffer.BlockCopy(jpegdata, 0, newsample.samplebuffer, MediaSample.HEADERSIZE, jpegdatasize)
             firesample(parserdeviceid, parserstreamindex, newsample)
             timerhandle.Set()
         End If

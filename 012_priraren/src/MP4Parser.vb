@@ -616,7 +616,7 @@ Process:
         End Select
         Dim sample As MediaSample = MediaSample.FromParams(mpsample.mediatype, mpsample.mediasubtype, parserdeviceid, datasize, mpsample.timestamp, mpsample.timestamp)
         'Add space for parameter type header
-        headeroff = 28
+        headeroff = MediaSample.HEADERSIZE
         If videosync = True Then
             sample.InsertSyncHeader(headeroff, videotrack.mp4vheader.mediatypeheader, videotrack.mp4vheader.configurationheader)
         ElseIf videoavc1 Then

@@ -134,7 +134,7 @@ Public Class cATEASMJPEGParser
 
                     If (datasize - i < framesize) Then framesize = datasize - i
 
-                    System.Buffer.BlockCopy(data, i, newsample.samplebuffer, readoffset + 28, framesize)
+                    System.Buffer.BlockCopy(data, i, newsample.samplebuffer, readoffset + MediaSample.HEADERSIZE, framesize)
                     readoffset += framesize
                     i += framesize
 

@@ -104,7 +104,7 @@ Public Class cAxisAudioParser
 			' A fresh MediaSample is allocated for every chunk, so this parser never writes
 			' into a sample after it has been fired.
 			If readoffset = 0 Then audiosample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, audiosubtype, parserdeviceid, AUDIOCHUNKSIZE, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
-			Buffer.BlockCopy(data, i, audiosample.samplebuffer, 28 + readoffset, n)
+			Buffer.BlockCopy(data, i, audiosample.samplebuffer, MediaSample.HEADERSIZE + readoffset, n)
 			i += n
 			readoffset += n
 			If readoffset = AUDIOCHUNKSIZE Then
@@ -157,10 +157,10 @@ Public Class cAxisAudioParser
 						' then the access unit. For a 41-byte unit with 2 config bytes the
 						' sample is 44 bytes and the unit starts at 31.
 						audiosample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, audiosubtype, parserdeviceid, audatasize + savedaudiotypesize + 1, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
-						audiosample.samplebuffer(28) = CByte(savedaudiotypesize)
+						audiosample.samplebuffer(MediaSample.HEADERSIZE) = CByte(savedaudiotypesize)
 						Buffer.BlockCopy(savedaudiotype, 0, audiosample.samplebuffer, 29, savedaudiotypesize)
 					End If
-					Buffer.BlockCopy(data, i, audiosample.samplebuffer, readoffset + 28 + savedaudiotypesize + 1, n)
+					Buffer.BlockCopy(data, i, audiosample.samplebuffer, readoffset + MediaSample.HEADERSIZE + savedaudiotypesize + 1, n)
 					i += n
 					readoffset += n
 					If readoffset = audatasize Then

@@ -167,7 +167,7 @@ Public Class cAxisMJPEGParser
                     If datasize - i < tsize Then tsize = datasize - i
 
                     ' Image bytes start at offset 28 of samplebuffer.
-                    Buffer.BlockCopy(data, i, newsample.samplebuffer, readoffset + 28, tsize)
+                    Buffer.BlockCopy(data, i, newsample.samplebuffer, readoffset + MediaSample.HEADERSIZE, tsize)
 
                     readoffset += tsize
                     i += tsize

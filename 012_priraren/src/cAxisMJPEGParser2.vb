@@ -114,7 +114,7 @@ Public Class cAxisMJPEGParser2
                     ' of 5044 - 44 = 5000 bytes.
                     Dim newlength As Integer = boundarypos - (mainpos + boundarylen)
                     newsample = MediaSample.FromParams(SAMPLEMEDIATYPE.VIDEO, 1, parserdeviceid, newlength, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
-                    Buffer.BlockCopy(readbuffer, mainpos + boundarylen, newsample.samplebuffer, 28, newlength)
+                    Buffer.BlockCopy(readbuffer, mainpos + boundarylen, newsample.samplebuffer, MediaSample.HEADERSIZE, newlength)
                     firesample(parserdeviceid, parserstreamindex, newsample)
                 End If
             End If

@@ -206,7 +206,7 @@ Public Class cIQeyeMJPEGParser
 
                     ' Image bytes are written from position 28 of samplebuffer onward, so the
                     ' buffer must hold extractedvalue + 28 bytes.
-                    Buffer.BlockCopy(data, dataoffset, newsample.samplebuffer, readoffset + 28, readamount)
+                    Buffer.BlockCopy(data, dataoffset, newsample.samplebuffer, readoffset + MediaSample.HEADERSIZE, readamount)
 
                     'increment
                     readoffset += readamount

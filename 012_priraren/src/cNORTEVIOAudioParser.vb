@@ -65,7 +65,7 @@ Public Class cNORTEVIOAudioParser
 			n = AUDIOCHUNKSIZE - readoffset
 			If (datasize - i) < n Then n = datasize - i
 			If readoffset = 0 Then audiosample = MediaSample.FromParams(SAMPLEMEDIATYPE.AUDIO, audiosubtype, parserdeviceid, AUDIOCHUNKSIZE, globaltimer.GetAbsoluteTimeStamp, globaltimer.GetRelativeTimeStamp)
-			Buffer.BlockCopy(data, i, audiosample.samplebuffer, 28 + readoffset, n)
+			Buffer.BlockCopy(data, i, audiosample.samplebuffer, MediaSample.HEADERSIZE + readoffset, n)
 			i += n
 			readoffset += n
 			If readoffset = AUDIOCHUNKSIZE Then

@@ -224,7 +224,7 @@ Public Class cPanasonicAudioParser
                     If (datasize - offset) < lowbound Then lowbound = datasize - offset
                     ' Audio bytes go after the first 28 bytes of samplebuffer and may arrive over
                     ' many chunks.
-                    Buffer.BlockCopy(data, offset, Me.audiosample.samplebuffer, Me.readoffset + 28, lowbound)
+                    Buffer.BlockCopy(data, offset, Me.audiosample.samplebuffer, Me.readoffset + MediaSample.HEADERSIZE, lowbound)
                     Me.readoffset += lowbound
                     offset += lowbound
                     If Me.readoffset = Me.extractedvalue Then

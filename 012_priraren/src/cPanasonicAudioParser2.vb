@@ -146,7 +146,7 @@ Public Class cPanasonicAudioParser2
 
                     If (datasize - i < framesize) Then framesize = datasize - i
 
-                    Buffer.BlockCopy(data, i, audiosample.samplebuffer, readoffset + 28, framesize)
+                    Buffer.BlockCopy(data, i, audiosample.samplebuffer, readoffset + MediaSample.HEADERSIZE, framesize)
                     readoffset += framesize
                     i += framesize
 

@@ -238,7 +238,7 @@ Public Class cPanasonicMJPEGParser2
                     If (datasize - offset) < lowbound Then lowbound = datasize - offset
                     ' Image bytes go after the first 28 bytes of samplebuffer. readoffset counts
                     ' image bytes copied so far, so one frame may span many chunks.
-                    Buffer.BlockCopy(data, offset, Me.newsample.samplebuffer, Me.readoffset + 28, lowbound)
+                    Buffer.BlockCopy(data, offset, Me.newsample.samplebuffer, Me.readoffset + MediaSample.HEADERSIZE, lowbound)
                     Me.readoffset += lowbound
                     offset += lowbound
                     If Me.readoffset = Me.extractedvalue Then

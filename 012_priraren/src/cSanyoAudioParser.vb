@@ -216,7 +216,7 @@ Public Class cSanyoAudioParser
 			End If	
 			' The payload starts at byte 28 of samplebuffer, the same offset the MJPEG parser
 			' uses.
-			Buffer.BlockCopy( data, dataoffset, audiosample.samplebuffer, 28 + readoffset, readbytes )
+			Buffer.BlockCopy( data, dataoffset, audiosample.samplebuffer, MediaSample.HEADERSIZE + readoffset, readbytes )
 			dataoffset += readbytes
 			readoffset += readbytes
 	

@@ -226,7 +226,7 @@ Public Class cSanyoMJPEGParser
 				End If
 				
 				' The JPEG bytes go at offset 28 of samplebuffer.
-				Buffer.BlockCopy( data, dataoffset, newsample.samplebuffer, readoffset + 28, readbytes )
+				Buffer.BlockCopy( data, dataoffset, newsample.samplebuffer, readoffset + MediaSample.HEADERSIZE, readbytes )
 				readoffset += readbytes
 				dataoffset += readbytes
 				
