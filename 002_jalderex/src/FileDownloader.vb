@@ -73,7 +73,7 @@ Public Class FileDownloader
             End If
             ' Join waits until the worker has raised Downloaded. Calling Close from a Downloaded
             ' or DownloadProgress handler would make that thread wait on itself.
-            downloadthread.Join()
+            If downloadthread IsNot Nothing Then downloadthread.Join()
         End If
     End Sub
 
@@ -83,6 +83,7 @@ Public Class FileDownloader
         Dim bytesread As Integer
         Dim readresult As Integer
         Dim readtimer As ManualResetEvent
+        Dim readwait As RegisteredWaitHandle
 
         Try
             request = CType(WebRequest.Create(downloadlink), HttpWebRequest)
@@ -165,13 +166,15 @@ Public Class FileDownloader
         ' Each Read gets a one-shot 40 second wait. If the event is not set in time, the callback
         ' closes the response stream, so the blocked Read throws and the result is -5. Setting the
         ' event right after Read ends that wait.
-        ThreadPool.RegisterWaitForSingleObject(readtimer, AddressOf readtimercallback, responsestream, READTIMEOUT, True)
+        readwait = ThreadPool.RegisterWaitForSingleObject(readtimer, AddressOf readtimercallback, responsestream, READTIMEOUT, True)
         Try
             bytesread = responsestream.Read(downloadbuffer, 0, BUFFERSIZE)
         Catch ex As Exception
             flag_error = True
         End Try
         readtimer.Set()
+        readwait.Unregister(Nothing)
+        readtimer.Close()
         If flag_error Then
             readresult = -5
         Else
@@ -192,13 +195,15 @@ Public Class FileDownloader
 
                 ' Every read registers its own fresh event and one-shot wait.
                 readtimer = New ManualResetEvent(False)
-                ThreadPool.RegisterWaitForSingleObject(readtimer, AddressOf readtimercallback, responsestream, READTIMEOUT, True)
+                readwait = ThreadPool.RegisterWaitForSingleObject(readtimer, AddressOf readtimercallback, responsestream, READTIMEOUT, True)
                 Try
                     bytesread = responsestream.Read(downloadbuffer, 0, BUFFERSIZE)
                 Catch ex As Exception
                     flag_error = True
                 End Try
                 readtimer.Set()
+                readwait.Unregister(Nothing)
+                readtimer.Close()
                 If flag_error Then
                     readresult = -5
                     Exit While
