@@ -58,6 +58,7 @@ Public Class Impersonator
         Catch ex As Exception
             CloseHandle(token)
             identity.Dispose()
+            identity = Nothing
             Return False
         End Try
 
@@ -82,6 +83,7 @@ Public Class Impersonator
 
             context.Dispose()
             identity.Dispose()
+            identity = Nothing
             impersonated = False
         End If
     End Sub
