@@ -201,8 +201,11 @@ Public Class SoftwareUpdater
             Try
                 ' Acquiring the mutex shows no observer holds it, so it is released at once below.
                 waitresult = mtx.WaitOne(SERVICEINTERVAL * 1000, False)
+            Catch ex As AbandonedMutexException
+                ' An abandoned mutex is now owned by this thread, so it is released below.
+                waitresult = True
             Catch ex As Exception
-                ' A failed wait, including an abandoned mutex, skips termination.
+                ' Any other failed wait skips termination.
                 flag_waiterror = True
             End Try
 
@@ -220,6 +223,7 @@ Public Class SoftwareUpdater
                 End If
             End If
 
+            mtx.Close()
         End If
 
         If flag_terminate Then
