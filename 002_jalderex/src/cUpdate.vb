@@ -170,12 +170,16 @@ Public Class cUpdate
                 ' exited. The wait is up to 90 000 ms (SERVICEINTERVAL 90 × 1000) for each name
                 ' found.
                 waiting = m.WaitOne(SERVICEINTERVAL * 1000, False)
+            Catch ex As AbandonedMutexException
+                waitingerror = True
+                m.ReleaseMutex()
             Catch ex As Exception
                 waitingerror = True
             End Try
             If waiting Then
                 m.ReleaseMutex()
             End If
+            m.Close()
             ' Only a wait that ran out counts as a hung observer; an exception from the wait (for
             ' example an abandoned mutex) sets neither flag and does not lead to termination.
             If Not waitingerror And Not waiting Then
