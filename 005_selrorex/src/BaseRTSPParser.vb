@@ -244,6 +244,12 @@ Public Class BaseRTSPParser
 			pingtimer = New Threading.Timer(AddressOf pingcallback, Nothing, PINGINTERVAL, PINGINTERVAL)
 		End If
 
+		If backthread IsNot Nothing AndAlso Not backthread.IsAlive Then
+			backclosehandle.Reset()
+			backthread = New Thread(AddressOf backthreadwork)
+			backthread.Start()
+		End If
+
 		attachcore(rtspstreamaddress, rtsppath, True)
 	End Sub
 
@@ -545,6 +551,7 @@ Public Class BaseRTSPParser
 		If rtspfilter = 2 Then
 			' Filter 2 replaces the standard timer with a periodic 60 s one, which
 			' reconnectcallback uses as a keepalive check.
+			standardreconnecttimer?.Dispose()
 			standardreconnecttimer = New Threading.Timer(AddressOf reconnectcallback, 1, STANDARDRECONNECTINTERVAL, STANDARDRECONNECTINTERVAL)
 		End If
 
