@@ -31,6 +31,11 @@ Public Class DynamicEventParser
 
     Public textresponse As String = ""
 
+    ''' <summary>
+    ''' Keeps bytes of a character split across reads until the rest arrives.
+    ''' </summary>
+    Public textdecoder As Decoder = Encoding.UTF8.GetDecoder()
+
   End Class
 
   Public Event NotifyEvent(ByVal deviceid As Short, ByVal source As DynamicEventSource)
@@ -427,7 +432,9 @@ Public Class DynamicEventParser
 
     If bytesread > 0 Then
 
-      context.textresponse &= Encoding.UTF8.GetString(context.data, 0, bytesread)
+      Dim chars(context.textdecoder.GetCharCount(context.data, 0, bytesread)) As Char
+      Dim charcount As Integer = context.textdecoder.GetChars(context.data, 0, bytesread, chars, 0)
+      context.textresponse &= New String(chars, 0, charcount)
 
       ' Caps the accumulated text at 4194304 characters. A larger response is dropped and the
       ' previous source list stays.
@@ -944,7 +951,7 @@ Public Class DynamicEventParser
 
                 paramname = removecharacters(paramname, avoidchars)
 
-                Dim found As Boolean
+                Dim found As Boolean = False
 
                 ' The lock is held only for the scan and released before RaiseEvent, so a handler
                 ' can call GetDynamicSources without blocking on the non-re-entrant wait.
