@@ -95,6 +95,7 @@ Public MustInherit Class RTPReceiver
     Private rtpabsolutetimereference As Long
     Private rtprelativetimereference As Long
     Private rtptimereference As Long = -1
+    Private rtpwrapreference As Long
     Private rtpoverflow As Long
     Private rtpoutofrange As Boolean ' RTP timestamp overflow over 32 bits.
     ' ONVIF Stream Profile S (RTP header extension with ONVIF NTP timestamp).
@@ -403,15 +404,16 @@ Public MustInherit Class RTPReceiver
                 rtpabsolutetimereference = rtpinitialclocktimestamp
                 rtprelativetimereference = globaltimer.GetRelativeTimeStamp()
                 rtptimereference = rtptimestamp
-            ElseIf rtptimestamp < rtptimereference Then
+                rtpwrapreference = rtptimestamp
+            ElseIf rtptimestamp < rtpwrapreference Then
                 ' A 32 bit overflow has accured.
                 rtpoverflow += 1
                 If rtpoverflow = 2000000000 Then
                     rtpoutofrange = True
                 End If
-                rtptimereference = rtptimestamp
+                rtpwrapreference = rtptimestamp
             End If
-            localtimestamp = CLng(rtptimestamp) + (rtpoverflow * 4294967295L)
+            localtimestamp = CLng(rtptimestamp) + (rtpoverflow * 4294967296L)
             timestampoffset = CLng(((localtimestamp - rtptimereference) / rtptimestampfrequency) * 10000000)
         End If
         absolutetimestamp = rtpabsolutetimereference + timestampoffset
@@ -624,7 +626,7 @@ Public MustInherit Class RTPReceiver
         ' fraction of 0x80000000 is about 0.5 s.
         Dim upperseconds As UInt64 = ntp >> 32 ' seconds
         Dim fractions As UInt64 = ntp And 4294967295UL ' fractions
-        Dim gigadivider As Double = 4294967295.0
+        Dim gigadivider As Double = 4294967296.0
         Dim totalseconds As Double = upperseconds + (fractions / gigadivider)
         ' Returns a UTC file time in 100-ns units.
         Return ntpbasedate.AddSeconds(totalseconds).ToFileTimeUtc()
