@@ -94,19 +94,19 @@ Public Class RTPSender
         Dim nibble As Byte = CommonShared.B10000000
         ' 0x80 is RTP version 2 with no padding, extension or CSRC entries.
         packet(0) = nibble
-        nibble = CommonShared.B10000000
+        nibble = 0
         nibble = nibble Or rtppayload
         packet(1) = nibble
         BitHelper.ConvertBack2(packet, 2, rtpsequence)
         BitHelper.ConvertBack4(packet, 4, rtptimestamp)
         BitHelper.ConvertBack4(packet, 8, rtpssrc)
         rtpsequence += 1
-        ' The counter wraps to 0 at 65535, so that value is never sent.
-        If rtpsequence = 65535 Then rtpsequence = 0
+        ' The counter wraps to 0 after 65535.
+        If rtpsequence > 65535 Then rtpsequence = 0
         ' The timestamp advances by payloadsize × frequency / 8000, e.g. 160 bytes at 8000 Hz add
         ' 160.
         Dim timestampnext As Long = rtptimestamp + infertimegap(payloadsize)
-        If timestampnext > UInteger.MaxValue Then timestampnext = timestampnext - UInteger.MaxValue
+        If timestampnext > UInteger.MaxValue Then timestampnext = timestampnext - (CLng(UInteger.MaxValue) + 1)
         rtptimestamp = timestampnext
 
         ' Without UDP transport nothing is sent here; the packet is only returned.
