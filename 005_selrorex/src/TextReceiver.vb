@@ -37,8 +37,8 @@ Public Class TextReceiver
     Protected Overrides Sub processrtppacket(packet As RTPPacket)
         'handles processing a complete rtp packet
         Dim text As String = Encoding.UTF8.GetString(packet.packetdata, packet.payloadoffset, packet.payloadsize)
-        ' The size limit applies to each packet's decoded text, not to the accumulated document.
-        If text.Length < MAXTEXTSIZE Then textbase &= text
+        ' The size limit applies to the accumulated document, including this packet's decoded text.
+        If textbase.Length + text.Length < MAXTEXTSIZE Then textbase &= text
         If packet.ismarked Then
             'a marked packet means end of the document
             firetextdocument(textbase)
