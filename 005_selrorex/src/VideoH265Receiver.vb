@@ -97,7 +97,7 @@ Public Class VideoH265Receiver
                         Dim aggrhdrval As Integer = BitHelper.Convert2(packet.packetdata, cp)
                         Dim aggrnalutype As Integer = aggrhdrval >> 9 And 63
                         If (aggrnalutype > 40) Then Exit Do
-                        Me.processcompactnalu(aggrnalutype, aggrhdrval, packet.packetdata, cp + 2, aggrnalusize - 2, packet.rtptimestamp, packet.ismarked)
+                        Me.processcompactnalu(aggrnalutype, aggrhdrval, packet.packetdata, cp + 2, aggrnalusize - 2, packet.rtptimestamp, packet.ismarked AndAlso cp + aggrnalusize = packet.payloadoffset + packet.payloadsize)
                         cp += aggrnalusize
                     Loop Until cp = packet.payloadoffset + packet.payloadsize
                 Case 49
