@@ -361,6 +361,8 @@ Public Class cAudioAAChbrReceiver
 
             BlockCopy(packet.packetdata, packet.payloadoffset + 4, sample.samplebuffer, 31 + fragmentedoffset, packet.payloadsize - 4)
 
+            fragmentedsequenceex = packet.sequenceex
+
             fragmentedoffset += packet.payloadsize - 4
 
 
