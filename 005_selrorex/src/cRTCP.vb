@@ -82,6 +82,7 @@ Public Class cRTCP
     Private statrtplastpacketsreceived As Int64
     Private statrtplastpacketsexpected As Int64
     Private udpsocket As Socket 'nur, um den close zu erlauben
+    Private reportrandom As Random
 
 
     Public Sub New(ByVal timer As cTimer, ByVal rtspstate As cRTSPState, ByVal ssrc As String,
@@ -130,6 +131,7 @@ Public Class cRTCP
         ' Seeds Rnd so the ssrc and the report intervals differ between runs.
         Randomize()
         Me.rtspourssrc = getssrc()
+        Me.reportrandom = New Random(CInt(Rnd() * 1000000000))
         temp = "NORTEVIO@SERVER" & cConvert.ToString(serverid).PadLeft(3, "0")
         Me.rtspcnamebytes = System.Text.Encoding.UTF8.GetBytes(temp)
         Me.rtspcnamesize = Me.rtspcnamebytes.Length
@@ -504,9 +506,9 @@ Public Class cRTCP
         Else
             sendinterval = REPORTINTERVAL2
         End If
-        ' Rnd is in [0,1), so the factor is in [0.5,1.5). Later reports come every 2500 to 7500
+        ' NextDouble is in [0,1), so the factor is in [0.5,1.5). Later reports come every 2500 to 7500
         ' ms.
-        factor = Rnd() + 0.5
+        factor = CSng(Me.reportrandom.NextDouble()) + 0.5
         Return sendinterval * factor
 
     End Function
