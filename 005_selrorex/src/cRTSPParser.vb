@@ -199,6 +199,11 @@ Public Class cRTSPParser
     Public Sub Attach()
         sharedmutex.Reset()
         detachedflag = False
+        If Not backthread Is Nothing AndAlso Not backthread.IsAlive Then
+            backclosehandle.Reset()
+            backthread = New Thread(AddressOf backthreadwork)
+            backthread.Start()
+        End If
         If Not rtspcustomreconnect Then
             pingtimer = New System.Threading.Timer(AddressOf pingcallback, Nothing, PINGINTERVAL, PINGINTERVAL)
         End If
@@ -514,7 +519,9 @@ Public Class cRTSPParser
         ' fires once after 6 hours plus a random multiple of 10 ms, which spreads reconnects of
         ' different sessions. Example: a draw of 500000 adds 5,000,000 ms, about 83 minutes.
         If Not rtspcustomreconnect Then
-            standardreconnecttimer = New System.Threading.Timer(AddressOf reconnectcallback, Nothing, STANDARDRECONNECTINTERVAL, Timeout.Infinite)
+            If rtspcontents <> 1 Then
+                standardreconnecttimer = New System.Threading.Timer(AddressOf reconnectcallback, Nothing, STANDARDRECONNECTINTERVAL, Timeout.Infinite)
+            End If
             Dim forcedreconnectinterval As Integer = cCommon.RandomNextInt(1, 1000000)
             forcedreconnecttimer = New System.Threading.Timer(AddressOf reconnectcallback, Nothing, FORCEDRECONNECTINTERVALBASE + forcedreconnectinterval * 10, Timeout.Infinite)
         End If
@@ -556,7 +563,7 @@ Public Class cRTSPParser
                 creatertspconnection(mainstate)
             Else
                 Try
-                    Dns.BeginGetHostEntry(rtsphost, AddressOf dnsrequestcallback, mainstate)
+                    Dns.BeginGetHostEntry(idest, AddressOf dnsrequestcallback, mainstate)
                 Catch ex As Exception
                 End Try
             End If
@@ -3428,7 +3435,7 @@ Public Class cRTSPParser
     ''' <summary>
     ''' Creates a receiver and its RTCP for each subsession set up. Handlers are added before Start,
     ''' so the first sample is delivered. Ports: video RTP 0 and RTCP 1, audio 2 and 3, application
-    ''' 2 and 3.
+    ''' 0 and 1.
     ''' </summary>
     Private Sub installreceivers(ByVal rtspstate As cRTSPState)
         Dim installed As Boolean
@@ -3535,7 +3542,7 @@ Public Class cRTSPParser
             If rtspstate.applicationrtpmap.StartsWith("vnd.onvif.metadata", StringComparison.OrdinalIgnoreCase) Then
                 'Meta Data
                 installed = True
-                rtspstate.applicationrtpreceiver = New cTextReceiver(timer, rtspstate, rtspstate.applicationtransportssrc, rtsptransport, rtsprtpports(2), rtspstate.applicationpayload, rtspstate.applicationrate, rtsprangestartstamp)
+                rtspstate.applicationrtpreceiver = New cTextReceiver(timer, rtspstate, rtspstate.applicationtransportssrc, rtsptransport, rtsprtpports(0), rtspstate.applicationpayload, rtspstate.applicationrate, rtsprangestartstamp)
                 tryreport("Created application receiver for dynamic payload " & rtspstate.applicationpayload & " (vnd.onvif.metadata).")
             End If
             If installed Then
@@ -3545,7 +3552,7 @@ Public Class cRTSPParser
                 If Not ishttpsused() Then
                     applicationtransportdestination = rtspstate.rtspendpoint.Address
                 End If
-                rtspstate.applicationrtcp = New cRTCP(timer, rtspstate, rtspstate.applicationtransportssrc, rtsptransport, rtspstate.applicationrtpreceiver, rtsprtpports(3), rtspstate.applicationserverports(1), applicationtransportdestination, rtspserverid)
+                rtspstate.applicationrtcp = New cRTCP(timer, rtspstate, rtspstate.applicationtransportssrc, rtsptransport, rtspstate.applicationrtpreceiver, rtsprtpports(1), rtspstate.applicationserverports(1), applicationtransportdestination, rtspserverid)
                 AddHandler rtspstate.applicationrtcp.ReportPacket, AddressOf applicationrtcpreportpackethandler
             End If
         End If
@@ -3870,7 +3877,9 @@ Public Class cRTSPParser
                 reconnectcore(rtspaddress2, rtsppath2)
             End If
         Else
-            If keepaliveanswer = 0 Then
+            If state IsNot Nothing Then
+                reconnectcore(rtspaddress2, rtsppath2)
+            ElseIf keepaliveanswer = 0 Then
                 reconnectcore(rtspaddress1, rtsppath1)
             ElseIf mainstate.cseq > 2147483547 Then
                 reconnectcore(rtspaddress1, rtsppath1)
@@ -3985,7 +3994,7 @@ Public Class cRTSPParser
             End If
             packettype = cBit.Convert2(data, index)
             packetsize = cBit.Convert2(data, index + 2)
-            If index + packetsize > size Then
+            If packetsize = 0 OrElse index + packetsize > size Then
                 Exit Do
             End If
             Select Case packettype
