@@ -295,7 +295,7 @@ Public Class VideoJPEGReceiver
         '' to prevent future packets from also being in error
         '' ---------------------------------------------------------------------------
 
-        If (expectedoffset <> jpegoffset) Then
+        If (expectedoffset <> jpegoffset AndAlso jpegoffset <> 0) Then
             If (packet.sequenceex <> actualrtpsequenceex + 1) Then
                 '' ignore and reset current offset
                 expectedoffset = 0
@@ -312,6 +312,7 @@ Public Class VideoJPEGReceiver
         '' --------------------------------------------------------------------------
 
         If (jpegoffset = 0) Then
+            expectedoffset = 0
             actualjpegtypespecific = jpegtypespecific
             actualjpegtype = jpegtype
             actualjpegquant = jpegquant
