@@ -53,6 +53,7 @@ Public MustInherit Class cRTPReceiver
  Private rtprelativetimereference As Long
  Private rtptimereference As Long = -1
  Private rtpoverflow As Long
+ Private rtplasttimestamp As Long
  Private rtpoutofrange As Boolean
 
  Public Sub New(ByVal timer As dalbemex.cTimer, state As cRTSPState, ByVal ssrc As String, ByVal payload As Integer, ByVal transport As RTPTransport, ByVal udpport As Integer, ByVal timethreshold As Integer, _
@@ -317,14 +318,18 @@ Public MustInherit Class cRTPReceiver
     rtpabsolutetimereference = rtpinitialclocktimestamp
     rtprelativetimereference = timer.GetRelativeTimeStamp
     rtptimereference = rtptimestamp
-   ElseIf rtptimestamp < rtptimereference Then ' Overflow
+    rtplasttimestamp = rtptimestamp
+   ElseIf rtptimestamp < rtplasttimestamp - 2147483648 Then ' Overflow
+    rtplasttimestamp = rtptimestamp
     rtpoverflow += 1
     If rtpoverflow = 1000000000 * 2 Then
      ' Once set, PassPacket discards every further packet.
      rtpoutofrange = True
     End If
+   ElseIf rtptimestamp > rtplasttimestamp And rtptimestamp - rtplasttimestamp < 2147483648 Then
+    rtplasttimestamp = rtptimestamp
    End If
-   rtpadjustedtimestamp = rtptimestamp + rtpoverflow * 4294967295
+   rtpadjustedtimestamp = rtptimestamp + rtpoverflow * 4294967296
 
    absoluteoffset = (rtpadjustedtimestamp - rtptimereference) / rtptimestampfrequency * 10000000
   End If
@@ -566,10 +571,10 @@ Public Class cRTPSender
 
 
   rtpsequence += 1
-  If rtpsequence = 65535 Then rtpsequence = 0
+  If rtpsequence = 65536 Then rtpsequence = 0
   timegap = rtptimestamp + infertimegap(payloadsize)
   If timegap > 4294967295 Then
-   timegap -= 4294967295
+   timegap -= 4294967296
   End If
   rtptimestamp = timegap
 
