@@ -103,7 +103,7 @@ Public Class VideoH264Receiver
                         Case Else
                             Exit Do
                     End Select
-                    processcompactnalu(subnalu, packet.packetdata, payloadoffset, subnalusize, packet.rtptimestamp, packet.ismarked)
+                    processcompactnalu(subnalu, packet.packetdata, payloadoffset, subnalusize, packet.rtptimestamp, packet.ismarked AndAlso payloadoffset + subnalusize = packet.payloadoffset + packet.payloadsize)
                     payloadoffset += subnalusize
                     ' Returns only when the sub-units consume the payload exactly.
                     If payloadoffset = packet.payloadoffset + packet.payloadsize Then
