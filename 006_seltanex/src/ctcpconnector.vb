@@ -84,6 +84,7 @@ Public Class cTCPConnector
     End Sub
 
     Private Sub closecore()
+        If tcpsocket Is Nothing Then Exit Sub
         Try
             ' Shutdown throws on a socket that never connected. Close must still run.
             tcpsocket.Shutdown(SocketShutdown.Both)
@@ -105,7 +106,13 @@ Public Class cTCPConnector
         End Try
 
         If (entry.AddressList IsNot Nothing) AndAlso (UBound(entry.AddressList) > -1) Then
-            connectcore(entry.AddressList(0))
+            For Each address As Net.IPAddress In entry.AddressList
+                If address.AddressFamily = AddressFamily.InterNetwork Then
+                    connectcore(address)
+                    Exit Sub
+                End If
+            Next
+            schedulereconnect()
         End If
     End Sub
 
