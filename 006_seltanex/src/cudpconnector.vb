@@ -29,8 +29,9 @@ Public Class cUDPConnector
         Try
             udpsocket.Bind(New Net.IPEndPoint(Net.IPAddress.Any, port))
         Catch Ex As Exception
-            ' If Bind fails, Open returns with no receive started, and nothing retries.
-            Exit Sub
+            ' If Bind fails, the socket is closed and the error is passed on to the caller.
+            udpsocket.Close()
+            Throw
         End Try
 
         Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf opencore))
