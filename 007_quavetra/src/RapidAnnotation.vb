@@ -10,6 +10,7 @@ Inherits BaseAnnotation
     Public Function ToCoco(ByVal newid As Long) As CocoAnnotation
         Dim ret As New CocoAnnotation
         ret.image_id = newid
+        ret.id = Me.id
         ret.area = Me.area
         ret.category_id = Me.category_id
         ret.bbox = Me.bbox
