@@ -32,6 +32,7 @@ Public Class CameraImage
         Catch ex As Exception
             Return Nothing
         End Try
+        If r Is Nothing Then Return Nothing
         If r.ServerID < 0 OrElse r.ServerID > 9999 Then Return Nothing
         If r.DeviceID < 0 OrElse r.DeviceID > 999 Then Return Nothing
         r.makenullsempty()
