@@ -233,12 +233,9 @@ Public Class DecodeMatrixStream
 
         For Each pair As KeyValuePair(Of Integer, CallbackState) In decodecallbacklist
             If pair.Value.decodeframerate = 0.0 Then
-                ' A rate of 0 already asks for everything, so the remaining entries are not
-                ' checked.
+                ' A rate of 0 already asks for everything, so later rates do not replace it.
                 framerate = 0.0
-                Exit For
-            End If
-            If pair.Value.decodeframerate > framerate Then
+            ElseIf framerate <> 0.0 AndAlso pair.Value.decodeframerate > framerate Then
                 framerate = pair.Value.decodeframerate
             End If
             If pair.Value.ishigh = 1 Then
