@@ -242,6 +242,7 @@ Public Class FileMatrixStream : Inherits BaseMatrixStream
                     filecount += 1
                     writesample(exportimage, filesavepath, filecount)
                     exportimage.Dispose()
+                    exportimage = Nothing
 
                 End If
 
