@@ -786,6 +786,7 @@ Public Class NeuralNetwork
             Dim bitmap As Bitmap = getbenchmarkbitamp()
             If bitmap Is Nothing Then
                 benchtimer.Change(BENCHREALWAIT, Timeout.Infinite)
+                lockmutex.Leave()
                 Return
             End If
             Dim bitmapsize As IntSize = New IntSize(bitmap.Width, bitmap.Height)
@@ -830,8 +831,8 @@ Public Class NeuralNetwork
             If benchdetectcounter <> 0 Then
                 benchmark.fp16 = True
                 benchmark.int8 = False
-                benchmark.avdt = benchstop.ElapsedTicks / benchdetectcounter / 10000
-                benchmark.avit = benchstop.ElapsedTicks / benchimagecounter / 10000
+                benchmark.avdt = benchstop.Elapsed.Ticks / benchdetectcounter / 10000
+                benchmark.avit = benchstop.Elapsed.Ticks / benchimagecounter / 10000
                 ' This is the average batch size. For example, 4000 images in 1000 batches gives
                 ' 4.
                 benchmark.avbs = benchimagecounter / benchdetectcounter
