@@ -138,8 +138,18 @@ Public Class cUploadMatrix
         ' The whole table stays locked for the run, so two opens cannot take over the same device
         ' at once.
         matrixhandle.WaitOne()
+        Try
 
         uploadconnectionindex = -1
+        For j = 0 To MAXCHANNELS - 1
+            If (Not (uploadchannels(j) Is Nothing)) Then
+                uploadchannels(j).channelhandle.WaitOne()
+                If (uploadchannels(j).connectionid = connectionid) Then
+                    uploadconnectionindex = j
+                End If
+                uploadchannels(j).channelhandle.Set()
+            End If
+        Next
         For i = 0 To count - 1
             deviceid = devicerowlist(i).id
             priority = prioritylist(i)
@@ -152,7 +162,7 @@ Public Class cUploadMatrix
                     If (uploadchannels(j).devicelist.TryGetValue(deviceid, devicepriority)) Then
                         ' A higher number wins. On a tie, or a lower request, the current holder
                         ' keeps the device and it is skipped here.
-                        If (priority <= devicepriority) Then
+                        If ((priority <= devicepriority) OrElse (uploadconnectionindex = -1)) Then
                             dsuccess(i) = True
                         Else
                             ' Marks a takeover so the replacement sender is created with
@@ -160,7 +170,12 @@ Public Class cUploadMatrix
                             drepeat(i) = True
                             ' The old uploader is closed before its entries are dropped, so it is
                             ' not left running unreferenced.
-                            uploadchannels(j).uploadersortedlist(deviceid).AudioClose()
+                            Try
+                                uploadchannels(j).uploadersortedlist(deviceid).AudioClose()
+                            Catch
+                                uploadchannels(j).channelhandle.Set()
+                                Throw
+                            End Try
                             uploadchannels(j).devicelist.Remove(deviceid)
                             uploadchannels(j).uploadersortedlist.Remove(deviceid)
                         End If
@@ -178,6 +193,7 @@ Public Class cUploadMatrix
             ' uploadflag stays unchanged.
             If (Not Array.TrueForAll(Of Boolean)(dsuccess, (Function(item As Boolean) (item)))) Then
                 uploadchannels(uploadconnectionindex).channelhandle.WaitOne()
+                Try
                 Select Case (brandid)
                     Case DEVICEBRANDS.AXIS
                         uploadchannels(uploadconnectionindex).serverreceiver.Setup(480, 0)
@@ -294,11 +310,15 @@ Public Class cUploadMatrix
                 ' This is set only after all uploaders are in place, so sampledatahandler drops
                 ' data until then.
                 uploadchannels(uploadconnectionindex).uploadflag = True
+                Finally
                 uploadchannels(uploadconnectionindex).channelhandle.Set()
+                End Try
             End If
         End If
 
+        Finally
         matrixhandle.Set()
+        End Try
 
         Return deviceidlist
     End Function
