@@ -507,24 +507,31 @@ Public Class AxisEdgeStorage
             End If
             keyframeflag = False
         End If
-        ' Reaching the stop time, falling below the free-space reserve and failing a write all
-        ' end the download the same way. Each closes the recording and asks the camera to
-        ' delete it; the upload follows the delete result.
+        ' Reaching the stop time closes the recording and asks the camera to delete it; the
+        ' upload follows the delete result. Falling below the free-space reserve or failing a
+        ' write discards the local files and keeps the camera copy for a later list.
         Dim doclose As Boolean = sample.absolutetimestamp >= recording.stoptimestamp
+        Dim dofail As Boolean = False
         If Not doclose Then
             If spacechecker.GetFreeSpace(edgedatapath, globaltimer.GetAbsoluteTimeStamp) < SPACERESERVE Then
-                doclose = True
+                dofail = True
             Else
                 Try
                     recording.datastream.Write(sample.samplebuffer, 0, sample.datasize)
                 Catch ex As Exception
-                    doclose = True
+                    dofail = True
                 End Try
             End If
         End If
         If doclose Then
             closerecording(recording)
             simpleparser.GetURL(-2, PAGEDELETE & recording.id, "DELETE", False, recording, False)
+        ElseIf dofail Then
+            closerecording(recording)
+            deletefiles(recording)
+            recording.status = 2
+            currentedgelist.RemoveAt(0)
+            If currentedgelist.Count > 0 Then downloadrecording(currentedgelist(0))
         End If
         currenthandle.Set()
         edgemutex.Leave()
