@@ -99,6 +99,7 @@ Public Class MediaIndex
             Me.synctimestamp = BitConverter.ToInt64(data, offset + 34)
         Else
             syncmediaposition.Reset()
+            Me.synctimestamp = 0
         End If
 
         ' A timestamp outside 0 to Date.MaxValue ticks marks the whole entry as invalid.
