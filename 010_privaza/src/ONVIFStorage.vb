@@ -321,7 +321,11 @@ Public Class ONVIFEdgeStorage
         If downloadstore.TryGetValue(recording.id, context) Then
             ' This stores the resume point that onvifrecordinginformationcallback reads the next
             ' time this token is listed.
-            context.lasttime = recording.stoptimestamp
+            If recording.stoptimestamp - recording.sampletimestamps(0) < 40000000 Then
+                context.lasttime = recording.stoptimestamp
+            ElseIf recording.sampletimestamps(0) > context.lasttime Then
+                context.lasttime = recording.sampletimestamps(0)
+            End If
         End If
     End Sub
 
@@ -447,12 +451,19 @@ Public Class ONVIFEdgeStorage
         Dim mediauri As String = mediaurl.Scheme & Uri.SchemeDelimiter & edgeaddress & If(mediaurl.PathAndQuery = "", "/", mediaurl.PathAndQuery)
         If edgemutex.TryEnter = False Then Return
         Dim recording As EdgeRecording = e.UserState
+        currenthandle.WaitOne()
+        If recording.status > 0 Then
+            currenthandle.Set()
+            edgemutex.Leave()
+            Return
+        End If
         AddHandler recording.SampleReceived, AddressOf downloadsamplehandler
         ' 554 is the standard RTSP port.
         recording.parser = New BaseRTSPParser(SourceType.DirectORTSP, edgeserverid, edgedeviceid, 0, edgeaddress, mediauri, 554, edgeusername, edgepassword, selrorex.RTPTransport.RTPOVERRTSP, 0, edgeallowaudio, globaltimer, True, cameraport, edgeusessl, "SET_PARAMETER", False, 0, edgecertificatecallback, False)
         ' Replay covers only the span from the resume point to the recording's end.
         recording.parser.SetRangeTimes(recording.starttimestamp, recording.stoptimestamp)
         recording.parser.Attach()
+        currenthandle.Set()
         edgemutex.Leave()
     End Sub
 
@@ -662,9 +673,9 @@ Public Class SplitStream
     End Property
 
     Public Function Write(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer) As Boolean
-        ' Write returns False and writes nothing when the base array plus this one write would
-        ' exceed MAXLENGTH.
-        If insertdata.Length + count > MAXLENGTH Then
+        ' Write returns False and writes nothing when the base array, the buffered bytes and this
+        ' write would together exceed MAXLENGTH.
+        If insertdata.Length + insertstream.Length + count > MAXLENGTH Then
             Return False
         End If
 
