@@ -65,6 +65,7 @@ Public Class cAtomCacheEngine
             ' An existing valid entry is kept as is; only an invalidated one takes the new size
             ' and index.
             If atomcache.invalid Then
+                atomsize += size - atomcache.size
                 atomcache.size = size
                 atomcache.index = index
                 atomcache.invalid = False
