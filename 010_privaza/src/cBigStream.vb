@@ -303,6 +303,7 @@ Public Class cBigStream
 			totalfreespace = count - freespace
 
 			Try
+				istream.Seek(0, SeekOrigin.Begin)
 				xoc = istream.Read(buffer, readoffset + freespace, totalfreespace)
 			Catch ex As Exception
 				If closestream Then safeclose(istream)
@@ -361,6 +362,10 @@ Public Class cBigStream
 			If closestream Then safeclose(ostream)
 
 skip:
+
+			If activeblock > ablock Then
+				safeclose(activestream) : activestream = Nothing : activeblock = 0
+			End If
 
 			Dim files() As String
 			Try
