@@ -25,7 +25,7 @@ Public Class cFrameFilter
 				timestamp += baseinterval
 				' After a gap, the schedule restarts from this sample, so skipped intervals do not
 				' let keyframes through in a burst.
-				If timestamp < sample.relativetimestamp Then timestamp = sample.relativetimestamp
+				If timestamp < sample.relativetimestamp Then timestamp = sample.relativetimestamp + baseinterval
 				Return True
 			End If
 			Return False
