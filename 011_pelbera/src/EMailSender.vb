@@ -106,7 +106,19 @@ Public Class EMailSender
     End Sub
 
     Private Sub sendemail(mailparams As SendMailParams)
-        Dim mymessage As New MailMessage(mailparams.addressfrom, mailparams.addressto)
+        Dim mymessage As MailMessage = Nothing
+        Try
+            mymessage = New MailMessage(mailparams.addressfrom, mailparams.addressto)
+        Catch ex As Exception
+            ' A message that cannot be built is dropped, but its folder is still deleted.
+            If mailparams.attachments <> "" AndAlso mailparams.autodelete Then
+                Try
+                    Directory.Delete(mailparams.attachments, True)
+                Catch ex2 As Exception
+                End Try
+            End If
+            Return
+        End Try
 
         mymessage.Subject = mailparams.subject
         mymessage.Body = mailparams.body
