@@ -279,6 +279,9 @@ Public MustInherit Class SimpleHTTPSender
         keepaliveinterval = interval
         keepalivetext = text
         keepalivedata = System.Text.Encoding.UTF8.GetBytes(keepalivetext)
+        If keepalivedata.Length < initialdatasize Then
+            Array.Resize(keepalivedata, initialdatasize)
+        End If
         keepalivetimer = New System.Threading.Timer(AddressOf keepalivecallback, Nothing, keepaliveinterval, keepaliveinterval)
 
     End Sub
@@ -775,7 +778,7 @@ Public MustInherit Class SimpleHTTPSender
 
                     digestauth = True
 
-                    digesthttpuri = "http://" & address & If(httpport <> DEFAULTHTTPPORT, ":" & solrenor.Converter.ToString(httpport), "") & "/" & page
+                    digesthttpuri = "/" & page
                     noncevalue = headerline.IndexOf("opaque=""", StringComparison.OrdinalIgnoreCase)
 
                     If noncevalue > -1 Then

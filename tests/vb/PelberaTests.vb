@@ -303,7 +303,7 @@ Public Class PelberaTests
 
         Dim second As Socket = listener.AcceptSocket()
         Dim secondheaders As String = ReadHeaders(second)
-        Dim uri As String = "http://127.0.0.1:" & port & "/axis-cgi/audio/transmit.cgi"
+        Dim uri As String = "/axis-cgi/audio/transmit.cgi"
         Dim md5 As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create()
         Dim hex As Func(Of String, String) = Function(text) BitConverter.ToString(md5.ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", "").ToLowerInvariant()
         Dim expected As String = hex(hex("user:cam:pass") & ":abc123:" & hex("POST:" & uri))
