@@ -453,7 +453,7 @@ Public Class ReplayMediaCache
   Public Sub SetDirection(direction As Integer, pause As Boolean)
     internalhandle.WaitOne()
     If direction <> playdirection OrElse pause <> playpaused Then
-      playchange = (direction <> playdirection)
+      playchange = playchange OrElse (direction <> playdirection)
       playdirection = direction
       playpaused = pause
       ' The first non-zero direction after creation just records itself, so it never clears the
