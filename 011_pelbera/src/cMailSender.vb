@@ -171,7 +171,19 @@ Public Class cMailSender
     ''' attachments is a directory path. Every file in it is attached as image/jpeg.
     ''' </summary>
     Private Sub sendemail(ByVal mailparams As cMailParams)
-        Dim mainmail As New MailMessage(mailparams.addressfrom, mailparams.addressto)
+        Dim mainmail As MailMessage
+        Try
+            mainmail = New MailMessage(mailparams.addressfrom, mailparams.addressto)
+        Catch ex As Exception
+            ' A message that cannot be built is dropped, but its directory is still deleted.
+            If mailparams.attachments <> "" AndAlso mailparams.autodelete Then
+                Try
+                    IO.Directory.Delete(mailparams.attachments, True)
+                Catch ex2 As Exception
+                End Try
+            End If
+            Exit Sub
+        End Try
         mainmail.Subject = mailparams.subject
         mainmail.Body = mailparams.body
         mainmail.IsBodyHtml = True
@@ -188,7 +200,7 @@ Public Class cMailSender
                 filterfiles = New String() {}
             End Try
 
-            If UBound(filterfiles) > 1 Then
+            If UBound(filterfiles) > 0 Then
                 Array.Sort(filterfiles)
             End If
 
