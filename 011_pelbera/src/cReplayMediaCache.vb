@@ -113,8 +113,9 @@ Public Class cReplayMediaCache
         If direction <> currentdirection OrElse _
            playpaused <> pause Then
 
-            ' Only a direction change re-anchors the timing. Toggling pause alone does not.
-            playchange = direction <> currentdirection
+            ' A direction change re-anchors the timing, and a pending re-anchor is kept. Toggling
+            ' pause alone does not.
+            playchange = playchange OrElse direction <> currentdirection
             currentdirection = direction
             playpaused = pause
 
