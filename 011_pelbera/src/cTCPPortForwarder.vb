@@ -186,6 +186,12 @@ Public Class cTCPPortForwarder
                 End Try
 
                 forwardhandle.WaitOne()
+                If listener Is Nothing Then
+                    forwardhandle.Set()
+                    outsocket.Close()
+                    insocket.Close()
+                    GoTo acceptnext
+                End If
                 conncounter += 1
                 Dim state As New cForwardState With {.id = conncounter,
                                                      .insocket = insocket,
@@ -195,6 +201,7 @@ Public Class cTCPPortForwarder
                     insocket.BeginReceive(state.inbuffer, 0, cForwardState.BUFFERSIZE, SocketFlags.None, AddressOf inreceivehandler, state)
                 Catch ex As Exception
                     insocket.Close()
+                    outsocket.Close()
                     forwardhandle.Set()
                     GoTo acceptnext
                 End Try
