@@ -59,10 +59,12 @@ Friend Class cTCPReceiver
 
         connectingproperty = 1
         closehandle.Reset()
+        If keepalivetimer Is Nothing Then keepalivetimer = New Timer(AddressOf keepalivecallback, Nothing, KEEPALIVE, KEEPALIVE)
         closecounter = 0
 
         dataisheader = True
         dataoffset = 0
+        failed = False
 
         receivesocket = CreateSocket(True, ProtocolType.Tcp)
         If receivesocket.AddressFamily = AddressFamily.InterNetworkV6 AndAlso
@@ -278,6 +280,7 @@ Friend Class cTCPReceiver
 
         keepalivetimer.Change(-1, -1)
         keepalivetimer.Dispose()
+        keepalivetimer = Nothing
 
         If receivesocket IsNot Nothing Then
             Try
