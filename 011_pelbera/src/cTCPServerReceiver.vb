@@ -68,7 +68,7 @@ Public Class cTCPServerReceiver(Of ContextType)
     End Sub
 
     ''' <summary>
-    ''' A total size of 0 selects raw mode, where each receive is raised as it comes. Otherwise
+    ''' A datasize of 0 selects raw mode, where each receive is raised as it comes. Otherwise
     ''' payload is grouped into blocks. With datasize 1000 and headersize 28, rawdata holds 1028
     ''' bytes, payload fills 28..1027, and the event reports 1028.
     ''' </summary>
@@ -77,6 +77,7 @@ Public Class cTCPServerReceiver(Of ContextType)
         rawdatasize = datasize
         rawheadersize = headersize
         rawtotalsize = rawdatasize + rawheadersize
+        rawoffset = 0
         rawsetflag = True
         ReDim rawdata(0 To rawtotalsize - 1)
         sizehandle.Set()
@@ -119,7 +120,7 @@ Public Class cTCPServerReceiver(Of ContextType)
         sizehandle.Set()
 
         If rawset Then
-            If rawtotalsize > 0 Then
+            If rawdatasize > 0 Then
                 handlereceivebuffer(bytes)
             Else
                 ' receivebuffer is passed directly and is reused by the next receive, which starts
