@@ -81,7 +81,7 @@ Friend Class cUDPReceiver
             receivesocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, 1)
             receivesocket.Bind(localendpoint)
         Catch ex As Exception
-            receivesocket.Close() : Exit Sub
+            receivesocket.Close() : connectedproperty = 0 : Exit Sub
         End Try
 
         multicastopt = New MulticastOption(remoteendpoint.Address, localendpoint.Address)
@@ -89,7 +89,7 @@ Friend Class cUDPReceiver
         Try
             receivesocket.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.AddMembership, multicastopt)
         Catch ex As Exception
-            receivesocket.Close() : Exit Sub
+            receivesocket.Close() : connectedproperty = 0 : Exit Sub
         End Try
 
         'ready to got connection
@@ -98,7 +98,7 @@ Friend Class cUDPReceiver
         Try
             receivesocket.BeginReceiveFrom(packet, 0, PACKETSIZE, SocketFlags.None, tempremotepoint, AddressOf receivecallback, receivesocket)
         Catch ex As Exception
-            receivesocket.Close() : closehandle.Set() : Exit Sub
+            receivesocket.Close() : closehandle.Set() : connectedproperty = 0 : Exit Sub
         End Try
 
         fireconnection(0)
@@ -138,17 +138,17 @@ Friend Class cUDPReceiver
 
         Try
             totalread = receivedsocket.EndReceiveFrom(ar, tempremotepoint)
+        Catch ex As SocketException
+            totalread = 0
         Catch ex As Exception
             closehandle.Set() : Exit Sub
         End Try
 
-        If (totalread <= HEADERSIZE OrElse totalread > PACKETSIZE) Then
-            closehandle.Set() : Exit Sub
+        If (totalread > HEADERSIZE AndAlso totalread <= PACKETSIZE) Then
+            packetreceived = totalread
+            handlepacket()
+            resetpublishtimer()
         End If
-
-        packetreceived = totalread
-        handlepacket()
-        resetpublishtimer()
 
         Try
             receivesocket.BeginReceiveFrom(packet, 0, PACKETSIZE, SocketFlags.None, tempremotepoint, AddressOf receivecallback, receivesocket)
@@ -286,7 +286,7 @@ Friend Class cUDPReceiver
         '* get rid of overflow
         If (timestamp < referencereceiverlasttimestamp) Then
             referenceoverflow += 1L
-            timestamp += MAXDWORD
+            timestamp += MAXDWORD * 10000L
         End If
         referencereceiverlasttimestamp = timestamp
 
