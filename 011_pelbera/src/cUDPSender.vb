@@ -74,7 +74,7 @@ Friend Class cUDPSender
         'lock
         queuehandle.WaitOne()
 
-        If (samplequeue.Count = bufferbasecount) Then
+        If (samplequeue.Count >= bufferbasecount) Then
 
             'unlock
             queuehandle.Set()
