@@ -26,6 +26,19 @@ Public Class cTCPClientSender
         closehandle.Reset()
         ' Lets closecore run its teardown once for this connection.
         closecounter = 0
+        ' A previous close stopped the send thread, so start a new one for this connection.
+        If threadhandle.WaitOne(0) Then
+            sendthread.Join()
+            threadhandle.Reset()
+            ' Samples left from the closed connection are dropped, so the new thread does not
+            ' send them before this connection is up.
+            firstsample = 0
+            lastsample = -1
+            samplecount = 0
+            sendhandle.Reset()
+            sendthread = New System.Threading.Thread(AddressOf sendthreadwork)
+            sendthread.Start()
+        End If
         receivesocket = SocketHelper.CreateSocket(True, ProtocolType.Tcp)
         Dim abort As Boolean
         Try
