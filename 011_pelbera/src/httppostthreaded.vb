@@ -104,7 +104,6 @@ Public MustInherit Class cSimpleHTTPSender
         authset = False
         dataqueue = New Queue(Of Byte())
         startdelayinterval = delayinterval
-        startthread()
     End Sub
 
     Public Sub AudioClose() Implements IAudioUpload.AudioClose
@@ -119,6 +118,9 @@ Public MustInherit Class cSimpleHTTPSender
         End If
 
         lockhandle.WaitOne()
+        If (internalthread Is Nothing) AndAlso Not threadhandle.WaitOne(0) Then
+            startthread()
+        End If
         ' Backlog cap: once initialdatacount blocks are waiting, new blocks are dropped rather
         ' than queued, so latency stays bounded.
         If (dataqueue.Count = initialdatacount) Then
@@ -161,8 +163,12 @@ Public MustInherit Class cSimpleHTTPSender
         closecore(httpgetsocket, httppostsocket)
 
 
+        lockhandle.WaitOne()
         threadhandle.Set()
-        internalthread.Join()
+        lockhandle.Set()
+        If (internalthread IsNot Nothing) Then
+            internalthread.Join()
+        End If
     End Sub
 
     Private Sub closesocket(ByVal socket As Socket)
@@ -543,8 +549,7 @@ Public MustInherit Class cSimpleHTTPSender
                     digestrealm = headeronly.Substring(f + 7, t - f - 7)
                     digestauth = True
 
-                    digesthttpuri = "http://" & address &
-                        If(httpport <> DEFAULTHTTPPORT, ":" & solrenor.cConvert.ToString(httpport), "") & "/" & page
+                    digesthttpuri = "/" & page
 
                     result = True
 
