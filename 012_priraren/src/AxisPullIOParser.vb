@@ -210,7 +210,7 @@ Public Class AxisPullIOParser
 					c1 = multidata(count)(7)
 					If Char.IsDigit(c0) AndAlso Char.IsDigit(c1) Then itemlist.Add(MetaItem.FromInputData(ToInteger(CStr(c0), True), ToInteger(CStr(c1), True)))
 				End If
-			ElseIf multidata(count).Substring(0, 4) = "port" Then
+			ElseIf multidata(count).StartsWith("port") Then
 				multidata(count) = multidata(count).Substring(4)
 				parts = multidata(count).Split("="c)
 				If parts.Length = 2 AndAlso Integer.TryParse(parts(0), port) AndAlso Integer.TryParse(parts(1), value) AndAlso port >= 1 AndAlso value >= 0 Then
