@@ -17,6 +17,9 @@ Public Class IQeyePullIOParser
     'session handler
     Private sessionhandle As AutoResetEvent = New AutoResetEvent(True)
 
+    'never signalled; shared by every pulse timer wait
+    Private pulsewait As ManualResetEvent = New ManualResetEvent(False)
+
     'session tracking
     Private activatesessions() As Int64 = New Int64(7) {}
     ''' <summary>
@@ -71,7 +74,11 @@ Public Class IQeyePullIOParser
             state.sessionid = Me.activatesessions(output - 1)
 
             'register for processing
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf Me.deactivateoutputcallback, state, pulse1, True)
+            Dim registration As RegisteredWaitHandle = Nothing
+            registration = ThreadPool.RegisterWaitForSingleObject(Me.pulsewait, Sub(s As Object, t As Boolean)
+                                                                                     Me.deactivateoutputcallback(s, t)
+                                                                                     registration.Unregister(Nothing)
+                                                                                 End Sub, state, pulse1, True)
         End If
 
         'release
@@ -100,7 +107,11 @@ Public Class IQeyePullIOParser
             state.sessionid = Me.deactivatesessions(output - 1)
 
             'register for processing
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf Me.activateoutputcallback, state, pulse1, True)
+            Dim registration As RegisteredWaitHandle = Nothing
+            registration = ThreadPool.RegisterWaitForSingleObject(Me.pulsewait, Sub(s As Object, t As Boolean)
+                                                                                     Me.activateoutputcallback(s, t)
+                                                                                     registration.Unregister(Nothing)
+                                                                                 End Sub, state, pulse1, True)
         End If
 
         'release
