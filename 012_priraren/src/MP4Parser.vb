@@ -310,9 +310,11 @@ Public Class MP4Parser
     Private hev1sign As UInteger = convertuint("hev1")
     Private hvccsign As UInteger = convertuint("hvcC")
     Private mdatsign As UInteger = convertuint("mdat")
+    Private mvhdsign As UInteger = convertuint("mvhd")
     'File parser state
     Private mdatoffset As Long
     Private mdatsize As Long
+    Private movietimescale As UInteger
     Private ftypflag As Boolean
     Private moovflag As Boolean
     Private mdatflag As Boolean
@@ -459,7 +461,7 @@ Process:
         Dim sample As MP4Sample
         Dim sync As Boolean = True
         Dim duration As Integer
-        Dim offset As Long = convertscale(videotrack.mediadelay, videotrack.mediaheader.timescale)
+        Dim offset As Long = convertscale(videotrack.mediadelay, If(movietimescale <> 0UI, movietimescale, videotrack.mediaheader.timescale))
         timestamp = basetimestamp + offset
         'Populate sample list
         For i As Integer = 0 To videotrack.samplecount - 1
@@ -494,7 +496,7 @@ Process:
             samplelist.Add(sample)
         Next
         If audiotrack IsNot Nothing Then
-            offset = convertscale(audiotrack.mediadelay, audiotrack.mediaheader.timescale)
+            offset = convertscale(audiotrack.mediadelay, If(movietimescale <> 0UI, movietimescale, audiotrack.mediaheader.timescale))
             timestamp = basetimestamp + offset
             chunkmin = 0
             'Populate sample list
@@ -720,7 +722,7 @@ Process:
                     End If
                     Exit Select
                 End If
-                If currentatomsize > MAXATOMSIZE Then Return -1
+                If currentatomsize = 1 OrElse currentatomsize > MAXATOMSIZE Then Return -1
                 resetreadtonextstate(2, CInt(currentatomsize) - 8)
             Case 2
                 If ftypflag = False Then
@@ -831,6 +833,9 @@ Process:
                         If parserallowaudio Then audiotrack = mptrack
                 End Select
             End If
+        ElseIf a = mvhdsign AndAlso l >= 12 Then
+            Dim tsoff As Integer = If(buffer(p + 8) = 1, 28, 20)
+            If l >= tsoff + 4 Then movietimescale = readuint(buffer, p + tsoff)
         End If
         p += CInt(l)
         If p = endpos Then GoTo Complete
@@ -1414,8 +1419,8 @@ Complete:
                 If time = -1 Then
                     track.mediadelay = duration
                 End If
-                p += 12
             End If
+            p += 12
         Next
         Return True
     End Function
