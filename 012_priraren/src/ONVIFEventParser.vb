@@ -344,6 +344,8 @@ Public Class ONVIFEventParser
         If (parserusername <> "" AndAlso parserpassword <> "") Then
             authenticateprotocol(policy, protocol, parserusername, parserpassword, baseauthtype)
         End If
+
+        protocol.SetPolicy(policy)
     End Sub
     Private Sub authenticateprotocol(ByVal policy As Microsoft.Web.Services3.Design.Policy, ByVal protocol As Microsoft.Web.Services3.WebServicesClientProtocol, ByVal username As String, ByVal password As String, ByVal type As Integer)
         Dim userToken As Microsoft.Web.Services3.Security.Tokens.UsernameToken
@@ -472,9 +474,6 @@ Public Class ONVIFEventParser
             Else
                 If (parseduri.PathAndQuery.StartsWith("/") = False) Then result &= "/"
                 result &= parseduri.PathAndQuery
-
-                ' The result is capped at 100 characters, which can cut into the query.
-                If (result.Length > 100) Then result = result.Substring(0, 100)
 
                 Return result
             End If
