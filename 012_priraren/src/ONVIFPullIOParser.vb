@@ -57,6 +57,7 @@ Public Class ONVIFPullIOParser
         ' Activate relay output and increment session counter
 
         sessionhandle.WaitOne()
+        Try
         activateoutputcore(token)
         activatesessions(output - 1) += 1
 
@@ -71,7 +72,9 @@ Public Class ONVIFPullIOParser
             ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf deactivateoutputcallback, basestate, pulse1, True)
         End If
 
+        Finally
         sessionhandle.Set()
+        End Try
 
     End Sub
 
@@ -92,6 +95,7 @@ Public Class ONVIFPullIOParser
         ' Deactivate relay output and increment session counter
 
         sessionhandle.WaitOne()
+        Try
         deactivateoutputcore(token)
         deactivatesessions(output - 1) += 1
 
@@ -106,7 +110,9 @@ Public Class ONVIFPullIOParser
             ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf activateoutputcallback, basestate, pulse1, True)
         End If
 
+        Finally
         sessionhandle.Set()
+        End Try
 
     End Sub
 
