@@ -62,7 +62,7 @@ Public Class OnvifObjectParser
         Dim objdata As ObjectData
         For Each obj In metastream.Items
             vastream = TryCast(obj, VideoAnalyticsStream1)
-            If vastream Is Nothing Then
+            If vastream Is Nothing OrElse vastream.Items Is Nothing Then
                 Continue For
             End If
             For Each fs In vastream.Items
