@@ -61,7 +61,7 @@ Public Class PanasonicPullIOParser
 
             ' The event is never set, so the callback runs once, after pulse1 milliseconds. With
             ' pulse1 at Integer.MaxValue no revert is scheduled.
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf Me.deactivateoutputcallback, bstate, pulse1, True)
+            Me.schedulerevert(bstate, pulse1, AddressOf Me.deactivateoutputcallback)
 
         End If
 
@@ -83,7 +83,7 @@ Public Class PanasonicPullIOParser
             bstate.output = output
             bstate.sessionid = Me.deactivatesessions(output - 1)
 
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf Me.activateoutputcallback, bstate, pulse1, True)
+            Me.schedulerevert(bstate, pulse1, AddressOf Me.activateoutputcallback)
 
         End If
 
@@ -188,6 +188,23 @@ Public Class PanasonicPullIOParser
         End If
 
         Me.sessionhandle.Set()
+
+    End Sub
+
+    ' Called while sessionhandle is held, so the callback cannot finish before registered is assigned.
+    Private Sub schedulerevert(ByVal bstate As BaseOutputState, ByVal pulse1 As Integer, ByVal callback As WaitOrTimerCallback)
+
+        Dim waitevent As New ManualResetEvent(False)
+        Dim registered As RegisteredWaitHandle = Nothing
+
+        registered = ThreadPool.RegisterWaitForSingleObject(waitevent, Sub(s As Object, t As Boolean)
+                                                                           Try
+                                                                               callback(s, t)
+                                                                           Finally
+                                                                               registered.Unregister(Nothing)
+                                                                               waitevent.Close()
+                                                                           End Try
+                                                                       End Sub, bstate, pulse1, True)
 
     End Sub
 
