@@ -128,16 +128,25 @@ Public Class SanyoPullIOParser
 			' The event is never signalled, so the callback runs once, only on timeout after
 			' pulse1 ms. Integer.MaxValue means no pulse.
 			Dim evt As ManualResetEvent = New ManualResetEvent( False )
+			Dim registered As RegisteredWaitHandle = Nothing
 			Dim state As BaseOutputState = New BaseOutputState()
 			state.output = output
 			state.sessionid = activatesessions( output - 1 )
-			ThreadPool.RegisterWaitForSingleObject( _
-				evt, _
-				New WaitOrTimerCallback( AddressOf deactivateoutputcallback ), _
-				state, _
-				pulse1, _
-				True _
-			)
+			SyncLock evt
+				registered = ThreadPool.RegisterWaitForSingleObject( _
+					evt, _
+					New WaitOrTimerCallback( Sub( s As Object, t As Boolean )
+						deactivateoutputcallback( s, t )
+						SyncLock evt
+							registered.Unregister( Nothing )
+						End SyncLock
+						evt.Close()
+					End Sub ), _
+					state, _
+					pulse1, _
+					True _
+				)
+			End SyncLock
 		End If
 		sessionhandle.Set()
 	End Sub
@@ -156,16 +165,25 @@ Public Class SanyoPullIOParser
 		
 		If pulse1 < Integer.MaxValue Then
 			Dim evt As ManualResetEvent = New ManualResetEvent( False )
+			Dim registered As RegisteredWaitHandle = Nothing
 			Dim state As BaseOutputState = New BaseOutputState()
 			state.output = output
 			state.sessionid = deactivatesessions( output - 1 )
-			ThreadPool.RegisterWaitForSingleObject( _
-				evt, _
-				New WaitOrTimerCallback( AddressOf activateoutputcallback ), _
-				state, _
-				pulse1, _
-				True _
-			)
+			SyncLock evt
+				registered = ThreadPool.RegisterWaitForSingleObject( _
+					evt, _
+					New WaitOrTimerCallback( Sub( s As Object, t As Boolean )
+						activateoutputcallback( s, t )
+						SyncLock evt
+							registered.Unregister( Nothing )
+						End SyncLock
+						evt.Close()
+					End Sub ), _
+					state, _
+					pulse1, _
+					True _
+				)
+			End SyncLock
 		End If
 		sessionhandle.Set()
 	End Sub
@@ -219,7 +237,7 @@ Public Class SanyoPullIOParser
 	Protected Overrides Sub inputdatacallback( ByVal state As HTTPParserState, ByVal data As Byte(), datasize As Integer, userdata As Object )
 
 		' A reply of any size other than 48 bytes is taken as a lost session. The cookie is
-		' refetched in 500 ms and the 5-minute period restarts. The status byte below is still
+		' refetched in 500 ms and the 5-minute period restarts. The status byte below is then not
 		' read.
 		If datasize <> pollingsize Then
 			nobsesstimerhandle.WaitOne()
@@ -227,6 +245,7 @@ Public Class SanyoPullIOParser
 				nobsesstimer.Change( 500, NOBSESSGETINTERVAL2 )
 			End If
 			nobsesstimerhandle.Set()
+			Return
 		End If
 	
 		Dim items As MetaItemList = new MetaItemList()
