@@ -65,7 +65,7 @@ Public Class VTrackObjectParser
 	
 	Protected Overrides Sub contentdatacallback( state As HTTPParserState, data As Byte(), datasize As Integer )
 	
-		Dim content As String = Encoding.UTF8.GetString( data ).Trim()
+		Dim content As String = Encoding.UTF8.GetString( data, 0, datasize ).Trim()
 		
 		' A cheap filter: only content whose first 100 characters contain the root tag is
 		' deserialised.
