@@ -51,10 +51,10 @@ Public Class cAxisMJPEGParser2
         End If
 
         ' The buffer grows by one ALLOCSIZE step per call.
-        If readsize - readoffset < datasize Then
+        Do While readsize - readoffset < datasize
             readsize += ALLOCSIZE
             ReDim Preserve readbuffer(0 To readsize - 1)
-        End If
+        Loop
 
         Buffer.BlockCopy(data, 0, readbuffer, readoffset, datasize)
         readoffset += datasize
@@ -119,7 +119,7 @@ Public Class cAxisMJPEGParser2
                 End If
             End If
 
-            lastboundarypos = boundarypos
+            lastboundarypos = boundarypos + newlinelength + BOUNDARY.Length
             ' boundarypos + newlinelength is the boundary's real start, so the search resumes one
             ' byte past it.
             boundarypos = FastVB.FastByteIndexOf(readbuffer, boundarypos + newlinelength + 1, boundarybytes, 0)
@@ -129,8 +129,8 @@ Public Class cAxisMJPEGParser2
             ' Only the bytes after the last boundary are kept, moved to the front. For example,
             ' readoffset 3000, boundary at 2000 and newlinelength 1 leave 3000 - 2000 - 1 - 13 =
             ' 986 bytes.
-            readoffset = readoffset - lastboundarypos - newlinelength - BOUNDARY.Length
-            Buffer.BlockCopy(readbuffer, lastboundarypos + newlinelength + BOUNDARY.Length, readbuffer, 0, readoffset)
+            readoffset = readoffset - lastboundarypos
+            Buffer.BlockCopy(readbuffer, lastboundarypos, readbuffer, 0, readoffset)
             FastVB.FastZeroMemory(readbuffer, readoffset, readsize - readoffset)
         End If
     End Sub
