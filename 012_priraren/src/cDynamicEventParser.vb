@@ -75,6 +75,7 @@ Public Class cDynamicEventParser
 		Public responsestream As Stream
 		Public data(DATASIZE - 1) As Byte
 		Public textresponse As String = ""
+		Public decoder As Decoder = Encoding.UTF8.GetDecoder()
 	End Class
 
 	Public Sub New(ByVal address As String, ByVal username As String, ByVal password As String, ByVal usessl As Integer, ByVal deviceid As Short, ByVal timer As cTimer)
@@ -397,7 +398,9 @@ Public Class cDynamicEventParser
 		' Nothing and the old list stays.
 		If read > 0 Then
 
-			httpstate.textresponse &= Encoding.UTF8.GetString(httpstate.data, 0, read)
+			Dim chars(httpstate.decoder.GetCharCount(httpstate.data, 0, read) - 1) As Char
+			Dim charcount As Integer = httpstate.decoder.GetChars(httpstate.data, 0, read, chars, 0)
+			httpstate.textresponse &= New String(chars, 0, charcount)
 
 			' The limit counts decoded characters, not bytes (4,194,304). Once it is exceeded, the
 			' stream is closed and the stored list is left unchanged.
@@ -412,11 +415,15 @@ Public Class cDynamicEventParser
 
 				'parse response
 				eventsourcehandle.WaitOne()
-				Dim res = createeventsources(httpstate.textresponse)
-				' The list is replaced, never changed in place. Callers of GetDynamicSources keep
-				' their own copy of the list, but the items in it are shared.
-				If res IsNot Nothing Then eventsources = res
-				eventsourcehandle.Set()
+				Try
+					Dim res = createeventsources(httpstate.textresponse)
+					' The list is replaced, never changed in place. Callers of GetDynamicSources keep
+					' their own copy of the list, but the items in it are shared.
+					If res IsNot Nothing Then eventsources = res
+				Catch ex As Exception
+				Finally
+					eventsourcehandle.Set()
+				End Try
 
 			End If
 
