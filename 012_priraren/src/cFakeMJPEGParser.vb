@@ -45,7 +45,7 @@ Public Class cFakeMJPEGParser
 
         Try
             ' The file name is appended directly, so fakepath must end with a path separator.
-            filehandle = New System.IO.FileStream(fakepath + FAKEFILE, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.None)
+            filehandle = New System.IO.FileStream(fakepath + FAKEFILE, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
         Catch ex As Exception
             Return
         End Try
