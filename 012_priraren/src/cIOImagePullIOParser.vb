@@ -16,6 +16,18 @@ Public Class cioImagePullIOParser
         Public itemlist As New belnotec.MetaItemList
 
     End Class
+
+    ''' <summary>
+    ''' One pending pulse timer, with the wait event and registration it owns.
+    ''' </summary>
+    Private Class cPulse
+
+        Public os As cOutputState
+        Public callback As Threading.WaitOrTimerCallback
+        Public waitevent As Threading.ManualResetEvent
+        Public waithandle As Threading.RegisteredWaitHandle
+
+    End Class
     
     Private Const CMDCHECKINPUT As String = "/execute.cgi?opname=get_dry_contact_status&pin_id="
     Private Const CMDACTIONOUTPUTBASE As String = "/execute.cgi?opname=set_relay_status&pin_id="
@@ -87,7 +99,7 @@ Public Class cioImagePullIOParser
             os.sessionid = activatesessions(output - 1)
             ' The event is never signalled, so the callback runs once, after pulse1 milliseconds,
             ' as a timeout.
-            Threading.ThreadPool.RegisterWaitForSingleObject(New Threading.ManualResetEvent(False), AddressOf deactivateoutputcallback, os, pulse1, True)
+            registerpulse(os, AddressOf deactivateoutputcallback, pulse1)
         End If
         sessionhandle.Set()
 
@@ -106,7 +118,7 @@ Public Class cioImagePullIOParser
             os = New cOutputState
             os.output = output
             os.sessionid = deactivatesessions(output - 1)
-            Threading.ThreadPool.RegisterWaitForSingleObject(New Threading.ManualResetEvent(False), AddressOf activateoutputcallback, os, pulse1, True)
+            registerpulse(os, AddressOf activateoutputcallback, pulse1)
         End If
         sessionhandle.Set()
 
@@ -254,6 +266,31 @@ Public Class cioImagePullIOParser
             activateoutputcore(id, Integer.MaxValue)
         End If
         sessionhandle.Set()
+
+    End Sub
+
+    Private Sub registerpulse(ByVal os As cOutputState, ByVal callback As Threading.WaitOrTimerCallback, ByVal pulse1 As Integer)
+
+        Dim p As New cPulse
+
+        p.os = os
+        p.callback = callback
+        p.waitevent = New Threading.ManualResetEvent(False)
+        SyncLock p
+            p.waithandle = Threading.ThreadPool.RegisterWaitForSingleObject(p.waitevent, AddressOf pulsecallback, p, pulse1, True)
+        End SyncLock
+
+    End Sub
+
+    Private Sub pulsecallback(ByVal state As Object, ByVal timedOut As Boolean)
+
+        Dim p As cPulse = state
+
+        SyncLock p
+            p.waithandle.Unregister(Nothing)
+            p.waitevent.Close()
+        End SyncLock
+        p.callback.Invoke(p.os, timedOut)
 
     End Sub
 
