@@ -42,7 +42,7 @@ Public Class cIQeyePullIOParser
             os = New cOutputState
             os.output = output
             os.sessionid = activatesessions(output - 1)
-            Threading.ThreadPool.RegisterWaitForSingleObject(New Threading.ManualResetEvent(False), AddressOf deactivateoutputcallback, os, pulse1, True)
+            scheduleoutputcallback(AddressOf deactivateoutputcallback, os, pulse1)
         End If
         sessionhandle.Set()
 
@@ -59,7 +59,7 @@ Public Class cIQeyePullIOParser
             os = New cOutputState
             os.output = output
             os.sessionid = deactivatesessions(output - 1)
-            Threading.ThreadPool.RegisterWaitForSingleObject(New Threading.ManualResetEvent(False), AddressOf activateoutputcallback, os, pulse1, True)
+            scheduleoutputcallback(AddressOf activateoutputcallback, os, pulse1)
         End If
         sessionhandle.Set()
 
@@ -136,6 +136,24 @@ Public Class cIQeyePullIOParser
         s += "OPEN"
 
         executeget(-2, s, "CMDACTIONOUTPUT", False, Nothing, Nothing, "", "")
+
+    End Sub
+
+    Private Sub scheduleoutputcallback(ByVal callback As Threading.WaitOrTimerCallback, ByVal os As cOutputState, ByVal pulse1 As Integer)
+
+        Dim ev As New Threading.ManualResetEvent(False)
+        Dim rwh As Threading.RegisteredWaitHandle = Nothing
+        Dim gate As New Object
+
+        SyncLock gate
+            rwh = Threading.ThreadPool.RegisterWaitForSingleObject(ev, Sub(st As Object, t As Boolean)
+                                                                           callback(st, t)
+                                                                           SyncLock gate
+                                                                               rwh.Unregister(Nothing)
+                                                                           End SyncLock
+                                                                           ev.Close()
+                                                                       End Sub, os, pulse1, True)
+        End SyncLock
 
     End Sub
 
