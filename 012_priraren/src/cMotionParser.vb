@@ -66,6 +66,9 @@ Public Class cMotionParser
                     axisparser.ProvideMetaData(metadatacallback)
                     axisparser.MetaDataID = windowid
                     axisparser.SetMotionParameters(motionwindowrows(i).left, motionwindowrows(i).top, motionwindowrows(i).right, motionwindowrows(i).bottom, motionwindowrows(i).sensitivity, motionwindowrows(i).history, motionwindowrows(i).objectsize)
+                    If motioncoreparsers(windowid - 1) IsNot Nothing Then
+                        motioncoreparsers(windowid - 1).Detach()
+                    End If
                     motioncoreparsers(windowid - 1) = axisparser
                     motioncoreparsers(windowid - 1).Attach()
                 Next
