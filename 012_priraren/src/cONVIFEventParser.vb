@@ -352,6 +352,7 @@ Public Class cONVIFEventParser
         If parserusername <> "" AndAlso parserpassword <> "" Then
             authenticateprotocol(policy, protocol, parserusername, parserpassword, baseauthtype)
         End If
+        protocol.SetPolicy(policy)
     End Sub
     Private Sub authenticateprotocol(ByVal policy As Microsoft.Web.Services3.Design.Policy, ByVal protocol As Microsoft.Web.Services3.WebServicesClientProtocol, ByVal username As String, ByVal password As String, ByVal type As Integer)
         Dim securitytoken As UsernameToken
@@ -375,7 +376,7 @@ Public Class cONVIFEventParser
         policy.Assertions.Add(securityassertion)
 
         ' The policy built in setupsoapclient, with its addressing and header assertions, is
-        ' applied only by this SetPolicy call, so it has no effect when credentials are empty or
+        ' also applied by setupsoapclient, so it takes effect when credentials are empty or
         ' the auth type is not 1 or 2.
         protocol.SetPolicy(policy)
     End Sub
@@ -492,10 +493,6 @@ Public Class cONVIFEventParser
         End If
 
         serveraddress = serveraddress + targeturi.PathAndQuery
-        ' The result is cut to at most 100 characters.
-        If serveraddress.Length > 100 Then
-            serveraddress = serveraddress.Substring(0, 100)
-        End If
 
         Return serveraddress
     End Function
