@@ -34,7 +34,8 @@ Public Class cONVIFPullIOParser
     Private timerhandle As New AutoResetEvent(True)
 
     ''' <summary>
-    ''' One counter per output, indices 0 to 7, so outputs run from 1 to 8. Each Activate or
+    ''' One counter per output, indices 0 to 7 at first and grown to the device's relay count, so
+    ''' outputs run from 1 upward. Each Activate or
     ''' Deactivate bumps its counter, and that makes any pulse still pending for the same output
     ''' stale.
     ''' </summary>
@@ -101,8 +102,7 @@ Public Class cONVIFPullIOParser
             item.sessionid = activatesessions(output - 1)
             ' This event is never signalled, so the wait always times out after pulse1 ms and runs
             ' the callback once.
-            Dim singlehandle As New System.Threading.ManualResetEvent(False)
-            ThreadPool.RegisterWaitForSingleObject(singlehandle, New WaitOrTimerCallback(AddressOf deactivateoutputcallback), item, pulse1, True)
+            schedulepulse(item, AddressOf deactivateoutputcallback, pulse1)
 
         End If
 
@@ -134,13 +134,35 @@ Public Class cONVIFPullIOParser
             item.output = output
             item.token = token
             item.sessionid = deactivatesessions(output - 1)
-            Dim singlehandle As New System.Threading.ManualResetEvent(False)
-            ThreadPool.RegisterWaitForSingleObject(singlehandle, New WaitOrTimerCallback(AddressOf activateoutputcallback), item, pulse1, True)
+            schedulepulse(item, AddressOf activateoutputcallback, pulse1)
 
         End If
 
         sessionhandle.Set()
 
+    End Sub
+
+    Private Class cPulseWait
+        Public callback As WaitOrTimerCallback
+        Public singlehandle As ManualResetEvent
+        Public registered As RegisteredWaitHandle
+
+        Public Sub Run(ByVal state As Object, ByVal timedOut As Boolean)
+            SyncLock Me
+                registered.Unregister(Nothing)
+            End SyncLock
+            singlehandle.Close()
+            callback(state, timedOut)
+        End Sub
+    End Class
+
+    Private Sub schedulepulse(ByVal item As cOutputState, ByVal callback As WaitOrTimerCallback, ByVal pulse1 As Integer)
+        Dim wait As New cPulseWait
+        wait.callback = callback
+        wait.singlehandle = New System.Threading.ManualResetEvent(False)
+        SyncLock wait
+            wait.registered = ThreadPool.RegisterWaitForSingleObject(wait.singlehandle, New WaitOrTimerCallback(AddressOf wait.Run), item, pulse1, True)
+        End SyncLock
     End Sub
 
     Public Overrides Sub Check(ByVal clientcontext As Short, ByVal inputs() As Integer)
@@ -294,6 +316,13 @@ Public Class cONVIFPullIOParser
             Exit Sub
 
         End Try
+
+        sessionhandle.WaitOne()
+        If UBound(e.Result) > UBound(activatesessions) Then
+            ReDim Preserve activatesessions(UBound(e.Result))
+            ReDim Preserve deactivatesessions(UBound(e.Result))
+        End If
+        sessionhandle.Set()
 
         outputhandle.WaitOne()
 
