@@ -75,8 +75,7 @@ Public Class cPanasonicPullIOParser
             item = New cOutputState
             item.output = output
             item.sessionid = activatesessions(output - 1)
-            Dim singlehandle As New System.Threading.ManualResetEvent(False)
-            ThreadPool.RegisterWaitForSingleObject(singlehandle, New WaitOrTimerCallback(AddressOf deactivateoutputcallback), item, pulse1, True)
+            registerpulse(New WaitOrTimerCallback(AddressOf deactivateoutputcallback), item, pulse1)
 
         End If
 
@@ -98,8 +97,7 @@ Public Class cPanasonicPullIOParser
             item = New cOutputState
             item.output = output
             item.sessionid = deactivatesessions(output - 1)
-            Dim singlehandle As New System.Threading.ManualResetEvent(False)
-            ThreadPool.RegisterWaitForSingleObject(singlehandle, New WaitOrTimerCallback(AddressOf activateoutputcallback), item, pulse1, True)
+            registerpulse(New WaitOrTimerCallback(AddressOf activateoutputcallback), item, pulse1)
 
         End If
 
@@ -247,6 +245,24 @@ Public Class cPanasonicPullIOParser
         End If
 
         sessionhandle.Set()
+
+    End Sub
+
+    Private Sub registerpulse(ByVal callback As WaitOrTimerCallback, ByVal item As cOutputState, ByVal pulse1 As Integer)
+
+        Dim singlehandle As New System.Threading.ManualResetEvent(False)
+        Dim registration As RegisteredWaitHandle = Nothing
+
+        ' The wait registration and its event are released once the pulse callback has run.
+        SyncLock singlehandle
+            registration = ThreadPool.RegisterWaitForSingleObject(singlehandle, Sub(state As Object, timedOut As Boolean)
+                                                                                    callback.Invoke(state, timedOut)
+                                                                                    SyncLock singlehandle
+                                                                                        registration.Unregister(Nothing)
+                                                                                    End SyncLock
+                                                                                    singlehandle.Close()
+                                                                                End Sub, item, pulse1, True)
+        End SyncLock
 
     End Sub
 
