@@ -116,6 +116,7 @@ Public Class cSanyoAudioParser
 			readheader = True
 			packetreadheader = True
 			readoffset = 0
+			packetdatasize = 0
 		End If
 		
 		Dim dataoffset As Integer
