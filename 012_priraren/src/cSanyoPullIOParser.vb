@@ -136,7 +136,7 @@ Public Class cSanyoPullIOParser
             state.sessionid = activatesessions(output - 1)
             ' The event is never set, so the callback runs once, on a pool thread, after pulse1
             ' ms. Int32.MaxValue means no pulse.
-            System.Threading.ThreadPool.RegisterWaitForSingleObject(New System.Threading.ManualResetEvent(False), AddressOf deactivateoutputcallback, state, pulse1, True)
+            startpulse(AddressOf deactivateoutputcallback, state, pulse1)
         End If
         sessionhandle.Set()
     End Sub
@@ -163,7 +163,7 @@ Public Class cSanyoPullIOParser
             state = New cOutputState
             state.output = output
             state.sessionid = deactivatesessions(output - 1)
-            System.Threading.ThreadPool.RegisterWaitForSingleObject(New System.Threading.ManualResetEvent(False), AddressOf activateoutputcallback, state, pulse1, True)
+            startpulse(AddressOf activateoutputcallback, state, pulse1)
         End If
         sessionhandle.Set()
     End Sub
@@ -279,8 +279,8 @@ Public Class cSanyoPullIOParser
             Dim face As Boolean = False
             Dim face32 As UInt32
             For i = 0 To 7
-                ' Eight words at bytes 80 to 111, any nonzero means a face.
-                face32 = BitConverter.ToUInt32(data, 48 + 32 + i * 4)
+                ' Eight words after the motion block, if present, any nonzero means a face.
+                face32 = BitConverter.ToUInt32(data, FOOTERSIZE + If(pollincludemotion, MOTIONSIZE, 0) + i * 4)
                 If face32 > 0 Then
                     face = True
                     Exit For
@@ -297,9 +297,9 @@ Public Class cSanyoPullIOParser
             '0000
             Dim obturbox As Byte
             Dim tvvideodetect As Byte
-            ' Bytes 112 and 113, any nonzero value sets the alarm.
-            obturbox = data(80 + 32)
-            tvvideodetect = data(80 + 32 + 1)
+            ' The last two bytes of the reply, any nonzero value sets the alarm.
+            obturbox = data(pollingsize - ANALYTICSSIZE)
+            tvvideodetect = data(pollingsize - ANALYTICSSIZE + 1)
             metadata = New belnotec.MetaItemList
             Dim analyticsitem As belnotec.AnalyticsItem
             analyticsitem = belnotec.MetaItem.FromAnalyticsData(21, (obturbox > 0))
@@ -399,6 +399,20 @@ Public Class cSanyoPullIOParser
 
         'NOTE: does not keep the connection open beyond the GET
         'In the onexecuteresult function the new NOBSESS value is obtained from the response
+    End Sub
+
+    Private Sub startpulse(ByVal callback As WaitOrTimerCallback, ByVal state As Object, ByVal pulse1 As Integer)
+        Dim waitevent As New ManualResetEvent(False)
+        Dim registration As RegisteredWaitHandle = Nothing
+        SyncLock waitevent
+            registration = ThreadPool.RegisterWaitForSingleObject(waitevent, Sub(s As Object, t As Boolean)
+                                                                                 SyncLock waitevent
+                                                                                     registration.Unregister(Nothing)
+                                                                                 End SyncLock
+                                                                                 waitevent.Close()
+                                                                                 callback(s, t)
+                                                                             End Sub, state, pulse1, True)
+        End SyncLock
     End Sub
 
     Private Function isbitset(ByVal b As Byte, ByVal bit As Integer) As Boolean
