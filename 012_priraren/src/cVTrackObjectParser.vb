@@ -34,7 +34,7 @@ Public Class cVTrackObjectParser
         'parse data
 
         Dim datastr As String
-        datastr = System.Text.Encoding.UTF8.GetString(data).Trim()
+        datastr = System.Text.Encoding.UTF8.GetString(data, 0, datasize).Trim()
 
         'sometimes the parser gets incomplete data from the camera, so make sure the data is complete before parsing
         Dim pos As Integer = datastr.IndexOf("<VTrackData>", 0, Math.Min(100, datastr.Length), StringComparison.Ordinal)
