@@ -422,6 +422,9 @@ Public MustInherit Class HTTPParser
         Try
             urihttp = New System.Uri(url)
         Catch ex As UriFormatException
+            If (clientcontext <> -1) Then
+                onexecuteresult(clientcontext, command, ParserResultType.HTTPError, userdata, 0, Nothing)
+            End If
             Return
         End Try
 
@@ -432,6 +435,9 @@ Public MustInherit Class HTTPParser
         Try
             httprequest = CType(WebRequest.Create(urihttp), HttpWebRequest)
         Catch ex As Exception
+            If (clientcontext <> -1) Then
+                onexecuteresult(clientcontext, command, ParserResultType.HTTPError, userdata, 0, Nothing)
+            End If
             Return
         End Try
 
@@ -529,6 +535,9 @@ Public MustInherit Class HTTPParser
         Try
             urihttp = New System.Uri(url)
         Catch ex As UriFormatException
+            If (clientcontext <> -1) Then
+                onexecuteresult(clientcontext, command, ParserResultType.HTTPError, Nothing, 0, Nothing)
+            End If
             Return
         End Try
 
@@ -539,6 +548,9 @@ Public MustInherit Class HTTPParser
         Try
             httprequest = CType(WebRequest.Create(urihttp), HttpWebRequest)
         Catch ex As Exception
+            If (clientcontext <> -1) Then
+                onexecuteresult(clientcontext, command, ParserResultType.HTTPError, Nothing, 0, Nothing)
+            End If
             Return
         End Try
 
