@@ -22,6 +22,13 @@ Public Class ioImagePullIOParser
         Public itemlist As New MetaItemList
     End Class
 
+    Private Class PulseWait
+        Public os As BaseOutputState
+        Public callback As WaitOrTimerCallback
+        Public waitevent As New ManualResetEvent(False)
+        Public registration As RegisteredWaitHandle
+    End Class
+
     Private states As New Dictionary(Of Short, IOState)
     Private statehandle As New AutoResetEvent(True)
     Private stateid As Long
@@ -88,7 +95,7 @@ Public Class ioImagePullIOParser
             os.output = output
             os.sessionid = activatesessions(output - 1)
             ' The event is never set, so this acts as a one-shot timer of pulse1 milliseconds.
-            System.Threading.ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), New WaitOrTimerCallback(AddressOf deactivateoutputcallback), os, pulse1, True)
+            registerpulse(os, New WaitOrTimerCallback(AddressOf deactivateoutputcallback), pulse1)
 
         End If
 
@@ -106,7 +113,7 @@ Public Class ioImagePullIOParser
             Dim os As BaseOutputState = New BaseOutputState()
             os.output = output
             os.sessionid = deactivatesessions(output - 1)
-            System.Threading.ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), New WaitOrTimerCallback(AddressOf activateoutputcallback), os, pulse1, True)
+            registerpulse(os, New WaitOrTimerCallback(AddressOf activateoutputcallback), pulse1)
 
         End If
         sessionhandle.Set()
@@ -227,6 +234,24 @@ Public Class ioImagePullIOParser
             activateoutputcore(outputnumber, Integer.MaxValue)
         End If
         sessionhandle.Set()
+    End Sub
+
+    Private Sub registerpulse(ByVal os As BaseOutputState, ByVal callback As WaitOrTimerCallback, ByVal pulse1 As Integer)
+        Dim pw As New PulseWait
+        pw.os = os
+        pw.callback = callback
+        SyncLock pw
+            pw.registration = System.Threading.ThreadPool.RegisterWaitForSingleObject(pw.waitevent, New WaitOrTimerCallback(AddressOf pulsecallback), pw, pulse1, True)
+        End SyncLock
+    End Sub
+
+    Private Sub pulsecallback(ByVal state As Object, ByVal timedout As Boolean)
+        Dim pw As PulseWait = CType(state, PulseWait)
+        SyncLock pw
+            pw.registration.Unregister(Nothing)
+            pw.waitevent.Close()
+        End SyncLock
+        pw.callback(pw.os, timedout)
     End Sub
 
 End Class
