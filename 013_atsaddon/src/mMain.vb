@@ -72,7 +72,7 @@ Public Sub Main()
             Try
                 ManagedInstallerClass.InstallHelper(New String() {"/LogFile", (basepath & parts(1))})
             Catch ex As Exception
-
+                Environment.ExitCode = 1
             End Try
 
         Case "REMOVEINSTALLER"
@@ -116,7 +116,7 @@ End Sub
 
 
 ''' <summary>
-''' Activates full permissions to the given folder
+''' Activates full permissions to the given folder; update and client folders get read and execute only
 ''' </summary>
 Private Sub enabledirectorycore(ByVal path As String)
     Dim di As DirectoryInfo
@@ -141,6 +141,8 @@ Private Sub enabledirectorycore(ByVal path As String)
 
     Dim disabledrights As FileSystemRights = FileSystemRights.ReadData Or FileSystemRights.WriteData Or FileSystemRights.AppendData Or FileSystemRights.ReadExtendedAttributes Or FileSystemRights.WriteExtendedAttributes Or FileSystemRights.ExecuteFile Or FileSystemRights.DeleteSubdirectoriesAndFiles Or FileSystemRights.ReadAttributes Or FileSystemRights.WriteAttributes Or FileSystemRights.Delete Or FileSystemRights.ReadPermissions
 
+
+    If path.StartsWith(basepath & "update", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(path, clientpath.TrimEnd("\"c), StringComparison.OrdinalIgnoreCase) Then disabledrights = FileSystemRights.ReadAndExecute
 
     Dim accessrule As FileSystemAccessRule = New FileSystemAccessRule(sid, disabledrights, InheritanceFlags.ObjectInherit, PropagationFlags.InheritOnly, AccessControlType.Allow)
     acl.AddAccessRule(accessrule)
