@@ -181,7 +181,7 @@ Public Class BaseSocketStream
 			asyncresult.Complete(ar.CompletedSynchronously, ar.IsCompleted)
 			' A failure still completes the operation and invokes the callback, and EndWrite then
 			' rethrows it.
-			writecallback.Invoke(asyncresult)
+			writecallback?.Invoke(asyncresult)
 			Return
 
 		End Try
@@ -197,13 +197,13 @@ Public Class BaseSocketStream
 			Catch ex As Exception
 				asyncexception = ex
 				asyncresult.Complete(ar.CompletedSynchronously, ar.IsCompleted)
-				writecallback.Invoke(asyncresult)
+				writecallback?.Invoke(asyncresult)
 			End Try
 
 		Else
 			' The callback runs only here or on failure, once all datasize bytes have been sent.
 			asyncresult.Complete(ar.CompletedSynchronously, ar.IsCompleted)
-			writecallback.Invoke(asyncresult)
+			writecallback?.Invoke(asyncresult)
 		End If
 
 	End Sub
