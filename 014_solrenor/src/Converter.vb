@@ -151,7 +151,8 @@ Public Class Converter
 
         Dim response As Decimal
         result = Decimal.TryParse(value,
-                                    NumberStyles.Integer,
+                                    NumberStyles.Integer Or
+                                    NumberStyles.AllowDecimalPoint,
                                     formatinfo,
                                     response)
 
