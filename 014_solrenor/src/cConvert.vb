@@ -191,7 +191,7 @@ Public Class cConvert
     ''' Fractions of a second are dropped, so ToDateLocal returns the value cut to whole seconds.
     ''' </summary>
     Public Shared Function ToStringLocal(ByVal value As Date) As String
-        Dim y As String = ToString(value.Year)
+        Dim y As String = ToString(value.Year).PadLeft(4, "0"c)
         Dim m As String = ToString(value.Month).PadLeft(2, "0"c)
         Dim d As String = ToString(value.Day).PadLeft(2, "0"c)
         Dim h As String = ToString(value.Hour).PadLeft(2, "0"c)
