@@ -108,12 +108,12 @@ Public Class SQLiteSplitData
             Dim firstj As Integer = If(i = firstday, firstsplit, 0)
             Dim lastj As Integer = If(i = lastday, lastsplit, datasplit - 1)
             For j = firstj To lastj
-                ' firstpass clears before the file check. If the first slice has no file, every
-                ' file gets otherquery.
+                ' firstpass clears after the file check, so the first file found gets firstquery
+                ' and every later file gets otherquery.
                 Dim currentquery As String = If(firstpass, firstquery, otherquery)
-                firstpass = False
                 currentcontext = lockdayandsplitcontext(i, j, False)
                 If currentcontext Is Nothing Then Continue For
+                firstpass = False
                 result = currentcontext.coredata.RunResult(result, currentquery, callback)
                 unlockdayandsplitcontext(currentcontext)
                 If result.ColumnCount = 0 Then Return SQLiteResultSet.Error 'bubble up the error
@@ -138,9 +138,9 @@ Public Class SQLiteSplitData
             Dim lastj As Integer = If(i = lastday, lastsplit, datasplit - 1)
             For j = firstj To lastj
                 Dim currentquery As String = If(firstpass, firstquery, otherquery)
-                firstpass = False
                 currentcontext = lockdayandsplitcontext(i, j, False)
                 If currentcontext Is Nothing Then Continue For
+                firstpass = False
                 result = currentcontext.coredata.RunResult(result, currentquery, Nothing)
                 unlockdayandsplitcontext(currentcontext)
                 If result.ColumnCount = 0 Then Return SQLiteResultSet.Error 'bubble up the error
@@ -360,7 +360,7 @@ Public Class SQLiteSplitData
         day = converteddate.Year * 10000 + converteddate.Month * 100 + converteddate.Day
         ' Hours per slice is 24 \ datasplit. With datasplit 4, hour 13 gives split 2. datasplit of
         ' 0 or above 24 makes the divisor zero and throws.
-        split = converteddate.Hour \ (24 \ datasplit)
+        split = Math.Min(converteddate.Hour \ (24 \ datasplit), datasplit - 1)
     End Sub
     ''' <summary>
     ''' Returns the cached or newly opened database with its lock count raised, or Nothing. Each
