@@ -407,10 +407,9 @@ Public Class cASQLData
    Private Function closecore() As Boolean
       ' NOTE: finalize all pending queries
       If statements.Count > 0 Then
-         For Each s As KeyValuePair(Of Integer, IntPtr) In statements
-            ' remove is False because removing entries while enumerating the dictionary would
-            ' throw.
-            unpreparequerycore(s.Key, False)
+         For Each s As KeyValuePair(Of Integer, IntPtr) In New List(Of KeyValuePair(Of Integer, IntPtr))(statements)
+            ' The loop walks a copy, so entries can be removed from the dictionary as it goes.
+            unpreparequerycore(s.Key, True)
          Next
       End If
       '
@@ -444,7 +443,7 @@ Public Class cASQLData
       Dim r As Integer
       Dim stt As IntPtr = statements.Item(key)
       r = sqlite3_finalize(stt)
-      If remove Then statements.Remove(key)
+      If remove Then statements.Remove(key) Else statements(key) = IntPtr.Zero
       unpreparequerycore = r = SQLITEOK
    End Function
    Private Function updatepreparedquerycore(ByVal key As Integer,
