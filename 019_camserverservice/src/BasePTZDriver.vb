@@ -180,9 +180,19 @@ Public MustInherit Class BasePTZDriver
 
         ' The event is never signalled, so the callback runs once, after timetowait milliseconds,
         ' with timedout True.
-        Threading.ThreadPool.RegisterWaitForSingleObject(New Threading.ManualResetEvent(False), _
-                    New Threading.WaitOrTimerCallback(AddressOf gotopresetcallback), index, _
+        Dim waitevent As New Threading.ManualResetEvent(False)
+        Dim registeredwait As Threading.RegisteredWaitHandle = Nothing
+        SyncLock waitevent
+            registeredwait = Threading.ThreadPool.RegisterWaitForSingleObject(waitevent, _
+                    New Threading.WaitOrTimerCallback(Sub(waitstate As Object, waittimedout As Boolean)
+                                                          SyncLock waitevent
+                                                              registeredwait.Unregister(Nothing)
+                                                          End SyncLock
+                                                          waitevent.Close()
+                                                          gotopresetcallback(waitstate, waittimedout)
+                                                      End Sub), index, _
                     timetowait, True)
+        End SyncLock
 
     End Sub
 
@@ -449,7 +459,7 @@ Public MustInherit Class BasePTZDriver
                 Dim index As Integer = firstpart.IndexOf("Y", StringComparison.Ordinal)
                 If index > -1 Then
                     value = firstpart.Substring(0, index)
-                    If Not Double.TryParse(value, y) Then Return -1
+                    If Not Double.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, y) Then Return -1
                     isy = True
                 End If
 
@@ -459,7 +469,7 @@ Public MustInherit Class BasePTZDriver
                 index = firstpart.IndexOf("M", pos, StringComparison.Ordinal)
                 If index > -1 Then
                     value = firstpart.Substring(pos, index - pos)
-                    If Not Double.TryParse(value, m) Then Return -1
+                    If Not Double.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, m) Then Return -1
                     ism = True
                 End If
 
@@ -467,7 +477,7 @@ Public MustInherit Class BasePTZDriver
                 index = firstpart.IndexOf("W", pos, StringComparison.Ordinal)
                 If index > -1 Then
                     value = firstpart.Substring(pos, index - pos)
-                    If Not Double.TryParse(value, w) Then Return -1
+                    If Not Double.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, w) Then Return -1
                     isw = True
                 End If
 
@@ -475,7 +485,7 @@ Public MustInherit Class BasePTZDriver
                 index = firstpart.IndexOf("D", pos, StringComparison.Ordinal)
                 If index > -1 Then
                     value = firstpart.Substring(pos, index - pos)
-                    If Not Double.TryParse(value, d) Then Return -1
+                    If Not Double.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d) Then Return -1
                     iss = True
                 End If
 
@@ -491,7 +501,7 @@ Public MustInherit Class BasePTZDriver
                 Dim index As Integer = secondpart.IndexOf("H", StringComparison.Ordinal)
                 If index > -1 Then
                     value = secondpart.Substring(0, index)
-                    If Not Double.TryParse(value, h) Then Return -1
+                    If Not Double.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, h) Then Return -1
                     ish = True
                 End If
 
@@ -499,7 +509,7 @@ Public MustInherit Class BasePTZDriver
                 index = secondpart.IndexOf("M", pos, StringComparison.Ordinal)
                 If index > -1 Then
                     value = secondpart.Substring(pos, index - pos)
-                    If Not Double.TryParse(value, i) Then Return -1
+                    If Not Double.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, i) Then Return -1
                     isi = True
                 End If
 
@@ -507,7 +517,7 @@ Public MustInherit Class BasePTZDriver
                 index = secondpart.IndexOf("S", pos, StringComparison.Ordinal)
                 If index > -1 Then
                     value = secondpart.Substring(pos, index - pos)
-                    If Not Double.TryParse(value, sec) Then Return -1
+                    If Not Double.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, sec) Then Return -1
                     iss2 = True
                 End If
 
