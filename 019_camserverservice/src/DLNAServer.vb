@@ -420,7 +420,7 @@ Public Class DLNAServer
                           "Location: " + upnplist(i).upnpdescriptor.ToString + vbCrLf + _
                           "ST: " + upnplist(i).upnptype + vbCrLf + _
                           "USN: " + upnplist(i).upnpusn + vbCrLf + _
-                          "Date: " + Now.ToString("R") + vbCrLf + _
+                          "Date: " + DateTime.UtcNow.ToString("R") + vbCrLf + _
                           "Server: NORTEVIO DLNA Server" + vbCrLf
                 rtsp = "HTTP/1.1 200 OK" + vbCrLf + headers + vbCrLf
                 sockbuffer = System.Text.Encoding.ASCII.GetBytes(rtsp)
@@ -575,7 +575,7 @@ Public Class DLNAServer
                                 request.resourcesize = 999999999999999
                                 request.resourceforcetype = "mp4"
                                 request.responseextraheaders = New Dictionary(Of String, String)
-                                request.responseextraheaders.Add("Last-Modified:", modified.ToString("R"))
+                                request.responseextraheaders.Add("Last-Modified", modified.ToUniversalTime.ToString("R"))
                                 request.responseextraheaders.Add("contentFeatures.dlna.org", "DLNA.ORG_PN=AVC_MP4_MP_SD_AAC_MULT5;DLNA.ORG_OP=01;DLNA.ORG_CI=0;DLNA.ORG_FLAGS=" + flagstostring(protocolstreaming))
                                 request.responseextraheaders.Add("transferMode.dlna.org", "Streaming")
 
@@ -592,8 +592,12 @@ Public Class DLNAServer
 
                                 ' is this the main stream ?
                                 request.isdlnastreamsocket = True
-                                Dim result As Boolean = servermatrix.OpenDLNAStream(requestchannel.deviceid, 0, request.socket)
-                                streamerhandle.Set()
+                                Dim result As Boolean = False
+                                Try
+                                    result = servermatrix.OpenDLNAStream(requestchannel.deviceid, 0, request.socket)
+                                Finally
+                                    streamerhandle.Set()
+                                End Try
 
                                 ' do we have a stream ?
                                 If result = False Then
@@ -785,7 +789,7 @@ Public Class DLNAServer
             metadatanode.InnerText = "media"
             containernode.AppendChild(metadatanode)
             responsedoc.DocumentElement.AppendChild(containernode)
-            numberreturned = channelcount
+            numberreturned = 1
 
         Else
 
