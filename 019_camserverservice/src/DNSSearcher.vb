@@ -31,6 +31,7 @@ Public Class DNSSearcher
     Private discoveryhandle As New AutoResetEvent(True)
     Private dnswatcher As DeviceWatcher
     Private dnsdictionary As Dictionary(Of String, CommonSearchEntry)
+    Private idtohost As New Dictionary(Of String, String)
 
     Sub New()
         dnsdictionary = New Dictionary(Of String, CommonSearchEntry)
@@ -123,6 +124,7 @@ Public Class DNSSearcher
             entry.addresslist = addresslist
             entry.entrytime = 0
             entry.entrycounter = 0
+            idtohost(info.Id) = uuid
 
             discoveryhandle.Set()
 
@@ -152,8 +154,8 @@ Public Class DNSSearcher
     End Sub
 
     ''' <summary>
-    ''' The key is rebuilt from the removal's own properties. If they lack HostName, parseproperties
-    ''' fails and the entry stays.
+    ''' The key is rebuilt from the removal's own properties. If they lack HostName, the key recorded
+    ''' for the device id when it was added is used instead.
     ''' </summary>
     Private Sub watcherremoved(watcher As DeviceWatcher, update As DeviceInformationUpdate)
 
@@ -161,15 +163,16 @@ Public Class DNSSearcher
         Dim hostname As String = ""
         Dim addresslist As New List(Of String)
 
-        If parseproperties(update.Properties, instancename, hostname, addresslist) Then
+        Dim parsed = parseproperties(update.Properties, instancename, hostname, addresslist)
 
-            discoveryhandle.WaitOne()
+        discoveryhandle.WaitOne()
 
+        If parsed OrElse idtohost.TryGetValue(update.Id, hostname) Then
             dnsdictionary.Remove(hostname)
-
-            discoveryhandle.Set()
-
         End If
+        idtohost.Remove(update.Id)
+
+        discoveryhandle.Set()
 
     End Sub
 
