@@ -405,8 +405,8 @@ Public Class ONVIFPTZDriver
     ' so no client serves two calls.
     AddHandler soapclient.ContinuousMoveCompleted, AddressOf onvifptzcontinuousmovecallback
     Try
-      ' No timeout argument is passed, so the move uses the device's default PTZ timeout.
-      soapclient.ContinuousMoveAsync(profiletoken, velocity, Nothing, params)
+      ' The clamped timeout is passed; when it is Nothing the move uses the device's default PTZ timeout.
+      soapclient.ContinuousMoveAsync(profiletoken, velocity, ptzrealtimeout, params)
     Catch ex As Exception
       ' Runs the callback directly so the handler is removed, the client disposed and the queue
       ' continued even when the call could not start.
