@@ -63,6 +63,7 @@ Public Class PTZTour
 	tourid = Nothing
 	tourdeviceid = Nothing
 	tourresumetime = Nothing
+	tourbreakcounter = 0
 		actionindex = -1
 	actionlist.Clear()
 	' After this the list is empty, so SmartPause and SmartResume return before touching the
