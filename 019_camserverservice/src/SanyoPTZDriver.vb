@@ -433,15 +433,16 @@ Public Class SanyoPTZDriver
 	End Sub
 	
 	''' <summary>
-	''' Session refresh path. It registers no timeout wait, so only the callback ends it.
+	''' Session refresh path. A registered timeout wait aborts it if the device never answers.
 	''' </summary>
 	Private Sub openurlnobsesscore(state As Object)
 		Dim request As HttpWebRequest = CType(state, HttpWebRequest)
 			
+		Dim asyncres As IAsyncResult = Nothing
 		Dim endresult As Boolean
 		
 		Try
-			request.BeginGetResponse(AddressOf nobsessresponsecallback, request)
+			asyncres = request.BeginGetResponse(AddressOf nobsessresponsecallback, request)
 		Catch wex As WebException
 			If Not wex.Response Is Nothing Then
 				safecloseresponse(wex.Response)
@@ -450,6 +451,11 @@ Public Class SanyoPTZDriver
 		Catch ex As Exception
 			endresult = True
 		End Try
+		
+		If Not endresult Then
+			' Catch timeout
+			ThreadPool.RegisterWaitForSingleObject(asyncres.AsyncWaitHandle, AddressOf timeoutcallback, request, request.Timeout, True)
+		End If
 	End Sub
 
 	''' <summary>
