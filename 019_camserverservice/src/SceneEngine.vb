@@ -62,6 +62,7 @@ Public Class SceneEngine
     Private Const SELECTSINGLEQUERY1 As String = "SELECT time,data FROM scene WHERE time<=? ORDER BY time DESC LIMIT 1"
     Private Const SELECTSINGLEQUERY2 As String = "SELECT time,data FROM scene WHERE time>=? ORDER BY time LIMIT 1"
     Private Const SELECTMULTIQUERY As String = "SELECT time,data FROM scene WHERE time>=? AND time<? ORDER BY time LIMIT "
+    Private Const SELECTMULTIQUERYDESC As String = "SELECT time,data FROM scene WHERE time>=? AND time<? ORDER BY time DESC LIMIT "
     Private Const SECOND As Long = 10000000
     Private Const PRELOADACTIVATOR As Long = 20000000
     Private Const PRELOADINTERVAL As Long = 300000000
@@ -112,7 +113,7 @@ Public Class SceneEngine
                 If (Not scenedataopened) Then
                     initializedata(True)
                 End If
-                scenewriteinitialized = True
+                scenewriteinitialized = scenedataopened
             End If
             safehandle.Set()
             If (scenedataopened) Then
@@ -246,12 +247,20 @@ Public Class SceneEngine
             readctx.readfirststamp = 0
             readctx.readlaststamp = 0
         Else
-            scenedata.RunResultItem(104, 0, AddressOf readctx.SceneDataCallback, readctx.readfirststamp, readctx.readlaststamp)
-            ' Hitting the query LIMIT means the window is truncated. laststamp is moved to the
-            ' last returned row, and since the range check excludes it, reads at or past that row
-            ' query again.
+            scenedata.RunResultItem(If(presample, 104, 105), 0, AddressOf readctx.SceneDataCallback, readctx.readfirststamp, readctx.readlaststamp)
+            If (Not presample) Then
+                readctx.readtimelist.Reverse()
+                readctx.readdatalist.Reverse()
+            End If
+            ' Hitting the query LIMIT means the window is truncated. Forward, laststamp is moved
+            ' to the last returned row, and since the range check excludes it, reads at or past
+            ' that row query again. Backward, firststamp is moved to the first returned row.
             If (readctx.readtimelist.Count >= scenedatacount) Then
-                readctx.readlaststamp = readctx.readtimelist(readctx.readtimelist.Count - 1)
+                If (presample) Then
+                    readctx.readlaststamp = readctx.readtimelist(readctx.readtimelist.Count - 1)
+                Else
+                    readctx.readfirststamp = readctx.readtimelist(0)
+                End If
             End If
         End If
         readfromcachedresult(readctx, time, direction, False)
@@ -326,7 +335,15 @@ Public Class SceneEngine
             safehandle.Set()
             If (scenedataopened) Then
                 ' No callback is given here, so the rows come back in the returned set.
-                ReadData = scenedata.RunResultItem(104, 0, Nothing, firststamp, laststamp)
+                ' The mutex fails only once Close has begun; the read is then refused.
+                If (Not mutex.TryEnter()) Then
+                    Return SQLiteItemSet.Error()
+                End If
+                Try
+                    ReadData = scenedata.RunResultItem(104, 0, Nothing, firststamp, laststamp)
+                Finally
+                    mutex.Leave()
+                End Try
             Else
                 ReadData = SQLiteItemSet.Error()
             End If
@@ -376,6 +393,7 @@ Public Class SceneEngine
             scenedata.PrepareQuery(103, SELECTSINGLEQUERY2)
             ' The row limit is fixed into the statement when it is prepared, from scenedatacount.
             scenedata.PrepareQuery(104, SELECTMULTIQUERY + solrenor.Converter.ToString(scenedatacount))
+            scenedata.PrepareQuery(105, SELECTMULTIQUERYDESC + solrenor.Converter.ToString(scenedatacount))
         End If
     End Sub
 
