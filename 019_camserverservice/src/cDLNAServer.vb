@@ -443,7 +443,7 @@ Public Class cDLNAServer
                                 request.resourceforcetype = "mp4"
                                 Dim lastchange As DateTime = Now
                                 request.responseextraheaders = New Dictionary(Of String, String)
-                                request.responseextraheaders.Add("Last-Modified:", lastchange.ToString("R"))
+                                request.responseextraheaders.Add("Last-Modified", lastchange.ToString("R"))
                                 request.responseextraheaders.Add("contentFeatures.dlna.org", "DLNA.ORG_PN=AVC_MP4_MP_SD_AAC_MULT5;DLNA.ORG_OP=01;DLNA.ORG_CI=0;DLNA.ORG_FLAGS=" & flagstostring(protocolstreaming))
                                 request.responseextraheaders.Add("transferMode.dlna.org", "Streaming")
                             Else
@@ -601,7 +601,7 @@ Public Class cDLNAServer
             xmlitempath.AppendChild(xmlname)
 
             resultdoc.DocumentElement.AppendChild(xmlitempath)
-            matchestotal = containercount
+            matchestotal = 1
         Else
             'find the channels to return
             refreshhandle.WaitOne()
