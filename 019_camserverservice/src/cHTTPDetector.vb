@@ -520,7 +520,7 @@ Public Class cHTTPDetector
         Do
 
             Dim handle = New ManualResetEvent(False)
-            ThreadPool.RegisterWaitForSingleObject(handle, New WaitOrTimerCallback(AddressOf readtimercallback), readstream, READTIMEOUT, True)
+            Dim registeredwait As RegisteredWaitHandle = ThreadPool.RegisterWaitForSingleObject(handle, New WaitOrTimerCallback(AddressOf readtimercallback), readstream, READTIMEOUT, True)
 
             Try
                 readbytes = readstream.Read(bytearray, 0, 1024)
@@ -529,6 +529,8 @@ Public Class cHTTPDetector
             End Try
 
             handle.Set()
+            registeredwait.Unregister(Nothing)
+            handle.Close()
 
             If readbytes <= 0 Then Exit Do
 
@@ -780,6 +782,8 @@ Public Class cHTTPDetector
             Catch ex As Exception
             End Try
 
+            media2entity.Dispose()
+
         End If
 
         If mediaprofiles IsNot Nothing AndAlso UBound(mediaprofiles) = -1 Then mediaprofiles = Nothing
@@ -820,7 +824,6 @@ Public Class cHTTPDetector
             .virtualports = ONVIFVIRTUALPORTS
             .sharedtypeid = 0
             .analytics = 0
-            .inputs = 0
             Dim brandindex As Integer
             For index As Integer = 0 To HYBRIDBRANDS.Length - 1
                 brandindex = logonresult.IndexOf(HYBRIDBRANDS(index), StringComparison.OrdinalIgnoreCase)
@@ -843,8 +846,8 @@ Public Class cHTTPDetector
             ReDim profiles(cnt - 1)
             For n As Integer = 0 To cnt - 1
                 If CheckProfile(mediaprofiles(n)) Then
-                    profiles(n) = New cDynamicProfile
-                    With profiles(n)
+                    profiles(profilecount) = New cDynamicProfile
+                    With profiles(profilecount)
                         .id = n + 1
                         .token = mediaprofiles(n).token
                         .name = mediaprofiles(n).Name
@@ -861,8 +864,8 @@ Public Class cHTTPDetector
             ReDim profiles(cnt - 1)
             For n As Integer = 0 To cnt - 1
                 If CheckProfile(mediaprofiles2(n)) Then
-                    profiles(n) = New cDynamicProfile
-                    With profiles(n)
+                    profiles(profilecount) = New cDynamicProfile
+                    With profiles(profilecount)
                         .id = n + 1
                         .token = mediaprofiles2(n).token
                         .name = mediaprofiles2(n).Name
