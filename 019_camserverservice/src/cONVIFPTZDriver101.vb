@@ -314,7 +314,7 @@ Public Class cONVIFPTZDriver101
         Try
             ' The command object is passed as user state so the completion callback can signal its
             ' wait handle, and so timeoutcallback can cancel exactly this call.
-            ptz.ContinuousMoveAsync(profiletoken, speed, Nothing, ptzcommand)
+            ptz.ContinuousMoveAsync(profiletoken, speed, ptzrealtimeout, ptzcommand)
         Catch ex As Exception
             ' A synchronous failure still goes through the callback with Nothing, so the client is
             ' disposed and continuewithptzcommands still runs.
