@@ -485,7 +485,7 @@ Public Class cONVIFPTZDriver102
 		' binding, so each binding completes at most one call.
 		AddHandler onvifptz.ContinuousMoveCompleted, AddressOf onvifptzcontinuousmovecallback
 		Try
-			onvifptz.ContinuousMoveAsync(profiletoken, cptzspeed, Nothing, parameters)
+			onvifptz.ContinuousMoveAsync(profiletoken, cptzspeed, ptzrealtimeout, parameters)
 		Catch ex As Exception
 			' A synchronous failure calls the callback with Nothing. The binding is still disposed
 			' and continuewithptzcommands still runs, but no timeout wait is registered on this
