@@ -373,11 +373,12 @@ Public Class cSanyoPTZDriver
 	Private Sub openurlnobsesscore(ByVal state As Object)
 		Dim sendfail As Boolean
 		Dim parmrequest As HttpWebRequest = CType(state, HttpWebRequest)
-		' No wait is registered here, so unlike the other cores nothing aborts this request if the
+		Dim parmasyncresult As IAsyncResult = Nothing
+		' As in the other cores, a wait is registered below so the request is aborted if the
 		' camera never answers.
 		Try
 			' Reply is the session cookie, do not give enough time for a response
-			parmrequest.BeginGetResponse(New AsyncCallback(AddressOf nobsessresponsecallback), parmrequest)
+			parmasyncresult = parmrequest.BeginGetResponse(New AsyncCallback(AddressOf nobsessresponsecallback), parmrequest)
 		Catch e As System.Net.WebException
 			' Safe closes
 			If e.Response IsNot Nothing Then safecloseresponse(e.Response)
@@ -385,6 +386,8 @@ Public Class cSanyoPTZDriver
 		Catch e2 As Exception
 			sendfail = True
 		End Try
+		If sendfail = True Then Exit Sub
+		ThreadPool.RegisterWaitForSingleObject(parmasyncresult.AsyncWaitHandle, New WaitOrTimerCallback(AddressOf timeoutcallback), parmrequest, parmrequest.Timeout, True)
 	End Sub
 
 	Private Sub pttracedresponsecallback(ByVal ar As IAsyncResult)
