@@ -74,6 +74,7 @@ Public Class cTour
         tourdeviceid = 0
         tourresumetime = 0
         actionindex = -1
+        foreverbreakcounter = 0
         ' remove all actions
         actionlist.Clear()
         ' jump out of the timerprocedure
