@@ -100,7 +100,7 @@ Public Class CounterEngine
 		Dim response = context.data.RunResult(sql)
 		Do While response.Read() = True
 			Dim tablename = response.Item(0)
-			If tablename.Length < 2 AndAlso tablename(0) <> "C"c Then Continue Do
+			If tablename.Length < 2 OrElse tablename(0) <> "C"c Then Continue Do
 			Dim eventsourceid As Integer
 			' Everything after the first character must parse as an integer, so C12 adds 12 and
 			' other tables are skipped.
