@@ -22,7 +22,7 @@ Module mMailHelper
       If idx0 < 0 Then Continue For
 
       idx1 = text.LastIndexOf(m)
-      If idx1 <= idx0 Then Exit For
+      If idx1 <= idx0 Then Continue For
 
       ' The chosen section keeps its content and loses only its markers. Other sections are cut
       ' from the first to the last marker.
