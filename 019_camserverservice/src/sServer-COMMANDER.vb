@@ -14,10 +14,11 @@ Partial Public Class sServer
         Dim convertok As Boolean = True
 
         If centrallock() Then
+          Try
 
             If state.connectionstatus = 0 Then
 
-                centralunlock() : Exit Sub
+                Exit Sub
 
             End If
 
@@ -30,7 +31,7 @@ Partial Public Class sServer
                 If values(2) <> "user" OrElse values(3) <> "login" Then
 
                     'no need to continue:
-                    valid = False : centralunlock() : Exit Sub
+                    valid = False : Exit Sub
 
                 End If
 
@@ -2415,7 +2416,12 @@ Partial Public Class sServer
 
             If convertok = False Then valid = convertok
 
+          Catch ex As Exception
+            ' A command whose handler throws is invalid: its link ends, the service goes on.
+            valid = False
+          Finally
             centralunlock()
+          End Try
         End If
     End Sub
 
