@@ -58,6 +58,7 @@ Partial Public Class sServer
 				' Apart from the optional tails of the identification and license cases, each
 				' case indexes its fields without checking UBound. The message must therefore
 				' reach the highest index that case reads.
+				Try
 				Dim category As String = values(2)
 				' An unknown category, or an unknown action inside a known category, runs no
 				' handler and reports nothing.
@@ -787,6 +788,10 @@ Partial Public Class sServer
 								handlecustomobjectremove(objectid)
 						End Select
 				End Select
+				Catch
+					' A command whose handler throws is invalid: the link ends, the service goes on.
+					valid = False
+				End Try
 				' Release the lock and return here, so the centralunlock after the connection
 				' check does not run a second time.
 				centralunlock()
