@@ -133,14 +133,16 @@ Inherits System.ServiceProcess.ServiceBase
         Dim daycode As Integer
         Dim quartercode As Integer
 
-        devicetype = getdevicetype(device(0))
+        If device.Length > 0 AndAlso stream.Length > 0 AndAlso secondstream.Length > 0 Then
+            devicetype = getdevicetype(device(0))
 
-        daycode = globaltimer.GetDayIndex()
-        quartercode = globaltimer.GetQuarterIndex()
+            daycode = globaltimer.GetDayIndex()
+            quartercode = globaltimer.GetQuarterIndex()
 
-        manageneuralsources(device(0), stream(0), secondstream(0), devicetype, daycode, quartercode)
+            manageneuralsources(device(0), stream(0), secondstream(0), devicetype, daycode, quartercode)
 
-        prepareneuralsources(device(0), stream(0))
+            prepareneuralsources(device(0), stream(0))
+        End If
 
         Dim send(5) As String
 
@@ -694,6 +696,10 @@ Inherits System.ServiceProcess.ServiceBase
 
         firststamp = timestamp
         laststamp = If(direction, timestamp + 6000000000L, timestamp - 6000000000L)
+
+        If Not direction AndAlso laststamp < recordlimitcheck Then
+            laststamp = recordlimitcheck
+        End If
 
         Dim itemset As pelverex.SQLiteItemSet
 
