@@ -195,11 +195,11 @@ Partial Public Class sServer
             For Each deviceidstr In ids
                 Dim bval As Boolean = True
                 deviceid_2 = Converter.ToShort(deviceidstr, bval)
-                Dim sid As Integer = GetDeviceEventSource(serverid, deviceid_2, devicesource)
+                Dim sid As Integer = GetDeviceEventSource(serverid_3, deviceid_2, devicesource)
                 Dim eventmailrow As belnotec.MainAdministratorDataSet.EVENTMAILRow = administratordataset.EVENTMAIL.NewEVENTMAILRow
                 eventmailrow.id = row
                 eventmailrow.eventsourceid = sid
-                eventmailrow.serverid = serverid
+                eventmailrow.serverid = serverid_3
                 eventmailrow.deviceid = deviceid_2
                 eventmailrow.addressto = addressto
                 eventmailrow.snapshotnumber = snapshotnumber
@@ -265,11 +265,11 @@ Partial Public Class sServer
             For Each deviceidstr In ids
                 Dim bval As Boolean = True
                 deviceid_2 = Converter.ToShort(deviceidstr, bval)
-                Dim sid As Integer = GetDeviceEventSource(serverid, deviceid_2, devicesource)
+                Dim sid As Integer = GetDeviceEventSource(serverid_3, deviceid_2, devicesource)
                 Dim eventurlrow As belnotec.MainAdministratorDataSet.EVENTURLRow = administratordataset.EVENTURL.NewEVENTURLRow
                 eventurlrow.id = row
                 eventurlrow.eventsourceid = sid
-                eventurlrow.serverid = serverid
+                eventurlrow.serverid = serverid_3
                 eventurlrow.deviceid = deviceid_2
                 eventurlrow.url0 = httpurl0
                 eventurlrow.url1 = httpurl1
