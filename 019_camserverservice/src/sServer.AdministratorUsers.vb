@@ -304,7 +304,11 @@ Partial Public Class sServer
 	End Sub
 	Private Sub handleuseradminsection(ByVal userid As Integer, ByVal userinternalid As Long, ByVal adminsection As String)
 		Dim user As BaseClientContext = Nothing
-		administratordataset.USERS.Select("id=" + Converter.ToString(userid))(0).adminsection = adminsection
+		Dim userobject() As MainAdministratorDataSet.USERSRow
+		userobject = administratordataset.USERS.Select("id=" + Converter.ToString(userid))
+		If userobject.Length > 0 Then
+			userobject(0).adminsection = adminsection
+		End If
 		If clientmainstore.TryGetValue(userinternalid, user) Then
 			user.UpdateAdminSections(adminsection)
 		End If
