@@ -202,7 +202,7 @@ Partial Public Class sServer
         CommonShared.GetDotNetVersion(dotnetversion)
         tlsprotocols = CommonShared.SetTLSSupport(dotnetversion)
 
-        ServicePointManager.ServerCertificateValidationCallback = Function(sender As Object, certificate As X509Certificate, chain As X509Chain, sslpolicyerrors As Net.Security.SslPolicyErrors) True
+        ServicePointManager.ServerCertificateValidationCallback = Function(sender As Object, certificate As X509Certificate, chain As X509Chain, sslpolicyerrors As Net.Security.SslPolicyErrors) sslpolicyerrors = Net.Security.SslPolicyErrors.None OrElse servercertpolicy = 0
         createneuralhandles()
         attachdbdata()
 
