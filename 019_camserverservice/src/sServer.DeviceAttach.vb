@@ -874,13 +874,15 @@ Partial Public Class sServer
                     ' link for shared devices
                     Dim uri As System.Uri = Nothing
 
-                    ' An address that is not an absolute URI is swallowed here and leaves uri
-                    ' Nothing. The shared device then gets no parser and no error is raised.
+                    ' An address that is not an absolute URI is logged here and leaves uri
+                    ' Nothing. The shared device then gets no parser.
                     Try
 
                         uri = New System.Uri(address)
 
                     Catch ex As Exception
+
+                        writeloginfo("Shared device " & Converter.ToString(deviceid) & " address is not a valid absolute URI: " & ex.Message, EventLogEntryType.Warning)
 
                     End Try
 
