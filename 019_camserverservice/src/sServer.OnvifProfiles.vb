@@ -533,7 +533,7 @@ Partial Public Class sServer
         If success = True Then
             ' An empty reply counts as an error. Only element 0 is checked and serialized, and any
             ' further elements are ignored.
-            If UBound(profiles) = -1 Then
+            If profiles Is Nothing OrElse UBound(profiles) = -1 Then
                 success = False
             End If
         End If
