@@ -423,9 +423,10 @@ Partial Public Class sServer
                     ser.Serialize(writer, resp)
                     serialized = writer.ToString()
                 Catch ex As Exception
-                    ' A serialization failure sends an empty payload. The status field keeps the
-                    ' value computed before serializing.
+                    ' A serialization failure sends an empty payload and the status field reports
+                    ' "error".
                     serialized = ""
+                    success = False
                 End Try
                 ' The writer is closed on both paths, since the Catch does not rethrow.
                 writer.Close()
