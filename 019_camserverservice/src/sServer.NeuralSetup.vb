@@ -268,7 +268,7 @@ Partial Public Class sServer
             If similarity > Integer.MinValue Then neuralupdate.Append("neuralsimilarity=" & Converter.ToString(similarity) & ",")
             ' Worked example: stored 10 (1010), type 7 (0111), mask 3 (0011). set = 4. 10 OR 4 =
             ' 14, and 14 AND 7 = 6.
-            If neuraltypeset <> u Then neuralupdate.Append("neuraltype=neuraltype|" & Converter.ToString(neuraltypeset) & ",")
+            If type > Integer.MinValue AndAlso neuraltypeset <> u Then neuralupdate.Append("neuraltype=neuraltype|" & Converter.ToString(neuraltypeset) & ",")
             If filter > Integer.MinValue Then neuralupdate.Append("neuralfilter=" & Converter.ToString(filter) & ",")
             If streamindex > Integer.MinValue Then neuralupdate.Append("streamindex=" & Converter.ToString(streamindex) & ",")
             ' A trailing comma means at least one column was added. Otherwise the text ends in
@@ -283,7 +283,7 @@ Partial Public Class sServer
             End If
             ' The AND step is skipped when type is 127, the seven low bits. For values that fit in
             ' those bits it would change nothing.
-            If neuraltypeup <> neuraltyperef Then
+            If type > Integer.MinValue AndAlso neuraltypeup <> neuraltyperef Then
                 serverdata.RunOnce("UPDATE STREAMS SET neuraltype=neuraltype&" & Converter.ToString(neuraltypeup) & " WHERE deviceid IN(" & deviceids & ")")
                 updaterunned = True
             End If
