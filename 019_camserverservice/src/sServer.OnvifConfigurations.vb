@@ -101,8 +101,9 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         ' One element that fails to serialize sets a flag that empties the whole
-                        ' list below. The status field is not changed by this.
+                        ' list below. The status field is then reported as an error.
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
