@@ -311,6 +311,7 @@ Partial Public Class sServer
     ''' </summary>
     Private Sub handlerecordingruleexceptions(ByVal clientcontext As Int16, ByVal exceptionsdata As String, ByVal optionsdata As String)
         serverdata.EnsureAtomicStart()
+        Try
         ' All existing dates are soft-marked as removed first. Each incoming date then takes over
         ' one removed row, or inserts a new one if none is left. Rows not taken over stay
         ' removed=1.
@@ -353,7 +354,9 @@ Partial Public Class sServer
                 serverdata.RunOnce(command)
             Next
         End If
-        serverdata.EnsureAtomicStop(False)
+        Finally
+            serverdata.EnsureAtomicStop(False)
+        End Try
         ' Only rows with removed=0 are loaded, so the soft-deleted rows never reach the dataset.
         refreshserverdataset("SPECIALDATES", "id", "removed=0")
         refreshspecialdates()
