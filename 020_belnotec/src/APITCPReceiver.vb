@@ -48,6 +48,7 @@ Public Class APITCPReceiver
         Public keepalivetimer As System.Threading.Timer
         Public reuseflag As Boolean
         Public readstate As TextReadState
+        Public decoder As Decoder
 
         Public Sub New()
             buffer = New Byte(1024 - 1) {}
@@ -176,7 +177,8 @@ Public Class APITCPReceiver
                 Dim state As New TCPState() With _
                 {.index = tcpindex, _
                  .mainsocket = mainsocket, _
-                 .mainsender = New BaseSocketSender(mainsocket, SocketType.Stream)}
+                 .mainsender = New BaseSocketSender(mainsocket, SocketType.Stream), _
+                 .decoder = eventencoding.GetDecoder()}
                 ' The keepalive sends a single zero byte every 60 s. It starts before the filter
                 ' check, so every rejection path goes through closecore to stop it.
                 state.keepalivetimer = New System.Threading.Timer(AddressOf state.KeepAlive, Nothing, KEEPALIVEINTERVAL, KEEPALIVEINTERVAL)
@@ -245,7 +247,8 @@ acceptagain:
         ' In one-way mode incoming data is still received but discarded, so the connection stays
         ' open and readable.
         If apitwoway = True Then
-            Dim result As String = eventencoding.GetString(state.buffer, 0, readlength)
+            Dim chars As Char() = New Char(state.decoder.GetCharCount(state.buffer, 0, readlength) - 1) {}
+            Dim result As String = New String(chars, 0, state.decoder.GetChars(state.buffer, 0, readlength, chars, 0))
             parsetextdata(state.readstate, result)
         End If
         Try
