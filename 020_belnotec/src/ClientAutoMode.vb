@@ -131,6 +131,9 @@ Public Class ClientAutoMode
     ''' been called first.
     ''' </summary>
     Public Sub ReconnectMode()
+        If automodeactionlist.Count = 0 Then
+            Return
+        End If
         Dim serverid As Short = automodeactionlist(autoactionindex).serverid
         Dim deviceid As Short = automodeactionlist(autoactionindex).deviceid
         Dim streamindex As Integer = automodeactionlist(autoactionindex).streamindex
@@ -145,12 +148,30 @@ Public Class ClientAutoMode
     ''' Returns how many actions were removed.
     ''' </summary>
     Public Function RemoveActions(ByVal serverid As Short, ByVal deviceid As Short) As Integer
-        Return automodeactionlist.RemoveAll(Function(action)
+        ' Count removals at or before the current action so the stored index keeps its place.
+        Dim removedupto As Integer = 0
+        For index As Integer = 0 To Math.Min(autoactionindex, automodeactionlist.Count - 1)
+            If automodeactionlist(index).serverid = serverid AndAlso
+               automodeactionlist(index).deviceid = deviceid Then
+                removedupto += 1
+            End If
+        Next
+        Dim removed As Integer = automodeactionlist.RemoveAll(Function(action)
                                                 Return action.serverid = serverid AndAlso
                                                        action.deviceid = deviceid
                                             End Function)
+        If removedupto > 0 Then
+            autoactionindex -= removedupto
+            If autoactionindex < 0 Then
+                autoactionindex = automodeactionlist.Count - 1
+            End If
+        End If
+        Return removed
     End Function
     Private Sub runnextaction()
+        If automodeactionlist.Count = 0 Then
+            Return
+        End If
         autoactionindex += 1
         ' Wraps back to the first action after the last one.
         If autoactionindex >= automodeactionlist.Count Then
