@@ -80,11 +80,12 @@ Imports System.Windows.Forms
     End Sub
 
     ''' <summary>
-    ''' Only periodic timers are killed. A one-shot timer ends after firing once.
+    ''' Kills the timer, periodic or one-shot, so it cannot fire after Stop.
     ''' </summary>
     Public Sub [Stop]()
-        If timeperiodic > 0 Then
+        If timeid <> 0 Then
             timeKillEvent(timeid)
+            timeid = 0
         End If
     End Sub
 
