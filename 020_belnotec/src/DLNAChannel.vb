@@ -11,7 +11,8 @@ Public Class DLNAChannelList
 		If channeldata <> "EMPTY" Then
 			Dim list() As String = channeldata.Split("|"c)
 			For i = 0 To UBound(list)
-				Add(DLNAChannel.FromString(list(i), updatesource))
+				Dim ch As DLNAChannel = DLNAChannel.FromString(list(i), updatesource)
+				If ch IsNot Nothing Then Add(ch)
 			Next
 		End If
 	End Sub
