@@ -393,6 +393,9 @@ Public Class WebpageLoader
         End If
 
         ' Start asynchronous request
+        receivesize = 0
+        response = Nothing
+        responsestream = Nothing
         closehandle.Reset()
         If postdata Is Nothing Then
             ThreadPool.QueueUserWorkItem(AddressOf continueloadingsimple, request)
