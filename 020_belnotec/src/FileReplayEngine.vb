@@ -640,14 +640,14 @@ Public Class FileReplayEngine
     End Sub
 
     Public Function GetProgress() As Double
-        ' Gets the progress of the replay from 0.0-100.0
+        ' Gets the progress of the replay from 0.0-1.0
 
         replayhandle.WaitOne()
 
         If (replaytimestamp <= replayfirsttimestamp) Then
             GetProgress = 0
         ElseIf (replaytimestamp >= replaylasttimestamp) Then
-            GetProgress = 100
+            GetProgress = 1
         Else : GetProgress = (replaytimestamp - replayfirsttimestamp) / (replaylasttimestamp - replayfirsttimestamp)
         End If
 
@@ -656,7 +656,7 @@ Public Class FileReplayEngine
     End Function
 
     Public Sub SeekProgress(ByVal progress As Double)
-        ' Sets the progress of the replay from 0.0-100.0, this method will not resync audio
+        ' Sets the progress of the replay from 0.0-1.0, this method will not resync audio
 
         replayhandle.WaitOne()
         Dim timestamp As Long = CLng((replaylasttimestamp - replayfirsttimestamp) * progress) + replayfirsttimestamp
@@ -910,6 +910,10 @@ Public Class FileReplayEngine
             End If
             Dim cryptsample As MediaSample = MediaSample.FromSample(sample)
             cryptsample.samplebuffer = enginedecryptor.DecryptSampleData(sample.samplebuffer, sample.encryptsize, sample.datasize)
+            If (cryptsample.samplebuffer Is Nothing) Then
+                Reset()
+                Return Nothing
+            End If
             cryptsample.encryptionstatus = 0
             cryptsample.encryptsize = sample.datasize
             sample = cryptsample
