@@ -199,8 +199,11 @@ Public Class GPUUnitManager
         End If
         ' The SortedList indexer is by key, so this is the unit under key 0, not the first
         ' entry. It throws KeyNotFoundException when no unit has key 0.
-        devicecode = gpucorelist(0)
-        gpuhandle.Set()
+        Try
+            devicecode = gpucorelist(0)
+        Finally
+            gpuhandle.Set()
+        End Try
         Return devicecode
     End Function
 
@@ -213,7 +216,7 @@ Public Class GPUUnitManager
         ' Round robin: at most one full lap, starting just after the position last handed out.
         For n = 0 To gpucorelist.Count - 1
             currentindex += 1
-            If currentindex = gpucorelist.Count Then currentindex = 0
+            If currentindex >= gpucorelist.Count Then currentindex = 0
             devicecode = gpucorelist.Values(currentindex)
             If devicecode.unitused AndAlso Array.IndexOf(codes, devicecode.unitcode) <> -1 Then
                 If devicecode.videoformatlookup(videoformat) Then
@@ -225,8 +228,11 @@ Public Class GPUUnitManager
                 End If
             End If
         Next
-        devicecode = gpucorelist(0)
-        gpuhandle.Set()
+        Try
+            devicecode = gpucorelist(0)
+        Finally
+            gpuhandle.Set()
+        End Try
         Return devicecode
     End Function
 
