@@ -203,7 +203,7 @@ Public Class HashHelper
         basestream.SetLength(0)
         basestream.Write(data, offset, count)
         basestream.Position = 0
-        cryptostream.Read(data, 0, count)
+        cryptostream.Read(data, offset, count)
         datacount += count
 
     End Sub
