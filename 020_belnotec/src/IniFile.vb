@@ -85,6 +85,7 @@ Public Class IniFile
 	   		System.IO.File.WriteAllText(path, sb.ToString())
 	   	Catch ex As Exception
 	   		'Zapis se nezdaril
+	   		Throw
 	   	End Try
    End Sub
    
