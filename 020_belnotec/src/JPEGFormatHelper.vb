@@ -87,7 +87,7 @@ Public Class JPEGFormatHelper
             End Select
         Loop
 
-        If jpegpointer + 2 > jpegsize Then
+        If jpegpointer + 2 > jpegoffset + jpegsize Then
             Return Nothing
         End If
 
@@ -100,7 +100,7 @@ Public Class JPEGFormatHelper
             Return Nothing
         End If
 
-        If jpegpointer + markersize > jpegsize Then
+        If jpegpointer + markersize > jpegoffset + jpegsize Then
             Return Nothing
         End If
 
@@ -169,7 +169,7 @@ Public Class JPEGFormatHelper
 
             ' A malformed length is not read here. The next nextmarker call reads it again and
             ' ends the scan.
-            If jpegpointer + 2 > jpegsize Then
+            If jpegpointer + 2 > jpegoffset + jpegsize Then
                 Continue Do
             End If
 
@@ -179,7 +179,7 @@ Public Class JPEGFormatHelper
                 Continue Do
             End If
 
-            If jpegpointer + markersize > jpegsize Then
+            If jpegpointer + markersize > jpegoffset + jpegsize Then
                 Continue Do
             End If
 
@@ -213,7 +213,7 @@ Public Class JPEGFormatHelper
     ''' </summary>
     Private Function nextmarker(ByVal jpegdata As Byte(), ByVal skip As Boolean) As Byte
 
-        If jpegpointer + 2 > jpegsize Then
+        If jpegpointer + 2 > jpegoffset + jpegsize Then
             jpegpointer = -1
             Return 0
         End If
@@ -226,7 +226,7 @@ Public Class JPEGFormatHelper
             End If
             ' Uses >= because a segment ending exactly at jpegsize leaves no room for another
             ' marker.
-            If jpegpointer + markersize >= jpegsize Then
+            If jpegpointer + markersize >= jpegoffset + jpegsize Then
                 jpegpointer = -1
                 Return 0
             End If
@@ -238,9 +238,9 @@ Public Class JPEGFormatHelper
         Do
             markerdata = jpegdata(jpegpointer)
             jpegpointer += 1
-        Loop While markerdata <> &HFF AndAlso jpegpointer <> jpegsize
+        Loop While markerdata <> &HFF AndAlso jpegpointer <> jpegoffset + jpegsize
 
-        If jpegpointer = jpegsize Then
+        If jpegpointer = jpegoffset + jpegsize Then
             jpegpointer = -1
             Return 0
         End If
@@ -249,9 +249,9 @@ Public Class JPEGFormatHelper
         Do
             markerdata = jpegdata(jpegpointer)
             jpegpointer += 1
-        Loop While markerdata = &HFF AndAlso jpegpointer <> jpegsize
+        Loop While markerdata = &HFF AndAlso jpegpointer <> jpegoffset + jpegsize
 
-        If jpegpointer = jpegsize AndAlso markerdata = &HFF Then
+        If jpegpointer = jpegoffset + jpegsize AndAlso markerdata = &HFF Then
             jpegpointer = -1
             Return 0
         End If
