@@ -158,6 +158,7 @@ Public Class MainMediaTimer
             Return
         End If
 
+        Try
         For i = 0 To mediaindex
 
             If mediainvokers(i) Is Nothing Then
@@ -191,8 +192,9 @@ Public Class MainMediaTimer
             End If
 
         Next
-
-        registerhandle.Set()
+        Finally
+            registerhandle.Set()
+        End Try
 
     End Sub
 
