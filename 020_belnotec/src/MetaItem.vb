@@ -26,7 +26,7 @@ Public Class MetaItemList
     Public Overrides Function ToString() As String
         Dim ll As New List(Of String)
         For i As Integer = 0 To Count - 1
-            ll.Add(Me(i).ToString)
+            If Me(i) IsNot Nothing Then ll.Add(Me(i).ToString)
         Next
         Return StringHelper.SafeJoin(StringSplitOptions.RemoveEmptyEntries, ll.ToArray)
     End Function
@@ -244,10 +244,16 @@ Public Class LicenseItem
         item.textbottom = Converter.ToInteger(tokens(10), True)
         item.textreadtime = Converter.ToLong(tokens(11), True)
         With item
-            ' Exactly 13 tokens means token 12 is the direction; more than 13 tokens are read as
+            ' Exactly 13 tokens means token 12 is the direction; 16 tokens mean direction at 12
+            ' and car brand, model and color at 13 to 15; other lengths above 13 are read as
             ' car brand, model and color at 12 to 14, and no direction is read then.
             If tokens.Length = 13 Then
                 .textdirection = Converter.ToInteger(tokens(12), True)
+            ElseIf tokens.Length = 16 Then
+                .textdirection = Converter.ToInteger(tokens(12), True)
+                .carbrand = tokens(13)
+                .carmodel = tokens(14)
+                .carcolor = tokens(15)
             ElseIf tokens.Length > 12 Then
                 .carbrand = tokens(12)
                 .carmodel = tokens(13)
