@@ -25,7 +25,18 @@ Public Class SimpleJSON
 	End Function
 	
 	Protected Shared Function escapejson(value As String) As String
-		Return solrenor.StringHelper.SafeReplace(solrenor.StringHelper.SafeReplace(value, "\", "\\", False, False), """", "\""", False, False)
+		Dim escaped As String = solrenor.StringHelper.SafeReplace(solrenor.StringHelper.SafeReplace(value, "\", "\\", False, False), """", "\""", False, False)
+		If escaped Is Nothing Then Return escaped
+		Dim sb As New StringBuilder(escaped.Length)
+		For Each c As Char In escaped
+			Dim code As Integer = Microsoft.VisualBasic.Strings.AscW(c)
+			If code < 32 Then
+				sb.Append("\u" & code.ToString("x4"))
+			Else
+				sb.Append(c)
+			End If
+		Next
+		Return sb.ToString()
 	End Function
 
 End Class
