@@ -94,8 +94,10 @@ Public Class VideoWallAutoMode
         runnextaction(state)
     End Sub
     Private Sub runnextaction(state As Object)
+        ' With an empty list there is nothing to show and nothing to schedule.
+        If automodeactionlist.Count = 0 Then Exit Sub
         autoactionindex += 1
-        ' Wraps to the first action. With an empty list, Item(0) throws.
+        ' Wraps to the first action.
         If autoactionindex >= automodeactionlist.Count Then autoactionindex = 0
         Dim action As WallAction = automodeactionlist.Item(autoactionindex)
         RaiseEvent AutoChange(automodewallid, action.actionlist)
