@@ -812,7 +812,7 @@ Public Class VideoH265SPS
 
     Private Function readgolombunsigned() As Integer
         Dim bits As Integer = 0
-        Do While offset <> spsbits.Length AndAlso spsbits(offset) = False
+        Do While offset < spsbits.Length AndAlso spsbits(offset) = False
             bits += 1
             offset += 1
         Loop
