@@ -26,9 +26,10 @@ Public Module mMailHelper
                 index += 1
             Else
                 Dim lastposition As Integer = text.LastIndexOf(tag)
-                ' A tag found only once ends the whole scan.
+                ' A tag found only once is skipped, and the scan goes on with the next index.
                 If lastposition <= firstposition Then
-                    Exit Do
+                    index += 1
+                    Continue Do
                 End If
                 If index = validvalue Then
                     text = text.Replace(tag, "")
