@@ -87,7 +87,7 @@ Public Class TimedVideoActionList
                     End If
                 Next
                 If newitem Then
-                    actionlist.Add(action)
+                    actionlist.Add(New VideoAction With {.effect = action.effect, .level = action.level, .where = action.where})
                 End If
             Next
         Next
