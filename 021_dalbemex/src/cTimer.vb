@@ -22,11 +22,13 @@ Public Class cTimer
         Public alarmid As Integer
         Public alarmdate As Date
         Public alarmperiod As Integer
+        Public alarmday As Integer
 
         Public Sub New(ByVal id As Integer, ByVal [date] As Date, ByVal period As Integer)
             Me.alarmid = id
             Me.alarmdate = [date]
             Me.alarmperiod = period
+            Me.alarmday = [date].Day
         End Sub
 
     End Class
@@ -233,6 +235,7 @@ Public Class cTimer
         Else
             alarms.Add(id, New cAlarm(id, nextalarm, alarmperiod))
         End If
+        alarms(id).alarmday = alarmdate.Day
         alarmhandle.Set()
 
         Return True
@@ -318,6 +321,7 @@ Public Class cTimer
                     Select Case kvp.Value.alarmperiod
                         Case 1000
                             kvp.Value.alarmdate = kvp.Value.alarmdate.AddMonths(1)
+                            kvp.Value.alarmdate = kvp.Value.alarmdate.AddDays(Math.Min(kvp.Value.alarmday, Date.DaysInMonth(kvp.Value.alarmdate.Year, kvp.Value.alarmdate.Month)) - kvp.Value.alarmdate.Day)
 
                         Case Is > 10000
                             kvp.Value.alarmdate = kvp.Value.alarmdate.AddMinutes(kvp.Value.alarmperiod - 10000)
