@@ -232,6 +232,7 @@ Public Class ATEASHTTPServer
         sserequesthandle.WaitOne()
         For Each pair In sserequeststore
             pair.Value.ssesocketsender?.Close()
+            closecore(pair.Value)
         Next
         sserequeststore.Clear()
         ssetimer?.Dispose()
@@ -306,7 +307,7 @@ Public Class ATEASHTTPServer
         End If
 
         ' HTTPS listens only when a certificate was supplied.
-        If sslcertificate IsNot Nothing Then
+        If sslcertificate IsNot Nothing AndAlso httpssocket IsNot Nothing Then
 
             ' --- HTTPS ---
 
@@ -758,7 +759,7 @@ accept:
                 Dim range As String() = token.Split(New Char() {"-"c}, StringSplitOptions.RemoveEmptyEntries)
                 Dim longtemp As Long
 
-                If Long.TryParse(range(0), longtemp) Then request.requestrangestart = longtemp
+                If range.Length > 0 AndAlso Long.TryParse(range(0), longtemp) Then request.requestrangestart = longtemp
                 If UBound(range) > 0 Then If Long.TryParse(range(1), longtemp) Then request.requestrangeend = longtemp
 
             End If
@@ -1092,7 +1093,7 @@ accept:
                     request.responsecontentlength = "Content-Length: " & Converter.ToString(request.activedata.Length) & vbCrLf
                 End If
 
-            ElseIf Not File.Exists(request.responseresource) Then
+            ElseIf Not File.Exists(request.responseresource) OrElse request.responseresource.EndsWith(".") Then
 
                 request.responsestatus = HTTPSTATUS.NOTFOUND
 
