@@ -108,8 +108,11 @@ Public Class SwiftServer
         swifthttpsocket.Close()
         closetimer.Change(Timeout.Infinite, Timeout.Infinite)
         closetimer.Dispose()
-        For Each kvp In swiftrequestmap
-            closecore(kvp.Value, False)
+        swiftrequesthandle.WaitOne()
+        Dim closelist As New List(Of SwiftRequest)(swiftrequestmap.Values)
+        swiftrequesthandle.Set()
+        For Each item In closelist
+            closecore(item, False)
         Next
     End Sub
     Private Function generateauthtoken(username As String, password As String) As String
@@ -201,8 +204,8 @@ Public Class SwiftServer
             request.uploadstream?.Close()
         Catch ex As Exception
         End Try
-        ' Close passes False because it is enumerating swiftrequestmap, and removing entries
-        ' during For Each would throw.
+        ' Close passes False because it closes every entry at once and leaves the map as it
+        ' is.
         If remove Then
             swiftrequesthandle.WaitOne()
             swiftrequestmap.Remove(request.id)
@@ -432,11 +435,8 @@ Public Class SwiftServer
             If pos = -1 Then
                 request.requestpath = "/"
             Else
+                ' The host and any port lie before this slash, so they are dropped here.
                 request.requestpath = request.requestpath.Substring(pos)
-                'trim off the port
-                pos = request.requestpath.IndexOf(":"c)
-                ' Anything from the first colon in the remaining path is cut off.
-                If pos > -1 Then request.requestpath = request.requestpath.Substring(0, pos)
             End If
         End If
         'add a leading slash for normalisation
@@ -482,7 +482,7 @@ Public Class SwiftServer
             Dim parts2() As String = rangetext.Split({"-"c}, StringSplitOptions.RemoveEmptyEntries)
             'check for the start of range
             Dim value As Long
-            If Long.TryParse(parts2(0), value) = True Then request.requestrangestart = value
+            If parts2.Length > 0 AndAlso Long.TryParse(parts2(0), value) = True Then request.requestrangestart = value
             'check for the end of range
             If parts2.Length > 1 AndAlso Long.TryParse(parts2(1), value) = True Then request.requestrangeend = value
         End If
@@ -624,7 +624,7 @@ Public Class SwiftServer
         If requesttoken <> swiftauthtoken Then
             request.responsestatus = HTTPSTATUS.UNAUTHORIZED
             request.responsecontenttype = "text/plain; charset=utf-8"
-            request.responsebody = "Unauthorized"
+            If request.requestmethod <> HTTPMETHOD.HEAD Then request.responsebody = "Unauthorized"
             Return True
         End If
         If request.swiftparts.Length < 3 Then Return False
@@ -935,6 +935,7 @@ Public Class SwiftServer
                         ' container.
                         request.uploadstream = New FileStream(request.uploadpath, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
                     Catch ex As Exception
+                        Return False
                     End Try
                 Else
                     ' A PUT of any other object is still answered with 100 Continue and its chunks
