@@ -272,7 +272,7 @@ Public Class StateWebSocket
 
                         ' A control frame may arrive between fragments, so it must not
                         ' overwrite the data message's opcode.
-                        If (Not Me.receivemessageheader.iscontrol) Then
+                        If (Not Me.receivemessageheader.iscontrol AndAlso Me.receivemessageheader.opcode <> 0) Then
                             Me.receivemessageacccode = Me.receivemessageheader.opcode
                         End If
 
@@ -411,11 +411,15 @@ PayloadRead:
                                     Case WEBSOCKETOPCODE.TEXT
 
                                         Dim s As String = ""
-                                        Dim j As Integer
+                                        Dim t As Byte() = New Byte(Me.receivemessageaccpayloadsize - 1) {}
+                                        Dim j As Integer, d As Integer = 0
 
                                         For j = 0 To Me.receivemessageaccdata.Count - 1
-                                            s &= Text.Encoding.UTF8.GetString(Me.receivemessageaccdata(j))
+                                            Buffer.BlockCopy(Me.receivemessageaccdata(j), 0, t, d, Me.receivemessageaccdata(j).Length)
+                                            d += Me.receivemessageaccdata(j).Length
                                         Next
+
+                                        s = Text.Encoding.UTF8.GetString(t)
 
                                         RaiseEvent TextMessage(Me, s)
 
