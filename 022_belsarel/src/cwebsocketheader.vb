@@ -34,9 +34,6 @@ Public Class cWebSocketHeader
             If o.payloadsize > 125 Then Return Nothing
         End If
 
-        If (Not o.isfinal AndAlso Not o.opcode = WEBSOCKETOPCODE.CONTINUATION) OrElse
-            (o.isfinal AndAlso o.opcode = WEBSOCKETOPCODE.CONTINUATION) Then Return Nothing
-
         Return o
 
     End Function
