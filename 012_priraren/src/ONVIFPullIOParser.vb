@@ -20,6 +20,7 @@ Public Class ONVIFPullIOParser
     Private ReadOnly sessionhandle As New AutoResetEvent(True)
     Private ReadOnly outputhandle As New AutoResetEvent(True)
     Private ReadOnly timerhandle As New AutoResetEvent(True)
+    Private ReadOnly pulsewait As New ManualResetEvent(False) 'never signalled; each pulse waits on it for its timeout
     Private ReadOnly activatesessions(7) As Long
     Private ReadOnly deactivatesessions(7) As Long
     Private allowpreauthenticate As Boolean
@@ -69,7 +70,11 @@ Public Class ONVIFPullIOParser
                 .token = token,
                 .sessionid = activatesessions(output - 1)
             }
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf deactivateoutputcallback, basestate, pulse1, True)
+            Dim registration As RegisteredWaitHandle = Nothing
+            registration = ThreadPool.RegisterWaitForSingleObject(pulsewait, Sub(s As Object, t As Boolean)
+                                                                                 deactivateoutputcallback(s, t)
+                                                                                 registration.Unregister(Nothing)
+                                                                             End Sub, basestate, pulse1, True)
         End If
 
         Finally
@@ -107,7 +112,11 @@ Public Class ONVIFPullIOParser
                 .token = token,
                 .sessionid = deactivatesessions(output - 1)
             }
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf activateoutputcallback, basestate, pulse1, True)
+            Dim registration As RegisteredWaitHandle = Nothing
+            registration = ThreadPool.RegisterWaitForSingleObject(pulsewait, Sub(s As Object, t As Boolean)
+                                                                                 activateoutputcallback(s, t)
+                                                                                 registration.Unregister(Nothing)
+                                                                             End Sub, basestate, pulse1, True)
         End If
 
         Finally
