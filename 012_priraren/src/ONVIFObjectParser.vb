@@ -107,7 +107,7 @@ Public Class ONVIFObjectParser
 
         For i As Integer = 0 To data.Items.Length - 1
             Dim vastream As VideoAnalyticsStream1 = TryCast(data.Items(i), VideoAnalyticsStream1)
-            If vastream Is Nothing Then
+            If vastream Is Nothing OrElse vastream.Items Is Nothing Then
                 Continue For
             End If
 
