@@ -323,12 +323,18 @@ Public MustInherit Class cHTTPParser
         Try
             uri = New Uri(url)
         Catch ex As UriFormatException
+            If clientcontext <> -1 Then
+                onexecuteresult(clientcontext, command, -2, userdata, 0, Nothing)
+            End If
             Return
         End Try
 
         Try
             request = WebRequest.Create(uri)
         Catch ex As Exception
+            If clientcontext <> -1 Then
+                onexecuteresult(clientcontext, command, -2, userdata, 0, Nothing)
+            End If
             Return
         End Try
 
@@ -419,12 +425,18 @@ Public MustInherit Class cHTTPParser
         Try
             uri = New Uri(url)
         Catch ex As UriFormatException
+            If clientcontext <> -1 Then
+                onexecuteresult(clientcontext, command, -2, Nothing, 0, Nothing)
+            End If
             Return
         End Try
 
         Try
             request = WebRequest.Create(uri)
         Catch ex As Exception
+            If clientcontext <> -1 Then
+                onexecuteresult(clientcontext, command, -2, Nothing, 0, Nothing)
+            End If
             Return
         End Try
 
