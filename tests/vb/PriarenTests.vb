@@ -154,6 +154,42 @@ Public Class PriarenTests
     End Sub
 
     <Fact>
+    Public Sub TolerantAxisMJPEGParserCutsFramesFollowedByABlankLine()
+        ' each frame ends with CRLF and the boundary brings its own CRLF; the frames come in one
+        ' write, so several boundaries are cut from one buffer
+        Dim frames As Byte()() = {Jpeg(1, 3000), Jpeg(2, 4000), Jpeg(3, 500)}
+        Using camera As New Camera(Sub(context)
+                                       context.Response.ContentType = "multipart/x-mixed-replace; boundary=myboundary"
+                                       Dim data As New List(Of Byte)
+                                       For Each frame As Byte() In frames
+                                           data.AddRange(MultipartJpeg(frame))
+                                           data.AddRange(Encoding.ASCII.GetBytes(vbCrLf))
+                                       Next
+                                       data.AddRange(Encoding.ASCII.GetBytes("--myboundary" & vbCrLf))
+                                       Send(context, data.ToArray())
+                                       Thread.Sleep(WAIT)
+                                   End Sub)
+            Dim timer As New dalbemex.MainTimer(0)
+            Dim parser As New cAxisMJPEGParser2(camera.Address, "", "", 5000, 0, 4, 1, Trust, timer, 0, 0)
+            parser.InjectCustomParams(0, 0, 0, 0, 0)
+            Dim samples As New List(Of MediaSample)
+            AddHandler parser.SampleReceived, Sub(deviceid, streamindex, sample)
+                                                  SyncLock samples
+                                                      samples.Add(sample)
+                                                  End SyncLock
+                                              End Sub
+            parser.Attach()
+            WaitFor(samples, 3)
+            parser.Detach()
+
+            Assert.Equal(3, samples.Count)
+            For i As Integer = 0 To 2
+                Assert.Equal(frames(i), Payload(samples(i)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StrictAxisMJPEGParserStopsAtABrokenPart()
         ' a part with Content-Length 0 breaks the fixed layout: the frame after it is not read
         Using camera As New Camera(Sub(context)
