@@ -687,6 +687,22 @@ Public Class PriarenTests
     End Sub
 
     <Fact>
+    Public Sub ONVIFObjectParserSkipsAnEmptyVideoAnalyticsElement()
+        ' an empty VideoAnalytics element before the one with the frame must not lose the frame
+        Dim timer As New dalbemex.MainTimer(0)
+        Dim parser As New ONVIFObjectParser(7, timer)
+        Dim data As New List(Of ObjectData)
+        AddHandler parser.ObjectData, Sub(context, usertype, userid, deviceid, streamid, objectdata, external)
+                                          data.Add(objectdata)
+                                      End Sub
+        parser.ProvideData(MetadataFrame("ext-1", "-0.5", "Human").Replace("<tt:VideoAnalytics>", "<tt:VideoAnalytics/><tt:VideoAnalytics>"))
+        parser.Close()
+
+        Assert.Single(data)
+        Assert.Equal(1, data(0).trackedobjects(0).classid)
+    End Sub
+
+    <Fact>
     Public Sub FileParserReplaysTheRecordingsOfAFolder()
         Dim folder As String = Path.Combine(Path.GetTempPath(), "priraren-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
