@@ -571,6 +571,47 @@ Public Class PriarenTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ONVIFEventParserPullsALongSubscriptionAddressWithoutCredentials()
+        ' without credentials the pulls still carry the reference parameters, and an address past
+        ' 100 characters is kept whole
+        Dim pullpoint As String = "/onvif/pullpoint/" & New String("a"c, 120)
+        Dim pulls As New List(Of String)
+        Dim camera As Camera = Nothing
+        camera = New Camera(Sub(context)
+                                Dim request As New Xml.XmlDocument
+                                request.Load(context.Request.InputStream)
+                                Dim answer As String = ""
+                                Select Case request.GetElementsByTagName("Body", Env)(0).FirstChild.LocalName
+                                    Case "GetEventProperties"
+                                        answer = "<tev:GetEventPropertiesResponse><wstop:TopicSet><tns1:Device><Trigger wstop:topic=""true""><tt:MessageDescription>" &
+                                                 "<tt:Data><tt:SimpleItemDescription Name=""State"" Type=""xs:boolean""/></tt:Data></tt:MessageDescription></Trigger></tns1:Device></wstop:TopicSet></tev:GetEventPropertiesResponse>"
+                                    Case "CreatePullPointSubscription"
+                                        answer = "<tev:CreatePullPointSubscriptionResponse><tev:SubscriptionReference><wsa:Address>http://" & camera.Address & pullpoint & "</wsa:Address>" &
+                                                 "<wsa:ReferenceParameters><x:SubscriptionId xmlns:x=""urn:test"">7</x:SubscriptionId></wsa:ReferenceParameters></tev:SubscriptionReference>" &
+                                                 "<wsnt:CurrentTime>2024-01-01T00:00:00Z</wsnt:CurrentTime><wsnt:TerminationTime>2024-01-01T00:01:00Z</wsnt:TerminationTime></tev:CreatePullPointSubscriptionResponse>"
+                                    Case "PullMessages"
+                                        SyncLock pulls
+                                            pulls.Add(context.Request.RawUrl & " " & request.GetElementsByTagName("SubscriptionId", "urn:test").Count)
+                                        End SyncLock
+                                        Thread.Sleep(200)
+                                        answer = "<tev:PullMessagesResponse><tev:CurrentTime>2024-01-01T00:00:01Z</tev:CurrentTime><tev:TerminationTime>2024-01-01T00:01:00Z</tev:TerminationTime></tev:PullMessagesResponse>"
+                                    Case "Unsubscribe"
+                                        answer = "<wsnt:UnsubscribeResponse/>"
+                                End Select
+                                Reply(context, Soap(answer), "application/soap+xml; charset=utf-8")
+                            End Sub)
+        Using camera
+            Dim parser As New ONVIFEventParser(camera.Address, "", "", 5000, 0, 8, Trust, 0, "/onvif/event_service", 2)
+            parser.Attach()
+            WaitFor(pulls, 1)
+            parser.Detach()
+
+            Assert.NotEmpty(pulls)
+            Assert.Equal(pullpoint & " 1", pulls(0))
+        End Using
+    End Sub
+
     Private Shared Function VTrackPart(left As Integer, alert As String) As Byte()
         Dim xml As String = "<VTrackData><TimeStampUSec>1700000000000000</TimeStampUSec><ProcessingSize><Width>640</Width><Height>480</Height></ProcessingSize>" &
                             "<TrackedObjects size=""1""><Object><Size>12</Size><BoundingBox><Left>" & left & "</Left><Top>120</Top><Right>320</Right><Bottom>360</Bottom></BoundingBox>" &
