@@ -31,12 +31,6 @@ Public Class cWebSocketHeader
             If (Not newheader.isfinal Or newheader.payloadsize > 125) Then Return Nothing
         End If
 
-        ' Only final frames with a non-zero opcode, or non-final continuation frames, get past
-        ' these two checks.
-        If (Not newheader.isfinal And Not newheader.opcode = 0) Then Return Nothing
-
-        If (newheader.isfinal And newheader.opcode = 0) Then Return Nothing
-
         Return newheader
 
     End Function
