@@ -28,12 +28,6 @@ Public Class WebSocketHeader
             Return Nothing
         End If
 
-        '-- Final message and the first opcode OR Not final and a continuation opcode -> valid
-        If (header.isfinal = True AndAlso header.opcode = 0) OrElse
-            (header.isfinal = False AndAlso header.opcode > 0) Then
-            Return Nothing
-        End If
-
         Return header
     End Function
 
