@@ -994,7 +994,7 @@ Public Class cH265SPS
 
         ' Counts leading zeros, stopping at the end of the data, then reads zeros + 1 bits
         ' including the 1. For example, 00101 has 2 zeros, reads 101 = 5, and returns 4.
-        Do Until offset = spsbits.Length OrElse spsbits(offset)
+        Do Until offset >= spsbits.Length OrElse spsbits(offset)
 
 
             exponent = exponent + 1
