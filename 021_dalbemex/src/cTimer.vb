@@ -193,7 +193,8 @@ Public Class cTimer
         Do
             Select Case alarmperiod
                 Case 1000
-                    result = result.AddMonths(1)
+                    span += 1
+                    result = alarmdate.AddMonths(span)
 
                 Case Is > 10000
                     result = result.AddMinutes(alarmperiod - 10000)
