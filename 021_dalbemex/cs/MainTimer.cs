@@ -62,11 +62,14 @@ namespace dalbemex
 
             public int alarmperiod;
 
+            public int alarmday;
+
             public TimerAlarm(int id, DateTime date, int period)
             {
                 alarmid = id;
                 alarmdate = date;
                 alarmperiod = period;
+                alarmday = date.Day;
             }
         }
 
@@ -239,6 +242,8 @@ namespace dalbemex
                     alarms.Add(id, new TimerAlarm(id, d, alarmperiod));
                 }
 
+                alarms[id].alarmday = alarmdate.Day;
+
                 alarmhandle.Set();
 
                 result = true;
@@ -325,7 +330,8 @@ namespace dalbemex
                 {
                     if (alarmperiod > 10000000)
                     {
-                        d = d.AddMonths(m);
+                        l += m;
+                        d = alarmdate.AddMonths(l);
                     }
                     else
                     {
@@ -407,6 +413,7 @@ namespace dalbemex
                                 {
                                     i = a.Value.alarmperiod - 10000000;
                                     a.Value.alarmdate = a.Value.alarmdate.AddMonths(i);
+                                    a.Value.alarmdate = a.Value.alarmdate.AddDays(Math.Min(a.Value.alarmday, DateTime.DaysInMonth(a.Value.alarmdate.Year, a.Value.alarmdate.Month)) - a.Value.alarmdate.Day);
                                 }
                                 else
                                 {
