@@ -360,4 +360,27 @@ Public Class BelnotecTests
         Directory.Delete(folder, True)
     End Sub
 
+    <Fact>
+    Public Sub StateWebSocketJoinsAFragmentedTextMessage()
+        ' "hello" with an e-acute, split inside its two bytes: a TEXT frame without FIN, then
+        ' a final CONTINUATION frame, both masked as a client sends them.
+        Dim text As Byte() = Encoding.UTF8.GetBytes("h" & ChrW(&HE9) & "llo")
+        Dim mask As Byte() = {1, 2, 3, 4}
+        Dim frames As New List(Of Byte)
+        For Each part In {New With {.head = CByte(&H1), .from = 0, .count = 2}, New With {.head = CByte(&H80), .from = 2, .count = text.Length - 2}}
+            frames.Add(part.head)
+            frames.Add(CByte(&H80 Or part.count))
+            frames.AddRange(mask)
+            For i As Integer = 0 To part.count - 1
+                frames.Add(text(part.from + i) Xor mask(i Mod 4))
+            Next
+        Next
+        Dim websocket As New StateWebSocket
+        Dim received As New List(Of String)
+        AddHandler websocket.TextMessage, Sub(w, message) received.Add(message)
+        frames.CopyTo(websocket.receivedata)
+        Assert.Equal(0, websocket.ParseMessage(frames.Count))
+        Assert.Equal({"h" & ChrW(&HE9) & "llo"}, received.ToArray())
+    End Sub
+
 End Class
