@@ -383,4 +383,17 @@ Public Class BelnotecTests
         Assert.Equal({"h" & ChrW(&HE9) & "llo"}, received.ToArray())
     End Sub
 
+    <Fact>
+    Public Sub JPEGFormatHelperReadsTheSizeOfAnImageBehindAnOffset()
+        ' 40 bytes before the image, as a sample header stands before its JPEG.
+        Dim image As Byte() = {&HFF, &HD8, &HFF, &HC0, 0, 17, 8, 1, &HE0, 2, &H80, 3, 1, &H22, 0, 2, &H11, 1, 3, &H11, 1}
+        Dim data(40 + image.Length - 1) As Byte
+        Buffer.BlockCopy(image, 0, data, 40, image.Length)
+        Dim helper As New JPEGFormatHelper
+        helper.SetData(data, 40, image.Length)
+        Dim size As IntSize = helper.ReadImageSize()
+        Assert.Equal(640, size.width)
+        Assert.Equal(480, size.height)
+    End Sub
+
 End Class
