@@ -22,4 +22,12 @@ public class DalbemexTests
         Assert.Equal(timer.GetQuarterIndex(), index);
         timer.Close();
     }
+
+    [Fact]
+    public void MonthlyAlarmKeepsItsDayAfterAShortMonth()
+    {
+        // 10000001 is every month; from 31 January the next launch after 1 March is 31 March.
+        DateTime launch = MainTimer.GetLaunchDate(new DateTime(2025, 3, 1, 12, 0, 0), new DateTime(2025, 1, 31, 8, 0, 0), 10000001);
+        Assert.Equal(new DateTime(2025, 3, 31, 8, 0, 0), launch);
+    }
 }
