@@ -28,6 +28,8 @@ Public Class RTPRTCP
     Dim rtspourssrc As UInt32
     Dim rtspcnamebytes() As Byte
     Dim rtspcnamesize As Integer
+    ' Rnd keeps its state per thread, so the timer threads get their own seeded source.
+    Dim reportrandom As Random
 
     'udp connection
     Dim rtcpudpclientport As Integer
@@ -106,6 +108,7 @@ Public Class RTPRTCP
         'rtp audio settings
         Randomize()
         rtspourssrc = getssrc()
+        reportrandom = New Random(CInt(Rnd() * 1000000000))
 
         'this rtp audio settings
         Dim str As String = "NORTEVIO@SERVER" & Converter.ToString(serverid).PadLeft(3, "0"c)
@@ -417,9 +420,9 @@ Public Class RTPRTCP
 
     Private Function calculatereportinterval(ByVal starting As Boolean) As Integer
         Dim baseinterval As Integer = If(starting = True, REPORTINTERVAL1, REPORTINTERVAL2)
-        ' Rnd is in [0,1), so the factor runs from 0.5 to under 1.5; later reports come every
+        ' NextDouble is in [0,1), so the factor runs from 0.5 to under 1.5; later reports come every
         ' 2500-7500 ms.
-        Dim ranrate As Single = Rnd() + 0.5!
+        Dim ranrate As Single = CSng(reportrandom.NextDouble()) + 0.5!
         ranrate = baseinterval * ranrate
         Return ranrate
     End Function
