@@ -20,8 +20,8 @@ Public Class cTextReceiver
     Protected Overrides Sub processrtppacket(packet As cRTPPacket)
         Dim textdata As String
         textdata = System.Text.Encoding.UTF8.GetString(packet.packetdata, packet.payloadoffset, packet.payloadsize)
-        ' A chunk at or above the limit is dropped on its own. The collected total has no cap.
-        If textdata.Length < MAXTEXTSIZE Then
+        ' The limit applies to the collected document, including this chunk.
+        If Len(textbase) + textdata.Length < MAXTEXTSIZE Then
             textbase = textbase & textdata
         End If
         ' The marker ends a document; the text is cleared so the next one starts empty.
