@@ -563,8 +563,8 @@ Public Class cRTPSender
   ' The header is written in place over the first 12 bytes, so the caller must leave them free.
   ' The whole array is sent, and payloadsize only sets the timestamp step.
   payload(0) = 2 << 6
-  ' 2 << 6 sets the marker bit on every packet.
-  payload(1) = 2 << 6 Or CByte(Me.rtppayload)
+  ' The marker bit stays clear.
+  payload(1) = CByte(Me.rtppayload)
   belnotec.cBit.ConvertBack2(payload, 2, rtpsequence)
   belnotec.cBit.ConvertBack4(payload, 4, rtptimestamp)
   belnotec.cBit.ConvertBack4(payload, 8, rtpssrc)
