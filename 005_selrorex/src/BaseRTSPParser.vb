@@ -3729,7 +3729,7 @@ Public Class BaseRTSPParser
 	''' </summary>
 	Private Sub reconnectcallback(state As Object)
 		Dim forcedstate As Integer = CInt(state)
-		If rtspfilter < 2 Then
+		If rtspfilter < 2 OrElse forcedstate = 2 Then
 			reconnectcore(forcedstate = 1)
 			Return
 		End If
