@@ -777,6 +777,18 @@ Public Class SelrorexReceiverTests
     End Sub
 
     <Fact>
+    Public Sub PlaybackTimesRunOnAcrossTheRtpTimestampWrap()
+        ' playback from a given clock: 4294967000 then 200 is 496 ticks later at 8 kHz, 62 ms
+        Dim receiver As New AudioPCMAReceiver(SelrorexTests.timer, NewState(), "", RTPTransport.RTPOVERRTSP, 0, 637000000000000000L)
+        Dim samples As List(Of MediaSample) = Collect(receiver)
+        Dim audio As Byte() = Enumerable.Range(0, 160).Select(Function(i) CByte(i)).ToArray()
+        receiver.PassPacket(SelrorexTests.Rtp(8, 1, 4294967000UI, False, audio), audio.Length + 12)
+        receiver.PassPacket(SelrorexTests.Rtp(8, 2, 200UI, False, audio), audio.Length + 12)
+        Assert.Equal(2, samples.Count)
+        Assert.Equal(620000L, samples(1).absolutetimestamp - samples(0).absolutetimestamp)
+    End Sub
+
+    <Fact>
     Public Sub AacHbrSplitsAggregatedFramesAndJoinsFragments()
         Dim receiver As New AudioAAChbrReceiver(SelrorexTests.timer, NewState(), "", RTPTransport.RTPOVERRTSP, 0, 97, 16000, "1408", 13, 3, 32000, 0)
         Dim samples As List(Of MediaSample) = Collect(receiver)
