@@ -777,6 +777,24 @@ Public Class SelrorexReceiverTests
     End Sub
 
     <Fact>
+    Public Sub JpegFrameAfterALostLastPacketIsRebuilt()
+        Dim table As Byte() = SelrorexTests.Hex("0828282f282f373737373737413c414343434141414143434348484855555548484843434848505055555c5f5c575755575f5f646464787873738c8c91acaccf")
+        Dim scan As Byte() = SelrorexTests.Hex("e02c94339cf6c1a74ffc3f8ff4ae9ece34524f98a72318e3fc69b2448c466451f97f8d7bd86ad4e326b5bdff00965dbd0e9949d38d453bdad051eab4949bdae7aa4ffc3f8ff4aa960c48707b63fad635c4ae08fddb7ebfe154ed5de20c446cfbb1d33c633ec6bf3fa146a415ddade528bfc999518aa9ed9e9aba7c97d3549df7db43")
+        Dim receiver As New VideoJPEGReceiver(SelrorexTests.timer, NewState(), "", RTPTransport.RTPOVERRTSP, 0, 0)
+        Dim samples As List(Of MediaSample) = Collect(receiver)
+        Dim first As Byte() = SelrorexTests.Concat(New Byte() {0, 0, 0, 0, 1, 255, 4, 2, 0, 0, 0, 128}, table, table, scan.Take(60).ToArray())
+        Dim second As Byte() = SelrorexTests.Concat(New Byte() {0, 0, 0, 60, 1, 255, 4, 2}, scan.Skip(60).ToArray())
+        ' the first frame loses its last packet (sequence 2); the next frame comes whole
+        receiver.PassPacket(SelrorexTests.Rtp(26, 1, 3000, False, first), first.Length + 12)
+        receiver.PassPacket(SelrorexTests.Rtp(26, 3, 6000, False, first), first.Length + 12)
+        receiver.PassPacket(SelrorexTests.Rtp(26, 4, 6000, True, second), second.Length + 12)
+        Dim sample As MediaSample = Assert.Single(samples)
+        Using picture As New System.Drawing.Bitmap(New MemoryStream(SelrorexTests.Payload(sample)))
+            Assert.Equal(32, picture.Width)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PlaybackTimesRunOnAcrossTheRtpTimestampWrap()
         ' playback from a given clock: 4294967000 then 200 is 496 ticks later at 8 kHz, 62 ms
         Dim receiver As New AudioPCMAReceiver(SelrorexTests.timer, NewState(), "", RTPTransport.RTPOVERRTSP, 0, 637000000000000000L)
