@@ -491,7 +491,7 @@ Public Class SelrorexTests
             ' channel 0, PCMU payload type, consecutive sequence numbers, the audio unchanged
             Assert.Equal(0, CInt(first(1)))
             Assert.Equal(0, first(5) And &H7F)
-            Assert.Equal(((first(6) * 256 + first(7)) + 1) Mod 65535, second(6) * 256 + second(7))
+            Assert.Equal(((first(6) * 256 + first(7)) + 1) Mod 65536, second(6) * 256 + second(7))
             Assert.Equal(audio, first.Skip(16).ToArray())
             Assert.True(WaitFor(Function() camera.Methods().Contains("TEARDOWN"), 2000))
         End Using
