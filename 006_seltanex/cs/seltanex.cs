@@ -269,6 +269,7 @@ namespace seltanex
 
         private void closecore()
         {
+            if (tcpsocket == null) return;
             try
             {
                 tcpsocket.Shutdown(SocketShutdown.Both);
@@ -296,7 +297,15 @@ namespace seltanex
 
             if ((host.AddressList != null) && (host.AddressList.Length > 0))
             {
-                this.connectcore(host.AddressList[0]);
+                foreach (IPAddress address in host.AddressList)
+                {
+                    if (address.AddressFamily == AddressFamily.InterNetwork)
+                    {
+                        this.connectcore(address);
+                        return;
+                    }
+                }
+                schedulereconnect();
             }
         }
 
