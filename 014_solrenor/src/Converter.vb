@@ -297,10 +297,10 @@ Public Class Converter
     End Function
 
     ''' <summary>
-    ''' The year is not padded, so years below 1000 give fewer than 14 characters and will not
-    ''' read back through ToDateLocal.
+    ''' The year is padded to four digits, so every date gives 14 characters that read back
+    ''' through ToDateLocal.
     ''' </summary>
     Public Shared Function ToStringLocal(ByVal value As Date) As String
-        Return ToString(value.Year) & ToString(value.Month).PadLeft(2, "0") & ToString(value.Day).PadLeft(2, "0") & ToString(value.Hour).PadLeft(2, "0") & ToString(value.Minute).PadLeft(2, "0") & ToString(value.Second).PadLeft(2, "0")
+        Return ToString(value.Year).PadLeft(4, "0") & ToString(value.Month).PadLeft(2, "0") & ToString(value.Day).PadLeft(2, "0") & ToString(value.Hour).PadLeft(2, "0") & ToString(value.Minute).PadLeft(2, "0") & ToString(value.Second).PadLeft(2, "0")
     End Function
 End Class
