@@ -149,6 +149,30 @@ Public Class PelverexTests
     End Sub
 
     <Fact>
+    Public Sub SplitDataRunsTheFirstQueryOnTheFirstFileFoundAfterEmptySlices()
+        Dim folder As String = newfolder()
+        Try
+            Dim datapath As String = folder & Path.DirectorySeparatorChar
+            Dim template As New SQLiteData
+            Assert.True(template.Open(datapath & "tpl.db"))
+            template.RunOnce("CREATE TABLE face(id INTEGER, time INTEGER, deviceid INTEGER, data BLOB)")
+            template.Close()
+
+            ' Slices 0 and 1 have no file; the only row is in slice 2.
+            Dim t1 As Long = New DateTime(2026, 1, 10, 1, 0, 0, DateTimeKind.Utc).ToFileTimeUtc()
+            Dim t2 As Long = New DateTime(2026, 1, 10, 13, 0, 0, DateTimeKind.Utc).ToFileTimeUtc()
+            Dim split As New SQLiteSplitData(Nothing, datapath, "tpl", "face", 4)
+            split.RegisterQuery(101, "INSERT INTO face(id,time,deviceid,data) VALUES(?,?,?,?)")
+            Assert.True(split.RunOnce(t2, 101, 1L, t2, CShort(3), New Byte() {1}))
+            Dim texts As SQLiteResultSet = split.RunResult(1, t1, t2, "SELECT id FROM face", "SELECT id FROM face WHERE 0", 0)
+            Assert.Equal(1, texts.RowCount)
+            split.Close()
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SplitDataWritesDayAndSliceFilesAndSearchesAcrossThem()
         Dim folder As String = newfolder()
         Try
