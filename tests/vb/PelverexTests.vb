@@ -173,6 +173,25 @@ Public Class PelverexTests
     End Sub
 
     <Fact>
+    Public Sub OldDataPreparesTheSameKeyAgainAfterCloseAndOpen()
+        Dim folder As String = newfolder()
+        Try
+            Dim file As String = Path.Combine(folder, "old.db")
+            Dim data As New cASQLData
+            Assert.True(data.Open(file, False))
+            Assert.True(data.RunOnce("CREATE TABLE t(a INTEGER)"))
+            Assert.True(data.PrepareQuery(1, "INSERT INTO t(a) VALUES(?)"))
+            Assert.True(data.Close())
+            Assert.True(data.Open(file, False))
+            Assert.True(data.PrepareQuery(1, "INSERT INTO t(a) VALUES(?)"))
+            Assert.True(data.RunOnce(1, 5))
+            Assert.True(data.Close())
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SplitDataWritesDayAndSliceFilesAndSearchesAcrossThem()
         Dim folder As String = newfolder()
         Try
