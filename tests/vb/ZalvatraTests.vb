@@ -496,6 +496,42 @@ Public Class ZalvatraTests
     End Sub
 
     <Fact>
+    Public Sub UploadMatrixKeepsTheHolderWhenTheRequestingConnectionIsUnknown()
+        Dim timer As New dalbemex.MainTimer(0)
+        Dim upload As New cUploadMatrix(timer, Nothing)
+        Dim camera As New TcpListener(IPAddress.Loopback, 0)
+        camera.Start()
+        Dim uploads As New TcpListener(IPAddress.Loopback, 0)
+        uploads.Start()
+        Dim client As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        Try
+            client.Connect(CType(uploads.LocalEndpoint, IPEndPoint))
+            Assert.Equal(0, upload.AddConnectionEx(uploads.AcceptSocket()))
+            Dim id As Long = BitConverter.ToInt64(ReadExactly(client, 8), 0)
+
+            Dim data As New MainServerDataSet()
+            Dim device As MainServerDataSet.DEVICESRow = data.DEVICES.NewDEVICESRow()
+            device.id = 9
+            device.address = "127.0.0.1:" & CType(camera.LocalEndpoint, IPEndPoint).Port
+            device.username = "user"
+            device.password = "pass"
+            Dim devices As New List(Of MainServerDataSet.DEVICESRow) From {device}
+            Dim types As New List(Of MainDeviceType) From {New MainDeviceType() With {.brandid = DEVICEBRANDS.AXIS}}
+
+            Assert.Equal(New Short() {9}, upload.OpenChannel(id, devices, New List(Of Integer) From {1}, types, Nothing, Nothing, 1, DEVICEBRANDS.AXIS).ToArray())
+            ' a higher priority from an unknown connection must not take the device away
+            Assert.Empty(upload.OpenChannel(id + 1, devices, New List(Of Integer) From {2}, types, Nothing, Nothing, 1, DEVICEBRANDS.AXIS))
+            Assert.Empty(upload.OpenChannel(id, devices, New List(Of Integer) From {1}, types, Nothing, Nothing, 1, DEVICEBRANDS.AXIS))
+        Finally
+            client.Close()
+            upload.Close()
+            camera.Stop()
+            uploads.Stop()
+            timer.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub NeuralNetworkCountsTheInstalledEngineAndReportsAMissingModel()
         Dim timer As New dalbemex.MainTimer(0)
         Dim folder As String = TempFolder()
