@@ -184,6 +184,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -288,6 +289,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -381,6 +383,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -474,6 +477,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -567,6 +571,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -662,6 +667,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
