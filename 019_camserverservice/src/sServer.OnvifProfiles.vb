@@ -482,6 +482,7 @@ Partial Public Class sServer
                 profilexml = swr.ToString()
             Catch ex As Exception
                 profilexml = ""
+                success = False
             End Try
             swr.Close()
         Else
@@ -562,6 +563,7 @@ Partial Public Class sServer
                 profilexml = swr.ToString()
             Catch ex As Exception
                 profilexml = ""
+                success = False
             End Try
             swr.Close()
         Else
@@ -658,13 +660,14 @@ Partial Public Class sServer
                     configurationsxml(i) = swr.ToString()
                 Catch ex As Exception
                     xmlerror = True
+                    success = False
                 End Try
                 swr.Close()
             Next
         End If
 
         ' One entry that fails to serialize clears the whole list, so the client never gets a list
-        ' with a gap. The status field still follows success only.
+        ' with a gap. The status field then reports an error.
         If xmlerror = True Then
             ReDim configurationsxml(-1)
         End If
