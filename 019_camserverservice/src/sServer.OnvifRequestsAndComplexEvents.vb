@@ -240,6 +240,7 @@ Partial Public Class sServer
                 serialized = writer.ToString()
             Catch ex As Exception
                 serialized = ""
+                success = False
             End Try
             writer.Close()
         End If
