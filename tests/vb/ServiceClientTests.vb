@@ -199,6 +199,26 @@ Public Class ServiceClientTests
     End Sub
 
     <Fact>
+    Public Sub CommandThatThrowsLeavesTheServiceServing()
+        Dim connected As New ManualResetEvent(False)
+        Dim commander As New BaseCommander
+        commander.SetConnectionParams(21, New Byte(15) {}, New Byte() {&H31, &HA, &HD8, &H63, &H38, &H93, &H9B, &H2A, &H23, &H82, &H87, &HB2, &HA6, &H7D, &HB4, &HD6})
+        AddHandler commander.Connected, Sub(sender, code, address, context) connected.Set()
+        Try
+            commander.Connect("127.0.0.1", ServiceClientFixture.SERVERPORT, "")
+            Assert.True(connected.WaitOne(10000))
+            ' "user" without its action: the handler reads past the end of the fields.
+            commander.SendCommand(New String() {"user"})
+            Thread.Sleep(1000)
+        Finally
+            commander.Close()
+        End Try
+        Dim exitcode As Integer
+        Dim text As String = fixture.RunClient(exitcode, "admin", ServiceClientFixture.PASSWORD, "net ping")
+        Assert.Contains("<< net pingresult", text)
+    End Sub
+
+    <Fact>
     Public Sub ClientFamiliesAnswer()
         Dim exitcode As Integer
         Dim text As String = fixture.RunClient(exitcode, "admin", ServiceClientFixture.PASSWORD,
