@@ -448,17 +448,19 @@ Public Class DynamicEventParser
       If context.textresponse <> "" Then
 
         eventsourcehandle.WaitOne()
+        Try
+          Dim sourcelist As List(Of DynamicEventSource) = createeventsources(context.textresponse)
 
-        Dim sourcelist As List(Of DynamicEventSource) = createeventsources(context.textresponse)
-
-        ' A response that does not parse keeps the previous list.
-        If sourcelist IsNot Nothing Then
-          ' The list reference is replaced rather than changed, so copies already returned stay as
-          ' they were.
-          eventsourcelist = sourcelist
-        End If
-
-        eventsourcehandle.Set()
+          ' A response that does not parse keeps the previous list.
+          If sourcelist IsNot Nothing Then
+            ' The list reference is replaced rather than changed, so copies already returned stay as
+            ' they were.
+            eventsourcelist = sourcelist
+          End If
+        Catch ex As Exception
+        Finally
+          eventsourcehandle.Set()
+        End Try
       End If
 
       safestreamclose(context.responsestream)
