@@ -31,8 +31,11 @@ Public Class cUDPReceiver
         socket = CType(ar.AsyncState, Socket)
         Try
             length = socket.EndReceive(ar)
+        Catch ex As SocketException
+            ' A socket error skips the datagram; receiving continues.
+            length = 0
         Catch ex As Exception
-            ' A failed EndReceive, for example on a closed socket, ends the receive loop for good.
+            ' A failed EndReceive on a closed socket ends the receive loop for good.
             Exit Sub
         End Try
         ' Empty datagrams are skipped, but receiving continues.
