@@ -27,10 +27,10 @@ Public Class BackupFrameFilter
         End If
         If sample.relativetimestamp >= timestamp Then
             timestamp += baseinterval
-            ' If samples fall behind the schedule, the next due time jumps to the current
-            ' sample, so a gap never releases a burst of frames.
+            ' If samples fall behind the schedule, the next due time is one interval after the
+            ' current sample, so a gap never releases a burst of frames.
             If timestamp < sample.relativetimestamp Then
-                timestamp = sample.relativetimestamp
+                timestamp = sample.relativetimestamp + baseinterval
             End If
             Return True
         End If

@@ -212,7 +212,7 @@ Public Class PrivazaTests
             key.relativetimestamp = t
             If filter.Filter(key) Then passed.Add(t)
         Next
-        Assert.Equal(New Long() {90000000, 91000000, 95000000}, passed.ToArray())
+        Assert.Equal(New Long() {90000000, 95000000}, passed.ToArray())
         Assert.True(New BackupFrameFilter(0).Filter(delta))
     End Sub
 
