@@ -164,6 +164,45 @@ Public Class PelberaTests
     End Sub
 
     <Fact>
+    Public Sub TCPReceiverReadsSamplesAgainAfterReconnectingFromABadStream()
+        Dim timer As New dalbemex.MainTimer(0)
+        Dim manager As New cNetManager
+        manager.Open(timer)
+        Dim server As New MediaServer
+        Dim receiver As cMediaReceiver = manager.CreateTCPReceiver(IPAddress.Loopback, server.Port, 0)
+        Dim statusevent As New AutoResetEvent(False)
+        Dim arrived As New AutoResetEvent(False)
+        Dim samples As New List(Of String)
+        receiver.RegisterEventHandlers(Nothing, Sub(s, u)
+                                                    SyncLock samples
+                                                        samples.Add(Payload(s))
+                                                    End SyncLock
+                                                    arrived.Set()
+                                                End Sub, Sub(id, u) statusevent.Set(), Nothing)
+        ' A bad sample header ends the first connection.
+        receiver.Connect(1)
+        server.AcceptAndReply(1)
+        Dim bad As Byte() = TextSample("bad", 637000000000000000L).samplebuffer
+        bad(0) = &H11
+        server.accepted.Send(bad)
+        Assert.True(statusevent.WaitOne(WAIT))
+
+        ' After a reconnect, a good sample in the same send as the reply arrives, and only once.
+        receiver.Connect(1)
+        server.accepted = server.listener.AcceptSocket()
+        ReadExactly(server.accepted, 17)
+        server.accepted.Send(New Byte(39) {}.Concat(TextSample("good", 637000000000000001L).samplebuffer).ToArray())
+        Assert.True(arrived.WaitOne(WAIT))
+        Thread.Sleep(200)
+        Assert.Equal(New String() {"good"}, samples.ToArray())
+        Assert.True(receiver.Connected)
+
+        receiver.Close()
+        server.listener.Stop()
+        timer.Close()
+    End Sub
+
+    <Fact>
     Public Sub UDPSenderPassesSamplesToTheUDPReceiver()
         Dim timer As New dalbemex.MainTimer(0)
         Dim manager As New cNetManager
