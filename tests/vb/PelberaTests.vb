@@ -502,6 +502,27 @@ Public Class PelberaTests
     End Sub
 
     <Fact>
+    Public Sub EMailSenderGoesOnAfterAMessageWithABadAddress()
+        Dim sink As New SmtpSink
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "pelbera-mail-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "a.txt"), "note")
+
+        Dim mail As New EMailSender
+        ' The message cannot be built: it is dropped, its folder still deleted, and the queue goes on.
+        mail.QueueMessage("not an address", "lost", "<p>lost</p>", "127.0.0.1:" & sink.Port, "from@example.org", "", "", folder, True, 0)
+        mail.QueueMessage("to@example.org", "Alarm 8", "<p>motion</p>", "127.0.0.1:" & sink.Port, "from@example.org", "", "", "", False, 0)
+
+        Assert.True(sink.received.WaitOne(15000))
+        mail.Close()
+        sink.listener.Stop()
+
+        Assert.Equal(1, sink.messages.Count)
+        Assert.Contains("Alarm 8", sink.messages(0))
+        Assert.False(Directory.Exists(folder))
+    End Sub
+
+    <Fact>
     Public Sub PortForwarderCopiesBytesBothWaysAndDropsClientsItCannotForward()
         Dim target As New TcpListener(IPAddress.Loopback, 0)
         target.Start()
