@@ -444,11 +444,16 @@ Public Class AxisEdgeStorage
         ' exists and the watchdog later discards the recording.
         ThreadPool.QueueUserWorkItem(Sub()
                                          If edgemutex.TryEnter() Then
-                                             recording.parser = New BaseRTSPParser(1, edgeserverid, edgedeviceid, 0, edgeaddress, address, 554, edgeusername, edgepassword, RTPTransport.RTPOVERRTSP,
-                                                                                   0, edgeallowaudio, globaltimer, True, port, edgeusessl, "", False, 0, edgecertificatecallback, False)
-                                             ' Playback starts at the recording's own start time.
-                                             recording.parser.SetRangeTimes(recording.starttimestamp, 0)
-                                             recording.parser.Attach()
+                                             ' A recording the watchdog has closed meanwhile gets no parser.
+                                             currenthandle.WaitOne()
+                                             If recording.status = 0 Then
+                                                 recording.parser = New BaseRTSPParser(1, edgeserverid, edgedeviceid, 0, edgeaddress, address, 554, edgeusername, edgepassword, RTPTransport.RTPOVERRTSP,
+                                                                                       0, edgeallowaudio, globaltimer, True, port, edgeusessl, "", False, 0, edgecertificatecallback, False)
+                                                 ' Playback starts at the recording's own start time.
+                                                 recording.parser.SetRangeTimes(recording.starttimestamp, 0)
+                                                 recording.parser.Attach()
+                                             End If
+                                             currenthandle.Set()
                                              edgemutex.Leave()
                                          End If
                                      End Sub)
