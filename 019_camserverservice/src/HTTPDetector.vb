@@ -816,7 +816,7 @@ Public Class HTTPDetector
             'register wait handler for the manual event
             Dim manualevent As New ManualResetEvent(False)
 
-            ThreadPool.RegisterWaitForSingleObject(manualevent, New WaitOrTimerCallback(AddressOf readtimercallback), responsestream, READTIMEOUT, True)
+            Dim registeredwait As RegisteredWaitHandle = ThreadPool.RegisterWaitForSingleObject(manualevent, New WaitOrTimerCallback(AddressOf readtimercallback), responsestream, READTIMEOUT, True)
 
             Try
                 size = responsestream.Read(buffer, 0, 1024)
@@ -825,6 +825,8 @@ Public Class HTTPDetector
             End Try
 
             manualevent.Set()
+            registeredwait.Unregister(Nothing)
+            manualevent.Close()
 
             If size > 0 Then
                 sb.Append(Encoding.ASCII.GetString(buffer, 0, size))
@@ -1096,6 +1098,8 @@ Public Class HTTPDetector
             Catch ex As Exception
 
             End Try
+
+            media2binding.Dispose()
         End If
 
         If profiles IsNot Nothing AndAlso profiles.Length = 0 Then
@@ -1167,8 +1171,6 @@ Public Class HTTPDetector
 
         ts.sharedtypeid = 0
 
-        ts.inputs = 0
-
         For ra = 0 To (HYBRIDBRANDS.Length - 1)
             If deviceinfo.IndexOf(HYBRIDBRANDS(ra), StringComparison.OrdinalIgnoreCase) > -1 Then
                 ts.hybridbrandid = HYBRIDOFFSET + ra
@@ -1196,9 +1198,9 @@ Public Class HTTPDetector
 
                 If CheckProfile(profiles(ra)) = True Then
 
-                    dynamicprofiles(ra) = New AsyncDynamicProfile()
+                    dynamicprofiles(count) = New AsyncDynamicProfile()
 
-                    With dynamicprofiles(ra)
+                    With dynamicprofiles(count)
                         .id = ra + 1
                         .token = profiles(ra).token
                         .name = profiles(ra).Name
@@ -1218,9 +1220,9 @@ Public Class HTTPDetector
 
                 If CheckProfile(mediaprofiles(ra)) = True Then
 
-                    dynamicprofiles(ra) = New AsyncDynamicProfile
+                    dynamicprofiles(count) = New AsyncDynamicProfile
 
-                    With dynamicprofiles(ra)
+                    With dynamicprofiles(count)
                         .id = ra + 1
                         .token = mediaprofiles(ra).token
                         .name = mediaprofiles(ra).Name
