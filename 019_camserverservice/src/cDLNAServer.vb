@@ -307,7 +307,7 @@ Public Class cDLNAServer
                                                "Location: " & upnplist(i).upnpdescriptor.ToString & vbCrLf & _
                                                "ST: " & upnplist(i).upnptype & vbCrLf & _
                                                "USN: " & upnplist(i).upnpusn & vbCrLf & _
-                                               "Date: " & Now.ToString("R") & vbCrLf & _
+                                               "Date: " & DateTime.UtcNow.ToString("R") & vbCrLf & _
                                                "Server: NORTEVIO DLNA Server" & vbCrLf
                 Dim messageinfo As String = "HTTP/1.1 200 OK" & vbCrLf & responseheader & vbCrLf
                 Dim data As Byte() = System.Text.Encoding.ASCII.GetBytes(messageinfo)
@@ -443,7 +443,7 @@ Public Class cDLNAServer
                                 request.resourceforcetype = "mp4"
                                 Dim lastchange As DateTime = Now
                                 request.responseextraheaders = New Dictionary(Of String, String)
-                                request.responseextraheaders.Add("Last-Modified", lastchange.ToString("R"))
+                                request.responseextraheaders.Add("Last-Modified", lastchange.ToUniversalTime.ToString("R"))
                                 request.responseextraheaders.Add("contentFeatures.dlna.org", "DLNA.ORG_PN=AVC_MP4_MP_SD_AAC_MULT5;DLNA.ORG_OP=01;DLNA.ORG_CI=0;DLNA.ORG_FLAGS=" & flagstostring(protocolstreaming))
                                 request.responseextraheaders.Add("transferMode.dlna.org", "Streaming")
                             Else
@@ -455,8 +455,12 @@ Public Class cDLNAServer
                                     streamerhandle.Set()
                                 Else
                                     request.isdlnastreamsocket = True
-                                    Dim result As Boolean = servermatrix.OpenDLNAStream(channel.deviceid, request.socket)
-                                    streamerhandle.Set()
+                                    Dim result As Boolean = False
+                                    Try
+                                        result = servermatrix.OpenDLNAStream(channel.deviceid, request.socket)
+                                    Finally
+                                        streamerhandle.Set()
+                                    End Try
 
                                     'break if not ok
                                     If Not result Then
