@@ -251,7 +251,18 @@ Public MustInherit Class cBasePTZDriver
 		preset.speed = speed
 		' One-shot wait on an event that is never signalled, so the callback always fires by
 		' timeout after timetowait milliseconds. The boxed sPreset is handed over as state.
-		Threading.ThreadPool.RegisterWaitForSingleObject(New Threading.ManualResetEvent(False), AddressOf timedgotopreset, preset, timetowait, True)
+		Dim waitevent As New Threading.ManualResetEvent(False)
+		Dim registeredwait As Threading.RegisteredWaitHandle = Nothing
+		SyncLock waitevent
+			registeredwait = Threading.ThreadPool.RegisterWaitForSingleObject(waitevent, _
+					New Threading.WaitOrTimerCallback(Sub(waitstate As Object, waittimedout As Boolean)
+														  SyncLock waitevent
+															  registeredwait.Unregister(Nothing)
+														  End SyncLock
+														  waitevent.Close()
+														  timedgotopreset(waitstate, waittimedout)
+													  End Sub), preset, timetowait, True)
+		End SyncLock
 	End Sub
 
 	''' <summary>
@@ -318,7 +329,7 @@ Public MustInherit Class cBasePTZDriver
 			Dim ypos As Integer = date1.IndexOf("Y", StringComparison.Ordinal)
 			If ypos > -1 Then
 				work = date1.Substring(0, ypos)
-				If Not Double.TryParse(work, years) Then Return -1
+				If Not Double.TryParse(work, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, years) Then Return -1
 				' Set when years are present; it counts toward the check that some date part
 				' exists.
 				days = True
@@ -327,21 +338,21 @@ Public MustInherit Class cBasePTZDriver
 			Dim mpos As Integer = date1.IndexOf("M", tpos, StringComparison.Ordinal)
 			If mpos > -1 Then
 				work = date1.Substring(tpos, mpos - tpos)
-				If Not Double.TryParse(work, monthvalue) Then Return -1
+				If Not Double.TryParse(work, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, monthvalue) Then Return -1
 				months = True
 				tpos = mpos + 1
 			End If
 			Dim wpos As Integer = date1.IndexOf("W", tpos, StringComparison.Ordinal)
 			If wpos > -1 Then
 				work = date1.Substring(tpos, wpos - tpos)
-				If Not Double.TryParse(work, weekvalue) Then Return -1
+				If Not Double.TryParse(work, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, weekvalue) Then Return -1
 				weeks = True
 				tpos = wpos + 1
 			End If
 			Dim dpos As Integer = date1.IndexOf("D", tpos, StringComparison.Ordinal)
 			If dpos > -1 Then
 				work = date1.Substring(tpos, dpos - tpos)
-				If Not Double.TryParse(work, dayvalue) Then Return -1
+				If Not Double.TryParse(work, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, dayvalue) Then Return -1
 				days1 = True
 			End If
 
@@ -357,21 +368,21 @@ Public MustInherit Class cBasePTZDriver
 			Dim hpos As Integer = time1.IndexOf("H", StringComparison.Ordinal)
 			If hpos > -1 Then
 				work = time1.Substring(0, hpos)
-				If Not Double.TryParse(work, hourvalue) Then Return -1
+				If Not Double.TryParse(work, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, hourvalue) Then Return -1
 				hours = True
 				tpos = hpos + 1
 			End If
 			Dim mpos As Integer = time1.IndexOf("M", tpos, StringComparison.Ordinal)
 			If mpos > -1 Then
 				work = time1.Substring(tpos, mpos - tpos)
-				If Not Double.TryParse(work, minutesvalue) Then Return -1
+				If Not Double.TryParse(work, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, minutesvalue) Then Return -1
 				minutes = True
 				tpos = mpos + 1
 			End If
 			Dim spos As Integer = time1.IndexOf("S", tpos, StringComparison.Ordinal)
 			If spos > -1 Then
 				work = time1.Substring(tpos, spos - tpos)
-				If Not Double.TryParse(work, secondsvalue) Then Return -1
+				If Not Double.TryParse(work, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, secondsvalue) Then Return -1
 				seconds = True
 			End If
 
