@@ -289,6 +289,15 @@ Public Class SanyoPTZDriver
 	''' refresh. Any other value sends nothing. On a bad address or a failed Create it returns
 	''' before queuing, so no completion path runs.
 	''' </summary>
+	''' <summary>
+	''' A traced command that cannot be sent still continues its queue. The caller holds the PTZ
+	''' lock, so the continuation is queued to the thread pool.
+	''' </summary>
+	Private Sub failtraced(traced2 As Integer)
+		If traced2 = 1 Then ThreadPool.UnsafeQueueUserWorkItem(Sub(state) continuewithpantiltcommands(), Nothing)
+		If traced2 = 2 Then ThreadPool.UnsafeQueueUserWorkItem(Sub(state) continuewithzoomcommands(), Nothing)
+	End Sub
+	
 	Private Sub openurl2(page As String, timeout As Integer, traced2 As Integer, usecustomheader As Boolean)
 		Dim fullurl As String = fulladdress & page
 		
@@ -296,6 +305,7 @@ Public Class SanyoPTZDriver
 		Try
 			uri = New Uri(fullurl)
 		Catch ex As UriFormatException
+			failtraced(traced2)
 			Return
 		End Try
 			
@@ -303,6 +313,7 @@ Public Class SanyoPTZDriver
 		Try
 			request = CType(WebRequest.Create(uri), HttpWebRequest)
 		Catch ex As Exception
+			failtraced(traced2)
 			Return
 		End Try
 		
