@@ -131,8 +131,8 @@ Inherits BasePTZDriver
 	End Sub
 
 	''' <summary>
-	''' An address that does not form a valid URI, or a request that cannot be created, is dropped
-	''' silently.
+	''' An address that does not form a valid URI, or a request that cannot be created, is dropped;
+	''' a traced one still continues the queue, queued because the caller holds the PTZ lock.
 	''' </summary>
 	Private Sub openurl(page As String, timeout As Integer, traced As Boolean)
 	Dim commandstring = fulladdress & page
@@ -142,11 +142,13 @@ Inherits BasePTZDriver
 	Try
 		commanduri = new Uri(commandstring)
 	Catch ex As UriFormatException
+		If traced Then threadpool.UnsafeQueueUserWorkItem(Sub(state) continuewithptzcommands(), Nothing)
 		Return
 	End Try
 	Try
 		request = WebRequest.Create(commanduri)
 	Catch ex As Exception
+		If traced Then threadpool.UnsafeQueueUserWorkItem(Sub(state) continuewithptzcommands(), Nothing)
 		Return
 	End Try
 	' The first request goes out without credentials. Every later one sends them up front, saving
