@@ -53,6 +53,7 @@ Public MustInherit Class cRTPReceiver
  Private rtprelativetimereference As Long
  Private rtptimereference As Long = -1
  Private rtpoverflow As Long
+ Private rtplasttimestamp As Long
  Private rtpoutofrange As Boolean
 
  Public Sub New(ByVal timer As dalbemex.cTimer, state As cRTSPState, ByVal ssrc As String, ByVal payload As Integer, ByVal transport As RTPTransport, ByVal udpport As Integer, ByVal timethreshold As Integer, _
@@ -317,14 +318,18 @@ Public MustInherit Class cRTPReceiver
     rtpabsolutetimereference = rtpinitialclocktimestamp
     rtprelativetimereference = timer.GetRelativeTimeStamp
     rtptimereference = rtptimestamp
-   ElseIf rtptimestamp < rtptimereference Then ' Overflow
+    rtplasttimestamp = rtptimestamp
+   ElseIf rtptimestamp < rtplasttimestamp - 2147483648 Then ' Overflow
+    rtplasttimestamp = rtptimestamp
     rtpoverflow += 1
     If rtpoverflow = 1000000000 * 2 Then
      ' Once set, PassPacket discards every further packet.
      rtpoutofrange = True
     End If
+   ElseIf rtptimestamp > rtplasttimestamp And rtptimestamp - rtplasttimestamp < 2147483648 Then
+    rtplasttimestamp = rtptimestamp
    End If
-   rtpadjustedtimestamp = rtptimestamp + rtpoverflow * 4294967295
+   rtpadjustedtimestamp = rtptimestamp + rtpoverflow * 4294967296
 
    absoluteoffset = (rtpadjustedtimestamp - rtptimereference) / rtptimestampfrequency * 10000000
   End If
@@ -558,18 +563,18 @@ Public Class cRTPSender
   ' The header is written in place over the first 12 bytes, so the caller must leave them free.
   ' The whole array is sent, and payloadsize only sets the timestamp step.
   payload(0) = 2 << 6
-  ' 2 << 6 sets the marker bit on every packet.
-  payload(1) = 2 << 6 Or CByte(Me.rtppayload)
+  ' The marker bit stays clear.
+  payload(1) = CByte(Me.rtppayload)
   belnotec.cBit.ConvertBack2(payload, 2, rtpsequence)
   belnotec.cBit.ConvertBack4(payload, 4, rtptimestamp)
   belnotec.cBit.ConvertBack4(payload, 8, rtpssrc)
 
 
   rtpsequence += 1
-  If rtpsequence = 65535 Then rtpsequence = 0
+  If rtpsequence = 65536 Then rtpsequence = 0
   timegap = rtptimestamp + infertimegap(payloadsize)
   If timegap > 4294967295 Then
-   timegap -= 4294967295
+   timegap -= 4294967296
   End If
   rtptimestamp = timegap
 

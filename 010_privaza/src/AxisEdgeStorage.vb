@@ -444,11 +444,16 @@ Public Class AxisEdgeStorage
         ' exists and the watchdog later discards the recording.
         ThreadPool.QueueUserWorkItem(Sub()
                                          If edgemutex.TryEnter() Then
-                                             recording.parser = New BaseRTSPParser(1, edgeserverid, edgedeviceid, 0, edgeaddress, address, 554, edgeusername, edgepassword, RTPTransport.RTPOVERRTSP,
-                                                                                   0, edgeallowaudio, globaltimer, True, port, edgeusessl, "", False, 0, edgecertificatecallback, False)
-                                             ' Playback starts at the recording's own start time.
-                                             recording.parser.SetRangeTimes(recording.starttimestamp, 0)
-                                             recording.parser.Attach()
+                                             ' A recording the watchdog has closed meanwhile gets no parser.
+                                             currenthandle.WaitOne()
+                                             If recording.status = 0 Then
+                                                 recording.parser = New BaseRTSPParser(1, edgeserverid, edgedeviceid, 0, edgeaddress, address, 554, edgeusername, edgepassword, RTPTransport.RTPOVERRTSP,
+                                                                                       0, edgeallowaudio, globaltimer, True, port, edgeusessl, "", False, 0, edgecertificatecallback, False)
+                                                 ' Playback starts at the recording's own start time.
+                                                 recording.parser.SetRangeTimes(recording.starttimestamp, 0)
+                                                 recording.parser.Attach()
+                                             End If
+                                             currenthandle.Set()
                                              edgemutex.Leave()
                                          End If
                                      End Sub)
@@ -507,24 +512,31 @@ Public Class AxisEdgeStorage
             End If
             keyframeflag = False
         End If
-        ' Reaching the stop time, falling below the free-space reserve and failing a write all
-        ' end the download the same way. Each closes the recording and asks the camera to
-        ' delete it; the upload follows the delete result.
+        ' Reaching the stop time closes the recording and asks the camera to delete it; the
+        ' upload follows the delete result. Falling below the free-space reserve or failing a
+        ' write discards the local files and keeps the camera copy for a later list.
         Dim doclose As Boolean = sample.absolutetimestamp >= recording.stoptimestamp
+        Dim dofail As Boolean = False
         If Not doclose Then
             If spacechecker.GetFreeSpace(edgedatapath, globaltimer.GetAbsoluteTimeStamp) < SPACERESERVE Then
-                doclose = True
+                dofail = True
             Else
                 Try
                     recording.datastream.Write(sample.samplebuffer, 0, sample.datasize)
                 Catch ex As Exception
-                    doclose = True
+                    dofail = True
                 End Try
             End If
         End If
         If doclose Then
             closerecording(recording)
             simpleparser.GetURL(-2, PAGEDELETE & recording.id, "DELETE", False, recording, False)
+        ElseIf dofail Then
+            closerecording(recording)
+            deletefiles(recording)
+            recording.status = 2
+            currentedgelist.RemoveAt(0)
+            If currentedgelist.Count > 0 Then downloadrecording(currentedgelist(0))
         End If
         currenthandle.Set()
         edgemutex.Leave()

@@ -20,6 +20,7 @@ Public Class ONVIFPullIOParser
     Private ReadOnly sessionhandle As New AutoResetEvent(True)
     Private ReadOnly outputhandle As New AutoResetEvent(True)
     Private ReadOnly timerhandle As New AutoResetEvent(True)
+    Private ReadOnly pulsewait As New ManualResetEvent(False) 'never signalled; each pulse waits on it for its timeout
     Private ReadOnly activatesessions(7) As Long
     Private ReadOnly deactivatesessions(7) As Long
     Private allowpreauthenticate As Boolean
@@ -57,6 +58,7 @@ Public Class ONVIFPullIOParser
         ' Activate relay output and increment session counter
 
         sessionhandle.WaitOne()
+        Try
         activateoutputcore(token)
         activatesessions(output - 1) += 1
 
@@ -68,10 +70,16 @@ Public Class ONVIFPullIOParser
                 .token = token,
                 .sessionid = activatesessions(output - 1)
             }
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf deactivateoutputcallback, basestate, pulse1, True)
+            Dim registration As RegisteredWaitHandle = Nothing
+            registration = ThreadPool.RegisterWaitForSingleObject(pulsewait, Sub(s As Object, t As Boolean)
+                                                                                 deactivateoutputcallback(s, t)
+                                                                                 registration.Unregister(Nothing)
+                                                                             End Sub, basestate, pulse1, True)
         End If
 
+        Finally
         sessionhandle.Set()
+        End Try
 
     End Sub
 
@@ -92,6 +100,7 @@ Public Class ONVIFPullIOParser
         ' Deactivate relay output and increment session counter
 
         sessionhandle.WaitOne()
+        Try
         deactivateoutputcore(token)
         deactivatesessions(output - 1) += 1
 
@@ -103,10 +112,16 @@ Public Class ONVIFPullIOParser
                 .token = token,
                 .sessionid = deactivatesessions(output - 1)
             }
-            ThreadPool.RegisterWaitForSingleObject(New ManualResetEvent(False), AddressOf activateoutputcallback, basestate, pulse1, True)
+            Dim registration As RegisteredWaitHandle = Nothing
+            registration = ThreadPool.RegisterWaitForSingleObject(pulsewait, Sub(s As Object, t As Boolean)
+                                                                                 activateoutputcallback(s, t)
+                                                                                 registration.Unregister(Nothing)
+                                                                             End Sub, basestate, pulse1, True)
         End If
 
+        Finally
         sessionhandle.Set()
+        End Try
 
     End Sub
 

@@ -101,8 +101,9 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         ' One element that fails to serialize sets a flag that empties the whole
-                        ' list below. The status field is not changed by this.
+                        ' list below. The status field is then reported as an error.
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -183,6 +184,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -287,6 +289,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -380,6 +383,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -473,6 +477,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -566,6 +571,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next
@@ -661,6 +667,7 @@ Partial Public Class sServer
                         xmllines(i) = memstream.ToString
                     Catch ex As Exception
                         serializeerror = True
+                        successful = False
                     End Try
                     memstream.Close()
                 Next

@@ -164,6 +164,45 @@ Public Class PelberaTests
     End Sub
 
     <Fact>
+    Public Sub TCPReceiverReadsSamplesAgainAfterReconnectingFromABadStream()
+        Dim timer As New dalbemex.MainTimer(0)
+        Dim manager As New cNetManager
+        manager.Open(timer)
+        Dim server As New MediaServer
+        Dim receiver As cMediaReceiver = manager.CreateTCPReceiver(IPAddress.Loopback, server.Port, 0)
+        Dim statusevent As New AutoResetEvent(False)
+        Dim arrived As New AutoResetEvent(False)
+        Dim samples As New List(Of String)
+        receiver.RegisterEventHandlers(Nothing, Sub(s, u)
+                                                    SyncLock samples
+                                                        samples.Add(Payload(s))
+                                                    End SyncLock
+                                                    arrived.Set()
+                                                End Sub, Sub(id, u) statusevent.Set(), Nothing)
+        ' A bad sample header ends the first connection.
+        receiver.Connect(1)
+        server.AcceptAndReply(1)
+        Dim bad As Byte() = TextSample("bad", 637000000000000000L).samplebuffer
+        bad(0) = &H11
+        server.accepted.Send(bad)
+        Assert.True(statusevent.WaitOne(WAIT))
+
+        ' After a reconnect, a good sample in the same send as the reply arrives, and only once.
+        receiver.Connect(1)
+        server.accepted = server.listener.AcceptSocket()
+        ReadExactly(server.accepted, 17)
+        server.accepted.Send(New Byte(39) {}.Concat(TextSample("good", 637000000000000001L).samplebuffer).ToArray())
+        Assert.True(arrived.WaitOne(WAIT))
+        Thread.Sleep(200)
+        Assert.Equal(New String() {"good"}, samples.ToArray())
+        Assert.True(receiver.Connected)
+
+        receiver.Close()
+        server.listener.Stop()
+        timer.Close()
+    End Sub
+
+    <Fact>
     Public Sub UDPSenderPassesSamplesToTheUDPReceiver()
         Dim timer As New dalbemex.MainTimer(0)
         Dim manager As New cNetManager
@@ -303,7 +342,7 @@ Public Class PelberaTests
 
         Dim second As Socket = listener.AcceptSocket()
         Dim secondheaders As String = ReadHeaders(second)
-        Dim uri As String = "http://127.0.0.1:" & port & "/axis-cgi/audio/transmit.cgi"
+        Dim uri As String = "/axis-cgi/audio/transmit.cgi"
         Dim md5 As System.Security.Cryptography.MD5 = System.Security.Cryptography.MD5.Create()
         Dim hex As Func(Of String, String) = Function(text) BitConverter.ToString(md5.ComputeHash(Encoding.UTF8.GetBytes(text))).Replace("-", "").ToLowerInvariant()
         Dim expected As String = hex(hex("user:cam:pass") & ":abc123:" & hex("POST:" & uri))
@@ -459,6 +498,27 @@ Public Class PelberaTests
         Dim jpg As Integer = message.IndexOf("b.jpg")
         Assert.True(txt > 0 AndAlso jpg > txt)
         Assert.Contains("image/jpeg", message)
+        Assert.False(Directory.Exists(folder))
+    End Sub
+
+    <Fact>
+    Public Sub EMailSenderGoesOnAfterAMessageWithABadAddress()
+        Dim sink As New SmtpSink
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "pelbera-mail-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "a.txt"), "note")
+
+        Dim mail As New EMailSender
+        ' The message cannot be built: it is dropped, its folder still deleted, and the queue goes on.
+        mail.QueueMessage("not an address", "lost", "<p>lost</p>", "127.0.0.1:" & sink.Port, "from@example.org", "", "", folder, True, 0)
+        mail.QueueMessage("to@example.org", "Alarm 8", "<p>motion</p>", "127.0.0.1:" & sink.Port, "from@example.org", "", "", "", False, 0)
+
+        Assert.True(sink.received.WaitOne(15000))
+        mail.Close()
+        sink.listener.Stop()
+
+        Assert.Equal(1, sink.messages.Count)
+        Assert.Contains("Alarm 8", sink.messages(0))
         Assert.False(Directory.Exists(folder))
     End Sub
 

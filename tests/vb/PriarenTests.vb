@@ -154,6 +154,42 @@ Public Class PriarenTests
     End Sub
 
     <Fact>
+    Public Sub TolerantAxisMJPEGParserCutsFramesFollowedByABlankLine()
+        ' each frame ends with CRLF and the boundary brings its own CRLF; the frames come in one
+        ' write, so several boundaries are cut from one buffer
+        Dim frames As Byte()() = {Jpeg(1, 3000), Jpeg(2, 4000), Jpeg(3, 500)}
+        Using camera As New Camera(Sub(context)
+                                       context.Response.ContentType = "multipart/x-mixed-replace; boundary=myboundary"
+                                       Dim data As New List(Of Byte)
+                                       For Each frame As Byte() In frames
+                                           data.AddRange(MultipartJpeg(frame))
+                                           data.AddRange(Encoding.ASCII.GetBytes(vbCrLf))
+                                       Next
+                                       data.AddRange(Encoding.ASCII.GetBytes("--myboundary" & vbCrLf))
+                                       Send(context, data.ToArray())
+                                       Thread.Sleep(WAIT)
+                                   End Sub)
+            Dim timer As New dalbemex.MainTimer(0)
+            Dim parser As New cAxisMJPEGParser2(camera.Address, "", "", 5000, 0, 4, 1, Trust, timer, 0, 0)
+            parser.InjectCustomParams(0, 0, 0, 0, 0)
+            Dim samples As New List(Of MediaSample)
+            AddHandler parser.SampleReceived, Sub(deviceid, streamindex, sample)
+                                                  SyncLock samples
+                                                      samples.Add(sample)
+                                                  End SyncLock
+                                              End Sub
+            parser.Attach()
+            WaitFor(samples, 3)
+            parser.Detach()
+
+            Assert.Equal(3, samples.Count)
+            For i As Integer = 0 To 2
+                Assert.Equal(frames(i), Payload(samples(i)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StrictAxisMJPEGParserStopsAtABrokenPart()
         ' a part with Content-Length 0 breaks the fixed layout: the frame after it is not read
         Using camera As New Camera(Sub(context)
@@ -535,6 +571,47 @@ Public Class PriarenTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ONVIFEventParserPullsALongSubscriptionAddressWithoutCredentials()
+        ' without credentials the pulls still carry the reference parameters, and an address past
+        ' 100 characters is kept whole
+        Dim pullpoint As String = "/onvif/pullpoint/" & New String("a"c, 120)
+        Dim pulls As New List(Of String)
+        Dim camera As Camera = Nothing
+        camera = New Camera(Sub(context)
+                                Dim request As New Xml.XmlDocument
+                                request.Load(context.Request.InputStream)
+                                Dim answer As String = ""
+                                Select Case request.GetElementsByTagName("Body", Env)(0).FirstChild.LocalName
+                                    Case "GetEventProperties"
+                                        answer = "<tev:GetEventPropertiesResponse><wstop:TopicSet><tns1:Device><Trigger wstop:topic=""true""><tt:MessageDescription>" &
+                                                 "<tt:Data><tt:SimpleItemDescription Name=""State"" Type=""xs:boolean""/></tt:Data></tt:MessageDescription></Trigger></tns1:Device></wstop:TopicSet></tev:GetEventPropertiesResponse>"
+                                    Case "CreatePullPointSubscription"
+                                        answer = "<tev:CreatePullPointSubscriptionResponse><tev:SubscriptionReference><wsa:Address>http://" & camera.Address & pullpoint & "</wsa:Address>" &
+                                                 "<wsa:ReferenceParameters><x:SubscriptionId xmlns:x=""urn:test"">7</x:SubscriptionId></wsa:ReferenceParameters></tev:SubscriptionReference>" &
+                                                 "<wsnt:CurrentTime>2024-01-01T00:00:00Z</wsnt:CurrentTime><wsnt:TerminationTime>2024-01-01T00:01:00Z</wsnt:TerminationTime></tev:CreatePullPointSubscriptionResponse>"
+                                    Case "PullMessages"
+                                        SyncLock pulls
+                                            pulls.Add(context.Request.RawUrl & " " & request.GetElementsByTagName("SubscriptionId", "urn:test").Count)
+                                        End SyncLock
+                                        Thread.Sleep(200)
+                                        answer = "<tev:PullMessagesResponse><tev:CurrentTime>2024-01-01T00:00:01Z</tev:CurrentTime><tev:TerminationTime>2024-01-01T00:01:00Z</tev:TerminationTime></tev:PullMessagesResponse>"
+                                    Case "Unsubscribe"
+                                        answer = "<wsnt:UnsubscribeResponse/>"
+                                End Select
+                                Reply(context, Soap(answer), "application/soap+xml; charset=utf-8")
+                            End Sub)
+        Using camera
+            Dim parser As New ONVIFEventParser(camera.Address, "", "", 5000, 0, 8, Trust, 0, "/onvif/event_service", 2)
+            parser.Attach()
+            WaitFor(pulls, 1)
+            parser.Detach()
+
+            Assert.NotEmpty(pulls)
+            Assert.Equal(pullpoint & " 1", pulls(0))
+        End Using
+    End Sub
+
     Private Shared Function VTrackPart(left As Integer, alert As String) As Byte()
         Dim xml As String = "<VTrackData><TimeStampUSec>1700000000000000</TimeStampUSec><ProcessingSize><Width>640</Width><Height>480</Height></ProcessingSize>" &
                             "<TrackedObjects size=""1""><Object><Size>12</Size><BoundingBox><Left>" & left & "</Left><Top>120</Top><Right>320</Right><Bottom>360</Bottom></BoundingBox>" &
@@ -648,6 +725,22 @@ Public Class PriarenTests
         Dim third As TrackedObject = data(2).trackedobjects(0)
         Assert.Equal(2, third.id)
         Assert.Equal(503, third.classid)
+    End Sub
+
+    <Fact>
+    Public Sub ONVIFObjectParserSkipsAnEmptyVideoAnalyticsElement()
+        ' an empty VideoAnalytics element before the one with the frame must not lose the frame
+        Dim timer As New dalbemex.MainTimer(0)
+        Dim parser As New ONVIFObjectParser(7, timer)
+        Dim data As New List(Of ObjectData)
+        AddHandler parser.ObjectData, Sub(context, usertype, userid, deviceid, streamid, objectdata, external)
+                                          data.Add(objectdata)
+                                      End Sub
+        parser.ProvideData(MetadataFrame("ext-1", "-0.5", "Human").Replace("<tt:VideoAnalytics>", "<tt:VideoAnalytics/><tt:VideoAnalytics>"))
+        parser.Close()
+
+        Assert.Single(data)
+        Assert.Equal(1, data(0).trackedobjects(0).classid)
     End Sub
 
     <Fact>

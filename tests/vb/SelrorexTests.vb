@@ -491,7 +491,7 @@ Public Class SelrorexTests
             ' channel 0, PCMU payload type, consecutive sequence numbers, the audio unchanged
             Assert.Equal(0, CInt(first(1)))
             Assert.Equal(0, first(5) And &H7F)
-            Assert.Equal(((first(6) * 256 + first(7)) + 1) Mod 65535, second(6) * 256 + second(7))
+            Assert.Equal(((first(6) * 256 + first(7)) + 1) Mod 65536, second(6) * 256 + second(7))
             Assert.Equal(audio, first.Skip(16).ToArray())
             Assert.True(WaitFor(Function() camera.Methods().Contains("TEARDOWN"), 2000))
         End Using
@@ -774,6 +774,36 @@ Public Class SelrorexReceiverTests
         Dim stray As Byte() = SelrorexTests.Concat(New Byte() {0, 0, 0, 61, 1, 255, 4, 2}, scan.Skip(61).ToArray())
         receiver.PassPacket(SelrorexTests.Rtp(26, 5, 6000, True, stray), stray.Length + 12)
         Assert.Single(samples)
+    End Sub
+
+    <Fact>
+    Public Sub JpegFrameAfterALostLastPacketIsRebuilt()
+        Dim table As Byte() = SelrorexTests.Hex("0828282f282f373737373737413c414343434141414143434348484855555548484843434848505055555c5f5c575755575f5f646464787873738c8c91acaccf")
+        Dim scan As Byte() = SelrorexTests.Hex("e02c94339cf6c1a74ffc3f8ff4ae9ece34524f98a72318e3fc69b2448c466451f97f8d7bd86ad4e326b5bdff00965dbd0e9949d38d453bdad051eab4949bdae7aa4ffc3f8ff4aa960c48707b63fad635c4ae08fddb7ebfe154ed5de20c446cfbb1d33c633ec6bf3fa146a415ddade528bfc999518aa9ed9e9aba7c97d3549df7db43")
+        Dim receiver As New VideoJPEGReceiver(SelrorexTests.timer, NewState(), "", RTPTransport.RTPOVERRTSP, 0, 0)
+        Dim samples As List(Of MediaSample) = Collect(receiver)
+        Dim first As Byte() = SelrorexTests.Concat(New Byte() {0, 0, 0, 0, 1, 255, 4, 2, 0, 0, 0, 128}, table, table, scan.Take(60).ToArray())
+        Dim second As Byte() = SelrorexTests.Concat(New Byte() {0, 0, 0, 60, 1, 255, 4, 2}, scan.Skip(60).ToArray())
+        ' the first frame loses its last packet (sequence 2); the next frame comes whole
+        receiver.PassPacket(SelrorexTests.Rtp(26, 1, 3000, False, first), first.Length + 12)
+        receiver.PassPacket(SelrorexTests.Rtp(26, 3, 6000, False, first), first.Length + 12)
+        receiver.PassPacket(SelrorexTests.Rtp(26, 4, 6000, True, second), second.Length + 12)
+        Dim sample As MediaSample = Assert.Single(samples)
+        Using picture As New System.Drawing.Bitmap(New MemoryStream(SelrorexTests.Payload(sample)))
+            Assert.Equal(32, picture.Width)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PlaybackTimesRunOnAcrossTheRtpTimestampWrap()
+        ' playback from a given clock: 4294967000 then 200 is 496 ticks later at 8 kHz, 62 ms
+        Dim receiver As New AudioPCMAReceiver(SelrorexTests.timer, NewState(), "", RTPTransport.RTPOVERRTSP, 0, 637000000000000000L)
+        Dim samples As List(Of MediaSample) = Collect(receiver)
+        Dim audio As Byte() = Enumerable.Range(0, 160).Select(Function(i) CByte(i)).ToArray()
+        receiver.PassPacket(SelrorexTests.Rtp(8, 1, 4294967000UI, False, audio), audio.Length + 12)
+        receiver.PassPacket(SelrorexTests.Rtp(8, 2, 200UI, False, audio), audio.Length + 12)
+        Assert.Equal(2, samples.Count)
+        Assert.Equal(620000L, samples(1).absolutetimestamp - samples(0).absolutetimestamp)
     End Sub
 
     <Fact>
