@@ -109,4 +109,25 @@ Public MustInherit Class BasePullIOParser
 
     End Sub
 
+    ''' <summary>
+    ''' Runs callback once, pulse1 milliseconds from now, then releases its wait registration and
+    ''' event. The lock keeps the callback from unregistering before registered is assigned.
+    ''' </summary>
+    Protected Sub schedulerevert(ByVal state As BaseOutputState, ByVal pulse1 As Integer, ByVal callback As WaitOrTimerCallback)
+
+        Dim waitevent As New ManualResetEvent(False)
+        Dim registered As RegisteredWaitHandle = Nothing
+
+        SyncLock waitevent
+            registered = ThreadPool.RegisterWaitForSingleObject(waitevent, Sub(s As Object, t As Boolean)
+                                                                               callback(s, t)
+                                                                               SyncLock waitevent
+                                                                                   registered.Unregister(Nothing)
+                                                                               End SyncLock
+                                                                               waitevent.Close()
+                                                                           End Sub, state, pulse1, True)
+        End SyncLock
+
+    End Sub
+
 End Class

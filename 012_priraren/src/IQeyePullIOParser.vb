@@ -17,9 +17,6 @@ Public Class IQeyePullIOParser
     'session handler
     Private sessionhandle As AutoResetEvent = New AutoResetEvent(True)
 
-    'never signalled; shared by every pulse timer wait
-    Private pulsewait As ManualResetEvent = New ManualResetEvent(False)
-
     'session tracking
     Private activatesessions() As Int64 = New Int64(7) {}
     ''' <summary>
@@ -74,11 +71,7 @@ Public Class IQeyePullIOParser
             state.sessionid = Me.activatesessions(output - 1)
 
             'register for processing
-            Dim registration As RegisteredWaitHandle = Nothing
-            registration = ThreadPool.RegisterWaitForSingleObject(Me.pulsewait, Sub(s As Object, t As Boolean)
-                                                                                     Me.deactivateoutputcallback(s, t)
-                                                                                     registration.Unregister(Nothing)
-                                                                                 End Sub, state, pulse1, True)
+            Me.schedulerevert(state, pulse1, AddressOf Me.deactivateoutputcallback)
         End If
 
         'release
@@ -107,11 +100,7 @@ Public Class IQeyePullIOParser
             state.sessionid = Me.deactivatesessions(output - 1)
 
             'register for processing
-            Dim registration As RegisteredWaitHandle = Nothing
-            registration = ThreadPool.RegisterWaitForSingleObject(Me.pulsewait, Sub(s As Object, t As Boolean)
-                                                                                     Me.activateoutputcallback(s, t)
-                                                                                     registration.Unregister(Nothing)
-                                                                                 End Sub, state, pulse1, True)
+            Me.schedulerevert(state, pulse1, AddressOf Me.activateoutputcallback)
         End If
 
         'release

@@ -20,7 +20,6 @@ Public Class ONVIFPullIOParser
     Private ReadOnly sessionhandle As New AutoResetEvent(True)
     Private ReadOnly outputhandle As New AutoResetEvent(True)
     Private ReadOnly timerhandle As New AutoResetEvent(True)
-    Private ReadOnly pulsewait As New ManualResetEvent(False) 'never signalled; each pulse waits on it for its timeout
     Private ReadOnly activatesessions(7) As Long
     Private ReadOnly deactivatesessions(7) As Long
     Private allowpreauthenticate As Boolean
@@ -70,11 +69,7 @@ Public Class ONVIFPullIOParser
                 .token = token,
                 .sessionid = activatesessions(output - 1)
             }
-            Dim registration As RegisteredWaitHandle = Nothing
-            registration = ThreadPool.RegisterWaitForSingleObject(pulsewait, Sub(s As Object, t As Boolean)
-                                                                                 deactivateoutputcallback(s, t)
-                                                                                 registration.Unregister(Nothing)
-                                                                             End Sub, basestate, pulse1, True)
+            schedulerevert(basestate, pulse1, AddressOf deactivateoutputcallback)
         End If
 
         Finally
@@ -112,11 +107,7 @@ Public Class ONVIFPullIOParser
                 .token = token,
                 .sessionid = deactivatesessions(output - 1)
             }
-            Dim registration As RegisteredWaitHandle = Nothing
-            registration = ThreadPool.RegisterWaitForSingleObject(pulsewait, Sub(s As Object, t As Boolean)
-                                                                                 activateoutputcallback(s, t)
-                                                                                 registration.Unregister(Nothing)
-                                                                             End Sub, basestate, pulse1, True)
+            schedulerevert(basestate, pulse1, AddressOf activateoutputcallback)
         End If
 
         Finally

@@ -191,21 +191,4 @@ Public Class PanasonicPullIOParser
 
     End Sub
 
-    ' Called while sessionhandle is held, so the callback cannot finish before registered is assigned.
-    Private Sub schedulerevert(ByVal bstate As BaseOutputState, ByVal pulse1 As Integer, ByVal callback As WaitOrTimerCallback)
-
-        Dim waitevent As New ManualResetEvent(False)
-        Dim registered As RegisteredWaitHandle = Nothing
-
-        registered = ThreadPool.RegisterWaitForSingleObject(waitevent, Sub(s As Object, t As Boolean)
-                                                                           Try
-                                                                               callback(s, t)
-                                                                           Finally
-                                                                               registered.Unregister(Nothing)
-                                                                               waitevent.Close()
-                                                                           End Try
-                                                                       End Sub, bstate, pulse1, True)
-
-    End Sub
-
 End Class

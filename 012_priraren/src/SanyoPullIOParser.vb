@@ -127,26 +127,10 @@ Public Class SanyoPullIOParser
 		If pulse1 < Integer.MaxValue Then
 			' The event is never signalled, so the callback runs once, only on timeout after
 			' pulse1 ms. Integer.MaxValue means no pulse.
-			Dim evt As ManualResetEvent = New ManualResetEvent( False )
-			Dim registered As RegisteredWaitHandle = Nothing
 			Dim state As BaseOutputState = New BaseOutputState()
 			state.output = output
 			state.sessionid = activatesessions( output - 1 )
-			SyncLock evt
-				registered = ThreadPool.RegisterWaitForSingleObject( _
-					evt, _
-					New WaitOrTimerCallback( Sub( s As Object, t As Boolean )
-						deactivateoutputcallback( s, t )
-						SyncLock evt
-							registered.Unregister( Nothing )
-						End SyncLock
-						evt.Close()
-					End Sub ), _
-					state, _
-					pulse1, _
-					True _
-				)
-			End SyncLock
+			schedulerevert( state, pulse1, AddressOf deactivateoutputcallback )
 		End If
 		sessionhandle.Set()
 	End Sub
@@ -164,26 +148,10 @@ Public Class SanyoPullIOParser
 		deactivatesessions( output - 1 ) += 1
 		
 		If pulse1 < Integer.MaxValue Then
-			Dim evt As ManualResetEvent = New ManualResetEvent( False )
-			Dim registered As RegisteredWaitHandle = Nothing
 			Dim state As BaseOutputState = New BaseOutputState()
 			state.output = output
 			state.sessionid = deactivatesessions( output - 1 )
-			SyncLock evt
-				registered = ThreadPool.RegisterWaitForSingleObject( _
-					evt, _
-					New WaitOrTimerCallback( Sub( s As Object, t As Boolean )
-						activateoutputcallback( s, t )
-						SyncLock evt
-							registered.Unregister( Nothing )
-						End SyncLock
-						evt.Close()
-					End Sub ), _
-					state, _
-					pulse1, _
-					True _
-				)
-			End SyncLock
+			schedulerevert( state, pulse1, AddressOf activateoutputcallback )
 		End If
 		sessionhandle.Set()
 	End Sub
