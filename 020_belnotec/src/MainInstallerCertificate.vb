@@ -179,13 +179,7 @@ Public Class MainInstallerCertificate
 	End Function
 	
 	Private Shared Function escapejson(value As String) As String
-		Dim escaped As String = solrenor.StringHelper.SafeReplace(solrenor.StringHelper.SafeReplace(value, "\", "\\", False, False), """", "\""", False, False)
-		If escaped Is Nothing Then Return escaped
-		Dim sb As New StringBuilder(escaped.Length)
-		For Each c As Char In escaped
-			If AscW(c) < 32 Then sb.Append("\u" & AscW(c).ToString("x4")) Else sb.Append(c)
-		Next
-		Return sb.ToString()
+		Return solrenor.StringHelper.SafeReplace(solrenor.StringHelper.SafeReplace(value, "\", "\\", False, False), """", "\""", False, False)
 	End Function
 	
 End Class
