@@ -156,9 +156,6 @@ Public Class cUploadMatrix
             For j = 0 To MAXCHANNELS - 1
                 If (Not (uploadchannels(j) Is Nothing)) Then
                     uploadchannels(j).channelhandle.WaitOne()
-                    If (uploadchannels(j).connectionid = connectionid) Then
-                        uploadconnectionindex = j
-                    End If
                     If (uploadchannels(j).devicelist.TryGetValue(deviceid, devicepriority)) Then
                         ' A higher number wins. On a tie, or a lower request, the current holder
                         ' keeps the device and it is skipped here.
