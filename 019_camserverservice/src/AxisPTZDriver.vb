@@ -177,21 +177,17 @@ Public Class AxisPTZDriver
     Private Sub openurl(page As String, timeout As Integer, traced As Boolean, tracereason As Integer)
         Dim url As String = fulladdress & page
         Dim uri As Uri
-        ' A failed traced command still reports back; pan-tilt runs under the PTZ lock held by
-        ' sendnextptzcommand, so continuewithptzcommands is queued rather than called here.
         Try
             uri = New Uri(url)
         Catch ex As UriFormatException
-            If traced AndAlso tracereason = 1 Then Threading.ThreadPool.UnsafeQueueUserWorkItem(Sub(s) continuewithptzcommands(), Nothing)
-            If traced AndAlso tracereason = 2 Then decrementfocuscommandcounter()
+            failtraced(traced, tracereason)
             Exit Sub
         End Try
         Dim request As HttpWebRequest
         Try
             request = WebRequest.Create(uri)
         Catch ex As Exception
-            If traced AndAlso tracereason = 1 Then Threading.ThreadPool.UnsafeQueueUserWorkItem(Sub(s) continuewithptzcommands(), Nothing)
-            If traced AndAlso tracereason = 2 Then decrementfocuscommandcounter()
+            failtraced(traced, tracereason)
             Exit Sub
         End Try
         ' The first request goes out without preauthentication; every later one sends credentials

@@ -409,6 +409,15 @@ Public MustInherit Class BasePTZDriver
     End Sub
 
     ''' <summary>
+    ''' A traced command that cannot be sent still reports back (reason 1 pan-tilt, 2 focus).
+    ''' Pan-tilt is sent under ptzhandle, so its continuation is queued to the thread pool.
+    ''' </summary>
+    Protected Sub failtraced(ByVal traced As Boolean, ByVal tracereason As Integer)
+        If traced AndAlso tracereason = 1 Then Threading.ThreadPool.UnsafeQueueUserWorkItem(Sub(state) continuewithptzcommands(), Nothing)
+        If traced AndAlso tracereason = 2 Then decrementfocuscommandcounter()
+    End Sub
+
+    ''' <summary>
     ''' Returns whole seconds, or -1 when the text is rejected.
     ''' </summary>
     Protected Function parseiso8601duration(ByVal s As String) As Integer

@@ -132,7 +132,7 @@ Inherits BasePTZDriver
 
 	''' <summary>
 	''' An address that does not form a valid URI, or a request that cannot be created, is dropped;
-	''' a traced one still continues the queue, queued because the caller holds the PTZ lock.
+	''' a traced one still continues the queue.
 	''' </summary>
 	Private Sub openurl(page As String, timeout As Integer, traced As Boolean)
 	Dim commandstring = fulladdress & page
@@ -142,13 +142,13 @@ Inherits BasePTZDriver
 	Try
 		commanduri = new Uri(commandstring)
 	Catch ex As UriFormatException
-		If traced Then threadpool.UnsafeQueueUserWorkItem(Sub(state) continuewithptzcommands(), Nothing)
+		failtraced(traced, 1)
 		Return
 	End Try
 	Try
 		request = WebRequest.Create(commanduri)
 	Catch ex As Exception
-		If traced Then threadpool.UnsafeQueueUserWorkItem(Sub(state) continuewithptzcommands(), Nothing)
+		failtraced(traced, 1)
 		Return
 	End Try
 	' The first request goes out without credentials. Every later one sends them up front, saving

@@ -287,17 +287,8 @@ Public Class SanyoPTZDriver
 	''' <summary>
 	''' traced2 selects the completion path: 0 fire and forget, 1 pan/tilt, 2 zoom, 3 session
 	''' refresh. Any other value sends nothing. On a bad address or a failed Create it returns
-	''' before queuing, so no completion path runs.
+	''' before queuing; pan/tilt and zoom then still continue their queues.
 	''' </summary>
-	''' <summary>
-	''' A traced command that cannot be sent still continues its queue. The caller holds the PTZ
-	''' lock, so the continuation is queued to the thread pool.
-	''' </summary>
-	Private Sub failtraced(traced2 As Integer)
-		If traced2 = 1 Then ThreadPool.UnsafeQueueUserWorkItem(Sub(state) continuewithpantiltcommands(), Nothing)
-		If traced2 = 2 Then ThreadPool.UnsafeQueueUserWorkItem(Sub(state) continuewithzoomcommands(), Nothing)
-	End Sub
-	
 	Private Sub openurl2(page As String, timeout As Integer, traced2 As Integer, usecustomheader As Boolean)
 		Dim fullurl As String = fulladdress & page
 		
@@ -305,7 +296,7 @@ Public Class SanyoPTZDriver
 		Try
 			uri = New Uri(fullurl)
 		Catch ex As UriFormatException
-			failtraced(traced2)
+			failtraced2(traced2)
 			Return
 		End Try
 			
@@ -313,7 +304,7 @@ Public Class SanyoPTZDriver
 		Try
 			request = CType(WebRequest.Create(uri), HttpWebRequest)
 		Catch ex As Exception
-			failtraced(traced2)
+			failtraced2(traced2)
 			Return
 		End Try
 		
@@ -355,6 +346,15 @@ Public Class SanyoPTZDriver
 			' Send the actual command
 			ThreadPool.UnsafeQueueUserWorkItem(AddressOf openurlnobsesscore, request)
 		End If
+	End Sub
+	
+	''' <summary>
+	''' A traced command that cannot be sent still continues its queue. The caller holds the PTZ
+	''' lock, so the continuation is queued to the thread pool.
+	''' </summary>
+	Private Sub failtraced2(traced2 As Integer)
+		If traced2 = 1 Then ThreadPool.UnsafeQueueUserWorkItem(Sub(state) continuewithpantiltcommands(), Nothing)
+		If traced2 = 2 Then ThreadPool.UnsafeQueueUserWorkItem(Sub(state) continuewithzoomcommands(), Nothing)
 	End Sub
 	
 	''' <summary>

@@ -175,15 +175,6 @@ Public Class WisenetPTZDriver
 		cmdptzconfigbase = COMMANDPTZCONFIG & portblock
 	End Sub
 
-	''' <summary>
-	''' A traced command that cannot be sent still reports back. Pan-tilt runs under the PTZ lock,
-	''' so its continuation is queued to the thread pool.
-	''' </summary>
-	Private Sub failtraced(ByVal traced As Boolean, ByVal tracereason As Integer)
-		If traced AndAlso tracereason = 1 Then ThreadPool.UnsafeQueueUserWorkItem(Sub(state) continuewithptzcommands(), Nothing)
-		If traced AndAlso tracereason = 2 Then decrementfocuscommandcounter()
-	End Sub
-
 	Private Sub openurl(ByVal page As String, ByVal timeout As Integer, ByVal traced As Boolean, ByVal tracereason As Integer)
 		Dim target = fulladdress & page
 		Dim address As Uri
