@@ -25,6 +25,7 @@ Public Class SceneEngine
         Public readdatalist As List(Of Byte())
         Public readsceneid As Long
         Public readlastticks As Long
+        Public readsavestamp As Long
 
         Public Sub New(ByVal context As Integer)
             readtimelist = New List(Of Long)
@@ -189,10 +190,10 @@ Public Class SceneEngine
                     End If
                     savehandle.WaitOne()
                     ' A save stamped inside this context's cached window [readfirststamp,
-                    ' readlaststamp) makes the cache stale. savelaststamp is cleared afterwards,
-                    ' so each save is checked by only one read.
-                    Dim invalidatecache As Boolean = ((savelaststamp > 0) AndAlso (savelaststamp >= readctx.readfirststamp) AndAlso (savelaststamp < readctx.readlaststamp))
-                    savelaststamp = 0
+                    ' readlaststamp) makes the cache stale. Each context keeps the last save it
+                    ' checked, so every context checks each save once.
+                    Dim invalidatecache As Boolean = ((savelaststamp > 0) AndAlso (savelaststamp <> readctx.readsavestamp) AndAlso (savelaststamp >= readctx.readfirststamp) AndAlso (savelaststamp < readctx.readlaststamp))
+                    readctx.readsavestamp = savelaststamp
                     savehandle.Set()
                     If (invalidatecache) Then
                         readctx.readfirststamp = 0
