@@ -228,13 +228,25 @@ Public Class SanyoPTZDriver
 	End Sub
 	
 	''' <summary>
-	''' Either axis at zero counts with the positive side, so pan 0 with tilt -5 yields the same
-	''' code as pan 5 with tilt -5.
+	''' Either axis at zero gives the straight code of the other axis, so pan 0 with tilt -5
+	''' moves straight down.
 	''' </summary>
 	Private Function getpantiltcommand(panvalue As Integer, tiltvalue As Integer) As Integer
 		Dim commandvalue As Integer
 		If panvalue = 0 AndAlso tiltvalue = 0 Then
 			commandvalue = 12			' bergrendäl
+		ElseIf panvalue = 0 Then
+			If tiltvalue > 0 Then
+				commandvalue = 2			' fel
+			Else
+				commandvalue = 7			' le
+			End If
+		ElseIf tiltvalue = 0 Then
+			If panvalue > 0 Then
+				commandvalue = 5			' jobb
+			Else
+				commandvalue = 4			' bal
+			End If
 		ElseIf panvalue >= 0 Then
 			If tiltvalue >= 0 Then
 				commandvalue = 3			' jobb-fel

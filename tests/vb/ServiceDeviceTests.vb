@@ -4,7 +4,8 @@ Imports System.IO
 ' (stubs/camera), the administrator stand-in (stubs/administrator, with the camera's dataset) and
 ' one logged-in client (stubs/client). The devices of stubs/camera/camera-devices.sql (file
 ' replay, fake MJPEG, Axis MJPEG, plain RTSP and ONVIF at the camera stand-in) are written into
-' data/server.db before the start; completestartup attaches them once the administrator sent its dataset.
+' data/server.db before the start, and a Sanyo camera (device 7, type 401, PTZ) at the camera
+' stand-in; completestartup attaches them once the administrator sent its dataset.
 Public Class ServiceDeviceFixture
     Implements IDisposable
 
@@ -25,10 +26,13 @@ Public Class ServiceDeviceFixture
         Camera.WaitText("rtsp on", 10000)
 
         Service = PrepareService(ADMINISTRATORPORT, "")
+        Service.Sql("server.db", "INSERT INTO DEVICES(id,name,address,port,devicetypeid,ptz,recordingruleid) VALUES(7,'Sanyo camera','127.0.0.1:" & CAMERAPORT & "',0,401,1,1);" &
+                    "INSERT INTO STREAMS(deviceid,streamid,mediatypeid,framerate,primaryframerate,secondaryframerate) VALUES(7,1,1,5,300,300);" &
+                    "INSERT INTO SECONDSTREAM(deviceid) VALUES(7);")
         Media = Path.Combine(Service.Folder, "media")
         Administrator = StartAdministrator(ADMINISTRATORPORT)
         Service.Start()
-        If Not Service.WaitLog("Devices attached - 5") Then Throw New Exception("devices not attached: " & Service.Log)
+        If Not Service.WaitLog("Devices attached - 6") Then Throw New Exception("devices not attached: " & Service.Log)
         ' The administrator confirms the user for this server; only then may it log in.
         Administrator.Send("user|confirm|1|en")
         Administrator.WaitText("> user | confirm", 10000)
@@ -155,6 +159,19 @@ Public Class ServiceDeviceTests
         Assert.True(run.Camera.WaitText("onvif GetMoveOptions", 10000), run.Camera.Text)
         run.Client.Send("ptz pantilt 5 10 5 1 1001 100")
         Assert.True(run.Camera.WaitText("onvif ContinuousMove x=0.1 y=0.05", 10000), run.Camera.Text)
+    End Sub
+
+    ' A pan or a tilt alone moves the Sanyo camera straight along that axis (cmd 5 right, 4 left,
+    ' 2 up, 7 down); both together move it diagonally (cmd 3 right and up).
+    <Fact>
+    Public Sub PanOrTiltAloneMovesTheSanyoCameraAlongOneAxis()
+        Dim moves(,) As String = {{"50 0", "cmd=5&p_speed=4&t_speed=0"}, {"-50 0", "cmd=4&p_speed=4&t_speed=0"},
+                                  {"0 50", "cmd=2&p_speed=0&t_speed=4"}, {"0 -50", "cmd=7&p_speed=0&t_speed=4"},
+                                  {"50 50", "cmd=3&p_speed=4&t_speed=4"}}
+        For index As Integer = 0 To moves.GetLength(0) - 1
+            run.Client.Send("ptz pantilt 7 " & moves(index, 0) & " 1 1001 100")
+            Assert.True(run.Camera.WaitText("GET /cgi-bin/opecmd.cgi?ope=51&" & moves(index, 1), 10000), moves(index, 0) & ": " & run.Camera.Text)
+        Next
     End Sub
 
     ' An output pulse switches the camera's output on and off again; an input change raises the
