@@ -196,10 +196,24 @@ Public Class cSanyoPTZDriver
 
 	Private Function getpantiltcommand(ByVal panvalue As Integer, ByVal tiltvalue As Integer) As Integer
 		If panvalue = 0 AndAlso tiltvalue = 0 Then
-			' When pan is 0 and tilt is not, the code takes the pan >= 0 branch and moves right. A
-			' tilt of 0 with nonzero pan counts as up. Only the four diagonal codes and the stop
-			' code 12 are returned.
+			' Either axis at 0 gives the straight code of the other axis; the stop code is 12.
 			Return 12
+		ElseIf panvalue = 0 Then
+			If tiltvalue > 0 Then
+				' UP
+				Return 2
+			Else
+				' DOWN
+				Return 7
+			End If
+		ElseIf tiltvalue = 0 Then
+			If panvalue > 0 Then
+				' RIGHT
+				Return 5
+			Else
+				' LEFT
+				Return 4
+			End If
 		ElseIf panvalue >= 0 Then
 			If tiltvalue >= 0 Then
 				' UP RIGHT
