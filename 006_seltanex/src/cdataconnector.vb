@@ -98,7 +98,7 @@ Public MustInherit Class cDataConnector
                     ' With an empty end marker, a transaction ends only when the next start marker
                     ' arrives.
                     index = transactiontext.IndexOf(mainsettings.transactend, pointer, StringComparison.Ordinal)
-                    If index > -1 Then
+                    If index > -1 AndAlso (mainsettings.transactstart = "" OrElse transactiontext.IndexOf(mainsettings.transactstart, pointer, index - pointer, StringComparison.Ordinal) = -1) Then
 
                         '*** END FOUND, EXTRACT TRANSACTION
 
