@@ -80,7 +80,7 @@ namespace seltanex
                     if (mainsettings.transactend != "")
                     {
                         start = transactiontext.IndexOf(mainsettings.transactend, offset, StringComparison.Ordinal);
-                        if (start > -1)
+                        if (start > -1 && (mainsettings.transactstart == "" || transactiontext.IndexOf(mainsettings.transactstart, offset, start - offset, StringComparison.Ordinal) == -1))
                         {
                             msg = transactiontext.Substring(offset, start - offset);
                             linecount = parsetransactionlines(msg, true);

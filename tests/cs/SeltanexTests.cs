@@ -124,6 +124,38 @@ public class SeltanexTests
         connector.Close();
     }
 
+    static int FreeUdpPort()
+    {
+        using (var probe = new UdpClient(new IPEndPoint(IPAddress.Any, 0)))
+        {
+            return ((IPEndPoint)probe.Client.LocalEndPoint).Port;
+        }
+    }
+
+    static void SendUdp(int port, string text)
+    {
+        using (var sender = new UdpClient())
+        {
+            sender.Send(Encoding.ASCII.GetBytes(text), text.Length, new IPEndPoint(IPAddress.Loopback, port));
+        }
+    }
+
+    [Fact]
+    public void UdpConnectorClosesATransactionAtANewStartMarker()
+    {
+        int port = FreeUdpPort();
+        var connector = new UDPDataConnector(3, Settings());
+        var events = Record(connector);
+        connector.Open("", port);
+
+        // one read: an open transaction, a new start marker, then the end marker
+        SendUdp(port, "START\na\nSTART\nb\nEND");
+        WaitFor(events, 6);
+
+        Assert.Equal(new[] { "start 3", "line 3 1 a", "stop 3", "start 3", "line 3 1 b", "stop 3" }, events.ToArray());
+        connector.Close();
+    }
+
     static byte[] SubArray(byte[] data, int offset, int count)
     {
         var part = new byte[count];
