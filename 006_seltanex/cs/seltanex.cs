@@ -421,11 +421,14 @@ namespace seltanex
         Socket udpsocket;
 
         byte[] data;
+        System.Threading.Timer rebindtimer;
 
         public UDPDataConnector(short deviceid, TransactionSettings settings) :
             base(deviceid, settings)
         {
             this.data = new byte[DATASIZE];
+
+            rebindtimer = new System.Threading.Timer(new TimerCallback(rebindcallback), null, -1, -1);
         }
 
         override public void Open(string name, int port)
@@ -440,6 +443,9 @@ namespace seltanex
             }
             catch (Exception ex)
             {
+                // the port is taken: try again later, as a failed TCP connect does
+                udpsocket.Close();
+                rebindtimer.Change(RECONNECTINTERVAL, -1);
                 return;
             }
 
@@ -448,7 +454,20 @@ namespace seltanex
 
         override public void Close()
         {
+            lock (data)
+            {
+                rebindtimer?.Dispose();
+                rebindtimer = null;
+            }
             udpsocket.Close();
+        }
+
+        private void rebindcallback(object state)
+        {
+            lock (data)
+            {
+                if (rebindtimer != null) Open(networkname, networkport);
+            }
         }
 
         private void opencore(object state)

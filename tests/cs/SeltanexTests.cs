@@ -156,6 +156,28 @@ public class SeltanexTests
         connector.Close();
     }
 
+    [Fact]
+    public void UdpConnectorBindsOnceItsPortIsFreed()
+    {
+        // Mono shares a UDP port between its own sockets unless one turns address reuse off
+        var blocker = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp);
+        blocker.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, false);
+        blocker.Bind(new IPEndPoint(IPAddress.Any, 0));
+        int port = ((IPEndPoint)blocker.LocalEndPoint).Port;
+        var connector = new UDPDataConnector(3, Settings());
+        var events = Record(connector);
+        connector.Open("", port);
+        blocker.Close();
+
+        // the connector tries the port again after its 30 second reconnect interval
+        Thread.Sleep(31000);
+        SendUdp(port, "START\nx\nEND");
+        WaitFor(events, 3);
+
+        Assert.Equal(new[] { "start 3", "line 3 1 x", "stop 3" }, events.ToArray());
+        connector.Close();
+    }
+
     static byte[] SubArray(byte[] data, int offset, int count)
     {
         var part = new byte[count];
