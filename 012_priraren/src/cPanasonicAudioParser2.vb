@@ -156,13 +156,21 @@ Public Class cPanasonicAudioParser2
                         readtype = 3
                     End If
 
-                Case 3, 4 ' skip empty lines and optional payload type
+                Case 3, 4 ' skip empty lines; the header ends at the LF of its blank line
                     Dim framesize As Integer = datasize - i
 
                     For j = 0 To framesize - 1
                         Select Case (data(i))
                             Case 10, 13
                                 i += 1
+                                If (readtype = 4 AndAlso data(i - 1) = 10) Then
+                                    readoffset += 1
+                                    If (readoffset = 2) Then
+                                        readoffset = 0
+                                        readtype = 2
+                                        Exit For
+                                    End If
+                                End If
                             Case Else
                                 If (readtype = 4) Then
                                     readoffset = 0

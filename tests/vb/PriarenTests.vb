@@ -361,6 +361,38 @@ Public Class PriarenTests
     End Sub
 
     <Fact>
+    Public Sub PanasonicAudioParser2KeepsPayloadBytesThatLookLikeLineBreaks()
+        ' each part's audio begins with a CR or LF byte, right after the blank line ending its header
+        Dim audio As Byte()() = {New Byte() {13, 10, 1, 2}, New Byte() {10, 5, 6, 7}}
+        Using camera As New Camera(Sub(context)
+                                       For Each part As Byte() In audio
+                                           Send(context, Encoding.ASCII.GetBytes("--myboundary" & vbCrLf & "Content-length: " & part.Length & vbCrLf & "Content-type: audio/g726" & vbCrLf & vbCrLf))
+                                           Send(context, part)
+                                           Send(context, Encoding.ASCII.GetBytes(vbCrLf))
+                                       Next
+                                       Thread.Sleep(WAIT)
+                                   End Sub)
+            Dim timer As New dalbemex.MainTimer(0)
+            Dim parser As New cPanasonicAudioParser2(camera.Address, "", "", 5000, 0, 6, 0, Trust, timer)
+            Dim samples As New List(Of MediaSample)
+            AddHandler parser.SampleReceived, Sub(deviceid, streamindex, sample)
+                                                  SyncLock samples
+                                                      samples.Add(sample)
+                                                  End SyncLock
+                                              End Sub
+            parser.Attach()
+            parser.SetUID("abc")
+            WaitFor(samples, 2)
+            parser.Detach()
+
+            Assert.Equal(2, samples.Count)
+            For i As Integer = 0 To 1
+                Assert.Equal(audio(i), Payload(samples(i)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SimpleHTTPParserReportsGetAndPostResults()
         Dim posted As String = Nothing
         Using camera As New Camera(Sub(context)
