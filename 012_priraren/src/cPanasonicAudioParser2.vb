@@ -115,6 +115,7 @@ Public Class cPanasonicAudioParser2
                                     parseerrorflag = True
                                     Exit Sub
                                 End If
+                                audiosample = belnotec.MediaSample.FromParams(belnotec.SAMPLEMEDIATYPE.Audio, audiosubtype, parserdeviceid, extractedvalue, globaltimer.GetAbsoluteTimeStamp(), globaltimer.GetRelativeTimeStamp())
                             Else
                                 If (Not belnotec.CommonShared.ParseValue(extractedtext.Trim(), extractedvalue)) Then
                                     parseerrorflag = True
@@ -128,7 +129,6 @@ Public Class cPanasonicAudioParser2
                                     Exit Sub
                                 End If
 
-                                audiosample = belnotec.MediaSample.FromParams(belnotec.SAMPLEMEDIATYPE.Audio, audiosubtype, parserdeviceid, extractedvalue, globaltimer.GetAbsoluteTimeStamp(), globaltimer.GetRelativeTimeStamp())
                                 readoffset = 0
                                 readtype = 0
                                 headerindex = 1

@@ -387,6 +387,8 @@ Public Class PriarenTests
 
             Assert.Equal(2, samples.Count)
             For i As Integer = 0 To 1
+                ' the first sample too carries the codec of its part's Content-type
+                Assert.Equal(CShort(SAMPLEAUDIOSUBTYPE.G726_24), samples(i).mediasubtype)
                 Assert.Equal(audio(i), Payload(samples(i)))
             Next
         End Using
