@@ -182,6 +182,9 @@ Partial Public Class sServer
             End If
         End If
         If pwdexpired Then
+            clientmainstore.Remove(userinternalid)
+            clienthelpstore.Remove(userid)
+            manageguards()
             responsearray(1) = "badlogin"
             websocket.closeconnection = True
             websocketserver.QueueCommand(websocket, responsearray)
