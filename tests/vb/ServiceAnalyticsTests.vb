@@ -334,6 +334,48 @@ Public Class ServiceAnalyticsTests
         Assert.True(WaitMail("stop@localhost") IsNot Nothing, run.MailText())
     End Sub
 
+    ' Waits until pattern matches the administrator's log more than count times.
+    Private Function WaitCount(ByVal pattern As String, ByVal count As Integer) As Boolean
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While RegularExpressions.Regex.Matches(run.Administrator.Text, pattern).Count <= count AndAlso watch.ElapsedMilliseconds < 30000
+            Thread.Sleep(100)
+        End While
+        Return RegularExpressions.Regex.Matches(run.Administrator.Text, pattern).Count > count
+    End Function
+
+    ' The custom event of camera 2 started and stopped on the event port, once the administrator's
+    ' commands sent before it are handled (the eventlist answer after them).
+    Private Sub DoorEvent()
+        Dim source As String = ServiceAnalyticsFixture.APIEVENTSOURCE.ToString()
+        Dim patterns() As String = {"< eventlist \| 1", "< event \| " & source & " \| [^|]* \| 2 \|", "< event \| " & source & " \| [^|]* \| 0 \|"}
+        Dim counts() As Integer = Array.ConvertAll(patterns, Function(pattern) RegularExpressions.Regex.Matches(run.Administrator.Text, pattern).Count)
+        run.Administrator.Send("eventlist|1")
+        Assert.True(WaitCount(patterns(0), counts(0)), run.Administrator.Text)
+        Using sender As New TcpClient("127.0.0.1", ServiceAnalyticsFixture.EVENTPORT)
+            For Each index As Integer In {1, 2}
+                Dim text() As Byte = Encoding.ASCII.GetBytes("[NORTEVIO EVENT " & If(index = 1, "START", "STOP") & " 2 DOOR]")
+                sender.GetStream().Write(text, 0, text.Length)
+                Assert.True(WaitCount(patterns(index), counts(index)), run.Administrator.Text)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AlarmDefinitionMailStandsUnderEachDeviceSourceAndGoesWithItsRemove()
+        ' A definition for the custom source 1 of camera 2 whose server id field is 0: its row is
+        ' filed under camera 2's own source of this server (307), as the remove looks for it.
+        run.Administrator.Send("smtp|add|8|127.0.0.1|Mail|||events@localhost|" & ServiceAnalyticsFixture.SMTPPORT)
+        run.Administrator.Send("eventdevice|mail|-" & ServiceAnalyticsFixture.APIEVENTSOURCE & "|0|0|alarm@localhost|0|0|||||2|0|0|8")
+        DoorEvent()
+        Assert.True(WaitMail("alarm@localhost") IsNot Nothing, run.MailText() & run.Service.Log)
+        ' After the remove the next event mails only the rule added after it.
+        run.Administrator.Send("eventdevice|remove|-" & ServiceAnalyticsFixture.APIEVENTSOURCE & "|2")
+        run.Administrator.Send("eventdevice|mail|" & ServiceAnalyticsFixture.APIEVENTSOURCE & "|1|2|after@localhost|0|0||||||0|0|8")
+        DoorEvent()
+        Assert.True(WaitMail("after@localhost") IsNot Nothing, run.MailText())
+        Assert.Equal(1, RegularExpressions.Regex.Matches(run.MailText(), "RCPT TO:<alarm@localhost>").Count)
+    End Sub
+
     <Fact>
     Public Sub EventUploadsPicturesToEveryFtpUrlPastOneThatRefuses()
         ' ftpurl0 is no URL, ftpurl1 names a folder the FTP server does not have (550), ftpurl2 its
