@@ -123,8 +123,9 @@ Public MustInherit Class cDataConnector
 
                 index = transactiontext.IndexOf(mainsettings.transactstart, pointer, StringComparison.Ordinal)
                 ' A new start marker before any end closes the current transaction. pointer stays
-                ' on that marker so the next pass opens a new transaction.
-                If index > -1 Then
+                ' on that marker so the next pass opens a new transaction. Without a start marker
+                ' only the end marker closes it.
+                If index > -1 AndAlso mainsettings.transactstart <> "" Then
 
                     '*** START FOUND, EXTRACT CURRENT TRANSACTION
 
