@@ -92,7 +92,7 @@ namespace seltanex
                     }
 
                     start = transactiontext.IndexOf(mainsettings.transactstart, offset, StringComparison.Ordinal);
-                    if (start > -1)
+                    if (start > -1 && mainsettings.transactstart != "")
                     {
                         msg = transactiontext.Substring(offset, start - offset);
                         linecount = parsetransactionlines(msg, true);

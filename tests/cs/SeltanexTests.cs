@@ -154,6 +154,20 @@ public class SeltanexTests
 
         Assert.Equal(new[] { "start 3", "line 3 1 a", "stop 3", "start 3", "line 3 1 b", "stop 3" }, events.ToArray());
         connector.Close();
+
+        // without a start marker each transaction runs up to its end marker
+        port = FreeUdpPort();
+        var settings = Settings();
+        settings.transactstart = "";
+        connector = new UDPDataConnector(3, settings);
+        events = Record(connector);
+        connector.Open("", port);
+        SendUdp(port, "a\nEND\nb\n");
+        WaitFor(events, 5);
+        Thread.Sleep(200);
+
+        Assert.Equal(new[] { "start 3", "line 3 1 a", "stop 3", "start 3", "line 3 1 b" }, events.ToArray());
+        connector.Close();
     }
 
     [Fact]
