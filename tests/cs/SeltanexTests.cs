@@ -88,12 +88,7 @@ public class SeltanexTests
     [Fact]
     public void UdpConnectorForcesSplitAfterThousandLines()
     {
-        int port;
-        using (var probe = new UdpClient(new IPEndPoint(IPAddress.Any, 0)))
-        {
-            port = ((IPEndPoint)probe.Client.LocalEndPoint).Port;
-        }
-
+        int port = FreeUdpPort();
         var connector = new UDPDataConnector(3, Settings());
         var events = Record(connector);
         connector.Open("", port);
